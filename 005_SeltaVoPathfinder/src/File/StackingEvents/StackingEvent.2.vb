@@ -1,0 +1,6 @@
+Namespace File.StackingEvents
+    Partial Public Class StackingEvent
+
+
+    End Class
+End Namespace

@@ -1,0 +1,13 @@
+Namespace Internal.Routing
+    ''' <summary>
+    ''' Undefined and Unsupported come first, so Unlocked has the value 2.
+    ''' </summary>
+    Public Enum RoutableLockStates
+        Undefined
+        Unsupported
+
+        Unlocked
+        LockedUser
+        LockedSystem
+    End Enum
+End Namespace

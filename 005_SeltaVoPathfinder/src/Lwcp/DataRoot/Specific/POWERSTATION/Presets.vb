@@ -1,0 +1,3 @@
+Namespace Lwcp.DataRoot.Specific.POWERSTATION
+
+End Namespace

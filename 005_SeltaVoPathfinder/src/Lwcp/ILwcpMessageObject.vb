@@ -1,0 +1,12 @@
+Namespace Lwcp
+    Public Interface ILwcpMessageObject
+        ''' <summary>
+        ''' Children are available both as a list and as an enumerable through GetChildren.
+        ''' </summary>
+        ReadOnly Property Children As IList(Of ILwcpMessageObject)
+
+        Function GetChildren() As IEnumerable(Of ILwcpMessageObject)
+        Function GetProperty(fullName As String) As ILwcpMessageProperty
+        Function GetProperties() As IEnumerable(Of ILwcpMessageProperty)
+    End Interface
+End Namespace

@@ -1,0 +1,34 @@
+Imports SeltaVo.Pathfinder.Lwcp.Templates.Generic.ButtonPanel
+
+Namespace Lwcp.Templates.Specific
+    Public Class Rcp8Oled : Inherits ButtonModUser8Oled
+
+#Region "Constructors"
+        Sub New(moduleId As String)
+            MyBase.New(moduleId, False)
+        End Sub
+#End Region
+
+#Region "Methods"
+        Overrides Sub SeedUpdates(ByRef target As ILwcpRoot)
+            SeedUpdates(target, Me)
+        End Sub
+
+        ''' <summary>
+        ''' The panel's own supv seeds go first. ModUserBase then adds the button seeds it handles
+        ''' for this panel.
+        ''' </summary>
+        Overloads Shared Sub SeedUpdates(ByRef target As ILwcpRoot, ButtonAccess As Rcp8Oled)
+            Dim supv As DataRoot.Generic.supv = New DataRoot.Specific.Rcp8Oled.supv
+
+            For Each seed As String In supv.GetSeeds
+                target.SeedUpdate(seed)
+            Next
+
+            ModUserBase.SeedUpdates(target, ButtonAccess)
+        End Sub
+#End Region
+
+    End Class
+
+End Namespace

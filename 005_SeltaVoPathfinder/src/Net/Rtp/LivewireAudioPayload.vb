@@ -1,0 +1,5 @@
+Namespace Net.Rtp
+Public Class LivewireAudioPayload
+
+End Class
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Net.Rtp
+Public Class RtpClient
+
+End Class
+End Namespace

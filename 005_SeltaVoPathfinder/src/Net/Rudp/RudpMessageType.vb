@@ -1,0 +1,13 @@
+Namespace Net.Rudp
+    ''' <summary>
+    ''' Values are byte-backed and not sequential. DATAGRAM is the only zero value.
+    ''' </summary>
+    Public Enum RudpMessageType As Byte
+        DATAGRAM = 0
+        MESSGE = 77
+        REQUEST = 82
+        RESULT = 84
+        ACK = 65
+        NACK = 78
+    End Enum
+End Namespace

@@ -1,0 +1,6 @@
+''' <summary>
+''' Declares no members and holds no state.
+''' </summary>
+Friend Class ToDo
+
+End Class

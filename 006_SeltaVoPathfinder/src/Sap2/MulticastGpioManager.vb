@@ -1,0 +1,51 @@
+Imports SeltaVo.Pathfinder.MulticastGpio
+Imports SeltaVo.ComponentModel
+
+Namespace Sap2
+	''' <summary>
+	''' Exposed as "multicastgpios", with MulticastGpioInterpreter items as its sub-objects.
+	''' </summary>
+	<SapObjectAttribute("multicastgpios", False, False)> _
+	<SapSubObjectListAttribute(GetType(MulticastGpioInterpreter))> _
+	Public Class MulticastGpioManager
+		Inherits SapObjectManagerBase(Of MulticastGpioInterpreter)
+
+		Private Shared sm_IdentifyingPropertyName As String = "id"
+
+		Private m_Ready As Boolean = False
+
+		<SapPropertyAttribute(SapPropertyAttribute.ReadWriteAbilitys.Read_Insert_Update)> _
+		Public Property Ready() As Boolean
+			Get
+				Return m_Ready
+			End Get
+			Set(value As Boolean)
+				' Events fire only on a real change. After the assignment, Not Ready is the old
+				' value and Ready is the new one; for example, setting True from False reports
+				' False to True.
+				If m_Ready <> value Then
+					m_Ready = value
+					OnPropertyChanged(New PropertyChangedEventArgs(Of Boolean)("Ready", Not Ready, Ready))
+
+					OnBubblePropertyChanged(New BubblePropertyChangedEventArgs(Of Boolean)(Me, "Ready", Not Ready, Ready))
+				End If
+			End Set
+		End Property
+
+		<SapPropertyAttribute(SapPropertyAttribute.ReadWriteAbilitys.Read)> _
+		Public ReadOnly Property DataStoreRunning() As Boolean
+			Get
+				Return True
+			End Get
+		End Property
+
+		Public Event PropertyChanged As PropertyChangedEventHandler
+
+		Private Sub OnPropertyChanged(ByVal propertyChangedEventArgs As PropertyChangedEventArgs(Of Boolean))
+			RaiseEvent PropertyChanged(Me, propertyChangedEventArgs)
+		End Sub
+
+		Public Sub New(Optional ByVal databaseFile As String = "", Optional ByVal seedFile As String = "")
+		End Sub
+	End Class
+End Namespace

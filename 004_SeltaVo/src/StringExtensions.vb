@@ -2,12 +2,14 @@ Public Module StringExtensions
 
 
     <Diagnostics.DebuggerStepThrough()>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function IsNullOrEmpty(target As String) As Boolean
         Dim l_Result As Boolean = String.IsNullOrEmpty(target)
         Return l_Result
     End Function
 
 	<Diagnostics.DebuggerStepThrough()>
+	<System.Runtime.CompilerServices.Extension()>
 	Public Function Surround(target As String, surrounds As String) As String
 		Dim l_Result As String = String.Empty
 		Dim l_Exception As Exception = Nothing
@@ -45,6 +47,7 @@ Public Module StringExtensions
 	End Function
 
 	<Diagnostics.DebuggerStepThrough()>
+	<System.Runtime.CompilerServices.Extension()>
 	Public Function GetInstancePositions(source As String, searchText As String, Optional insensitive As Boolean = True, Optional blockIfPrecededBy As String = "", Optional blockIfSucceededBy As String = "") As List(Of Integer)
 		Dim l_Result As New List(Of Integer)
 		Dim l_Comparison As StringComparison
@@ -89,6 +92,7 @@ Public Module StringExtensions
 	End Function
 
 	<Diagnostics.DebuggerStepThrough()>
+	<System.Runtime.CompilerServices.Extension()>
 	Public Function GetInstancePositions(source As String, searchCharacters() As Char) As List(Of Integer)
 		Dim l_Result As New List(Of Integer)
 
@@ -107,6 +111,7 @@ Public Module StringExtensions
 	End Function
 
 	<Diagnostics.DebuggerStepThrough()>
+	<System.Runtime.CompilerServices.Extension()>
 	Public Function SplitOnIndexes(ByRef data As String, ByRef indexes As List(Of Integer), Optional removeIndex As Boolean = True, Optional returnEmpty As Boolean = False) As List(Of String)
 
 		Dim l_Result As New List(Of String)

@@ -10,8 +10,8 @@ Public Module TypeExtensions
 		Dim l_CurrentType As Type = Nothing
 		Dim l_PreviousType As Type = GetType(Object)
 		Dim l_PropertyChangedFieldInfo As FieldInfo = Nothing
-		' Stops at the first type that declares the field.
-		Do Until l_PropertyChangedFieldInfo IsNot Nothing OrElse l_CurrentType Is l_PreviousType
+		' Stops at the first type that declares the field, or after Object.
+		Do Until l_PropertyChangedFieldInfo IsNot Nothing OrElse l_CurrentType Is GetType(Object)
 			If l_CurrentType Is Nothing Then
 				l_CurrentType = notifierType
 			Else
@@ -30,6 +30,7 @@ Public Module TypeExtensions
 	''' plus "Event". Reading that field lets this module raise the event from outside the
 	''' declaring class.
 	''' </summary>
+	<System.Runtime.CompilerServices.Extension()>
 	Friend Function RaisePropertyChangingEvent(Of T)(notifierType As Type, source As INotifyPropertyChanging, propertyName As String, currentValue As T, proposedValue As T) As Boolean
 		Dim l_Canceled As Boolean
 		Dim l_ChangingFieldInfo As FieldInfo = GetFieldDeep(notifierType, "PropertyChangingEvent")
@@ -49,6 +50,7 @@ Public Module TypeExtensions
 		Return l_Canceled
 	End Function
 
+	<System.Runtime.CompilerServices.Extension()>
 	Friend Sub RaisePropertyChangedEvent(Of T)(notifierType As Type, source As IThreadsafeNotifier, propertyName As String, replacedValue As T, currentValue As T)
 		Dim l_ChangedFieldInfo As FieldInfo = GetFieldDeep(notifierType, "PropertyChangedEvent")
 		If l_ChangedFieldInfo IsNot Nothing Then
@@ -61,6 +63,7 @@ Public Module TypeExtensions
 		End If
 	End Sub
 
+	<System.Runtime.CompilerServices.Extension()>
 	Friend Function RaiseBubblePropertyChangingEvent(Of T)(notifierType As Type, source As INotifyPropertyChanging, propertyName As String, currentValue As T, proposedValue As T) As Boolean
 		Dim l_Canceled As Boolean
 		Dim l_ChangingFieldInfo As FieldInfo = GetFieldDeep(notifierType, "BubblePropertyChangingEvent")
@@ -81,6 +84,7 @@ Public Module TypeExtensions
 	''' Subscribers are invoked in order on the calling thread. An exception from one handler
 	''' stops the rest.
 	''' </summary>
+	<System.Runtime.CompilerServices.Extension()>
 	Friend Sub RaiseBubblePropertyChangedEvent(Of T)(notifierType As Type, source As IThreadsafeNotifier, propertyName As String, replacedValue As T, currentValue As T)
 		Dim l_ChangedFieldInfo As FieldInfo = GetFieldDeep(notifierType, "BubblePropertyChangedEvent")
 		If l_ChangedFieldInfo IsNot Nothing Then

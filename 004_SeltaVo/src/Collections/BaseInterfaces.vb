@@ -7,23 +7,15 @@ Namespace Collections
 	''' Cancelled is read-only; Cancel is the only member declared here that sets it.
 	''' </summary>
 	Public Interface ISACollectionChangingEventArgs
-
-		Property ListChangingType As ListChangingType
-		Property ChangingItem As Object
-		Property PropertyDescriptor As PropertyDescriptor
-
-		ReadOnly Property ProposedValue As Object
-		ReadOnly Property Cancelled As Boolean
-		Sub Cancel()
+		Inherits Concurrent.IConcurrentCollectionChangingEventArgs
 	End Interface
 
 	''' <summary>
 	''' OriginatingData is settable, so a caller can pass context along with the change.
 	''' </summary>
 	Public Interface ISACollectionChangedEventArgs
+		Inherits Concurrent.IConcurrentCollectionChangedEventArgs
 
-        Property ListChangedType() As ListChangedType
-        Property ChangedItem() As Object
         Property OriginatingData() As Object
 
     End Interface

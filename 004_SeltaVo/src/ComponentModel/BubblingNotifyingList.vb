@@ -191,7 +191,7 @@ Namespace ComponentModel
       If requiresSearch Then itemIndex = Me.IndexOf(item)
       ' The sender is no longer in the list, so it is unhooked and the bindings are reset.
       If itemIndex = -1 Then
-        UnhookPropertyChanging(item)
+        UnhookBubblePropertyChanging(item)
         ResetBindings()
       Else
         eargs = e
@@ -238,7 +238,7 @@ Namespace ComponentModel
       End If
 
       If itemIndex = -1 Then
-        UnhookPropertyChanged(item)
+        UnhookBubblePropertyChanged(item)
         ResetBindings()
       Else
         ' The child's args are copied before they are re-raised, so appending this list to the

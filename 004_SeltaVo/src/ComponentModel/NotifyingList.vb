@@ -234,7 +234,7 @@ Public Class NotifyingList(Of T)
         End RaiseEvent
     End Event
     Public Event ListChanged As System.ComponentModel.ListChangedEventHandler Implements System.ComponentModel.IBindingList.ListChanged
-    Public Event ListChanging As ListChangingEventHandler Implements IRaiseItemChangingEvents.ListChanging
+    Public Event ListChanging As ListChangingEventHandler
     Public Event RemovedItem As EventHandler(Of RemovedItemEventArgs(Of T))
 
 #End Region
@@ -352,7 +352,7 @@ Public Class NotifyingList(Of T)
         Dim newObject As Object = Me.OnAddingNew()
         Dim objectToAdd As Object
         If newObject Is Nothing Then
-            objectToAdd = Activator.CreateInstance(GetType(T), New Object() {New Object()})
+            objectToAdd = Activator.CreateInstance(GetType(T))
         Else
             objectToAdd = newObject
         End If

@@ -16,6 +16,7 @@ Namespace Threading
         ''' <param name="action">The action to perform if ReadLock can be acquired</param>
         ''' <param name="timeout">The interval to wait for 1) the entry of a lock and 2) the corresponding exit of a lock</param>
         <Diagnostics.DebuggerStepThrough()>
+        <Extension()>
         Public Function TryDuringReadLock(ByRef threadLocker As ReaderWriterLockSlim, ByVal action As Action, Optional ByVal timeout As Integer = System.Threading.Timeout.Infinite) As Boolean
             ' TryEnterReadLock throws if this thread already holds the lock and the lock was not
             ' created with recursion allowed.
@@ -38,6 +39,7 @@ Namespace Threading
         ''' <param name="action">The action to perform if WriteLock can be acquired</param>
         ''' <param name="timeout">The interval to wait for 1) the entry of a lock and 2) the corresponding exit of a lock</param>
         <Diagnostics.DebuggerStepThrough()>
+        <Extension()>
         Public Function TryDuringWriteLock(ByRef threadLocker As ReaderWriterLockSlim, ByVal action As Action, Optional ByVal timeout As Integer = System.Threading.Timeout.Infinite) As Boolean
             If threadLocker.TryEnterWriteLock(timeout) Then
                 Try
@@ -57,6 +59,7 @@ Namespace Threading
         ''' <param name="action">The action to perform if ReadLock can be acquired</param>
         ''' <param name="timeout">The interval to wait for 1) the entry of a lock and 2) the corresponding exit of a lock</param>
         <Diagnostics.DebuggerStepThrough()>
+        <Extension()>
         Public Function TryDuringReadLock(Of T)(ByRef threadLocker As ReaderWriterLockSlim, ByVal action As Func(Of T), ByRef actionResult As T, Optional ByVal timeout As Integer = System.Threading.Timeout.Infinite) As Boolean
             ' If the lock is not obtained, actionResult is left exactly as the caller passed it.
             If threadLocker.TryEnterReadLock(timeout) Then
@@ -77,6 +80,7 @@ Namespace Threading
         ''' <param name="action">The action to perform if WriteLock can be acquired</param>
         ''' <param name="timeout">The interval to wait for 1) the entry of a lock and 2) the corresponding exit of a lock</param>
         <Diagnostics.DebuggerStepThrough()>
+        <Extension()>
         Public Function TryDuringWriteLock(Of T)(ByRef threadLocker As ReaderWriterLockSlim, ByVal action As Func(Of T), ByRef actionResult As T, Optional ByVal timeout As Integer = System.Threading.Timeout.Infinite) As Boolean
             ' If the lock is not obtained, actionResult keeps its incoming value and the function
             ' returns False.

@@ -37,6 +37,7 @@ Namespace Collections.Concurrent
         ''' call.
         ''' </summary>
         Function RemoveFirst() As Object 'Required to implement producer-consumer framework
+        Function ToOrderedList(propertyName As String) As IList
     End Interface
 
     ''' <summary>

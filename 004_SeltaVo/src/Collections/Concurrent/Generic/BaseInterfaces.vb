@@ -34,6 +34,7 @@ Namespace Collections.Concurrent.Generic
         Function ToArray() As T()
 
         Function RemoveFirst() As T 'Required to implement producer-consumer framework
+        Function ToOrderedList(propertyName As String) As IList(Of T)
     End Interface
 
     Public Interface IConcurrentBindingCollection(Of T)

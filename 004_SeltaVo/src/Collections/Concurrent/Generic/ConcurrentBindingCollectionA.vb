@@ -97,7 +97,7 @@ Namespace Collections.Concurrent.Generic
         ''' <summary>
         ''' Always True, whatever the Raise flags are set to.
         ''' </summary>
-        ReadOnly Property SupportsChangeNotification As Boolean Implements IBindingRaiseEvents.SupportsChangeNotification
+        ReadOnly Property SupportsChangeNotification As Boolean Implements IBindingEvents.SupportsChangeNotification
             Get
                 Return True
             End Get
@@ -389,7 +389,7 @@ Namespace Collections.Concurrent.Generic
         ''' </summary>
         ''' <param name="item">The item to be added. It must be of the type that the collection represents</param>
         ''' <remarks></remarks>
-        Overloads Sub Add(item As Object)
+        Overloads Sub Add(item As Object) Implements IConcurrentCollection.Add
             TryAdd(item)
         End Sub
 
@@ -398,7 +398,7 @@ Namespace Collections.Concurrent.Generic
         ''' </summary>
         ''' <param name="item">The item to be added. It must be of the type that the collection represents</param>
         ''' <remarks></remarks>
-        Overloads Sub Add(item As T)
+        Overloads Sub Add(item As T) Implements IConcurrentCollection(Of T).Add
             ' The result is discarded, so a cancelled or failed add is silent. A call through a
             ' BlockingCollection(Of T) reference reaches the base Add instead, which raises no
             ' events and hooks nothing.
@@ -416,7 +416,7 @@ Namespace Collections.Concurrent.Generic
         ''' <param name="value">The parameter to return the item in. No casting is necessary as the object is accepted in the native type of the collection</param>
         ''' <returns>True, if the item was found successfully, False otherwise</returns>
         ''' <remarks></remarks>
-        Public Overridable Function TryGetItem(ByVal key As Object, ByRef value As T) As Boolean
+        Public Overridable Function TryGetItem(ByVal key As Object, ByRef value As T) As Boolean Implements IConcurrentCollection(Of T).TryGetItem
             Dim result As Boolean = False
             If IsCompatibleObject(key) Then
                 ' The key is treated as the item itself. On a match, value receives the key
@@ -655,11 +655,11 @@ Namespace Collections.Concurrent.Generic
 
 #End Region
 
-        Function ToArray() As T()
+        Function ToArray() As T() Implements IConcurrentCollection(Of T).ToArray
             Return MyBase.ToArray()
         End Function
 
-        Function RemoveFirst() As T
+        Function RemoveFirst() As T Implements IConcurrentCollection(Of T).RemoveFirst
             ' Removes the head item, raises no events and leaves its property handlers attached.
             ' Take blocks while the collection is empty.
             Return Take()

@@ -117,13 +117,13 @@ Namespace Collections.Concurrent.Generic
         ''' <summary>
         ''' Read-only here, so item events stay on unless a subclass changes the field.
         ''' </summary>
-        Protected ReadOnly Property RaisesItemChangedEvents As Boolean Implements IConcurrentBindingCollection.RaisesItemChangedEvents
+        Protected ReadOnly Property RaisesItemChangedEvents As Boolean
             Get
                 Return m_RaiseItemChangedEvents
             End Get
         End Property
 
-        Protected ReadOnly Property RaisesItemChangingEvents As Boolean Implements IConcurrentBindingCollection.RaisesItemChangingEvents
+        Protected ReadOnly Property RaisesItemChangingEvents As Boolean
             Get
                 Return m_RaiseItemChangingEvents
             End Get
@@ -316,7 +316,7 @@ Namespace Collections.Concurrent.Generic
         End Function
 
         Public Function TryEnqueue(item As T,
-                                   Optional ByVal originatingData As Object = Nothing) As Boolean Implements IConcurrentBindingCollection(Of T).TryEnqueue
+                                   Optional ByVal originatingData As Object = Nothing) As Boolean
             Return _TryEnqueue(item, originatingData)
         End Function
 
@@ -359,7 +359,7 @@ Namespace Collections.Concurrent.Generic
         End Sub
 
         'new item to the collection
-        Public Sub Enqueue(ByVal item As T) Implements IConcurrentBindingCollection(Of T).Enqueue
+        Public Sub Enqueue(ByVal item As T)
             TryEnqueue(item)
         End Sub
 #End Region 'Add / Enqueue
@@ -373,7 +373,7 @@ Namespace Collections.Concurrent.Generic
         ''' key; on failure value is left unchanged.
         ''' </summary>
         Public Overridable Function TryGetItem(ByVal key As Object,
-                                               ByRef value As T) As Boolean
+                                               ByRef value As T) As Boolean Implements IConcurrentCollection(Of T).TryGetItem
             Dim converted As T
             Dim result As Boolean = False
             If IsCompatibleObject(key) Then
@@ -411,7 +411,7 @@ Namespace Collections.Concurrent.Generic
         End Function
 
         Public Function TryDequeue(item As T,
-                                   Optional ByVal originatingData As Object = Nothing) As Boolean Implements IConcurrentBindingCollection(Of T).TryDequeue
+                                   Optional ByVal originatingData As Object = Nothing) As Boolean
             Return _TryDequeue(item, originatingData)
         End Function
 
@@ -570,7 +570,7 @@ Namespace Collections.Concurrent.Generic
 
 #Region "Copy / Clone / ToArray"
 
-        Public Function ToArray() As T()
+        Public Function ToArray() As T() Implements IConcurrentCollection(Of T).ToArray
             ' This is a snapshot copy in queue order; later changes to the queue are not reflected
             ' in it.
             Return m_ConcurrentQueue.ToArray
@@ -596,7 +596,7 @@ Namespace Collections.Concurrent.Generic
         ''' Removes the head without raising CollectionChanging or CollectionChanged. An empty queue
         ''' yields Nothing, or default(T) for a value type.
         ''' </summary>
-        Public Function RemoveFirst() As T
+        Public Function RemoveFirst() As T Implements IConcurrentCollection(Of T).RemoveFirst
             Dim result As T
             m_ConcurrentQueue.TryDequeue(result)
             Return result
@@ -605,7 +605,7 @@ Namespace Collections.Concurrent.Generic
 #End Region 'RemoveFirst
 
 #Region "ToList"
-        Public Overridable Function ToOrderedList(ByVal propertyName As String) As IList(Of T)
+        Public Overridable Function ToOrderedList(ByVal propertyName As String) As IList(Of T) Implements IConcurrentCollection(Of T).ToOrderedList
             Dim list As List(Of T) = Nothing
             If propertyName IsNot Nothing Then
                 ' The property must exist on T itself, but each value is read through the item's
@@ -640,7 +640,7 @@ Namespace Collections.Concurrent.Generic
             Return list
         End Function
 
-        Public Function _ToOrderedList(ByVal propertyName As String) As IList Implements IConcurrentCollection._ToOrderedList
+        Public Function _ToOrderedList(ByVal propertyName As String) As IList Implements IConcurrentCollection.ToOrderedList
             Dim result As IList(Of T) = ToOrderedList(propertyName)
 
             ' ToOrderedList returns a List(Of T), which already implements IList. The copy runs
@@ -677,7 +677,7 @@ Namespace Collections.Concurrent.Generic
 
 #Region " IConcurrentCollection(Of T) Methods"
 
-        Private Function ConcurrentCollection_TryAdd(ByVal item As T, ByVal originatingData As Object) As Boolean Implements IConcurrentCollection(Of T).TryAdd
+        Private Function ConcurrentCollection_TryAdd(ByVal item As T, Optional ByVal originatingData As Object = Nothing) As Boolean Implements IConcurrentCollection(Of T).TryAdd
             Return Me.TryEnqueue(item, originatingData)
         End Function
 
@@ -690,7 +690,7 @@ Namespace Collections.Concurrent.Generic
 #Region "Remove / Dequeue"
 
 
-        Private Function ConcurrentCollection_TryRemove(ByVal item As T, ByVal originatingData As Object) As Boolean Implements IConcurrentCollection(Of T).TryRemove
+        Private Function ConcurrentCollection_TryRemove(ByVal item As T, Optional ByVal originatingData As Object = Nothing) As Boolean Implements IConcurrentCollection(Of T).TryRemove
             Return Me.TryDequeue(item, originatingData)
         End Function
 

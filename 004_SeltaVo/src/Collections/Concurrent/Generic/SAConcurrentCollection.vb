@@ -168,7 +168,8 @@ Namespace Collections.Concurrent.Generic
         ''' value is left unchanged when key is Nothing or not a T, and is set to the default of T
         ''' on a miss.
         ''' </summary>
-        Public Overridable Function TryGetItem(ByVal key As Object, ByRef value As T) As Boolean
+        Public Overridable Function TryGetItem(ByVal key As Object, ByRef value As T) As Boolean _
+            Implements IConcurrentCollection(Of T).TryGetItem
             Dim bRV As Boolean = False
             Dim actual As T
             If key IsNot Nothing AndAlso IsCompatibleObject(key) Then
@@ -303,7 +304,7 @@ Namespace Collections.Concurrent.Generic
             Implements IConcurrentCollection(Of T).ToOrderedList
             Dim orderedList As List(Of T) = Nothing
             If propertyName IsNot Nothing Then
-                Dim targetProp As Reflection.PropertyInfo = _
+                Dim targetProp As System.Reflection.PropertyInfo = _
                         GetType(T).GetProperty(propertyName)
                 If targetProp IsNot Nothing Then
                     orderedList = New List(Of T)

@@ -96,7 +96,8 @@ Namespace Collections.Concurrent.Generic
         ''' A linear scan using default equality. On a match, value is set to the key itself, not
         ''' the queued instance.
         ''' </summary>
-        Public Overridable Function TryGetItem(ByVal key As Object, ByRef value As T) As Boolean
+        Public Overridable Function TryGetItem(ByVal key As Object, ByRef value As T) As Boolean _
+            Implements IConcurrentCollection(Of T).TryGetItem
             Dim bRV As Boolean = False
             Dim actual As T
             If IsCompatibleObject(key) Then
@@ -210,7 +211,7 @@ Namespace Collections.Concurrent.Generic
             Implements IConcurrentCollection(Of T).ToOrderedList
             Dim orderedList As List(Of T) = Nothing
             If propertyName IsNot Nothing Then
-                Dim targetProp As Reflection.PropertyInfo = _
+                Dim targetProp As System.Reflection.PropertyInfo = _
                         GetType(T).GetProperty(propertyName)
                 If targetProp IsNot Nothing Then
                     orderedList = New List(Of T)

@@ -10,6 +10,8 @@ Namespace Collections.Concurrent.Indexed
 	''' </summary>
 	Public Interface IConcurrentIndex
 
+		Property IndexedPropertyName As String
+		ReadOnly Property IndexedPropertyType As Type
 		Function TryAddIndexEntry(key As Object, indexedObject As Object) As Boolean
 		Function GetIndexedItems(key As Object) As IConcurrentCollection(Of Object)
 		Function TryRemoveIndexEntry(key As Object, indexedobject As Object) As Boolean

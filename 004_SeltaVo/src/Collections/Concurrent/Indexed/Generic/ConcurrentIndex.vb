@@ -41,7 +41,7 @@ Namespace Collections.Concurrent.Indexed.Generic
             m_IndexedPropertyName = propertyName
         End Sub
 
-        Public Sub ClearIndexEntries() Implements IConcurrentIndex(Of TKey, TObject).ClearIndexEntries
+        Public Sub ClearIndexEntries() Implements IConcurrentIndex.ClearIndexEntries, IConcurrentIndex(Of TKey, TObject).ClearIndexEntries
             Clear()
         End Sub
 
@@ -147,7 +147,7 @@ Namespace Collections.Concurrent.Indexed.Generic
         Public Shared Function CreateIndex(ByVal propertyName As String, ByVal objectList As SeltaVo.Collections.Concurrent.Generic.IConcurrentCollection(Of TObject)) As ConcurrentIndex(Of TKey, TObject)
             Dim ReturnedIndex As ConcurrentIndex(Of TKey, TObject) = Nothing
 
-            Dim PropInfo As Reflection.PropertyInfo = _
+            Dim PropInfo As System.Reflection.PropertyInfo = _
                 GetPublicProperty(GetType(TObject), propertyName)
             If PropInfo IsNot Nothing AndAlso PropInfo.PropertyType Is GetType(TKey) Then
                 Dim Key As TKey

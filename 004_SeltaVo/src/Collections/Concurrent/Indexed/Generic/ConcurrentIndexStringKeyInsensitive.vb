@@ -130,7 +130,7 @@ Namespace Collections.Concurrent.Indexed.Generic
             Return Me.Count
         End Function
 
-        Public Sub ClearIndexEntries() Implements IConcurrentIndex(Of String, TObject).ClearIndexEntries
+        Public Sub ClearIndexEntries() Implements IConcurrentIndex.ClearIndexEntries, IConcurrentIndex(Of String, TObject).ClearIndexEntries
             Clear()
         End Sub
 
@@ -142,7 +142,7 @@ Namespace Collections.Concurrent.Indexed.Generic
         Public Shared Function CreateIndex(ByVal propertyName As String, ByVal objectList As SeltaVo.Collections.Concurrent.Generic.IConcurrentCollection(Of TObject)) As ConcurrentIndexStringKeyInsensitive(Of TObject)
             Dim ReturnedIndex As ConcurrentIndexStringKeyInsensitive(Of TObject) = Nothing
 
-            Dim PropInfo As Reflection.PropertyInfo = _
+            Dim PropInfo As System.Reflection.PropertyInfo = _
                 GetPublicProperty(GetType(TObject), propertyName)
             If PropInfo IsNot Nothing AndAlso PropInfo.PropertyType Is GetType(String) Then
                 Dim Key As String

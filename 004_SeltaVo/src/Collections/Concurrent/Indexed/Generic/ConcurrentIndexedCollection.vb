@@ -47,9 +47,9 @@ Namespace Collections.Concurrent.Indexed.Generic
                     Catch ex As Exception
                         sm_Logger.Log(NLog.LogLevel.Error, "Unable to _TryAdd into index: " & IndexObj.IndexedPropertyName)
                     End Try
-                    If Info IsNot Nothing Then
-                        ' The value goes through the untyped overload. A value of a type the index
-                        ' does not accept leaves the item unindexed, without error.
+                    If Info IsNot Nothing AndAlso Info.GetValue(item, Nothing) IsNot Nothing Then
+                        ' The value goes through the untyped overload. A Nothing value, or one of a
+                        ' type the index does not accept, leaves the item unindexed, without error.
                         IndexObj.TryAddIndexEntry(Info.GetValue(item, Nothing), item)
                     End If
                 Next
@@ -62,7 +62,7 @@ Namespace Collections.Concurrent.Indexed.Generic
             Dim Removed As Boolean = MyBase._TryRemove(item, originatingData)
 
             If Removed Then
-                Dim Info As Reflection.PropertyInfo
+                Dim Info As System.Reflection.PropertyInfo
 
                 For Each IndexObj As IConcurrentIndex In m_IndexManager.Values
                     Info = Nothing
@@ -71,7 +71,7 @@ Namespace Collections.Concurrent.Indexed.Generic
                     Catch ex As Exception
                         sm_Logger.Log(NLog.LogLevel.Error, "Unable to _TryRemove from index: " & IndexObj.IndexedPropertyName)
                     End Try
-                    If Info IsNot Nothing Then
+                    If Info IsNot Nothing AndAlso Info.GetValue(item, Nothing) IsNot Nothing Then
                         ' The entry is found under the property's current value. An indexed
                         ' property must not change while the item is in the collection, or its old
                         ' entry stays.
@@ -91,9 +91,9 @@ Namespace Collections.Concurrent.Indexed.Generic
             Dim GenericType As Type = GetType(ConcurrentIndex(Of ,))
             Dim varGenericList As Type
             Dim varMethodTypes(1) As Type
-            Dim varMethodInfo As Reflection.MethodInfo = Nothing
+            Dim varMethodInfo As System.Reflection.MethodInfo = Nothing
 
-            Dim PropInfo As Reflection.PropertyInfo = Nothing
+            Dim PropInfo As System.Reflection.PropertyInfo = Nothing
             Try
                 PropInfo = GetPublicProperty(GetType(T), propertyName)
             Catch ex As Exception
@@ -104,7 +104,7 @@ Namespace Collections.Concurrent.Indexed.Generic
                 varMethodTypes(1) = GetType(T)
                 varGenericList = GenericType.MakeGenericType(varMethodTypes)
 
-                varMethodInfo = varGenericList.GetMethod("CreateIndex", Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public)
+                varMethodInfo = varGenericList.GetMethod("CreateIndex", System.Reflection.BindingFlags.Static Or System.Reflection.BindingFlags.Public)
 
                 Dim args(1) As Object
                 args(0) = propertyName
@@ -123,7 +123,7 @@ Namespace Collections.Concurrent.Indexed.Generic
                     Dim Value As Object
                     For Each IndexedItem In Me
                         Value = PropInfo.GetValue(IndexedItem, Nothing)
-                        StrongIndex.TryAddIndexEntry(Value, IndexedItem)
+                        If Value IsNot Nothing Then StrongIndex.TryAddIndexEntry(Value, IndexedItem)
                     Next
                 End If
             End If
@@ -138,9 +138,9 @@ Namespace Collections.Concurrent.Indexed.Generic
                 Dim GenericType As Type = GetType(ConcurrentIndexStringKeyInsensitive(Of))
                 Dim varGenericList As Type
                 Dim varMethodTypes(0) As Type
-                Dim varMethodInfo As Reflection.MethodInfo = Nothing
+                Dim varMethodInfo As System.Reflection.MethodInfo = Nothing
 
-                Dim PropInfo As Reflection.PropertyInfo = Nothing
+                Dim PropInfo As System.Reflection.PropertyInfo = Nothing
                 Try
                     PropInfo = GetPublicProperty(GetType(T), propertyName)
                 Catch ex As Exception
@@ -151,7 +151,7 @@ Namespace Collections.Concurrent.Indexed.Generic
                         varMethodTypes(0) = GetType(T)
                         varGenericList = GenericType.MakeGenericType(varMethodTypes)
 
-                        varMethodInfo = varGenericList.GetMethod("CreateIndex", Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public)
+                        varMethodInfo = varGenericList.GetMethod("CreateIndex", System.Reflection.BindingFlags.Static Or System.Reflection.BindingFlags.Public)
 
                         Dim args(1) As Object
                         args(0) = propertyName
@@ -167,7 +167,7 @@ Namespace Collections.Concurrent.Indexed.Generic
                             Dim Value As Object
                             For Each IndexedItem In Me
                                 Value = PropInfo.GetValue(IndexedItem, Nothing)
-                                StrongIndex.TryAddIndexEntry(Value, IndexedItem)
+                                If Value IsNot Nothing Then StrongIndex.TryAddIndexEntry(Value, IndexedItem)
                             Next
                         End If
                     Else

@@ -6,6 +6,10 @@ Namespace Collections.Concurrent.Indexed.Generic
 
     Public Interface IConcurrentIndex(Of TKey, TObject)
 
+        Property IndexedPropertyName As String
+        ReadOnly Property IndexedPropertyType As Type
+        Function IndexCount() As Integer
+        Sub ClearIndexEntries()
         ''' <summary>
         ''' One key can hold several objects, which is why GetIndexedItems returns a collection.
         ''' </summary>

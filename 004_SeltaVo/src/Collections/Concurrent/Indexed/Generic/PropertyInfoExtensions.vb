@@ -5,15 +5,15 @@ Namespace Collections.Concurrent.Indexed.Generic
         ''' properties declared on every interface it inherits.
         ''' </summary>
         Public Function GetPublicProperties(ByVal target As Type) _
-            As Reflection.PropertyInfo()
+            As System.Reflection.PropertyInfo()
             ' Type.GetProperties on an interface leaves out properties of inherited interfaces,
             ' and FlattenHierarchy does not change that, so the interface graph is walked here.
             If target.IsInterface Then
-                Dim properties As New List(Of Reflection.PropertyInfo)
+                Dim properties As New List(Of System.Reflection.PropertyInfo)
                 Dim propertyInfos = target.GetProperties( _
-                        Reflection.BindingFlags.Instance Or _
-                        Reflection.BindingFlags.Public Or _
-                        Reflection.BindingFlags.FlattenHierarchy)
+                        System.Reflection.BindingFlags.Instance Or _
+                        System.Reflection.BindingFlags.Public Or _
+                        System.Reflection.BindingFlags.FlattenHierarchy)
                 Dim newProperties = propertyInfos.Where(Function(x) Not properties.Contains(x))
                 properties.InsertRange(0, newProperties)
                 ' actualTypes records every interface already queued, so an interface reached
@@ -31,9 +31,9 @@ Namespace Collections.Concurrent.Indexed.Generic
                         End If
                     Next
                     propertyInfos = actualTarget.GetProperties( _
-                                                Reflection.BindingFlags.Instance Or _
-                                                Reflection.BindingFlags.Public Or _
-                                                Reflection.BindingFlags.FlattenHierarchy)
+                                                System.Reflection.BindingFlags.Instance Or _
+                                                System.Reflection.BindingFlags.Public Or _
+                                                System.Reflection.BindingFlags.FlattenHierarchy)
                     newProperties = propertyInfos.Where(Function(x) Not properties.Contains(x))
                     ' Each batch is inserted at the front, so properties of interfaces read later
                     ' come before those read earlier, and the target's own properties end up last.
@@ -44,9 +44,9 @@ Namespace Collections.Concurrent.Indexed.Generic
             End If
             ' Class and structure types already report inherited public instance properties.
             Return target.GetProperties( _
-                                    Reflection.BindingFlags.Instance Or _
-                                    Reflection.BindingFlags.Public Or _
-                                    Reflection.BindingFlags.FlattenHierarchy)
+                                    System.Reflection.BindingFlags.Instance Or _
+                                    System.Reflection.BindingFlags.Public Or _
+                                    System.Reflection.BindingFlags.FlattenHierarchy)
         End Function
 
         ''' <summary>
@@ -54,11 +54,11 @@ Namespace Collections.Concurrent.Indexed.Generic
         ''' GetPublicProperties order wins.
         ''' </summary>
         Public Function GetPublicProperty(ByVal target As Type, ByVal propertyName As String) _
-            As Reflection.PropertyInfo
-            Dim targetProp As Reflection.PropertyInfo = Nothing
+            As System.Reflection.PropertyInfo
+            Dim targetProp As System.Reflection.PropertyInfo = Nothing
             If target.IsInterface Then
                 Dim publicProperties = GetPublicProperties(target)
-                For Each prop As Reflection.PropertyInfo In publicProperties
+                For Each prop As System.Reflection.PropertyInfo In publicProperties
                     If prop.Name = propertyName Then
                         targetProp = prop
                         Exit For
@@ -68,9 +68,9 @@ Namespace Collections.Concurrent.Indexed.Generic
                 ' Type.GetProperty throws AmbiguousMatchException when more than one public
                 ' property has this name.
                 targetProp = target.GetProperty(propertyName, _
-                                    Reflection.BindingFlags.Instance Or _
-                                    Reflection.BindingFlags.Public Or _
-                                    Reflection.BindingFlags.FlattenHierarchy)
+                                    System.Reflection.BindingFlags.Instance Or _
+                                    System.Reflection.BindingFlags.Public Or _
+                                    System.Reflection.BindingFlags.FlattenHierarchy)
             End If
             Return targetProp
         End Function

@@ -12,7 +12,7 @@ Namespace Collections.Concurrent.Generic
 ''' </summary>
 <Serializable()>
 <System.Security.Permissions.HostProtection(System.Security.Permissions.SecurityAction.LinkDemand, SharedState:=True)>
-Public Class ConcurrentBindingCollectionB(Of T)
+Public Class ConcurrentBindingCollection(Of T)
     Implements IConcurrentCollection,
             IConcurrentBindingCollection,
             Concurrent.Generic.IConcurrentCollection(Of T),
@@ -81,15 +81,15 @@ Public Class ConcurrentBindingCollectionB(Of T)
     ''' <summary>
     ''' This is always True, since every change path can raise notifications.
     ''' </summary>
-    Public ReadOnly Property SupportsChangeNotification As Boolean Implements IConcurrentCollection(Of T).SupportsChangeNotification
+    Public ReadOnly Property SupportsChangeNotification As Boolean Implements IBindingEvents.SupportsChangeNotification
         Get
             Return True
         End Get
     End Property
 
-    Public Event CollectionChanged(ByVal sender As Object, ByVal e As ISACollectionChangedEventArgs) Implements IConcurrentCollection(Of T).CollectionChanged
+    Public Event CollectionChanged(ByVal sender As Object, ByVal e As ISACollectionChangedEventArgs) Implements ISACollectionChanged.CollectionChanged
 
-    Public Event CollectionChanging(ByVal sender As Object, ByVal e As ISACollectionChangingEventArgs) Implements IConcurrentCollection(Of T).CollectionChanging
+    Public Event CollectionChanging(ByVal sender As Object, ByVal e As ISACollectionChangingEventArgs) Implements IBindingEvents.CollectionChanging
 
     Protected Overridable Sub OnCollectionChanged(ByVal e As ISACollectionChangedEventArgs)
         If m_RaiseCollectionChangedEvents Then
@@ -378,7 +378,7 @@ Public Class ConcurrentBindingCollectionB(Of T)
         Return result
     End Function
 
-    Public Overridable Function FindItems(ByVal propertyValue As Object, Optional ByVal propertyName As String = "", Optional ByVal maxCount As Integer = -1) As IList(Of T) Implements IConcurrentCollection(Of T).FindItems
+    Public Overridable Function FindItems(ByVal propertyValue As Object, Optional ByVal propertyName As String = "", Optional ByVal maxCount As Integer = -1) As IList(Of T) Implements IConcurrentBindingCollection(Of T).FindItems
         Dim result As IList(Of T) = New List(Of T)
         Dim ptype As PropertyInfo
         Dim obj_ As T = Nothing
@@ -410,7 +410,7 @@ Public Class ConcurrentBindingCollectionB(Of T)
         Return FindFirst(propertyValue, propertyName)
     End Function
 
-    Public Overridable Function FindFirst(ByVal propertyValue As Object, Optional ByVal propertyName As String = "") As T Implements IConcurrentCollection(Of T).FindFirst
+    Public Overridable Function FindFirst(ByVal propertyValue As Object, Optional ByVal propertyName As String = "") As T Implements IConcurrentBindingCollection(Of T).FindFirst
         Dim result As T = Nothing
         ' "First" means first in the dictionary's enumeration order, which is not insertion order.
         ' When nothing matches, the default of T is returned.
@@ -423,7 +423,7 @@ Public Class ConcurrentBindingCollectionB(Of T)
 
 #End Region
 
-    Public Function ToArray() As T()
+    Public Function ToArray() As T() Implements IConcurrentCollection(Of T).ToArray
         Return m_ConcurrentDictionary.Values.ToArray()
     End Function
 

@@ -1,8 +1,9 @@
 Namespace ComponentModel
 
 	''' <summary>
-	''' Changing args that travel up through the owners of the source object. ObjectPath holds
-	''' the source first, then each owner that appended itself.
+	''' Changing args that travel up through the owners of the source object. ObjectPath reads
+	''' from the outermost owner down: each owner that appends itself goes in front, and the
+	''' source object stays last.
 	''' </summary>
 	Public Class BubblePropertyChangingEventArgs(Of T)
 		Inherits PropertyChangingEventArgs(Of T)
@@ -33,12 +34,13 @@ Namespace ComponentModel
 		End Sub
 
 		''' <summary>
-		''' Returns new args with currentObject added to the end of the path. A cancel on the new
-		''' args does not reach these; the raiser passes it back.
+		''' Returns new args with currentObject put in front of the path. A cancel on the new args
+		''' does not reach these; the raiser passes it back.
 		''' </summary>
 		Public Function AppendObjectPath(currentObject As Object) As IBubblePropertyChangingEventArgs Implements IBubblePropertyChangingEventArgs.AppendObjectPath
 			Dim result As New BubblePropertyChangingEventArgs(Of T)(Nothing, Me.PropertyName, Me.CurrentValue, Me.ProposedValue)
-			result.m_ObjectPath = New List(Of Object)(m_ObjectPath) From {currentObject}
+			result.m_ObjectPath = New List(Of Object)(m_ObjectPath)
+			result.m_ObjectPath.Insert(0, currentObject)
 			result.m_Handled = m_Handled
 			If Me.Cancelled Then result.Cancel()
 			Return result
@@ -83,7 +85,7 @@ Namespace ComponentModel
 
 		Public Function CopyAndAppendObjectPath(currentObject As Object) As IBubblePropertyChangedEventArgs Implements IBubblePropertyChangedEventArgs.CopyAndAppendObjectPath
 			Dim result As IBubblePropertyChangedEventArgs = Me.Copy()
-			result.ObjectPath.Add(currentObject)
+			result.ObjectPath.Insert(0, currentObject)
 			Return result
 		End Function
 

@@ -47,9 +47,7 @@ Namespace ComponentModel
 	End Interface
 
 	Public Interface IBubblingNotifyingList
-
-		Property AppendSelf As Boolean
-
+		Inherits Collections.Concurrent.IAppendSelf
 	End Interface
 
 End Namespace

@@ -153,7 +153,9 @@ Partial Module DataMod
                                         Next
                                         If intSub > 0 Then
                                             boolFaderIsActive = False
+                                            Dim arrFaderInfo() As ClsFaderInfo = VMIXHost.arrSubMasterFaderInfo
                                             If intIn > 0 Then
+                                                arrFaderInfo = VMIXHost.arrFaderInfo
                                                 FaderIndex = ((intSub - 1) * 5) + (intIn - 1)
                                                 For Each Fader In arrFaders
                                                     If Fader.FaderInfo.strTag = VMIXHost.arrFaderInfo(FaderIndex).strTag Then
@@ -172,44 +174,44 @@ Partial Module DataMod
                                             End If
                                             Select Case LCase(MyKey)
                                                 Case "gain"
-                                                    If VMIXHost.arrFaderInfo(FaderIndex).sngGain <> CSng(MyItem) / 10 Then
-                                                        VMIXHost.arrFaderInfo(FaderIndex).sngGain = CSng(MyItem) / 10
+                                                    If arrFaderInfo(FaderIndex).sngGain <> CSng(MyItem) / 10 Then
+                                                        arrFaderInfo(FaderIndex).sngGain = CSng(MyItem) / 10
                                                         If boolFaderIsActive Then
-                                                            Fader.FaderGain(True, False) = VMIXHost.arrFaderInfo(FaderIndex).sngGain
+                                                            Fader.FaderGain(True, True) = arrFaderInfo(FaderIndex).sngGain
                                                         End If
                                                     End If
                                                 Case "master_gain"
                                                     If VMIXHost.arrSubMasterFaderInfo(FaderIndex).sngGain <> CSng(MyItem) / 10 Then
                                                         VMIXHost.arrSubMasterFaderInfo(FaderIndex).sngGain = CSng(MyItem) / 10
                                                         If boolFaderIsActive Then
-                                                            Fader.FaderGain(True, False) = VMIXHost.arrSubMasterFaderInfo(FaderIndex).sngGain
+                                                            Fader.FaderGain(True, True) = VMIXHost.arrSubMasterFaderInfo(FaderIndex).sngGain
                                                         End If
                                                     End If
                                                 Case "state"
                                                     If UCase(MyItem) = "ON" Then
-                                                        If VMIXHost.arrFaderInfo(FaderIndex).boolFaderOn = False Then
-                                                            VMIXHost.arrFaderInfo(FaderIndex).boolFaderOn = True
+                                                        If arrFaderInfo(FaderIndex).boolFaderOn = False Then
+                                                            arrFaderInfo(FaderIndex).boolFaderOn = True
                                                         End If
                                                     Else
-                                                        If VMIXHost.arrFaderInfo(FaderIndex).boolFaderOn = True Then
-                                                            VMIXHost.arrFaderInfo(FaderIndex).boolFaderOn = False
+                                                        If arrFaderInfo(FaderIndex).boolFaderOn = True Then
+                                                            arrFaderInfo(FaderIndex).boolFaderOn = False
                                                         End If
                                                     End If
                                                     If boolFaderIsActive Then
-                                                        Fader.FaderOn = VMIXHost.arrFaderInfo(FaderIndex).boolFaderOn
+                                                        Fader.FaderOn = arrFaderInfo(FaderIndex).boolFaderOn
                                                     End If
                                                 Case "timeup", "timup"
-                                                    If VMIXHost.arrFaderInfo(FaderIndex).sngFadeUp <> CSng(MyItem) / 10 Then
-                                                        VMIXHost.arrFaderInfo(FaderIndex).sngFadeUp = CSng(MyItem) / 10
+                                                    If arrFaderInfo(FaderIndex).sngFadeUp <> CSng(MyItem) / 10 Then
+                                                        arrFaderInfo(FaderIndex).sngFadeUp = CSng(MyItem) / 10
                                                         If boolFaderIsActive Then
-                                                            Fader.FadeUp = VMIXHost.arrFaderInfo(FaderIndex).sngFadeUp
+                                                            Fader.FadeUp = arrFaderInfo(FaderIndex).sngFadeUp
                                                         End If
                                                     End If
                                                 Case "timedown", "timdown"
-                                                    If VMIXHost.arrFaderInfo(FaderIndex).sngFadeDown <> CSng(MyItem) / 10 Then
-                                                        VMIXHost.arrFaderInfo(FaderIndex).sngFadeDown = CSng(MyItem) / 10
+                                                    If arrFaderInfo(FaderIndex).sngFadeDown <> CSng(MyItem) / 10 Then
+                                                        arrFaderInfo(FaderIndex).sngFadeDown = CSng(MyItem) / 10
                                                         If boolFaderIsActive Then
-                                                            Fader.FadeDown = VMIXHost.arrFaderInfo(FaderIndex).sngFadeDown
+                                                            Fader.FadeDown = arrFaderInfo(FaderIndex).sngFadeDown
                                                         End If
                                                     End If
                                             End Select

@@ -229,7 +229,7 @@ Public Class Form1
 
                 'THIS IS WHERE I NEED TO STORE THE ON/OFF SETTING FOR RECALL
                 For Each VMIXerInfo In arrVMIXHosts
-                    If VMIXerInfo.strIP = strArray(0) Then boolIsInInfo = True
+                    If VMIXerInfo.strIP = strArray(0) Then boolIsInInfo = True : Exit For
                 Next
 
                 If boolIsInInfo Then
@@ -336,15 +336,14 @@ Public Class Form1
                             'SEND UP THE COMMAND
                             If CDbl(strInput) = 0 Then
                                 If boolFadeUp Then
-                                    VMIXport.SendData("SET VMIX.SUB#" & strSubMaster & " TimeUp=" & CStr(sngTime) & vbCrLf, -1)
+                                    VMIXport.SendData("SET VMIX.SUB#" & strSubMaster & " TimeUp=" & Format(sngTime * 10, "#0.0") & vbCrLf, -1)
                                 Else
-                                    VMIXport.SendData("SET VMIX.SUB#" & strSubMaster & " TimeDown=" & CStr(sngTime) & vbCrLf, -1)
+                                    VMIXport.SendData("SET VMIX.SUB#" & strSubMaster & " TimeDown=" & Format(sngTime * 10, "#0.0") & vbCrLf, -1)
                                 End If
                             Else
                                 If boolFadeUp Then
-                                    ' Input fade times go out scaled by ten with one decimal, so
-                                    ' 1.25 is sent as "12.5". Submaster fade times above are sent
-                                    ' unscaled through CStr.
+                                    ' Fade times go out scaled by ten with one decimal, so 1.25 is
+                                    ' sent as "12.5", for submasters above as for inputs here.
                                     VMIXport.SendData("SET VMIX.SUB#" & strSubMaster & ".IN#" & strInput & " TimeUp=" & Format(sngTime * 10, "#0.0") & vbCrLf, -1)
                                 Else
                                     VMIXport.SendData("SET VMIX.SUB#" & strSubMaster & ".IN#" & strInput & " TimeDown=" & Format(sngTime * 10, "#0.0") & vbCrLf, -1)
@@ -418,7 +417,7 @@ Public Class Form1
     ''' gets master "ICH_" &amp; i + 60, and input evar gets "OCH_" &amp; i * 5 + evar + 64. So i =
     ''' 2, evar = 3 gives SUB#3.IN#4 with OCH_77, and master ICH_62.
     ''' </summary>
-    Private Sub GenerateBootStrap()
+    Friend Shared Sub GenerateBootStrap()
 
         Dim evar As Integer, i As Integer
         Dim VMixSetting As clsStoreVMixer

@@ -319,10 +319,24 @@ Partial Public Class clsFaderPanel
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend ReadOnly Property FaderInfo() As ClsFaderInfo
+    Friend Property FaderInfo() As ClsFaderInfo
         Get
             Return prvtFaderInfo
         End Get
+        Set(ByVal value As ClsFaderInfo)
+            ' The panel keeps the host's own object, so changes stored in the host show here. The
+            ' new info takes the old style first, so the FaderStyle set below reloads the slider
+            ' image only when the style differs.
+            Dim enmStyle As ClsFaderInfo.enmFaderType = value.FaderStyle
+            value.FaderStyle = prvtFaderInfo.FaderStyle
+            prvtFaderInfo = value
+            FaderStyle = enmStyle
+            FaderOn = value.boolFaderOn
+            DisplaySliderValue(value.sngGain)
+            DisplayFadeUp(value.sngFadeUp)
+            DisplayFadeDown(value.sngFadeDown)
+            If value.strSourceName Is Nothing Then lblSource.Text = "Unknown" Else SetSource(value.strSourceName)
+        End Set
     End Property
 
     Default Friend Property MeterLevel(ByVal intChannel As Integer) As Single
@@ -714,8 +728,10 @@ Partial Public Class clsFaderPanel
                             FadeUp = DataEntry.Text
                             RaiseEvent FadeTimeChanged(Me, True, FadeUp)
                         Case enmOpenDataEntry.enmGain
-                            lblGain.Text = Format(CSng(DataEntry.Text), "#0.0")
-                            RaiseEvent GainChanged(Me, lblGain.Text)
+                            ' The entry is prefilled as "- 6.5" for one-digit losses; the space is dropped.
+                            prvtFaderInfo.sngGain = CSng(Replace(DataEntry.Text, " ", Nothing))
+                            DisplaySliderValue(prvtFaderInfo.sngGain)
+                            RaiseEvent GainChanged(Me, prvtFaderInfo.sngGain)
                     End Select
                     DataEntry.Hide()
             End Select

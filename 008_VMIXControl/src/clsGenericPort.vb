@@ -5,8 +5,8 @@
 Class clsGenericPort
     Implements DataMod.IPort
 
-    Friend Event DataReceived As DataMod.IPort.DataReceivedEventHandler
-    Friend Event PortStateChanged As DataMod.IPort.PortStateChangedEventHandler
+    Friend Event DataReceived As DataMod.IPort.DataReceivedEventHandler Implements DataMod.IPort.DataReceived
+    Friend Event PortStateChanged As DataMod.IPort.PortStateChangedEventHandler Implements DataMod.IPort.PortStateChanged
     Friend Property PortInfo() As clsPortInfo
         Get
             Return prvtPortInfo

@@ -99,7 +99,7 @@ Friend Class clsTCPClient
                             Connect()
                         End If
                     End If
-                Else
+                ElseIf Value = True Then
                     Connect()
                 End If
 

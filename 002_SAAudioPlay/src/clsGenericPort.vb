@@ -10,7 +10,7 @@ Class clsGenericPort
 #Region " ***** EVENTS ***** "
 
     'event that this class fires when data is received
-    Friend Event DataReceived(ByRef strData As String, ByVal lngPortID As Long, Optional ByVal lngSubID As Long = -1) Implements DataMod.IPort.DataReceived
+    Friend Event DataReceived(ByRef strData As String, ByVal lngPortID As Long, ByVal lngSubID As Long) Implements DataMod.IPort.DataReceived
     ' event that this class fires when the port state changes
     Friend Event PortStateChanged(ByRef strState As String, ByVal lngPortID As Long) Implements DataMod.IPort.PortStateChanged
 

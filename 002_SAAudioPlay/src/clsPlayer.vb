@@ -8,6 +8,8 @@ Class clsPlayer
 
     Private WithEvents BackWorker As New BackgroundWorker
     Private CallbackDelegate As [Delegate]
+    ' Calls without a reply pass "" rather than vbNullString: Mono's marshalling of the ByVal
+    ' String reply buffer fails on Nothing.
     Private Declare Ansi Function mciSendString Lib "winmm.dll" Alias "mciSendStringA" (ByVal lpstrCommand As String, ByVal lpstrReturnString As String, ByVal uReturnLength As Integer, ByVal hwndCallback As Integer) As Integer
 
     Private Const PBALIAS As String = "SAAudioPlay"
@@ -71,18 +73,18 @@ Class clsPlayer
                 ' Clears an alias left open by an earlier play on the same thread. Failures here
                 ' only show in the ignored return codes.
                 strMCI = "stop " & strAlias
-                riValue = mciSendString(strMCI, vbNullString, 0, 0)
+                riValue = mciSendString(strMCI, "", 0, 0)
                 strMCI = "close " & strAlias
-                riValue = mciSendString(strMCI, vbNullString, 0, 0)
+                riValue = mciSendString(strMCI, "", 0, 0)
             Catch ex As Exception
                 'an error occured when closing the sound (most likely already closed)
             End Try
             'open sound file
             strMCI = "open """ & strFile & """ alias " & strAlias
-            riValue = mciSendString(strMCI, vbNullString, 0, 0)
+            riValue = mciSendString(strMCI, "", 0, 0)
             'play opened sound file on its alias
             strMCI = "play " & strAlias
-            riValue = mciSendString(strMCI, vbNullString, 0, 0)
+            riValue = mciSendString(strMCI, "", 0, 0)
             ' Only a successful play is waited on. If the length query fails, playlength stays 0,
             ' the loop is skipped and completion is reported at once.
             If riValue = 0 Then
@@ -108,9 +110,9 @@ Class clsPlayer
             'now that playing is complete, close sound file on this alias
             Try
                 strMCI = "stop " & strAlias
-                riValue = mciSendString(strMCI, vbNullString, 0, 0)
+                riValue = mciSendString(strMCI, "", 0, 0)
                 strMCI = "close " & strAlias
-                riValue = mciSendString(strMCI, vbNullString, 0, 0)
+                riValue = mciSendString(strMCI, "", 0, 0)
             Catch ex As Exception
                 'an error occured when closing the sound (most likely already closed)
             End Try

@@ -250,11 +250,17 @@ Public Class clsTCPConnector
 
         'port has been closed from remote location so set out of loop flag to true
 
+        WinsockClient.Close()
         boolPortErrorOrRemoteClosed = True
 
     End Sub
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
+        ' Shutting the socket down ends both threads. The receive thread then closes it.
+        Try
+            If Not WinsockClient Is Nothing Then WinsockClient.Client.Shutdown(SocketShutdown.Both)
+        Catch ex As Exception
+        End Try
         Finalize()
         GC.SuppressFinalize(Me)
     End Sub

@@ -103,7 +103,6 @@ Class clsTCPServer
                 Dim client As clsTCPConnector = New clsTCPConnector()
                 client.ReceivedDataCallback = AddressOf ClientReceivedData
                 client.ClosedClientReport = AddressOf ClientClosed
-                client.AcceptConnection(WinsockClient)
                 client.strEOM = PortInfo.PortEOM
                 ' The client ID is the connect time as 14 digits with the client count plus one
                 ' appended, so with two clients connected the third gets "3" added to make 15
@@ -112,6 +111,9 @@ Class clsTCPServer
                 lngID = lngID & (collClients.Count + 1).ToString
                 client.SocketID = CLng(lngID)
                 collClients.Add(client)
+                ' The receive thread starts only now, so the first data is framed, carries the
+                ' ID and can be answered.
+                client.AcceptConnection(WinsockClient)
                 ' Init data is sent once to each client as it connects.
                 If PortInfo.PortInitData <> Nothing Then
                     client.SendData(PortInfo.PortInitData)
@@ -210,9 +212,10 @@ Class clsTCPServer
                     objClient.SendData(strData)
                 Next
             End If
-            SendLock.ReleaseWriterLock()
         Catch ex As Exception
             Throw New Exception("TCP Server SendData Error - " & Err.Description)
+        Finally
+            If SendLock.IsWriterLockHeld Then SendLock.ReleaseWriterLock()
         End Try
 
     End Sub

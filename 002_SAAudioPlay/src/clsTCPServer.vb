@@ -9,6 +9,7 @@ Class clsTCPServer
     Private threadListener As System.Threading.Thread
     Private collClients As Collection
     Private SendLock As ReaderWriterLock = New ReaderWriterLock
+    Private intConnections As Integer
 
     Friend Event ClientConnected(ByVal lngSubID As Long)
     Friend Event ClientDisconnected(ByVal lngSubID As Long)
@@ -104,11 +105,12 @@ Class clsTCPServer
                 client.ReceivedDataCallback = AddressOf ClientReceivedData
                 client.ClosedClientReport = AddressOf ClientClosed
                 client.strEOM = PortInfo.PortEOM
-                ' The client ID is the connect time as 14 digits with the client count plus one
-                ' appended, so with two clients connected the third gets "3" added to make 15
-                ' digits. CLng then turns this digit string into the Long ID.
-                Dim lngID As String = Format(Now, "yyyyMMddhhmmss")
-                lngID = lngID & (collClients.Count + 1).ToString
+                ' The client ID is the connect time as 14 digits (24-hour clock) with a running
+                ' connection number appended, so no two clients share an ID. CLng then turns this
+                ' digit string into the Long ID.
+                Dim lngID As String = Format(Now, "yyyyMMddHHmmss")
+                intConnections = intConnections Mod 9999 + 1
+                lngID = lngID & intConnections.ToString
                 client.SocketID = CLng(lngID)
                 collClients.Add(client)
                 ' The receive thread starts only now, so the first data is framed, carries the

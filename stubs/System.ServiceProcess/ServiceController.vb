@@ -49,7 +49,8 @@ Namespace System.ServiceProcess
             If GetProcessID() > 0 Then
                 Throw New InvalidOperationException("Service " & strServiceName & " is already running")
             End If
-            Dim psi As New ProcessStartInfo("mono-service", "-l:""" & GetLockPath() & """ " & GetCommand())
+            ' mono-service loads the service's assemblies from its working folder (-d).
+            Dim psi As New ProcessStartInfo("mono-service", "-d:""" & Path.GetDirectoryName(GetExe()) & """ -l:""" & GetLockPath() & """ " & GetCommand())
             psi.UseShellExecute = False
             Process.Start(psi).WaitForExit()
         End Sub
@@ -70,15 +71,16 @@ Namespace System.ServiceProcess
             Return strCommand
         End Function
 
-        Private Function GetLockPath() As String
+        Private Function GetExe() As String
             Dim strCommand As String = GetCommand().TrimStart()
-            Dim strExe As String
             If strCommand.StartsWith("""") Then
-                strExe = strCommand.Substring(1, strCommand.IndexOf(""""c, 1) - 1)
-            Else
-                strExe = Split(strCommand, " ")(0)
+                Return strCommand.Substring(1, strCommand.IndexOf(""""c, 1) - 1)
             End If
-            Return Path.Combine(Path.GetTempPath, Path.GetFileName(strExe) & ".lock")
+            Return Split(strCommand, " ")(0)
+        End Function
+
+        Private Function GetLockPath() As String
+            Return Path.Combine(Path.GetTempPath, Path.GetFileName(GetExe()) & ".lock")
         End Function
 
         ''' <summary>

@@ -60,14 +60,19 @@ Friend Module AudioPlayHelpers
         End Try
     End Function
 
-    Friend Sub StartService(ByVal intPort As Integer, ByVal strLock As String)
-        Process.Start("mono-service", "-d:" & Path.GetDirectoryName(ServiceExe) & " -l:" & strLock & " """ & ServiceExe & """ " & intPort).WaitForExit()
+    ' --debug keeps mono-service in the foreground, so the test owns the service's process.
+    Friend Function StartService(ByVal intPort As Integer, ByVal strLock As String) As Process
+        Assert.False(Answers(intPort), "port " & intPort & " is already in use")
+        Dim psi As New ProcessStartInfo("mono-service", "--debug -d:" & Path.GetDirectoryName(ServiceExe) & " -l:" & strLock & " """ & ServiceExe & """ " & intPort)
+        psi.UseShellExecute = False
+        Dim proc As Process = Process.Start(psi)
         Assert.True(WaitFor(Function() Answers(intPort)), "the service does not listen on " & intPort)
-    End Sub
+        Return proc
+    End Function
 
-    Friend Sub StopService(ByVal strLock As String)
-        If File.Exists(strLock) Then Process.Start("kill", File.ReadAllText(strLock).Trim).WaitForExit()
-        WaitFor(Function() Not File.Exists(strLock))
+    Friend Sub StopService(ByVal proc As Process)
+        Process.Start("kill", proc.Id.ToString).WaitForExit()
+        Assert.True(proc.WaitForExit(8000), "the service did not end")
     End Sub
 End Module
 
@@ -110,13 +115,13 @@ Public Class RunningAudioPlay
     Implements IDisposable
     Friend Const Port As Integer = 18231
     Friend ReadOnly Folder As String = NewFolder()
-    Friend ReadOnly LockPath As String = Path.Combine(Folder, "service.lock")
+    Private proc As Process
 
     Public Sub New()
         WriteSettings("secret", Folder)
         MakeWave(Path.Combine(Folder, "long.wav"), 0.6)
         MakeWave(Path.Combine(Folder, "short.wav"), 0.3)
-        StartService(Port, LockPath)
+        proc = StartService(Port, Path.Combine(Folder, "service.lock"))
     End Sub
 
     Friend Function LoggedIn() As LineClient
@@ -126,7 +131,7 @@ Public Class RunningAudioPlay
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        StopService(LockPath)
+        StopService(proc)
         Directory.Delete(Folder, True)
     End Sub
 End Class
@@ -193,15 +198,14 @@ Public Class AudioPlayServiceTests
     Public Sub Stop_DisconnectsClientsAndClosesThePort_ANewStartListens()
         Const PORT As Integer = 18232
         Dim strLock As String = Path.Combine(service.Folder, "stop.lock")
-        StartService(PORT, strLock)
+        Dim proc As Process = StartService(PORT, strLock)
         Using client As New LineClient(PORT)
             Assert.Equal("Login Successful", client.Ask("Login Admin secret"))
-            StopService(strLock)
+            StopService(proc)
             Assert.Null(client.ReadLine())
         End Using
         Assert.False(Answers(PORT))
-        StartService(PORT, strLock)
-        StopService(strLock)
+        StopService(StartService(PORT, strLock))
     End Sub
 End Class
 
@@ -273,14 +277,13 @@ Public Class AudioPlayConfigTests
         Assert.True(Find("butApply").Enabled)
         OnForm(Sub() CType(Find("butApply"), Button).PerformClick())
         Assert.Contains("<Password>changed</Password>", File.ReadAllText(SettingsPath))
-        Dim strServiceLock As String = Path.Combine(strFolder, "service.lock")
-        StartService(18234, strServiceLock)
+        Dim proc As Process = StartService(18234, Path.Combine(strFolder, "service.lock"))
         Try
             Using client As New LineClient(18234)
                 Assert.Equal("Login Successful", client.Ask("Login Admin changed"))
             End Using
         Finally
-            StopService(strServiceLock)
+            StopService(proc)
             Directory.Delete(strFolder, True)
         End Try
     End Sub
@@ -289,14 +292,12 @@ Public Class AudioPlayConfigTests
     Public Sub StatusLabel_ShowsTheServiceState()
         StartProgram()
         Dim lblState As Control = Find("lblServiceState")
-        Assert.True(WaitFor(Function() lblState.Text = "Stopped"))
-        Assert.Equal(Color.Red, lblState.BackColor)
-        StartService(PORT, strLock)
+        Assert.True(WaitFor(Function() lblState.Text = "Stopped" AndAlso lblState.BackColor = Color.Red))
+        Dim proc As Process = StartService(PORT, strLock)
         Try
-            Assert.True(WaitFor(Function() lblState.Text = "Running"))
-            Assert.Equal(Color.GreenYellow, lblState.BackColor)
+            Assert.True(WaitFor(Function() lblState.Text = "Running" AndAlso lblState.BackColor = Color.GreenYellow))
         Finally
-            StopService(strLock)
+            StopService(proc)
         End Try
         Assert.True(WaitFor(Function() lblState.Text = "Stopped"))
     End Sub
@@ -312,7 +313,7 @@ Public Class AudioPlayConfigTests
             OnForm(Sub() butStart.PerformClick())
             Assert.True(WaitFor(Function() Not Answers(PORT) AndAlso butStart.Text = "Start"))
         Finally
-            StopService(strLock)
+            If File.Exists(strLock) Then Process.Start("kill", File.ReadAllText(strLock).Trim).WaitForExit()
         End Try
     End Sub
 

@@ -18,6 +18,8 @@ Public Class clsTCPConnector
     Private SendList As New Queue
     Private SendLock As New System.Threading.ReaderWriterLock
     Private boolPortErrorOrRemoteClosed As Boolean
+    ' Set once the socket is closed: a closed socket may still report Connected.
+    Private boolClosed As Boolean
     ''' <summary>
     ''' Every 250 ms this checks the closed flag, so close notifications come from the timer thread
     ''' rather than the I/O threads.
@@ -92,7 +94,7 @@ Public Class clsTCPConnector
                 Threading.Thread.Sleep(5)
 
                 'if winsockclient is nolonger connected then exit the infinite loop and close the connection
-                If WinsockClient Is Nothing Or WinsockClient.Connected = False Then
+                If boolClosed Or WinsockClient Is Nothing Or WinsockClient.Connected = False Then
                     boolPortErrorOrRemoteClosed = True
                     Exit Sub
                 End If
@@ -238,7 +240,7 @@ Public Class clsTCPConnector
 
                 Catch
                     'exits loop if connection loop    
-                    If Not WinsockClient.Client.Connected Then
+                    If boolClosed OrElse Not WinsockClient.Client.Connected Then
                         ' A read error while the socket still reports connected loops back and
                         ' reads again.
                         Exit While
@@ -250,15 +252,17 @@ Public Class clsTCPConnector
 
         'port has been closed from remote location so set out of loop flag to true
 
+        boolClosed = True
         WinsockClient.Close()
         boolPortErrorOrRemoteClosed = True
 
     End Sub
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
-        ' Shutting the socket down ends both threads. The receive thread then closes it.
+        ' Closing the socket ends both threads.
         Try
-            If Not WinsockClient Is Nothing Then WinsockClient.Client.Shutdown(SocketShutdown.Both)
+            boolClosed = True
+            If Not WinsockClient Is Nothing Then WinsockClient.Close()
         Catch ex As Exception
         End Try
         Finalize()

@@ -214,7 +214,6 @@ Public Class AudioPlayConfigTests
     Implements IDisposable
     Private Const PORT As Integer = 18233
     Private ReadOnly strLock As String = Path.Combine(Path.GetTempPath, "SA_AudioPlay.exe.lock")
-    Private ReadOnly SettingsPath As String = AudioPlayHelpers.SettingsPath
     Private form As Form
     Private program As Threading.Thread
 

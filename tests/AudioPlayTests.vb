@@ -63,6 +63,7 @@ Friend Module AudioPlayHelpers
     ' --debug keeps mono-service in the foreground, so the test owns the service's process.
     Friend Function StartService(ByVal intPort As Integer, ByVal strLock As String) As Process
         Assert.False(Answers(intPort), "port " & intPort & " is already in use")
+        If File.Exists(strLock) AndAlso Not Directory.Exists("/proc/" & File.ReadAllText(strLock).Trim) Then File.Delete(strLock)
         Dim psi As New ProcessStartInfo("mono-service", "--debug -d:" & Path.GetDirectoryName(ServiceExe) & " -l:" & strLock & " """ & ServiceExe & """ " & intPort)
         psi.UseShellExecute = False
         Dim proc As Process = Process.Start(psi)

@@ -49,6 +49,8 @@ Namespace System.ServiceProcess
             If GetProcessID() > 0 Then
                 Throw New InvalidOperationException("Service " & strServiceName & " is already running")
             End If
+            ' mono-service refuses to start while a lock file is left from a process that ended.
+            File.Delete(GetLockPath())
             ' mono-service loads the service's assemblies from its working folder (-d).
             Dim psi As New ProcessStartInfo("mono-service", "-d:""" & Path.GetDirectoryName(GetExe()) & """ -l:""" & GetLockPath() & """ " & GetCommand())
             psi.UseShellExecute = False

@@ -28,7 +28,7 @@ Public MustInherit Class DataStore(Of T)
     Protected m_DatabasePath As FileInfo
 
     Protected m_IsRunning As Boolean
-    Protected m_LocalIp As Net.IPAddress
+    Protected m_LocalIp As System.Net.IPAddress
 
     ''' <summary>
     ''' Cache from table name to column list, filled on demand by GetColumnNames. It is keyed by the
@@ -104,12 +104,12 @@ Public MustInherit Class DataStore(Of T)
     ''' <summary>
     ''' Threadsafe LocalIp
     ''' </summary>
-    ''' <value>Net.IPAddress</value>
-    ''' <returns>Net.IPAddress</returns>
+    ''' <value>System.Net.IPAddress</value>
+    ''' <returns>System.Net.IPAddress</returns>
     ''' <remarks>The ip of the NIC that this collection is helping.</remarks>
-    Public Property LocalIp() As Net.IPAddress
+    Public Property LocalIp() As System.Net.IPAddress
         Get
-            Dim retVal As Net.IPAddress = Nothing
+            Dim retVal As System.Net.IPAddress = Nothing
             If Me.m_ThreadLocker.TryEnterReadLock(-1) Then
                 retVal = Me.m_LocalIp
                 Me.m_ThreadLocker.ExitReadLock()
@@ -117,7 +117,7 @@ Public MustInherit Class DataStore(Of T)
 
             Return retVal
         End Get
-        Set(ByVal value As Net.IPAddress)
+        Set(ByVal value As System.Net.IPAddress)
             If Me.m_ThreadLocker.TryEnterWriteLock(-1) Then
                 Me.m_LocalIp = value
                 Me.m_ThreadLocker.ExitWriteLock()
@@ -136,7 +136,7 @@ Public MustInherit Class DataStore(Of T)
         ' the default no-recursion policy. Each chained constructor releases it before the next
         ' one enters, because entering it again on a thread that already holds it would throw.
         If Me.m_ThreadLocker.TryEnterWriteLock(-1) Then
-            Me.m_LocalIp = Net.IPAddress.Any
+            Me.m_LocalIp = System.Net.IPAddress.Any
             Me.m_DatabasePath = Nothing
             Me.m_IsRunning = False
 
@@ -210,7 +210,7 @@ Public MustInherit Class DataStore(Of T)
         Dim newLastUpdateParsed As Boolean = False
 
         For Each dataColumn As DataColumn In dataRow.Table.Columns
-            Dim propertyInfo As Reflection.PropertyInfo = GetPropertyFromColumnName(ObjectToFill, dataColumn.ColumnName)
+            Dim propertyInfo As System.Reflection.PropertyInfo = GetPropertyFromColumnName(ObjectToFill, dataColumn.ColumnName)
 
             If Not propertyInfo Is Nothing Then
                 If (propertyInfo.CanWrite) Then
@@ -394,7 +394,7 @@ Public MustInherit Class DataStore(Of T)
         Dim columns As List(Of String) = Me.GetColumnNames(tableName)
         ' Only public properties whose storage column is in the table's column list are written.
         ' The id column is left out of SET because it is bound in the WHERE clause instead.
-        For Each propertyInfo As Reflection.PropertyInfo In toStore.GetType.GetProperties
+        For Each propertyInfo As System.Reflection.PropertyInfo In toStore.GetType.GetProperties
             columnName = GetStorageColumnName(propertyInfo)
 
             ' This comparison is case-sensitive, so idColumnName must match GetStorageColumnName
@@ -484,7 +484,7 @@ Public MustInherit Class DataStore(Of T)
 
         ' Unlike the update, the id column is included here, so a new row takes its key from the
         ' object's own property.
-        For Each propertyInfo As Reflection.PropertyInfo In toStore.GetType.GetProperties
+        For Each propertyInfo As System.Reflection.PropertyInfo In toStore.GetType.GetProperties
             'Ensure a safe storage name
             searchColumnName = GetStorageColumnName(propertyInfo)
             If columns.InsensitiveContains(searchColumnName) Then
@@ -640,7 +640,7 @@ Public MustInherit Class DataStore(Of T)
                                       ByVal identifyingPropertyName As String)
         ' Takes any object, not only T. Deletes the table row only and writes nothing to Removals;
         ' removals are recorded separately through AddRemovalItem.
-        Dim identifyingPropertyInfo As Reflection.PropertyInfo = storeObject.GetType.GetProperty(identifyingPropertyName)
+        Dim identifyingPropertyInfo As System.Reflection.PropertyInfo = storeObject.GetType.GetProperty(identifyingPropertyName)
         If identifyingPropertyInfo IsNot Nothing Then
             Dim itemIdObject As Object = identifyingPropertyInfo.GetValue(storeObject, Nothing)
             Dim itemIdColumn As String = GetStorageColumnName(identifyingPropertyInfo)
@@ -678,7 +678,7 @@ Public MustInherit Class DataStore(Of T)
         ' GetProperty finds the public property by its exact, case-sensitive name. The table is
         ' then matched on that property's storage column, which is the attribute name when one is
         ' set.
-        Dim identifyingPropertyInfo As Reflection.PropertyInfo = toStore.GetType.GetProperty(identifyingPropertyName)
+        Dim identifyingPropertyInfo As System.Reflection.PropertyInfo = toStore.GetType.GetProperty(identifyingPropertyName)
 
         Dim updateResult As Boolean
 
@@ -840,7 +840,7 @@ Public MustInherit Class DataStore(Of T)
         Return DataStore(Of String).GetRemovals(Me.m_SqliteAccess, Me.m_ThreadLocker)
     End Function
 
-    Private Shared Function GetStorageColumnName(ByVal storeProperty As Reflection.PropertyInfo) As String
+    Private Shared Function GetStorageColumnName(ByVal storeProperty As System.Reflection.PropertyInfo) As String
         Dim columnName As String = storeProperty.Name
         ' When the property has a DataStorageAttribute with a column name, that name is the
         ' column; otherwise the property name is. Only the first attribute is read.
@@ -861,10 +861,10 @@ Public MustInherit Class DataStore(Of T)
     ''' found for "shortId" but not for "Id".
     ''' </summary>
     Private Shared Function GetPropertyFromColumnName(ByVal storeObject As Object,
-                                                      ColumnName As String) As Reflection.PropertyInfo
-        Dim retVal As Reflection.PropertyInfo = Nothing
+                                                      ColumnName As String) As System.Reflection.PropertyInfo
+        Dim retVal As System.Reflection.PropertyInfo = Nothing
 
-        For Each propertyInfo As Reflection.PropertyInfo In storeObject.GetType.GetProperties
+        For Each propertyInfo As System.Reflection.PropertyInfo In storeObject.GetType.GetProperties
             Dim checkName As Boolean = True
             Dim attributes() = propertyInfo.GetCustomAttributes(GetType(File.DataStorageAttribute), False)
             If attributes.Count > 0 Then

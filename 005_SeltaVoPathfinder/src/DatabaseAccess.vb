@@ -7,9 +7,9 @@ Public Class DatabaseAccess
     Private Const DATA_RETURN_CLEANUP_TIME As Integer = 5
 
     Private WithEvents m_CleanupTimer As Timers.Timer
-    Private m_ThreadLocker As Threading.ReaderWriterLockSlim
-    Private m_AsyncDataThread As Threading.Thread
-    Private m_AsyncDataReset As Threading.AutoResetEvent
+    Private m_ThreadLocker As System.Threading.ReaderWriterLockSlim
+    Private m_AsyncDataThread As System.Threading.Thread
+    Private m_AsyncDataReset As System.Threading.AutoResetEvent
     Private m_AsyncTransactionQueue As ConcurrentBoxedQueue(Of DataTransaction)
     Private m_AsyncTransactionQueuePriority As ConcurrentBoxedQueue(Of DataTransaction)
     Private m_AsyncDataThreadCancel As Boolean
@@ -25,7 +25,7 @@ Public Class DatabaseAccess
     ''' </summary>
     Private Structure DataTransaction
         Public SQLStatement As String
-        Public FinishedSignal As Threading.ManualResetEvent
+        Public FinishedSignal As System.Threading.ManualResetEvent
         Public IsPriority As Boolean
         Public UID As Guid
         Public IsRead As Boolean
@@ -61,13 +61,13 @@ Public Class DatabaseAccess
         ' The lock is created without recursion support, so a thread holding it must not call any
         ' member that takes it again (DataEngineRunning, AsyncDataThreadCancel,
         ' EnqueueAsyncDataTransaction); ReaderWriterLockSlim would throw LockRecursionException.
-        m_ThreadLocker = New Threading.ReaderWriterLockSlim
+        m_ThreadLocker = New System.Threading.ReaderWriterLockSlim
         ' With a timeout of -1 the wait is unbounded, so this only returns once the lock is held.
         If m_ThreadLocker.TryEnterWriteLock(-1) Then
             m_Connection = New SqliteConnection
-            m_AsyncDataThread = New Threading.Thread(AddressOf Me.ProcessAsyncDataTransactions)
+            m_AsyncDataThread = New System.Threading.Thread(AddressOf Me.ProcessAsyncDataTransactions)
             m_AsyncDataThread.Name = "ProcessAsyncDataTransactions"
-            m_AsyncDataReset = New Threading.AutoResetEvent(False)
+            m_AsyncDataReset = New System.Threading.AutoResetEvent(False)
             m_AsyncTransactionQueue = New ConcurrentBoxedQueue(Of DataTransaction)
             m_AsyncTransactionQueuePriority = New ConcurrentBoxedQueue(Of DataTransaction)
             m_AsyncDataThreadCancel = False
@@ -147,7 +147,7 @@ Public Class DatabaseAccess
 
             Dim l_CanClose As Boolean
             Do
-                Threading.Thread.Sleep(10) 'life saver here, otherwise the read lock is held constantly and the wait will wait forever.
+                System.Threading.Thread.Sleep(10) 'life saver here, otherwise the read lock is held constantly and the wait will wait forever.
                 If m_ThreadLocker.TryEnterReadLock(-1) Then
                     l_CanClose = m_CanClose
                     m_ThreadLocker.ExitReadLock()
@@ -446,7 +446,7 @@ Public Class DatabaseAccess
         If DataEngineRunning Then
             Dim l_UID As Guid = Guid.NewGuid
 
-            Dim l_Reset = New Threading.ManualResetEvent(False)
+            Dim l_Reset = New System.Threading.ManualResetEvent(False)
 
             Dim l_Trans As New DataTransaction(l_UID)
             Dim l_Return As New DataReturn
@@ -489,7 +489,7 @@ Public Class DatabaseAccess
         If DataEngineRunning Then
             Dim l_UID As Guid = Guid.NewGuid
             Dim l_Trans As New DataTransaction(l_UID)
-            Dim l_Reset As New Threading.ManualResetEvent(False)
+            Dim l_Reset As New System.Threading.ManualResetEvent(False)
             l_Trans.FinishedSignal = l_Reset
             l_Trans.IsPriority = isPriority
             ' The statement is queued as a read so the adapter returns the row id from the
@@ -541,7 +541,7 @@ Public Class DatabaseAccess
         Dim l_Return As New DataReturn
         If DataEngineRunning Then
             Dim l_UID As Guid = Guid.NewGuid
-            Dim l_Reset As New Threading.ManualResetEvent(False)
+            Dim l_Reset As New System.Threading.ManualResetEvent(False)
             Dim l_Trans As New DataTransaction(l_UID)
 
             l_Trans.FinishedSignal = l_Reset
@@ -658,7 +658,7 @@ Public Class DatabaseAccess
             Try
                 l_DBConnection.Open()
                 Using l_Command As SqliteCommand = l_DBConnection.CreateCommand()
-                    l_Command.CommandText = IO.File.ReadAllText(seedFilePath.FullName)
+                    l_Command.CommandText = System.IO.File.ReadAllText(seedFilePath.FullName)
                     ' A seed file that is blank after trimming is skipped, and the call still
                     ' returns True.
                     If Not String.IsNullOrEmpty(l_Command.CommandText.Trim) Then

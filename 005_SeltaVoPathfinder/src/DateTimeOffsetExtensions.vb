@@ -5,6 +5,7 @@ Public Module DateTimeOffsetExtensions
     ''' <summary>
     ''' Converts a DateTimeOffset to a string compliant with the sap DateTime type.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function ToSapDateTimeString(target As DateTimeOffset) As String
         Return target.ToString(SapMessage.DATETIMEOFFSET_FORMAT)
     End Function

@@ -53,7 +53,7 @@ Public MustInherit Class InterpreterBase
 #End Region
 
     Protected m_Disposing As Boolean
-    Protected m_ThreadLocker As New Threading.ReaderWriterLockSlim
+    Protected m_ThreadLocker As New System.Threading.ReaderWriterLockSlim
     Protected m_ShortId As String
     Protected m_AuthoritativeSource As AuthoritativeSource
     Protected m_LevelOne_SyncComplete As Boolean
@@ -164,7 +164,7 @@ Public MustInherit Class InterpreterBase
     ''' values.
     ''' </summary>
     Protected Overridable Sub m_Clients_CollectionChanged(ByVal sender As Object, ByVal e As Collections.ISACollectionChangedEventArgs) Handles cm_Clients.CollectionChanged
-        If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+        If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
             If e.ChangedItem IsNot Nothing Then
                 Dim oClient As IProtocolClient = TryCast(e.ChangedItem, IProtocolClient)
                 If oClient IsNot Nothing Then
@@ -205,6 +205,11 @@ Public MustInherit Class InterpreterBase
     ''' </summary>
     Public MustOverride Sub Sync(client As IProtocolClient) Implements IInterpreter.Sync
 
+
+    ''' <summary>
+    ''' The tree this interpreter serves.
+    ''' </summary>
+    Protected MustOverride ReadOnly Property DataRoot As IDataRoot
 
     Public Function GetSerializedDataRoot() As String Implements IInterpreter.GetSerializedDataRoot
         Return Me.DataRoot.Serialize

@@ -257,7 +257,7 @@ Namespace Clustering
                             If properies.ContainsKey(BackupGenerator.sm_LastBackupFile_PropertyName) Then
                                 'if the backup is successful parse the file name
                                 Dim backupFileNameProperty As SapMessageProperty = properies(BackupGenerator.sm_LastBackupFile_PropertyName)
-                                m_BackupFileName = IO.Path.GetFileName(backupFileNameProperty.Value)
+                                m_BackupFileName = System.IO.Path.GetFileName(backupFileNameProperty.Value)
 
                             End If
 
@@ -397,10 +397,10 @@ Namespace Clustering
         Private Sub DeleteLocalBackup(fileName As String)
             JoinProgress = JoinState.DeletingLocalBackup
 
-            Dim backupFilePath As String = IO.Path.Combine(File.MasterSettings.sm_BackupsFolder, fileName)
+            Dim backupFilePath As String = System.IO.Path.Combine(File.MasterSettings.sm_BackupsFolder, fileName)
 
-            If IO.File.Exists(backupFilePath) Then
-                IO.File.Delete(backupFilePath)
+            If System.IO.File.Exists(backupFilePath) Then
+                System.IO.File.Delete(backupFilePath)
             End If
 
         End Sub
@@ -410,7 +410,7 @@ Namespace Clustering
             JoinProgress = JoinState.DownloadingBackupFile
 
             Dim downloadSucceeded As Boolean = False
-            Dim backupFilePath As String = IO.Path.Combine(File.MasterSettings.sm_BackupsFolder, fileName)
+            Dim backupFilePath As String = System.IO.Path.Combine(File.MasterSettings.sm_BackupsFolder, fileName)
 
             Dim client As WebClient = New WebClient
 
@@ -433,7 +433,7 @@ Namespace Clustering
         Private Sub RestoreAndReboot(localFilePath As String)
             JoinProgress = JoinState.RestoreAndReboot
 
-            If IO.File.Exists(localFilePath) Then
+            If System.IO.File.Exists(localFilePath) Then
                 Dim restoreProcess As Process
                 Dim restoreInfo As ProcessStartInfo = New ProcessStartInfo
 

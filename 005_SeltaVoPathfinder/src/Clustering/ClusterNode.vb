@@ -250,7 +250,7 @@ Namespace Clustering
             Get
                 Dim eventIsPrimary As Boolean = False
 
-                If Cluster.MasterCluster.ShouldExecuteOn() = AxiaEndpoint.Address.ToString Then
+                If Cluster.MasterCluster.ShouldExecuteOn(String.Empty) = AxiaEndpoint.Address.ToString Then
                     eventIsPrimary = True
                 End If
 
@@ -931,7 +931,7 @@ Namespace Clustering
 
             If propertyList.ContainsKey(BackupGenerator.sm_LastBackupFile_PropertyName) Then
                 Dim tempProp As SapMessageProperty = propertyList.Item(BackupGenerator.sm_LastBackupFile_PropertyName)
-                lastBackupFullFile = IO.Path.GetFileName(tempProp.Value)
+                lastBackupFullFile = System.IO.Path.GetFileName(tempProp.Value)
             End If
 
             If lastState = BackupState.Succeeded.ToString AndAlso lastBackupFullFile <> String.Empty Then
@@ -946,7 +946,7 @@ Namespace Clustering
         End Sub
 
         Private Function RetrieveBackupAndRestore(fileName As String) As Boolean
-            Dim tempFully As String = IO.Path.Combine(MasterSettings.sm_BackupsFolder, fileName)
+            Dim tempFully As String = System.IO.Path.Combine(MasterSettings.sm_BackupsFolder, fileName)
             Dim retVal As Boolean = False
 
             If fileName.Contains("clustersync_") Then
@@ -966,7 +966,7 @@ Namespace Clustering
 
                     SendMessage(tempMessage)
 
-                    If IO.File.Exists(tempFully) AndAlso tempFully.IndexOf(""""c) < 0 Then
+                    If System.IO.File.Exists(tempFully) AndAlso tempFully.IndexOf(""""c) < 0 Then
                         Dim startInfo As New ProcessStartInfo
                         With startInfo
                             If MasterSettings.sm_EnvironmentIsLinux Then

@@ -104,6 +104,32 @@ Namespace Clustering
             RaiseEvent ReadyStateChanged(Me, e)
         End Sub
 
+        Private m_Ready As Boolean
+        ''' <summary>
+        ''' Whether the manager's items are loaded and usable; a change raises ReadyStateChanged.
+        ''' </summary>
+        Public Property Ready As Boolean Implements IManager.Ready
+            Get
+                Dim ret As Boolean = False
+                If m_ThreadLocker.TryEnterReadLock(-1) Then
+                    ret = m_Ready
+                    m_ThreadLocker.ExitReadLock()
+                End If
+                Return ret
+            End Get
+            Set(value As Boolean)
+                Dim changed As Boolean = False
+                If m_ThreadLocker.TryEnterWriteLock(-1) Then
+                    If m_Ready <> value Then
+                        m_Ready = value
+                        changed = True
+                    End If
+                    m_ThreadLocker.ExitWriteLock()
+                End If
+                If changed Then OnReadyStateChanged(New ReadyStateChangedEventArgs(value))
+            End Set
+        End Property
+
         Protected MustOverride ReadOnly Property _IsLoading() As Boolean
 
         Public Sub New()

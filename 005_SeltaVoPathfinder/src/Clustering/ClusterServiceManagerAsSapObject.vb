@@ -12,7 +12,7 @@ Namespace Clustering
         ''' <summary>
         ''' This one lock guards both m_LoadComplete and m_LastStarted.
         ''' </summary>
-        Protected m_ThreadLocker As New Threading.ReaderWriterLockSlim
+        Protected m_ThreadLocker As New System.Threading.ReaderWriterLockSlim
 
 #End Region
 
@@ -23,11 +23,37 @@ Namespace Clustering
 
 #Region " RaiseEvents "
 
-        Public Event ReadyStateChanged As EventHandler(Of ReadyStateChangedEventArgs)
+        Public Event ReadyStateChanged As EventHandler(Of ReadyStateChangedEventArgs) Implements ISapReadyStateChange.ReadyStateChanged
 
         Protected Sub OnReadyStateChanged(ByVal e As ReadyStateChangedEventArgs)
             RaiseEvent ReadyStateChanged(Me, e)
         End Sub
+
+        Private m_Ready As Boolean
+        ''' <summary>
+        ''' Whether the manager's items are loaded and usable; a change raises ReadyStateChanged.
+        ''' </summary>
+        Public Property Ready As Boolean Implements IManager.Ready
+            Get
+                Dim ret As Boolean = False
+                If m_ThreadLocker.TryEnterReadLock(-1) Then
+                    ret = m_Ready
+                    m_ThreadLocker.ExitReadLock()
+                End If
+                Return ret
+            End Get
+            Set(value As Boolean)
+                Dim changed As Boolean = False
+                If m_ThreadLocker.TryEnterWriteLock(-1) Then
+                    If m_Ready <> value Then
+                        m_Ready = value
+                        changed = True
+                    End If
+                    m_ThreadLocker.ExitWriteLock()
+                End If
+                If changed Then OnReadyStateChanged(New ReadyStateChangedEventArgs(value))
+            End Set
+        End Property
 
 #End Region
 
@@ -213,14 +239,14 @@ Namespace Clustering
                     If theClusterItem IsNot Nothing Then
                         Dim theObjectPath As String = SapMessage.GenerateObjectPathFromObjectList(e.ObjectPath, theClusterItem)
                         theObjectPath = Me.AdjustObjectRemovalPathIfNeeded(theObjectPath)
-                        Dim objectAddedOrRemovedIsMount As Boolean = ObjectAddedOrRemovedIsMount(e)
+                        Dim isMount As Boolean = ObjectAddedOrRemovedIsMount(e)
 
                         ' Items with NoSynchronize, and items reached through a mount, never clear
                         ' a recorded removal.
-                        If theClusterItem.ClusterData.SynchronizeType <> SynchronizationTypes.NoSynchronize AndAlso Not objectAddedOrRemovedIsMount Then
+                        If theClusterItem.ClusterData.SynchronizeType <> SynchronizationTypes.NoSynchronize AndAlso Not isMount Then
                             Me.RemovedItems.ProcessRemovalOfRemoval(theObjectPath)
                         End If
-                        If Not objectAddedOrRemovedIsMount Then
+                        If Not isMount Then
                             ' Descendants are checked too because re-adding an item brings its
                             ' whole subtree back. Mounted descendants are left out (includeMounts
                             ' is False).
@@ -252,7 +278,7 @@ Namespace Clustering
                     If theClusterItem IsNot Nothing AndAlso theClusterItem.ClusterData.SynchronizeType <> SynchronizationTypes.NoSynchronize Then
                         Dim theObjectPath As String = SapMessage.GenerateObjectPathFromObjectList(e.ObjectPath, theClusterItem)
                         theObjectPath = Me.AdjustObjectRemovalPathIfNeeded(theObjectPath)
-                        Dim objectAddedOrRemovedIsMount As Boolean = ObjectAddedOrRemovedIsMount(e)
+                        Dim isMount As Boolean = ObjectAddedOrRemovedIsMount(e)
                         Dim triggerRemove As Boolean = True
 
                         If e.OriginatingData IsNot Nothing Then
@@ -266,7 +292,7 @@ Namespace Clustering
                             End If
                         End If
 
-                        If triggerRemove AndAlso Not objectAddedOrRemovedIsMount Then
+                        If triggerRemove AndAlso Not isMount Then
                             Me.RemovedItems.ProcessAdditionOfRemoval(theObjectPath)
                         End If
                     End If

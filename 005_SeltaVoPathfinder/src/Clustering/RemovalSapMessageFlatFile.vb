@@ -41,8 +41,8 @@ Namespace Clustering
             Dim arrLines As String() = Nothing
             Try
                 ' A missing or unreadable file gives an empty cache. Read errors are only logged.
-                If IO.File.Exists(RemovalFilePath) Then
-                    arrLines = IO.File.ReadAllLines(RemovalFilePath)
+                If System.IO.File.Exists(RemovalFilePath) Then
+                    arrLines = System.IO.File.ReadAllLines(RemovalFilePath)
                 End If
             Catch ex As Exception
                 sm_Logger.Log(NLog.LogLevel.Error, "Error loading from removal flat file:" + ex.Message)
@@ -89,7 +89,7 @@ Namespace Clustering
             Try
                 ' The file is overwritten. If the write fails, the cache keeps the change, so
                 ' memory and file differ until the next successful write.
-                IO.File.WriteAllLines(RemovalFilePath, lstLines)
+                System.IO.File.WriteAllLines(RemovalFilePath, lstLines)
             Catch ex As Exception
                 sm_Logger.Log(NLog.LogLevel.Error, "Error writing to removal flat file:" + ex.Message)
             End Try

@@ -42,7 +42,7 @@ Namespace Clustering
                     If client Is Nothing Then
                         If Cluster.MasterCluster.IsRemoteClusterNode(sender.GetLocalEndpointUri.Host) Then
                             If ClusterRedirection IsNot Nothing Then
-                                ClusterRedirection(sender, e.TypedMessage)
+                                ClusterRedirection.Invoke(sender, e.TypedMessage)
                             End If
                         End If
                     End If

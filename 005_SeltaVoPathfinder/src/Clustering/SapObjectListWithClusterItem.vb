@@ -55,7 +55,7 @@ Namespace Clustering
         ''' <summary>
         ''' Yields no messages here; subclasses override this to add their own.
         ''' </summary>
-        Public Overridable Function GenerateSap2InitMessages(Optional basePath As String = "", Optional includeLastUpdate As Boolean = False) As List(Of SapMessage)
+        Public Overridable Function GenerateSap2InitMessages(Optional basePath As String = "", Optional includeLastUpdate As Boolean = False) As List(Of SapMessage) Implements IClusterItem.GenerateSap2InitMessages
             Return New List(Of SapMessage)
         End Function
 

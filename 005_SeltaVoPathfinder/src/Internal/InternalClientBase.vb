@@ -71,7 +71,7 @@ Namespace Internal
             End Set
         End Property
 
-        Public Property UserName As String
+        Public Property UserName As String Implements ISapClient.UserName
             Get
                 Dim returnString As String = String.Empty
 
@@ -90,7 +90,7 @@ Namespace Internal
             End Set
         End Property
 
-        Public Property Password As String
+        Public Property Password As String Implements ISapClient.Password
             Get
                 Dim returnString As String = String.Empty
 
@@ -120,7 +120,7 @@ Namespace Internal
 #Region "Read/Write Properties - Current State"
 
         <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.BOL, False, False, "", False, "", "")>
-        Public Overridable ReadOnly Property Connected As Boolean
+        Public Overridable ReadOnly Property Connected As Boolean Implements ISapClient.Connected
             Get
                 ' This reads the InternalConnection, which starts connected. ConnectBlocking and
                 ' DisconnectBlocking on this class only raise events and do not change this value.
@@ -134,7 +134,7 @@ Namespace Internal
 
         <SapObjectIdAttribute>
         <SapPropertyAttribute(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, True, "", False, "", "")>
-        Public ReadOnly Property Id As String Implements ISapClient.Id
+        Public ReadOnly Property Id As String
             Get
                 ' The Id, and so SapId, is the fake remote endpoint URI. It differs between
                 ' instances because each InternalConnection takes a new number from a shared
@@ -156,19 +156,19 @@ Namespace Internal
             End Get
         End Property
 
-        Public Overridable ReadOnly Property Direction As ConnectionDirection
+        Public Overridable ReadOnly Property Direction As ConnectionDirection Implements ISapClient.Direction
             Get
                 Return m_Connection.Direction
             End Get
         End Property
 
-        Public ReadOnly Property Login_Required As Boolean
+        Public ReadOnly Property Login_Required As Boolean Implements ISapClient.Login_Required
             Get
                 Return False
             End Get
         End Property
 
-        Public ReadOnly Property Login_Submitted As Boolean
+        Public ReadOnly Property Login_Submitted As Boolean Implements ISapClient.Login_Submitted
             Get
                 Return False
             End Get
@@ -183,7 +183,7 @@ Namespace Internal
             End Set
         End Property
 
-        Public ReadOnly Property Encoding As System.Text.Encoding
+        Public ReadOnly Property Encoding As System.Text.Encoding Implements ISapClient.Encoding
             Get
                 ' Always ASCII.
                 Return System.Text.Encoding.ASCII
@@ -255,7 +255,7 @@ Namespace Internal
 
 #Region "Event Handlers"
 
-        Public Sub OnMessageRx(ByVal e As IMessageReceivedEventArgs) Implements ISapClient.OnMessageRx
+        Public Sub OnMessageRx(ByVal e As IMessageReceivedEventArgs)
             Me.OnMessageRx(Me, e)
         End Sub
 
@@ -291,10 +291,10 @@ Namespace Internal
         End Sub
 
 
-        Protected Sub OnConnection_Disconnected() Implements ISapClient.OnConnection_Disconnected
+        Protected Sub OnConnection_Disconnected()
             RaiseEvent Connection_Disconnected(Me, New EventArgs)
         End Sub
-        Protected Sub OnConnection_Established() Implements ISapClient.OnConnection_Established
+        Protected Sub OnConnection_Established()
             RaiseEvent Connection_Established(Me, New EventArgs)
         End Sub
 
@@ -388,6 +388,12 @@ Namespace Internal
 
         Public Sub StartReceiving() Implements ISapClient.StartReceiving
 
+        End Sub
+
+        ''' <summary>
+        ''' Connecting is synchronous here, so there is nothing to finish.
+        ''' </summary>
+        Public Sub EndConnect(asyncResult As IAsyncResult) Implements ISapClient.EndConnect
         End Sub
 
 #End Region 'Interface Methods

@@ -4,6 +4,7 @@ Namespace Lwcp
         ''' Children are available both as a list and as an enumerable through GetChildren.
         ''' </summary>
         ReadOnly Property Children As IList(Of ILwcpMessageObject)
+        Property FullName As LwcpMessageObjectFullName
 
         Function GetChildren() As IEnumerable(Of ILwcpMessageObject)
         Function GetProperty(fullName As String) As ILwcpMessageProperty

@@ -60,7 +60,7 @@ Namespace Lwcp
             ' parse into their own message type.
             ParseString(Of LwcpMessage)(e)
         End Sub
-        Protected Sub ParseString(Of T As {ILwcpMessage, New})(e As ReceivedStringEventArgs)
+        Protected Overloads Sub ParseString(Of T As {ILwcpMessage, New})(e As ReceivedStringEventArgs)
             Dim loc_string As String = e.String
             ' LeftOver carries parsing state from one received chunk to the next, so the same
             ' instance must be passed on every call.

@@ -55,7 +55,7 @@ Namespace Lwcp
             Return LwcpMessageBase.Parse(Of LwcpMessage)(message)
         End Function
 
-        Public Shared Shadows Function ParseMultiple(ByVal messages As String, Optional ByRef leftOver As Sap2.ParsingLeftover = Nothing) As IList(Of LwcpMessage)
+        Public Shared Shadows Function ParseMultiple(ByVal messages As String, Optional ByRef leftOver As ParsingLeftover = Nothing) As IList(Of LwcpMessage)
             Return LwcpMessageBase.ParseMultiple(Of LwcpMessage)(messages, leftOver)
         End Function
 

@@ -536,7 +536,7 @@ Public MustInherit Class LwcpMessageBase
     Private Shared Function PruneSpaceOrCommaPointersInRegions(spacePointers As List(Of Integer), enclosingRegions As List(Of KeyValuePair(Of Integer, Integer))) As List(Of Integer)
         Dim goodList As New List(Of Integer) 'Return a new list so we aren't altering the one being enumerated on.
 
-        For Each space In spacePointers
+        For Each space As Integer In spacePointers
             Dim isEnclosed As Boolean = False
             For Each enclosingRegion In enclosingRegions
                 ' The bounds are strict, so a delimiter on a region's start or end position is

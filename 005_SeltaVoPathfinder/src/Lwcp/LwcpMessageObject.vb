@@ -4,7 +4,7 @@ Namespace Lwcp
     Public Class LwcpMessageObject
         Implements ILwcpMessageObject
 
-        Public Property FullName As LwcpMessageObjectFullName
+        Public Property FullName As LwcpMessageObjectFullName Implements ILwcpMessageObject.FullName
 
         Public Property Properties As List(Of LwcpMessageProperty)
 

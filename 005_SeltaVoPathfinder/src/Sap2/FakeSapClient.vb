@@ -61,6 +61,27 @@ Namespace Sap2
             End Set
         End Property
 
+        ''' <summary>
+        ''' Whether objects are named to this client by their short ids.
+        ''' </summary>
+        <SapPropertyAttribute(SapPropertyAttribute.ReadWriteAbilitys.RW, SapPropertyAttribute.SyntaxTypes.BOL)>
+        Public Property UseShortIds As Boolean
+            Get
+                Dim ReturnValue As Boolean = False
+                If m_ThreadLocker.TryEnterReadLock(-1) Then
+                    ReturnValue = Me.m_UseShortIds
+                    m_ThreadLocker.ExitReadLock()
+                End If
+                Return ReturnValue
+            End Get
+            Set(value As Boolean)
+                If m_ThreadLocker.TryEnterWriteLock(-1) Then
+                    Me.m_UseShortIds = value
+                    m_ThreadLocker.ExitWriteLock()
+                End If
+            End Set
+        End Property
+
         <SapSubObjectList()>
         Public ReadOnly Property Subscriptions As SapObjectList(Of SapMessage)
             Get
@@ -121,6 +142,18 @@ Namespace Sap2
                 ' without error.
                 cm_Subscriptions.TryAdd(item)
             Next
+        End Sub
+
+        ''' <summary>
+        ''' Settings with short ids on or off and, when securityName is not empty, the security of a
+        ''' non-admin user by that name with the given paths.
+        ''' </summary>
+        Public Sub New(ByVal useShortIds As Boolean, ByVal username As String, ByVal securityName As String, ByVal securityPaths As String, ByVal ParamArray subscriptions() As SapMessage)
+            MyClass.New(username, subscriptions)
+            Me.UseShortIds = useShortIds
+            If Not String.IsNullOrEmpty(securityName) Then
+                Me.UserSecurity = New UserSecurityBase(securityName, False, securityPaths)
+            End If
         End Sub
 
         Public Function Clone() As SapProtocolSettings

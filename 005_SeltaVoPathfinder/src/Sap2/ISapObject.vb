@@ -6,6 +6,23 @@ Namespace Sap2
         Inherits IAccessor
         Inherits ISapObjectMounting
 
+#Region "SAP V2 Properties and Events"
+
+        ReadOnly Property SapId As String
+        ReadOnly Property FriendlyName As String
+        ReadOnly Property SapObjectType As String
+        Property PrimaryObjectPath As String
+        Property SubVersion As DateTimeOffset
+        ReadOnly Property HostsMountPoints As Boolean
+        ReadOnly Property MountedAtPaths As System.Collections.Concurrent.ConcurrentDictionary(Of String, String)
+
+        Event SubObjectAdded As EventHandler(Of SubObjectAddRemoveEventArgs)
+        Event SubObjectRemoved As EventHandler(Of SubObjectAddRemoveEventArgs)
+        Event BeingRemoved As EventHandler(Of EventArgs)
+        Event SapObjectPropertyChanged As EventHandler(Of SapObjectPropertyChangedEventArgs)
+        Event NeedSapObjectForMounting As EventHandler(Of NeedSapObjectForMountingEventArgs)
+#End Region
+
 #Region "SAP V2 Methods"
 
         ''' <summary>

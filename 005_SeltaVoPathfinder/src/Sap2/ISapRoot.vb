@@ -9,6 +9,7 @@ Namespace Sap2
     ''' </summary>
     Public Interface ISapRoot
         Inherits IDataRoot
+        Inherits ISapObject
         Inherits IConcurrentCollection
         Inherits IDisposable
 

@@ -47,7 +47,7 @@ Namespace Sap2
             Me.IncludeMounts = Nothing
             Me.Json = Nothing
 
-            For Each item In listData
+            For Each item As Lwcp.ILwcpMessageSystemItem In listData
                 Me.Add(item)
             Next
         End Sub
@@ -239,7 +239,7 @@ Namespace Sap2
             ElseIf String.Equals(name, SapMessageSystemItem.Types.Json, StringComparison.OrdinalIgnoreCase) = True Then
                 result = Me.Json
             Else
-                For Each item In Me
+                For Each item As Lwcp.ILwcpMessageSystemItem In Me
                     If item Is Nothing = False Then
                         If String.Equals(item.Type, name, StringComparison.OrdinalIgnoreCase) = True Then
                             result = item
@@ -260,7 +260,7 @@ Namespace Sap2
         ''' incoming ones. A Nothing list or item throws.
         ''' </summary>
         Public Sub MergeAbsentSystemItems(systemItems As IList(Of Lwcp.ILwcpMessageSystemItem))
-            For Each item In systemItems
+            For Each item As Lwcp.ILwcpMessageSystemItem In systemItems
                 If Me.GetSystemItemByName(item.Type) Is Nothing = True Then
                     Add(item)
                 End If

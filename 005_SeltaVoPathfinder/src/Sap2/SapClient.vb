@@ -121,7 +121,7 @@ Public Class SapClient
         _SubObjectRemoved(sender, e, False)
     End Sub
 
-    Private Sub m_OrderedMessageQueue_ProcessMessage(ByVal sender As Object, ByVal e As Events.OrderedMessageQueueProcessMessageEventArgs(Of SapOrderedMessageQueueMessage)) Handles m_OrderedMessageQueue.ProcessMessage
+    Private Sub m_OrderedMessageQueue_ProcessMessage(ByVal sender As Object, ByVal e As OrderedMessageQueueProcessMessageEventArgs(Of SapOrderedMessageQueueMessage)) Handles m_OrderedMessageQueue.ProcessMessage
         'Get the message Args from the SapSequencedQueueMessage and raise it so that everyone can enjoy receiving messages in the correct order
         RaiseMessageRx(e.MessageToProcess.MessageEventArgs)
     End Sub

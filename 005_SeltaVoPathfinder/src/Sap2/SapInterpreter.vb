@@ -137,13 +137,13 @@ Namespace Sap2
                 If client IsNot Nothing Then
                     ' Every connection event leads to the same removal handler. Handlers are
                     ' detached on deletion, so a removed client no longer drives this interpreter.
-                    If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                    If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                         AddHandler client.MessageRx, AddressOf m_Client_MessageRx
                         AddHandler client.Connection_Disconnected, AddressOf m_ClientConnectionLost
                         AddHandler client.Connection_Lost, AddressOf m_ClientConnectionLost
                         AddHandler client.Connection_Refused, AddressOf m_ClientConnectionLost
                         AddHandler client.Connection_TimedOut, AddressOf m_ClientConnectionLost
-                    ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                    ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
                         RemoveHandler client.MessageRx, AddressOf m_Client_MessageRx
                         RemoveHandler client.Connection_Disconnected, AddressOf m_ClientConnectionLost
                         RemoveHandler client.Connection_Lost, AddressOf m_ClientConnectionLost
@@ -165,9 +165,9 @@ Namespace Sap2
 
                     Dim redirectorClient As ISapRedirectorClient = TryCast(client, ISapRedirectorClient)
                     If redirectorClient IsNot Nothing Then
-                        If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                        If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                             AddHandler redirectorClient.RedirectMessageRx, AddressOf RedirectorClient_RedirectMessageRx
-                        ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                        ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
                             RemoveHandler redirectorClient.RedirectMessageRx, AddressOf RedirectorClient_RedirectMessageRx
                         End If
 
@@ -454,7 +454,7 @@ Namespace Sap2
 
                                 ElseIf containsOperation(SapMessage.Operations.[Error]) OrElse containsOperation(SapMessage.Operations.Indi) OrElse _
                                        containsOperation(SapMessage.Operations.Ack) OrElse containsOperation(SapMessage.Operations.Led) OrElse _
-                                       containsOperation(SapMessage.Operations.New) OrElse containsOperation(SapMessage.Operations.SyncAck) OrElse _
+                                       containsOperation(SapMessage.Operations.[New]) OrElse containsOperation(SapMessage.Operations.SyncAck) OrElse _
                                        containsOperation(SapMessage.Operations.SyncNew) Then
                                     'Do no work on anything coming from this client.
                                     results = New List(Of SapMessage)

@@ -46,7 +46,7 @@ Namespace Sap2
         Public Sub New(operation As String,
                        objectPath As String,
                        propertyList As IList(Of String),
-                       systemItemList As IList(Of SapMessageSystemItem))
+                       systemItemList As IEnumerable(Of ILwcpMessageSystemItem))
             ' Nothing stays Nothing, so the other constructor keeps its empty default list.
             Me.New(operation, objectPath, propertyList, If(systemItemList Is Nothing, Nothing, systemItemList.Cast(Of ILwcpMessageSystemItem).ToList))
         End Sub
@@ -110,6 +110,24 @@ Namespace Sap2
         Private m_SortableObjectPath As String = String.Empty
 
         Private m_CachedAssemblyType As KeyValuePair(Of String, Type) = Nothing
+
+        ''' <summary>
+        ''' The loaded type whose name or full name is typeName (as an AssemblyType property names
+        ''' it), or Nothing when none is loaded. The last answer is kept for the same name.
+        ''' </summary>
+        Public Function GetAssemblyType(typeName As String) As Type
+            If m_CachedAssemblyType.Key IsNot Nothing AndAlso String.Equals(m_CachedAssemblyType.Key, typeName) Then Return m_CachedAssemblyType.Value
+            Dim found As Type = Nothing
+            For Each asm In AppDomain.CurrentDomain.GetAssemblies()
+                Try
+                    found = asm.GetTypes().FirstOrDefault(Function(t) String.Equals(t.FullName, typeName, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(t.Name, typeName, StringComparison.OrdinalIgnoreCase))
+                Catch ex As System.Reflection.ReflectionTypeLoadException
+                End Try
+                If found IsNot Nothing Then Exit For
+            Next
+            m_CachedAssemblyType = New KeyValuePair(Of String, Type)(typeName, found)
+            Return found
+        End Function
 
         Protected cm_MountedAtPaths As New ConcurrentDictionary(Of String, String)
         Protected m_PrimaryObjectPath As String = String.Empty

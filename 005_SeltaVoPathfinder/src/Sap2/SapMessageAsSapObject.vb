@@ -170,7 +170,7 @@ Namespace Sap2
 
 
 #Region "ISapObject Interface Properties"
-        Public ReadOnly Property SapObjectType As String
+        Public ReadOnly Property SapObjectType As String Implements ISapObject.SapObjectType
             Get
                 Return GetSapObjectName()
             End Get
@@ -178,25 +178,25 @@ Namespace Sap2
 
         ' This has to be available for when mount points with BY_SAP_OBJECT_ID are used (this
         ' always evaluates to int 0).
-        Public ReadOnly Property SapId As String
+        Public ReadOnly Property SapId As String Implements ISapObject.SapId
             Get
                 Return "0"
             End Get
         End Property
 
-        Public ReadOnly Property FriendlyName As String
+        Public ReadOnly Property FriendlyName As String Implements ISapObject.FriendlyName
             Get
                 Return SapObject.GetFriendlyName(Me)
             End Get
         End Property
 
-        Public ReadOnly Property HostsMountPoints As Boolean
+        Public ReadOnly Property HostsMountPoints As Boolean Implements ISapObject.HostsMountPoints
             Get
                 Return False
             End Get
         End Property
 
-        Public Property PrimaryObjectPath As String
+        Public Property PrimaryObjectPath As String Implements ISapObject.PrimaryObjectPath
             Get
                 Return m_PrimaryObjectPath
             End Get
@@ -205,7 +205,7 @@ Namespace Sap2
             End Set
         End Property
 
-        Public ReadOnly Property MountedAtPaths As ConcurrentDictionary(Of String, String)
+        Public ReadOnly Property MountedAtPaths As ConcurrentDictionary(Of String, String) Implements ISapObject.MountedAtPaths
             Get
                 Return cm_MountedAtPaths
             End Get
@@ -214,7 +214,7 @@ Namespace Sap2
         ''' <summary>
         ''' Overridable so a subclass can derive the sub-version instead of storing it.
         ''' </summary>
-        Public Overridable Property SubVersion As DateTimeOffset
+        Public Overridable Property SubVersion As DateTimeOffset Implements ISapObject.SubVersion
             Get
                 Return m_SubVersion
             End Get
@@ -226,11 +226,11 @@ Namespace Sap2
 
 #Region "ISapObject Events"
 
-        Public Event SubObjectAdded As EventHandler(Of SubObjectAddRemoveEventArgs)
-        Public Event SubObjectRemoved As EventHandler(Of SubObjectAddRemoveEventArgs)
-        Public Event BeingRemoved As EventHandler(Of EventArgs)
-        Public Event SapObjectPropertyChanged As EventHandler(Of SapObjectPropertyChangedEventArgs)
-        Public Event NeedSapObjectForMounting As EventHandler(Of NeedSapObjectForMountingEventArgs)
+        Public Event SubObjectAdded As EventHandler(Of SubObjectAddRemoveEventArgs) Implements ISapObject.SubObjectAdded
+        Public Event SubObjectRemoved As EventHandler(Of SubObjectAddRemoveEventArgs) Implements ISapObject.SubObjectRemoved
+        Public Event BeingRemoved As EventHandler(Of EventArgs) Implements ISapObject.BeingRemoved
+        Public Event SapObjectPropertyChanged As EventHandler(Of SapObjectPropertyChangedEventArgs) Implements ISapObject.SapObjectPropertyChanged
+        Public Event NeedSapObjectForMounting As EventHandler(Of NeedSapObjectForMountingEventArgs) Implements ISapObject.NeedSapObjectForMounting
 
 #End Region
 

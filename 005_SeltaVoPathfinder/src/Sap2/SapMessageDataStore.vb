@@ -15,8 +15,8 @@ Namespace Sap2
         ''' An AutoResetEvent: several WriteStoreData calls before the writer wakes release it only
         ''' once, so only the most recent text is written.
         ''' </summary>
-        Private m_ManualReset As Threading.AutoResetEvent
-        Private m_WriteThread As Threading.Thread
+        Private m_ManualReset As System.Threading.AutoResetEvent
+        Private m_WriteThread As System.Threading.Thread
         Private m_Abort As Boolean
         Private m_ToWrite As String
         Private m_StoreFile As String
@@ -169,8 +169,8 @@ Namespace Sap2
             ' Path.Combine returns the store file alone when it is an absolute path. A missing
             ' file gives an empty list.
             Dim sap_data_file_path As String = System.IO.Path.Combine(File.MasterSettings.sm_DefaultDatabaseDirectory, Me.StoreFile)
-            If IO.File.Exists(sap_data_file_path) Then
-                lines = IO.File.ReadAllLines(sap_data_file_path).ToList()
+            If System.IO.File.Exists(sap_data_file_path) Then
+                lines = System.IO.File.ReadAllLines(sap_data_file_path).ToList()
             End If
 
             Return lines

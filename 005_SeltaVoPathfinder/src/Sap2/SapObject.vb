@@ -926,12 +926,12 @@ Public MustInherit Class SapObject
     If e.ChangedItem IsNot Nothing Then
       Dim changedSapObject As ISapObject = TryCast(e.ChangedItem, ISapObject)
       If changedSapObject IsNot Nothing Then
-        If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+        If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
           ' Every mounted object is watched for BeingRemoved so it can drop out of Mounts by
           ' itself. The handler is removed on delete so a removed object no longer calls back into
           ' this one.
           AddHandler changedSapObject.BeingRemoved, AddressOf cm_Mounts_ItemBeingRemovedFromSapServerRoot
-        ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+        ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
           RemoveHandler changedSapObject.BeingRemoved, AddressOf cm_Mounts_ItemBeingRemovedFromSapServerRoot
         End If
       End If
@@ -942,9 +942,9 @@ Public MustInherit Class SapObject
     If e.ChangedItem IsNot Nothing Then
       Dim changedSapObject As ISapObject = TryCast(e.ChangedItem, ISapObject)
       If changedSapObject IsNot Nothing Then
-        If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+        If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
           AddHandler changedSapObject.BeingRemoved, AddressOf cm_MountedBy_ItemBeingRemovedFromSapServerRoot
-        ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+        ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
           RemoveHandler changedSapObject.BeingRemoved, AddressOf cm_MountedBy_ItemBeingRemovedFromSapServerRoot
         End If
       End If

@@ -37,7 +37,7 @@ Namespace Sap2
         ''' </summary>
         Private m_SubVersion As DateTimeOffset = DateTimeOffset.MinValue
 
-        Public Overridable ReadOnly Property SapId() As String
+        Public Overridable ReadOnly Property SapId() As String Implements ISapObject.SapId
             Get
                 ' The base list has no id. A subclass overrides this to give one.
                 Return String.Empty
@@ -197,7 +197,7 @@ Namespace Sap2
                             ' The path starts with this list only when AppendSelf is set. skipCopy
                             ' is True because the path is already built here, so appending this
                             ' list again would list it twice.
-                            Me._SubObjectAddedBase(sender, New SubObjectAddRemoveEventArgs(sapChangedItem, {Me}.ToList(Of ISapObject), divertsObjPath, e.OriginatingData), True)
+                            Me._SubObjectAddedBase(sender, New SubObjectAddRemoveEventArgs(sapChangedItem, New List(Of ISapObject) From {Me}, divertsObjPath, e.OriginatingData), True)
                         Else
                             Me._SubObjectAddedBase(sender, New SubObjectAddRemoveEventArgs(sapChangedItem, New List(Of ISapObject), divertsObjPath, e.OriginatingData), True)
                         End If
@@ -210,7 +210,7 @@ Namespace Sap2
                         RemoveHandler sapChangedItem.SubObjectRemoved, AddressOf Child_SubObjectRemoved
 
                         If AppendSelf Then
-                            Me._SubObjectRemovedBase(sender, New SubObjectAddRemoveEventArgs(sapChangedItem, {Me}.ToList(Of ISapObject), divertsObjPath, e.OriginatingData), True)
+                            Me._SubObjectRemovedBase(sender, New SubObjectAddRemoveEventArgs(sapChangedItem, New List(Of ISapObject) From {Me}, divertsObjPath, e.OriginatingData), True)
                         Else
                             Me._SubObjectRemovedBase(sender, New SubObjectAddRemoveEventArgs(sapChangedItem, New List(Of ISapObject), divertsObjPath, e.OriginatingData), True)
                         End If

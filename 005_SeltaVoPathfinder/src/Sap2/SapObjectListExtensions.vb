@@ -6,6 +6,7 @@ Namespace Sap2
         ''' Order is kept. Nothing and items that do not implement ISapObject are skipped, and an
         ''' empty input gives an empty list. A Nothing target throws when For Each starts.
         ''' </summary>
+        <System.Runtime.CompilerServices.Extension()>
         Public Function GetSapObjectsFromList(target As IEnumerable) As List(Of ISapObject)
             Dim _Return As New List(Of ISapObject)
             Dim _SapObject As ISapObject

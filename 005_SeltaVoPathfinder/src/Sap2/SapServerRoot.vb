@@ -535,12 +535,12 @@ Namespace Sap2
                     Dim interalSapClient As InternalSap.SapInternalClient
                     interalSapClient = TryCast(testRedirector.ClientToService, InternalSap.SapInternalClient)
 
-                    If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                    If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                         AddHandler testRedirector.RedirectorFailed, AddressOf Redirector_RedirectorFailed
                         If interalSapClient IsNot Nothing Then
                             AddHandler interalSapClient.SapObjectForMountingRequested, AddressOf m_Client_SapObjectForMountingRequested
                         End If
-                    ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                    ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
                         RemoveHandler testRedirector.RedirectorFailed, AddressOf Redirector_RedirectorFailed
                         If interalSapClient IsNot Nothing Then
                             RemoveHandler interalSapClient.SapObjectForMountingRequested, AddressOf m_Client_SapObjectForMountingRequested

@@ -72,7 +72,7 @@ Namespace Sap2
 						m_SynchronousRedirectGetter.SubmitTo(AddressOf redirector.RedirectMessage, message)
 						m_First = True
 					End If
-					Threading.Thread.Sleep(100)
+					System.Threading.Thread.Sleep(100)
 				Loop
 				redirector.RemoveSyncronousRedirectClient(m_SynchronousRedirectGetter.m_Client)
 			End Using

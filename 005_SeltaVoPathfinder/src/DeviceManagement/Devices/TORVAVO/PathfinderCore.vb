@@ -271,7 +271,7 @@ Public Class PathfinderCore
         If e.ChangedItem IsNot Nothing Then
             Dim listener = TryCast(e.ChangedItem, ISapListener)
             If listener IsNot Nothing Then
-                If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                     AddHandler listener.ConnectionEstablished, AddressOf m_Listener_ConnectionEstablished
                     ' The flag is reached through the type, so it covers the whole process. Only
                     ' the first TCP listener whose endpoint resolves sets the master port, and
@@ -286,7 +286,7 @@ Public Class PathfinderCore
                             End If
                         End If
                     End If
-                ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
                     RemoveHandler listener.ConnectionEstablished, AddressOf m_Listener_ConnectionEstablished
                 End If
             End If

@@ -38,13 +38,13 @@ Namespace Sap2.SapUsers.Security
             ' Shared fields of a generic base exist once per closed type. This logger and
             ' sm_SqlSeed are therefore shared by every DataStore(Of IUserSecurity).
             sm_Logger = NLog.LogManager.GetLogger(GetType(DataStore(Of IUserSecurity)).FullName)
-            Dim myAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
+            Dim myAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
             Dim sqlResourceName As String = "SeltaVo.Pathfinder.usersecurity.sql"
             ' A missing resource makes the stream Nothing and the reader constructor throw. The
             ' seed then stays unset, and the failure is logged only at Debug level.
             Try
-                Using sqlStream As IO.Stream = myAssembly.GetManifestResourceStream(sqlResourceName)
-                    Using reader As IO.StreamReader = New IO.StreamReader(sqlStream)
+                Using sqlStream As System.IO.Stream = myAssembly.GetManifestResourceStream(sqlResourceName)
+                    Using reader As System.IO.StreamReader = New System.IO.StreamReader(sqlStream)
                         sm_SqlSeed = reader.ReadToEnd()
                         reader.Close()
                     End Using

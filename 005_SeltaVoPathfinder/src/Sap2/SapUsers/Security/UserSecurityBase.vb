@@ -198,7 +198,7 @@ Namespace Sap2.SapUsers.Security
         ''' </summary>
         Protected cm_ProtractedPathCacheLookup As New ConcurrentDictionary(Of String, AccessOptions)
 
-        Public Function GetSecurity(ByVal path As String) As AccessOptions
+        Public Function GetSecurity(ByVal path As String) As AccessOptions Implements IUserSecurity.GetSecurity
             ' Checked before the cache, so admins never read or fill it.
             If IsAdmin Then
                 Return AccessOptions.FullAccess

@@ -1,0 +1,4 @@
+Public Enum ConnectionDirection
+    Inbound
+    Outbound
+End Enum

@@ -1,0 +1,9 @@
+Public Enum ConnectionStates
+    Closed
+    Connecting
+    Established
+    Disconnected
+    Lost
+    Refused
+    TimedOut
+End Enum

@@ -1,0 +1,6 @@
+Public Enum LoginStates
+    None
+    LoginSent
+    LoginAccepted
+    LoginFailed
+End Enum

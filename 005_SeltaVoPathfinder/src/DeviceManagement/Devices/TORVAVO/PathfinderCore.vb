@@ -170,6 +170,13 @@ Public Class PathfinderCore
             m_Default_ClientSettings = clientSettings
         End If
     End Sub
+    ''' <summary>
+    ''' Calls Init, so every core has its listener list and an interpreter.
+    ''' </summary>
+    Public Sub New(Optional ByVal interpreter As ISapInterpreter = Nothing, Optional ByVal clientSettings As SapProtocolSettings = Nothing)
+        MyBase.New()
+        Init(interpreter, clientSettings)
+    End Sub
     Public Overloads Sub Dispose() Implements System.IDisposable.Dispose
         ' Do not change this code.  Put cleanup code in Dispose(ByVal disposing As Boolean) below.
         Dispose(True)
@@ -199,7 +206,7 @@ Public Class PathfinderCore
     ''' A Nothing localEndpoint throws here, before any listener is created.
     ''' </summary>
     Public Sub AddListener(ByVal localEndpoint As System.Net.IPEndPoint, Optional ByVal clientSettings As SapProtocolSettings = Nothing, Optional ByVal autostart As Boolean = False)
-        AddListener(New SapTcpListener(localEndpoint.Address, localEndpoint.Port, clientSettings), autostart)
+        AddListener(New SapTcpListener(localEndpoint.Address, localEndpoint.Port, If(clientSettings, m_Default_ClientSettings)), autostart)
     End Sub
     ''' <summary>
     ''' ConnectionEstablished is hooked by m_Listeners_CollectionChanged, not by this method.
@@ -271,7 +278,7 @@ Public Class PathfinderCore
         If e.ChangedItem IsNot Nothing Then
             Dim listener = TryCast(e.ChangedItem, ISapListener)
             If listener IsNot Nothing Then
-                If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                     AddHandler listener.ConnectionEstablished, AddressOf m_Listener_ConnectionEstablished
                     ' The flag is reached through the type, so it covers the whole process. Only
                     ' the first TCP listener whose endpoint resolves sets the master port, and
@@ -286,7 +293,7 @@ Public Class PathfinderCore
                             End If
                         End If
                     End If
-                ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
                     RemoveHandler listener.ConnectionEstablished, AddressOf m_Listener_ConnectionEstablished
                 End If
             End If

@@ -616,6 +616,8 @@ Public Class PathfinderClassicEmulator
                 pfsMessage = SapMessage.Parse(msgString & ControlChars.CrLf)
             End If
         End If
+        ' Text that does not parse is dropped.
+        If pfsMessage Is Nothing Then Exit Sub
 
         If String.Equals(pfsMessage.Operation, SapMessage.Operations.Login, StringComparison.OrdinalIgnoreCase) Then
             ' Any reply path other than exactly "successful" (case-sensitive) turns
@@ -1040,7 +1042,7 @@ Public Class PathfinderClassicEmulator
         Return l_PropVal
     End Function
 
-    Public Overridable Property Ready() As Boolean Implements Sap2.ISapObjectMount.Ready
+    Public Overridable Property Ready() As Boolean Implements Sap2.IManager.Ready
         Get
             Dim l_ReturnVal As Boolean = False
 

@@ -24,11 +24,15 @@
     Public Sub New()
         MyBase.New()
         ' Binds to port 5200 on all interfaces. Nothing listens until Ready is set.
-        m_PcpTcpLIstener = New PcpTcpListener(Net.IPAddress.Any, 5200)
+        m_PcpTcpLIstener = New PcpTcpListener(System.Net.IPAddress.Any, 5200)
     End Sub
     Public Sub New(ByVal connectionHome As Sap2.ISapClient)
         MyBase.New(connectionHome)
-        m_PcpTcpLIstener = New PcpTcpListener(Net.IPAddress.Any, 5200)
+        m_PcpTcpLIstener = New PcpTcpListener(System.Net.IPAddress.Any, 5200)
+    End Sub
+    Public Sub New(ByVal connectionHome As Sap2.ISapClient, ByVal listenAddress As System.Net.IPAddress, ByVal listenPort As Integer)
+        MyBase.New(connectionHome)
+        m_PcpTcpLIstener = New PcpTcpListener(listenAddress, listenPort)
     End Sub
 
     Private Sub m_PcpTcpLIstener_ReceivedNewConnection(sender As Object, e As ConnectionEventArgs) Handles m_PcpTcpLIstener.ReceivedNewConnection

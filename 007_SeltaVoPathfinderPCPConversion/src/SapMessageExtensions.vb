@@ -7,6 +7,7 @@ Public Module SapMessageExtensions
     ''' Returns the value of the first Trxi system item. Returns an empty string when there is
     ''' none.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetTrxi(message As SapMessage) As String
         Dim returnValue As String = String.Empty
         For Each systemItem As LwcpMessageSystemItem In message.SystemItemList
@@ -39,6 +40,7 @@ Public Module SapMessageExtensions
     ''' Splits at the first id separator only, so later separators stay in the value. Example:
     ''' "key&lt;sep&gt;[a&lt;sep&gt;b]" gives ("key", "a&lt;sep&gt;b").
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function SplitSapObjectId(target As String) As KeyValuePair(Of String, String)
         Dim parts() As String
         Dim key As String

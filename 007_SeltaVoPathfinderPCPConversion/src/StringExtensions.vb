@@ -6,6 +6,7 @@ Public Module StringExtensions
     ''' Replaces only the first occurrence. A null or empty oldValue, or one longer than target,
     ''' leaves target unchanged. Example: ("a_b_c", "_", "-") gives "a-b_c".
     ''' </summary>
+    <Extension()>
     Public Function ReplaceFirst(target As String,
                                  oldValue As String,
                                  newValue As String,

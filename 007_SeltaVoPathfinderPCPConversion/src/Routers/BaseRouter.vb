@@ -17,7 +17,7 @@ Namespace Routers
         ''' Guards the scalar fields and the sync flags. The shown code never takes it around the
         ''' source and destination lists. Waits use -1, meaning no timeout.
         ''' </summary>
-        Protected m_ThreadLocker As New Threading.ReaderWriterLockSlim
+        Protected m_ThreadLocker As New System.Threading.ReaderWriterLockSlim
 
         ''' <summary>
         ''' The number to offset the start of sync Ids so not to confuse with regular method Ids
@@ -438,7 +438,7 @@ Namespace Routers
                 If Not m_IsSynced AndAlso Not m_BackgroundSyncInProgress Then
                     m_BackgroundSyncInProgress = True
                     m_BackgroundSyncTimeout.Enabled = True
-                    Dim task As New Threading.Tasks.Task(t)
+                    Dim task As New System.Threading.Tasks.Task(t)
                     task.Start()
                 End If
                 m_ThreadLocker.ExitWriteLock()

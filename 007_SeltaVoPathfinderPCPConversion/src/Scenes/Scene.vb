@@ -12,7 +12,7 @@ Public Class Scene
     ''' <summary>
     ''' Guards m_SceneName and m_IsSynced only; cm_SceneItems is read and changed without it.
     ''' </summary>
-    Private m_ThreadLocker As New Threading.ReaderWriterLockSlim
+    Private m_ThreadLocker As New System.Threading.ReaderWriterLockSlim
     Public Shared SCENES_ROOT As String = "Scenes#0"
     Public Shared SCENE_ROOT As String = SCENES_ROOT & Sap2.SapMessage.GetObjectSeparator & "Scene"
     Public Shared SCENE_ROOT_PLUS_ID_SEPERATOR As String = SCENE_ROOT & Lwcp.LwcpMessageBase.GetIdSeparator
@@ -31,7 +31,7 @@ Public Class Scene
     ''' <summary>
     ''' Shared by every Scene, so all scenes draw sync transaction ids from one generator.
     ''' </summary>
-    Shared sm_SyncIdGenerator As New Scenes.SyncIdGenerator(SCENE_SYNC_ITERATOR_BASE, SCENE_MAX_ITERATOR)
+    Shared sm_SyncIdGenerator As New SyncIdGenerator(SCENE_SYNC_ITERATOR_BASE, SCENE_MAX_ITERATOR)
 #End Region
 
 #Region "Properties"
@@ -150,7 +150,7 @@ Public Class Scene
         If e.ChangedItem Is Nothing = False Then
             Dim changedSceneItem As ISceneItem = TryCast(e.ChangedItem, ISceneItem)
             If changedSceneItem Is Nothing = False Then
-                If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                     OnSceneItemAdded(New SceneItemAddedEventArgs(Me, changedSceneItem))
                 End If
             End If

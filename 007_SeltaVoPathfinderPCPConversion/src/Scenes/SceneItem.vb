@@ -9,7 +9,7 @@ Public Class SceneItem
     Implements ISceneItem
 
 #Region "Members"
-    Protected m_ThreadLocker As New Threading.ReaderWriterLockSlim
+    Protected m_ThreadLocker As New System.Threading.ReaderWriterLockSlim
     Private m_ChangeMessage As Sap2.SapMessage
     Private m_OrderIndex As Integer
     Public Shared sm_ChangeMessage_PropertyName As String = "ChangeMessage"

@@ -248,7 +248,7 @@ Namespace UserPanels
             If e.ChangedItem IsNot Nothing Then
                 Dim uip As UserPanelProperty = TryCast(e.ChangedItem, UserPanelProperty)
                 If uip IsNot Nothing Then
-                    If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                    If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                         AddHandler uip.PanelControlChanged, AddressOf m_Properties_PropertyChanged
                         ' This is an exact, case-sensitive match. Controls are built from the XML
                         ' only when the property is added. Later value changes to it are only
@@ -257,7 +257,7 @@ Namespace UserPanels
                             ' need to add each control in the xml string to this panel
                             SetInitialValuesFromXml(uip.Value)
                         End If
-                    ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                    ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
                         RemoveHandler uip.PanelControlChanged, AddressOf m_Properties_PropertyChanged
                     End If
                 End If
@@ -267,12 +267,12 @@ Namespace UserPanels
             If e.ChangedItem IsNot Nothing Then
                 Dim ic As Controls.IUserControl = TryCast(e.ChangedItem, Controls.IUserControl)
                 If ic IsNot Nothing Then
-                    If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                    If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                         ' trigger definition changed event so the owner of the module can serialise and snapshot the module
                         OnPanelDefinitionChanged(New PanelDefinitionChangedEventArgs(m_Name))
                         ' add the handler that chages the event parameters so that they contain the Module name and not the control name
                         AddHandler ic.PanelControlChanged, AddressOf ControlPropertyChanged
-                    ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                    ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
                         ' trigger definition changed event so the owner of the module can serialise and snapshot the module
                         OnPanelDefinitionChanged(New PanelDefinitionChangedEventArgs(Me.Name))
                         ' remove the handler that chages the event parameters so that they contain the Module name and not the control name
@@ -353,7 +353,7 @@ Namespace UserPanels
             ' This blocks the calling thread for 100 ms between the property-excluding Get and the
             ' full Get. Callers on a thread that must not stall should not call this method
             ' directly.
-            Threading.Thread.Sleep(100)
+            System.Threading.Thread.Sleep(100)
 
             ' Only this last message carries the Trxi. Only its completed reply can flip IsSynced,
             ' so it has to stay after the Sub and the first Get.

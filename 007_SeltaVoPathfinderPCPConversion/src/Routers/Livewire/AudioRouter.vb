@@ -64,9 +64,9 @@ Namespace Routers.Livewire
         ''' Marks IOs of this router as Livewire audio, in contrast to the GPIO router's
         ''' LivewireGpio.
         ''' </summary>
-        Public Overrides ReadOnly Property SystemIoType As IO.SystemIoTypes
+        Public Overrides ReadOnly Property SystemIoType As SystemIoTypes
             Get
-                Return IO.SystemIoTypes.LivewireAudio
+                Return SystemIoTypes.LivewireAudio
             End Get
         End Property
 
@@ -77,8 +77,8 @@ Namespace Routers.Livewire
         ''' vMix sub-mix output. In that case a new LivewireVmixSubMixOut is built from the source's
         ''' fields. Callers must use the returned object, because the input is not altered.
         ''' </summary>
-        Public Overrides Function ConvertSource(source As IO.ISource) As IO.ISource
-            Dim newSource As IO.ISource = Nothing
+        Public Overrides Function ConvertSource(source As ISource) As ISource
+            Dim newSource As ISource = Nothing
 
             ' The device type is needed to classify the name, so a source without a routing device
             ' passes through untouched.
@@ -140,8 +140,8 @@ Namespace Routers.Livewire
         ''' LivewireVmixChannel, an Element fader input becomes a FaderChannelInput, and anything
         ''' else is returned as is.
         ''' </summary>
-        Public Overrides Function ConvertDestination(destination As IO.IDestination) As IO.IDestination
-            Dim newDestination As IO.IDestination = Nothing
+        Public Overrides Function ConvertDestination(destination As IDestination) As IDestination
+            Dim newDestination As IDestination = Nothing
 
             If destination.RoutingDevice IsNot Nothing Then
                 ' True tells the classifier that the name belongs to a destination.

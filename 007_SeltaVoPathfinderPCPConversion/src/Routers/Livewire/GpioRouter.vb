@@ -54,9 +54,9 @@ Namespace Routers.Livewire
             End Get
         End Property
 
-        Public Overrides ReadOnly Property SystemIoType As IO.SystemIoTypes
+        Public Overrides ReadOnly Property SystemIoType As SystemIoTypes
             Get
-                Return IO.SystemIoTypes.LivewireGpio
+                Return SystemIoTypes.LivewireGpio
             End Get
         End Property
 

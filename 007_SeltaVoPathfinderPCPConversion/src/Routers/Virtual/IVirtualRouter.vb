@@ -5,7 +5,7 @@ Namespace Routers.Virtual
     Public Interface IVirtualRouter
         Inherits IRouter
 
-        Function Get_hdrSToC_FullPBayInfo() As Command.PcpCommand
+        Function Get_hdrSToC_FullPBayInfo() As PcpCommand
         Sub ClearAllIos()
     End Interface
 End Namespace

@@ -106,7 +106,7 @@ Namespace Routers.Livewire.IOs
         ''' finally a trailing space. With the values set here, that gain segment reads "0:0:0:0:"
         ''' and the mux id is "0".
         ''' </summary>
-        Public Overrides Function GetStatString(ByVal source As IO.ISource) As String
+        Public Overrides Function GetStatString(ByVal source As ISource) As String
             Dim statString As String = String.Empty
 
             Dim fromWhere As String = "0:0"

@@ -288,7 +288,7 @@ Namespace Routers.Virtual.IOs
         ''' followed by PcpCommand.sm_End255, then a space. With separator S, source 5, id 12 and
         ''' locked, the result is "5S12S", then GetTorF(True), then "S ".
         ''' </summary>
-        Public Function GetStatString(ByVal source As ISource) As String
+        Public Function GetStatString(ByVal source As ISource) As String Implements IVirtualDestination.GetStatString
             Dim retVal As String = String.Empty
             Dim format As String = "{1}{0}{2}{0}{3}{0} "
             ' is locked
@@ -307,7 +307,7 @@ Namespace Routers.Virtual.IOs
             Dim tempLess As Int32
 
             Dim sourcePath As New PathIO
-            Dim anyAddress As Net.IPAddress = Net.IPAddress.Any
+            Dim anyAddress As System.Net.IPAddress = System.Net.IPAddress.Any
 
             ' Only messages addressed to this destination's own object path are applied. All
             ' others are ignored.

@@ -9,8 +9,8 @@ Imports System.Collections.Generic
 ''' goes through one ReaderWriterLockSlim, so a shared instance can be read and written from several
 ''' threads.
 ''' </summary>
-Public Class PcpCommand
-    Private m_ThreadLocker As Threading.ReaderWriterLockSlim
+Public Class PcpCommandCore
+    Private m_ThreadLocker As System.Threading.ReaderWriterLockSlim
     Private m_Command As Integer
     Private m_RouterId As Integer
     Private m_SourceId As Integer
@@ -40,6 +40,15 @@ Public Class PcpCommand
     Private Const sm_DestinationIdPosition As Integer = 11
     Private Const sm_DataBlockPosition As Integer = 15
     Private Const sm_4HexLength = 4
+
+    ''' <summary>
+    ''' Reply codes under the names the routers use; the values are those of PcpServerToClientCommands.
+    ''' </summary>
+    Public Enum Commands
+        RouterColumnNamesList = PcpServerToClientCommands.hdrSToC_PatchColNames
+        RouterNameList = PcpServerToClientCommands.hdrSToC_PatchNames
+        RouterLocationDetails = PcpServerToClientCommands.hdrSToC_PointLocationData
+    End Enum
 
     Public ReadOnly Property THeader As String
         Get
@@ -77,7 +86,7 @@ Public Class PcpCommand
 
     Public Sub New()
         '' Create a new lock
-        m_ThreadLocker = New Threading.ReaderWriterLockSlim()
+        m_ThreadLocker = New System.Threading.ReaderWriterLockSlim()
 
         ' A timeout of -1 waits indefinitely. The lock does not allow recursion, so each chained
         ' constructor enters and exits it on its own rather than nesting.

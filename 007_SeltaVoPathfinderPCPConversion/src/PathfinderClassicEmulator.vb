@@ -1100,7 +1100,7 @@ Public Class PathfinderClassicEmulator
         End Get
     End Property
 
-    <SapProperty(False, SapPropertyAttribute.SyntaxTypes.NoneDefined, False, , , False, "Used to test if service is alive.")> _
+    <SapProperty(False, SapPropertyAttribute.SyntaxTypes.NoneDefined, False, False, "", False, "Used to test if service is alive.")> _
     Public ReadOnly Property Ping As String
         Get
 

@@ -15,7 +15,7 @@ Namespace Routers.Virtual.IOs
         Implements IVirtualIo
 
         Private WithEvents m_BaseIos As SapObjectList(Of VirtualBaseIo)
-        <SapProperty(False, Nothing, False, "", True, "The string reference to the source UIDs.")> _
+        <SapProperty(False, Nothing, False, False, "", True, "The string reference to the source UIDs.")> _
         Public ReadOnly Property Reference As String Implements IVirtualIo.Reference
             Get
                 Dim result As String = String.Empty

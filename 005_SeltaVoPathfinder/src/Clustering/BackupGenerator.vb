@@ -162,9 +162,9 @@ Public Class BackupGenerator
             ' Only a full path under the backups folder or a bare name starting with "clustersync"
             ' is deleted; anything else is ignored.
             If value.StartsWith("/srv/www/backups/clustersync") Then
-                File.Delete(value)
+                System.IO.File.Delete(value)
             ElseIf value.StartsWith("clustersync") Then
-                File.Delete("/srv/www/backups/" + value)
+                System.IO.File.Delete("/srv/www/backups/" + value)
             End If
 
         End Set
@@ -273,7 +273,7 @@ Public Class BackupGenerator
 
         ' Success needs both exit code 0 and the file on disk; otherwise LastBackupFile is
         ' cleared.
-        If updateProcess.ExitCode = 0 AndAlso File.Exists(backupFile) Then
+        If updateProcess.ExitCode = 0 AndAlso System.IO.File.Exists(backupFile) Then
             LastBackupFile = backupFile
             BackupState = BackupState.Succeeded
         Else

@@ -6,7 +6,7 @@ Namespace Clustering
     ''' The sync record of a cluster item: how it is synchronised and when it last changed.
     ''' A change of LastUpdate is raised as a SAP property change.
     ''' </summary>
-    <SapObject("ClusterData")>
+    <SapObject()>
     Public Class ClusterItemData
         Inherits SapObject
         Implements IClusterData

@@ -44,10 +44,34 @@ Public Class DeviceManager
                 ' reenter the lock. Only a real change of value raises it.
                 If changed = True Then
                     OnReadyStateChanged(New ReadyStateChangedEventArgs(value))
+                    OnSapObjectPropertyChanged(sm_AllServicesLoaded_PropertyName)
                 End If
             End If
         End Set
     End Property
+    Public Shared sm_Ping_PropertyName As String = "Ping"
+    Public Shared sm_AllServicesLoaded_PropertyName As String = "AllServicesLoaded"
+
+    ''' <summary>
+    ''' Answers the keep-alive that clients and cluster nodes send to Devices#0.
+    ''' </summary>
+    <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT)>
+    Public ReadOnly Property Ping As String
+        Get
+            Return "Pong"
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' True once the devices' services are all loaded, that is while the manager is Ready.
+    ''' </summary>
+    <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.BOL)>
+    Public ReadOnly Property AllServicesLoaded As Boolean
+        Get
+            Return Ready
+        End Get
+    End Property
+
     Public Shared sm_LastStarted_PropertyName As String = "LastStarted"
     Private m_LastStarted As DateTimeOffset
     ReadOnly Property LastStarted As DateTimeOffset
@@ -105,6 +129,10 @@ Public Class DeviceManager
         ' runs only for other names.
         If String.Equals(propertyName, sm_LastStarted_PropertyName, StringComparison.OrdinalIgnoreCase) = True Then
             returnValue = Me.LastStarted
+        ElseIf String.Equals(propertyName, sm_Ping_PropertyName, StringComparison.OrdinalIgnoreCase) = True Then
+            returnValue = Me.Ping
+        ElseIf String.Equals(propertyName, sm_AllServicesLoaded_PropertyName, StringComparison.OrdinalIgnoreCase) = True Then
+            returnValue = Me.AllServicesLoaded
         End If
 
         If returnValue Is Nothing Then

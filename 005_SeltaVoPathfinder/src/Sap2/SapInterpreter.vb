@@ -468,12 +468,12 @@ Namespace Sap2
                                 End If
 
                                 ' Exit, Quit and handlers that return Nothing all end up as an
-                                ' empty reply here.
+                                ' empty list here; an empty Get is answered with an error.
                                 If results Is Nothing Then
                                     results = New List(Of SapMessage)
                                 End If
 
-                                If retObject AndAlso results Is Nothing Then
+                                If retObject AndAlso results.Count = 0 Then
                                     results.Add(New SapMessage(SapMessage.Operations.[Error], e.TypedMessage.ObjectPath, New List(Of String), New List(Of SapMessageSystemItem) From {New SapMessageSystemItem(SapMessageSystemItem.Types.Operation, e.TypedMessage.Operation), New SapMessageSystemItem(SapMessageSystemItem.Types.[Status], <value>"Nothing to return"</value>.Value)}))
                                 End If
 

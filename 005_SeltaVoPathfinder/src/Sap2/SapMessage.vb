@@ -399,8 +399,8 @@ Namespace Sap2
             End Get
             Set(value As Boolean)
                 If value And Not SystemItem_DateTimeStamp Then
-                    SystemItemList.Add(SapMessageSystemItemTemplates.DateTimeStamp)
-                    ' The template item is added first and then its value replaced with the
+                    SystemItemList.Add(SapMessageSystemItemTemplates.DateTimeStamp.ShallowCopy())
+                    ' A copy of the template item is added first and then its value replaced with the
                     ' current local time in round-trip "o" format. That format carries seven
                     ' fraction digits, so TryParseDateTime does not match it exactly and reads it
                     ' through the fallback, reporting requiredConversion. An existing stamp keeps

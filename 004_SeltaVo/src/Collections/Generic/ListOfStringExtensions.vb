@@ -5,6 +5,7 @@ Namespace Collections.Generic
         ''' <summary>
         ''' Forwards to the IList overload so both list types share one comparison.
         ''' </summary>
+        <System.Runtime.CompilerServices.Extension()>
         Public Function InsensitiveContains(haystack As List(Of String), needle As String) As Boolean
             Return InsensitiveContains(DirectCast(haystack, IList(Of String)), needle)
         End Function
@@ -13,6 +14,7 @@ Namespace Collections.Generic
         ''' Ordinal, case-ignoring match. An empty list gives False, and a Nothing needle matches a
         ''' Nothing entry.
         ''' </summary>
+        <System.Runtime.CompilerServices.Extension()>
         Public Function InsensitiveContains(haystack As IList(Of String), needle As String) As Boolean
             Dim ContainsNeedle As Boolean = False
             Dim Comparison As Func(Of String, String, Boolean) = _

@@ -50,16 +50,6 @@ Namespace Net.Sap2
             End Get
         End Property
 
-        ''' <summary>
-        ''' The port listened on; the one the system chose when the listener was made with port 0.
-        ''' </summary>
-        Public ReadOnly Property LocalPort As Integer
-            Get
-                Dim listener = m_Listener
-                Return If(listener Is Nothing, m_Port, DirectCast(listener.LocalEndpoint, IPEndPoint).Port)
-            End Get
-        End Property
-
         Protected Overrides Sub StartListener(Optional backlog As Integer = -1)
             m_Listener = New TcpListener(m_Address, m_Port)
             If backlog > 0 Then

@@ -74,7 +74,7 @@ Namespace Sap2.InternalSap
             Me.New(remoteClient)
             Me.m_Direction = direction
             Me.m_RemoteClient = remoteClient
-            Me.m_ClientFrom = String.Empty
+            Me.m_ClientFrom = clientFrom
         End Sub
 
         ''' <summary>

@@ -82,6 +82,7 @@ Namespace Sap2.InternalSap
             MyBase.New()
             Me.m_EndpointId = id
             Me.m_Name = String.Empty
+            Me.m_Default_ClientSettings = New SapProtocolSettings()
         End Sub
 
         ''' <summary>

@@ -170,6 +170,13 @@ Public Class PathfinderCore
             m_Default_ClientSettings = clientSettings
         End If
     End Sub
+    ''' <summary>
+    ''' Calls Init, so every core has its listener list and an interpreter.
+    ''' </summary>
+    Public Sub New(Optional ByVal interpreter As ISapInterpreter = Nothing, Optional ByVal clientSettings As SapProtocolSettings = Nothing)
+        MyBase.New()
+        Init(interpreter, clientSettings)
+    End Sub
     Public Overloads Sub Dispose() Implements System.IDisposable.Dispose
         ' Do not change this code.  Put cleanup code in Dispose(ByVal disposing As Boolean) below.
         Dispose(True)
@@ -199,7 +206,7 @@ Public Class PathfinderCore
     ''' A Nothing localEndpoint throws here, before any listener is created.
     ''' </summary>
     Public Sub AddListener(ByVal localEndpoint As System.Net.IPEndPoint, Optional ByVal clientSettings As SapProtocolSettings = Nothing, Optional ByVal autostart As Boolean = False)
-        AddListener(New SapTcpListener(localEndpoint.Address, localEndpoint.Port, clientSettings), autostart)
+        AddListener(New SapTcpListener(localEndpoint.Address, localEndpoint.Port, If(clientSettings, m_Default_ClientSettings)), autostart)
     End Sub
     ''' <summary>
     ''' ConnectionEstablished is hooked by m_Listeners_CollectionChanged, not by this method.

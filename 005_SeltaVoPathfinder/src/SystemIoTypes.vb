@@ -28,4 +28,8 @@ Public Enum SystemIoTypes As Integer
     <Description("Evertz")> Evertz = 13
     <Description("Virtual")> Virtual = 999
 
+    LivewireAudio = AAudio
+    LivewireGpio = AGPIO
+    Unknown = Null
+
 End Enum

@@ -8,6 +8,8 @@ Namespace Clustering
         ConnectingToLocal
         GatheringLocalData
         LocalCacheDataComplete
+        AllOk
+        Synchronized
     End Enum
 
 End Namespace

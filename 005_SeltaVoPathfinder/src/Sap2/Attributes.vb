@@ -55,6 +55,9 @@ Namespace Sap2
             WO
             <Description("Read and Write")>
             RW
+            Read = RO
+            [ReadOnly] = RO
+            ReadWrite = RW
         End Enum
         Public Property [Alias] As String
         Public Property ReadWriteAbility As ReadWriteAbilitys
@@ -86,13 +89,20 @@ Namespace Sap2
             <Description("")> TIM
             <Description("")> COL
             <Description("")> OLE
+            NoneDefined = None
+            Bool = BOL
+            [Boolean] = BOL
+            Int = NUM
+            SingleNum = NUM
+            Numeric = NUM
+            Value = TXT
         End Enum
 
         ''' <summary>
         ''' Alias is not set here, so it is Nothing unless given as a named argument. Positional
         ''' callers depend on this parameter order, which differs from the property order.
         ''' </summary>
-        Public Sub New(readWriteAbility As ReadWriteAbilitys,
+        Public Sub New(Optional readWriteAbility As ReadWriteAbilitys = ReadWriteAbilitys.RO,
                 Optional syntaxType As SyntaxTypes = SyntaxTypes.None,
                 Optional directSubscriptionOnly As Boolean = False,
                 Optional isStable As Boolean = False,

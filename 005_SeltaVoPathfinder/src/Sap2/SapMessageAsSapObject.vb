@@ -25,7 +25,7 @@ Namespace Sap2
             MyBase.New
         End Sub
 
-        Public Sub New(ByVal operation As String, ByVal objectPath As String, ByVal propertyList As IList(Of String), ByVal systemItemList As IList(Of SapMessageSystemItem))
+        Public Sub New(ByVal operation As String, ByVal objectPath As String, ByVal propertyList As IList(Of String), ByVal systemItemList As IEnumerable(Of ILwcpMessageSystemItem))
             MyBase.New(operation, objectPath, propertyList, systemItemList)
         End Sub
 

@@ -34,11 +34,6 @@ Namespace Clients
 
         Public ReadOnly Property Id As String Implements IPcpClient.Id
 
-        ''' <summary>
-        ''' The silence-monitoring keys this client subscribes to.
-        ''' </summary>
-        Public Property SilenceList As New SilenceSubsriptionList
-
         Public Sub BeginReceive()
             If m_Client Is Nothing Then Return
             Try

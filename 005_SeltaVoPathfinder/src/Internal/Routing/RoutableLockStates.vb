@@ -9,5 +9,14 @@ Namespace Internal.Routing
         Unlocked
         LockedUser
         LockedSystem
+        NoLock
+        ExternalLock
+        InternalSofwareLock
+        OutOfService
+        TransparentLock
+        GoLocked
+        GoUnlocked
+        Locked
+        Unknown_Uninitialized
     End Enum
 End Namespace

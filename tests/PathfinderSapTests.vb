@@ -168,10 +168,7 @@ Public Class PathfinderSapTests
         AddHandler listener.ConnectionEstablished, Sub(s, e) server.Interpreter.AddClient(e.Connection)
         listener.Start()
         Try
-            Using socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-                socket.ReceiveTimeout = 5000
-                socket.Bind(New IPEndPoint(IPAddress.Parse("127.0.0.2"), 0))
-                socket.Connect(IPAddress.Loopback, port)
+            Using socket As Socket = ConnectFrom(IPAddress.Parse("127.0.0.2"), port)
                 socket.Send(System.Text.Encoding.ASCII.GetBytes("get Devices#0" & vbCrLf))
                 Dim reply As String = String.Empty
                 Dim buffer(255) As Byte
@@ -186,6 +183,25 @@ Public Class PathfinderSapTests
             listener.Stop()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' A socket from localAddress to the loopback port; the listener starts listening on its own
+    ''' thread, so the first attempts may be refused.
+    ''' </summary>
+    Private Shared Function ConnectFrom(localAddress As IPAddress, port As Integer) As Socket
+        For attempt As Integer = 1 To 100
+            Dim socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp) With {.ReceiveTimeout = 5000}
+            socket.Bind(New IPEndPoint(localAddress, 0))
+            Try
+                socket.Connect(IPAddress.Loopback, port)
+                Return socket
+            Catch ex As SocketException
+                socket.Close()
+                Threading.Thread.Sleep(20)
+            End Try
+        Next
+        Throw New TimeoutException("Nothing listens on port " & port)
+    End Function
 
     <Fact>
     Public Sub EachMessageKeepsItsOwnDateTimeStamp()

@@ -67,4 +67,23 @@ Public Module SapMessageExtensions
         Return returnValue
     End Function
 
+    ''' <summary>
+    ''' The type of the last object in the message's path: "Routers#0.VirtualRouter#3" gives
+    ''' "VirtualRouter".
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function GetMessageObjectType(message As SapMessage) As String
+        Dim parts As IList(Of String) = message.GetEnumeratedObjectPath(False)
+        If parts.Count = 0 Then Return String.Empty
+        Return parts(parts.Count - 1).Split({LwcpMessageBase.GetIdSeparator()}, 2)(0)
+    End Function
+
+    ''' <summary>
+    ''' The id of the last object in an object path, as the SAP message form gives it.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function GetMessageObjectId(objectPath As String) As String
+        Return Sap2.SapMessageExtensions.GetMessageObjectId(New SapMessage(SapMessage.Operations.Indi, objectPath))
+    End Function
+
 End Module

@@ -34,4 +34,12 @@ Public Module StringExtensions
         Return returnValue
     End Function
 
+    ''' <summary>
+    ''' String.Format with the format as the target: "{0}-{1}".Fmt(1, 2) gives "1-2".
+    ''' </summary>
+    <Extension()>
+    Public Function Fmt(format As String, ParamArray args() As Object) As String
+        Return String.Format(format, args)
+    End Function
+
 End Module

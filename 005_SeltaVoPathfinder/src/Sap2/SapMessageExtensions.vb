@@ -15,6 +15,7 @@ Namespace Sap2
         ''' The id of the last object in the message's path, without the brackets that enclose an
         ''' id holding separators; empty when that object has no id.
         ''' </summary>
+        <Extension()>
         Public Function GetMessageObjectId(message As SapMessage) As String
             Dim parts As IList(Of String) = message.GetEnumeratedObjectPath(False)
             If parts.Count = 0 Then Return String.Empty

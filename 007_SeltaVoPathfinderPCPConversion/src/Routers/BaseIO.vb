@@ -23,6 +23,10 @@ Public MustInherit Class BaseIO
     ''' lock recursion error.
     ''' </summary>
     Protected m_ThreadLocker As ReaderWriterLockSlim
+    ''' <summary>
+    ''' Milliseconds a getter waits for the read lock before it gives up and returns its default.
+    ''' </summary>
+    Protected m_ThreadLockerWaitTime As Integer = 1000
     Protected m_Id As Integer
     Protected m_Name As String
     Protected m_Description As String

@@ -9,7 +9,7 @@ Imports SeltaVo.Pathfinder.Sap2.SapUsers
 ''' 005 part 1: a SapInterpreter with the Devices and Users managers at its root, fed through the
 ''' in-process SAP link (SapInternalListener / SapInternalClient).
 ''' </summary>
-Public Class PathfinderSapTests
+Partial Public Class PathfinderSapTests
 
     ''' <summary>
     ''' The data directory (.htpasswd, usersecurity.db3) is process-wide, so these tests share one.
@@ -160,24 +160,14 @@ Public Class PathfinderSapTests
         Assert.Equal({"error Devices#0 $OP=frob $STATUS=""Unsupported Operation."""}, server.Connect().Ask("frob Devices#0"))
 
         ' Over TCP, a peer that is not this host (127.0.0.2) must log in first.
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port As Integer = FreePort()
         Dim listener As New SeltaVo.Pathfinder.Net.Sap2.SapTcpListener(IPAddress.Loopback, port)
         AddHandler listener.ConnectionEstablished, Sub(s, e) server.Interpreter.AddClient(e.Connection)
         listener.Start()
         Try
-            Using socket As Socket = ConnectFrom(IPAddress.Parse("127.0.0.2"), port)
-                socket.Send(System.Text.Encoding.ASCII.GetBytes("get Devices#0" & vbCrLf))
-                Dim reply As String = String.Empty
-                Dim buffer(255) As Byte
-                Do Until reply.Contains(vbCrLf)
-                    Dim count As Integer = socket.Receive(buffer)
-                    If count = 0 Then Exit Do
-                    reply &= System.Text.Encoding.ASCII.GetString(buffer, 0, count)
-                Loop
-                Assert.Equal("login none" & vbCrLf, reply)
+            Using client As New LineClient(port, IPAddress.Parse("127.0.0.2"))
+                client.Send("get Devices#0" & vbCrLf)
+                Assert.Equal("login none", client.ReadLine())
             End Using
         Finally
             listener.Stop()

@@ -28,8 +28,8 @@ Namespace Sap2
         ''' </summary>
         Protected m_ListenNext As System.Threading.AutoResetEvent
         ''' <summary>
-        ''' Created once in the constructor. A Thread can be started only once, so a second Start
-        ''' raises ThreadStateException, which Start logs after m_Listening is already True.
+        ''' Created in the constructor. A Thread can be started only once, so Start makes a new one
+        ''' when the last has already run.
         ''' </summary>
         Protected m_ListenLoopThread As System.Threading.Thread
 
@@ -142,8 +142,14 @@ Namespace Sap2
         Public Sub Start() Implements ISapListener.Start
             If Me.m_ThreadLocker.TryEnterWriteLock(-1) Then
                 Try
+                    If Not Me.m_ListenLoopThread.IsAlive Then
+                        If Me.m_ListenLoopThread.ThreadState <> System.Threading.ThreadState.Unstarted Then
+                            Me.m_ListenLoopThread = New System.Threading.Thread(AddressOf Me.ListenLoop)
+                            Me.m_ListenLoopThread.Name = "SapAsyncListener_ListenLoop"
+                        End If
+                        Me.m_ListenLoopThread.Start()
+                    End If
                     Me.m_Listening = True
-                    Me.m_ListenLoopThread.Start()
                 Catch ex As Exception
                     sm_Logger.Log(NLog.LogLevel.Error, "SapAsyncListener_Start Error:" & ex.Message)
                 End Try
@@ -266,7 +272,7 @@ Namespace Sap2
                 Me.m_ThreadLocker.ExitWriteLock()
             End If
 
-            Me.StartListener()
+            Me.StartListener(backlog)
 
             While listen
                 Me.BeginActiveListening()

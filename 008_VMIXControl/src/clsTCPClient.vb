@@ -224,7 +224,8 @@ Friend Class clsTCPClient
 
         While True
             Try
-                intBufferSize = streamSocket.Read(ReceiveBuffer, 0, WinsockClient.ReceiveBufferSize)
+                ' The buffer's own length: ReceiveBufferSize can grow after the buffer was made.
+                intBufferSize = streamSocket.Read(ReceiveBuffer, 0, ReceiveBuffer.Length)
 
                 ' A read of 0 bytes means the remote end closed the connection.
                 If Not WinsockClient.Connected Or intBufferSize = 0 Then Exit While

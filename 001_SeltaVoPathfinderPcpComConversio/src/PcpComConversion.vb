@@ -285,8 +285,8 @@ Friend Class ServerConnectionManager
         Dim client2Dispose As SapClient = Nothing
         Dim lCouldNotExitLock = False
 
-        ' Only one NextHunt runs at a time. A call that finds one already running does nothing
-        ' apart from stopping both timers.
+        ' Only one NextHunt runs at a time. A call that finds one already running stops both
+        ' timers and leaves the running one to hunt again once it is done.
         If m_ThreadLocker.TryEnterWriteLock(Timeout.Infinite) Then
             m_PingResponseTimer.Enabled = False
             m_PingTimer.Enabled = False
@@ -294,6 +294,7 @@ Friend Class ServerConnectionManager
                 m_HuntIsRunning = True
             Else
                 lCouldNotExitLock = True
+                m_HuntRequested = True
             End If
             m_ThreadLocker.ExitWriteLock()
         End If
@@ -326,7 +327,7 @@ Friend Class ServerConnectionManager
             ' pauses, then restarts at index 0.
             If (m_HuntCount >= cm_ServerHuntList.Count) AndAlso m_HuntCount > 0 AndAlso Not force Then
                 OnHuntSwitched(New HuntSwitchedEventArgs("Paused", "Hunt Paused"))
-                Threading.Thread.Sleep(15000)
+                System.Threading.Thread.Sleep(15000)
             End If
 
             Dim huntList As List(Of IPAddress) = cm_ServerHuntList.Values.OrderBy(Function(item) item.ToString()).ToList()
@@ -357,11 +358,15 @@ Friend Class ServerConnectionManager
 
         ' Cleared on every path, including when hunting was disabled, so later calls are not
         ' locked out.
+        Dim huntAgain = False
         If m_ThreadLocker.TryEnterWriteLock(Timeout.Infinite) Then
             m_HuntIsRunning = False
+            huntAgain = m_HuntRequested AndAlso Not lCouldNotExitLock
+            If huntAgain Then m_HuntRequested = False
             m_ThreadLocker.ExitWriteLock()
         End If
         OnNeedRaiseDebugMessage("NextHuntFunctionCompleted")
+        If huntAgain Then NextHunt(False)
     End Sub
 
     ''' <summary>

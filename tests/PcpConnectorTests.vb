@@ -1,0 +1,162 @@
+Imports System.Collections.Concurrent
+Imports System.Net
+Imports System.Net.Sockets
+Imports SeltaVo.Pathfinder.PcpComConversion
+
+''' <summary>
+''' 001 (issue 15): the PcpConnector as its COM host drives it. The connector always dials port
+''' 9600, so each test has its own loopback addresses 127.0.197.x; a server there is a TCP listener
+''' that accepts (the connector's login gets no answer), an address with none refuses.
+''' </summary>
+Public Class PcpConnectorTests
+
+    Private Class Host
+        Implements IDisposable
+        Public WithEvents Connector As PcpConnector = CreateObject("SeltaVo.PcpConnector")
+        Public ReadOnly Events As New BlockingCollection(Of String)
+        Public ReadOnly Debug As New ConcurrentQueue(Of String)
+
+        Private Sub Connector_ConnectedChanged(connected As Boolean) Handles Connector.ConnectedChanged
+            Events.Add("Connected " & connected)
+        End Sub
+        Private Sub Connector_HuntSwitched(ip As String, name As String) Handles Connector.HuntSwitched
+            Events.Add("Hunt " & ip)
+        End Sub
+        Private Sub Connector_MessageToClient(message As String) Handles Connector.MessageToClient
+            Events.Add("Message " & message)
+        End Sub
+        Private Sub Connector_DebugMessage(message As String) Handles Connector.DebugMessage
+            Debug.Enqueue(message)
+        End Sub
+
+        ''' <summary>
+        ''' The next count events, sorted: a hunt step's HuntSwitched and the ConnectedChanged of
+        ''' its connection come on different threads, in either order.
+        ''' </summary>
+        Public Function Take(count As Integer) As List(Of String)
+            Dim taken As New List(Of String)
+            Dim item As String = Nothing
+            Do While taken.Count < count AndAlso Events.TryTake(item, 5000)
+                taken.Add(item)
+            Loop
+            taken.Sort(StringComparer.Ordinal)
+            Return taken
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Connector.ShutDown()
+        End Sub
+    End Class
+
+    Private Shared Function Server(ip As String) As TcpListener
+        Dim listener As New TcpListener(IPAddress.Parse(ip), 9600)
+        listener.Start()
+        Return listener
+    End Function
+
+    Private Shared Function Frame(command As Integer, data As String) As String
+        Return Chr(2) & Chr(2) & Chr(command) & "000100000000" & data & Chr(3) & Chr(3)
+    End Function
+
+    <Fact>
+    Public Sub Hunt_TriesTheServerThatRefusesThenConnectsToTheNext()
+        Dim alive = Server("127.0.197.2")
+        Using host As New Host
+            ' The direction is random; either way the first try refuses.
+            For Each ip In {"127.0.197.1", "127.0.197.2", "127.0.197.3"}
+                host.Connector.AddServerToHunt(ip)
+            Next
+            host.Connector.StartHunting("ann", "pw")
+            Assert.Contains(host.Take(1).Single, {"Hunt 127.0.197.1", "Hunt 127.0.197.3"})
+            Assert.Equal({"Connected True", "Hunt 127.0.197.2"}, host.Take(2))
+        End Using
+        alive.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub StartConnect_ConnectsToOneServer_AndDisconnect()
+        Dim alive = Server("127.0.197.4")
+        Using host As New Host
+            host.Connector.StartConnect("127.0.197.4", "ann", "pw")
+            Assert.Equal({"Connected True", "Hunt 127.0.197.4"}, host.Take(2))
+            host.Connector.Disconnect()
+            Assert.Equal({"Connected False"}, host.Take(1))
+        End Using
+        alive.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub LostServer_HuntsOn_ForceNextHuntMovesAtOnce_StopHuntingStops()
+        Dim first = Server("127.0.197.5"), second = Server("127.0.197.6")
+        Using host As New Host
+            host.Connector.AddServerToHunt("127.0.197.5")
+            host.Connector.AddServerToHunt("127.0.197.6")
+            host.Connector.StartHunting("ann", "pw")
+            Dim firstIp As String = host.Take(2).Last.Substring(5)
+            Dim secondIp As String = If(firstIp = "127.0.197.5", "127.0.197.6", "127.0.197.5")
+            ' The server closes the connection: the hunt goes on to the other one.
+            Dim socket = If(firstIp = "127.0.197.5", first, second).AcceptSocket()
+            socket.Close()
+            Assert.Equal({"Connected False", "Connected True", "Hunt " & secondIp}, host.Take(3))
+
+            ' The round is over, yet a forced hunt skips the pause.
+            host.Connector.ForceNextHunt()
+            Assert.Equal({"Connected False", "Connected True", "Hunt " & firstIp}, host.Take(3))
+
+            host.Connector.StopHunting()
+            Assert.Equal({"Connected False"}, host.Take(1))
+            Dim more As String = Nothing
+            Assert.False(host.Events.TryTake(more, 500), more)
+        End Using
+        first.Stop()
+        second.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub HuntList_IgnoresRepeatsAndNonAddresses_RemoveAndClear()
+        Using host As New Host
+            For Each ip In {"127.0.197.7", "127.0.197.7", "not an address", "127.0.197.8"}
+                host.Connector.AddServerToHunt(ip)
+            Next
+            host.Connector.RemoveServerFromHunt("127.0.197.8")
+            host.Connector.StartHunting("ann", "pw")
+            ' One server left: after its refusal the round is over and the hunt pauses.
+            Assert.Equal({"Hunt 127.0.197.7", "Hunt Paused"}, host.Take(2))
+        End Using
+        Using host As New Host
+            host.Connector.AddServerToHunt("127.0.197.7")
+            host.Connector.ClearServerHuntList()
+            host.Connector.StartHunting("ann", "pw")
+            Threading.SpinWait.SpinUntil(Function() host.Debug.Contains("NextHuntFunctionCompleted"), 5000)
+            Assert.Empty(host.Events)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShutDown_EndsConnectionAndEmulator_DebugMessagesOfBoth()
+        Dim listener = Server("127.0.197.9")
+        Using host As New Host
+            host.Connector.AddServerToHunt("127.0.197.9")
+            host.Connector.StartHunting("ann", "pw")
+            host.Take(2)
+            Dim socket = listener.AcceptSocket()
+            ' The emulator answers a ping and reports a command it does not know.
+            host.Connector.SendPcpMessageToCore(Frame(37, String.Empty) & Frame(99, String.Empty))
+            Assert.Equal({"Message " & Frame(37, String.Empty)}, host.Take(1))
+            Threading.SpinWait.SpinUntil(Function() host.Debug.Any(Function(m) m.StartsWith("PCP command not handled")), 5000)
+            Assert.Contains("NextHuntStarted", host.Debug)
+            Assert.Contains(host.Debug, Function(m) m.StartsWith("PCP command not handled"))
+
+            host.Connector.ShutDown()
+            socket.ReceiveTimeout = 5000
+            Dim buffer(4095) As Byte
+            Do While socket.Receive(buffer) > 0
+            Loop
+            host.Connector.SendPcpMessageToCore(Frame(37, String.Empty))
+            Dim more As String = Nothing
+            Assert.False(host.Events.TryTake(more, 500), more)
+        End Using
+        listener.Stop()
+    End Sub
+
+End Class

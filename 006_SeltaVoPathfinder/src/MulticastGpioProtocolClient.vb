@@ -23,6 +23,17 @@ Public Class MulticastGpioProtocolClient
     End Property
 #End Region
 
+    Public ReadOnly Property ThreadLocker As System.Threading.ReaderWriterLockSlim Implements IThreadsafeNotifier.ThreadLocker
+        Get
+            Return m_ThreadLocker
+        End Get
+    End Property
+
+    Public Event BubblePropertyChanging As ComponentModel.BubblePropertyChangingEventHandler Implements ComponentModel.IBubbleNotifyPropertyChanging.BubblePropertyChanging
+    Public Event BubblePropertyChanged As ComponentModel.BubblePropertyChangedEventHandler Implements ComponentModel.IBubbleNotifyPropertyChanged.BubblePropertyChanged
+    Public Event PropertyChanging As ComponentModel.PropertyChangingEventHandler Implements ComponentModel.INotifyPropertyChanging.PropertyChanging
+    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
     Public Sub New(Optional connection As IConnection = Nothing)
         MyBase.New(connection)
     End Sub
@@ -55,7 +66,7 @@ Public Class MulticastGpioProtocolClient
         Dim rudp As New RudpPacket
         Dim random As New Random
         With rudp
-            .MessageType = RudpMessageType.Rm_ReliableDelivery
+            .MessageType = RudpMessageType.MESSGE
             .MessageTransactionId = random.Next()
             .Payload = message.ToBytes()
         End With

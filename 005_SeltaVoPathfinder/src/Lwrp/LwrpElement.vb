@@ -5,6 +5,7 @@ Namespace Lwrp
 Public MustInherit Class LwrpElement
     Inherits SapObject
     Implements ILwrpElement
+    Implements IThreadsafeBubblingNotifier
 #Region " Constants & Statics "
     Protected Shared m_Attributes As New System.Collections.Specialized.OrderedDictionary(StringComparer.OrdinalIgnoreCase)
     ''' <summary>
@@ -18,6 +19,30 @@ Public MustInherit Class LwrpElement
     ''' Guards PortId in LwrpIndexedElement.
     ''' </summary>
     Protected m_ThreadLocker As System.Threading.ReaderWriterLockSlim
+#End Region
+
+#Region " Change notification "
+    ''' <summary>
+    ''' Changing events are raised before a change and may cancel it; changed events follow it.
+    ''' </summary>
+    Public ReadOnly Property ThreadLocker As System.Threading.ReaderWriterLockSlim Implements IThreadsafeNotifier.ThreadLocker
+        Get
+            Return m_ThreadLocker
+        End Get
+    End Property
+
+    Public Event BubblePropertyChanging As ComponentModel.BubblePropertyChangingEventHandler Implements ComponentModel.IBubbleNotifyPropertyChanging.BubblePropertyChanging
+    Public Event BubblePropertyChanged As ComponentModel.BubblePropertyChangedEventHandler Implements ComponentModel.IBubbleNotifyPropertyChanged.BubblePropertyChanged
+    Public Event PropertyChanging As ComponentModel.PropertyChangingEventHandler Implements ComponentModel.INotifyPropertyChanging.PropertyChanging
+    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
+    Protected Overridable Sub OnBubblePropertyChanging(ByVal e As ComponentModel.IBubblePropertyChangingEventArgs)
+        RaiseEvent BubblePropertyChanging(Me, e)
+    End Sub
+
+    Protected Overridable Sub OnBubblePropertyChanged(ByVal e As ComponentModel.IBubblePropertyChangedEventArgs)
+        RaiseEvent BubblePropertyChanged(Me, e)
+    End Sub
 #End Region
 
 #Region " Constructors "
@@ -161,7 +186,7 @@ Public MustInherit Class LwrpElement
         Dim myAttributeSuccess = False
         myAttributeSuccess = targetObject.PropertyNameToAttributeLookup.TryGetValue(propertyName, javaAttributeName)
         'Retrieve the Property that should know something about the change requested
-        Dim javaPropertyInfo = targetObject.GetType.GetProperty(propertyName, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.IgnoreCase)
+        Dim javaPropertyInfo = targetObject.GetType.GetProperty(propertyName, System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.IgnoreCase)
         If myAttributeSuccess AndAlso javaPropertyInfo IsNot Nothing Then
             Dim forceQuotes As Boolean
             If javaPropertyInfo.GetCustomAttributes(GetType(ForceQuotesAttribute), False).Count > 0 Then

@@ -6,8 +6,46 @@ Namespace Sap2
     '''<summary>Represents a SAP Manager object. Managers manage collections of SAP Objects and is a tool for organizing objects.</summary>
     <SapObject()>
     Public MustInherit Class SapObjectManagerBase(Of TChild As Class)
-            Inherits Collections.Concurrent.Generic.BubblingNotifyingCollection(Of TChild)
+            Inherits SapObjectList(Of TChild)
             Implements ISapObjectManager
+
+        Public Event BubblePropertyChanging As SeltaVo.ComponentModel.BubblePropertyChangingEventHandler Implements SeltaVo.ComponentModel.IBubbleNotifyPropertyChanging.BubblePropertyChanging
+        Public Event BubblePropertyChanged As SeltaVo.ComponentModel.BubblePropertyChangedEventHandler Implements SeltaVo.ComponentModel.IBubbleNotifyPropertyChanged.BubblePropertyChanged
+
+        Protected Overridable Sub OnBubblePropertyChanging(ByVal e As SeltaVo.ComponentModel.IBubblePropertyChangingEventArgs)
+            RaiseEvent BubblePropertyChanging(Me, e)
+        End Sub
+
+        Protected Overridable Sub OnBubblePropertyChanged(ByVal e As SeltaVo.ComponentModel.IBubblePropertyChangedEventArgs)
+            RaiseEvent BubblePropertyChanged(Me, e)
+        End Sub
+
+        ''' <summary>
+        ''' The children's bubbling changes are passed on with this manager in front of the path,
+        ''' and a cancel is handed back, as BubblingNotifyingCollection does.
+        ''' </summary>
+        Protected Overrides Sub SapObjectList_CollectionChanged(sender As Object, e As SeltaVo.Collections.ISACollectionChangedEventArgs)
+            MyBase.SapObjectList_CollectionChanged(sender, e)
+            Dim child As SeltaVo.ComponentModel.IBubbleNotifyPropertyChanges = TryCast(e.ChangedItem, SeltaVo.ComponentModel.IBubbleNotifyPropertyChanges)
+            If child Is Nothing Then Return
+            If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
+                AddHandler child.BubblePropertyChanging, AddressOf Child_BubblePropertyChanging
+                AddHandler child.BubblePropertyChanged, AddressOf Child_BubblePropertyChanged
+            ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
+                RemoveHandler child.BubblePropertyChanging, AddressOf Child_BubblePropertyChanging
+                RemoveHandler child.BubblePropertyChanged, AddressOf Child_BubblePropertyChanged
+            End If
+        End Sub
+
+        Private Sub Child_BubblePropertyChanging(sender As Object, e As SeltaVo.ComponentModel.IBubblePropertyChangingEventArgs)
+            Dim eargs As SeltaVo.ComponentModel.IBubblePropertyChangingEventArgs = e.AppendObjectPath(Me)
+            OnBubblePropertyChanging(eargs)
+            If eargs.Cancelled Then e.Cancel()
+        End Sub
+
+        Private Sub Child_BubblePropertyChanged(sender As Object, e As SeltaVo.ComponentModel.IBubblePropertyChangedEventArgs)
+            OnBubblePropertyChanged(e.CopyAndAppendObjectPath(Me))
+        End Sub
 
 
         ''' <summary>

@@ -54,7 +54,7 @@ Public Class MulticastGpioDataRoot
             m_ThreadLocker.ExitWriteLock()
         End If
     End Sub
-    Public ReadOnly Property ThreadLocker As ReaderWriterLockSlim Implements IThreadSafe.ThreadLocker
+    Public ReadOnly Property ThreadLocker As ReaderWriterLockSlim Implements IThreadsafeNotifier.ThreadLocker
         Get
             Return m_ThreadLocker
         End Get
@@ -100,7 +100,7 @@ Public Class MulticastGpioDataRoot
     ''' Only builds pending property-changing requests, one per pin change that maps to a known port
     ''' and a valid pin. Nothing is applied here.
     ''' </summary>
-    Public Function PrepareUpdate(Of T)(ByVal update As T) As System.Collections.Generic.IList(Of ComponentModel.IBubblePropertyChangingEventArgs) Implements IDataRoot.PrepareUpdate
+    Public Function PrepareUpdate(Of T)(ByVal update As T) As System.Collections.Generic.IList(Of ComponentModel.IBubblePropertyChangingEventArgs)
         Dim returnalue As New List(Of IBubblePropertyChangingEventArgs)
         Dim parentList As New List(Of Object)
         Dim finalPropertyNewvalue As Object = Nothing
@@ -110,8 +110,8 @@ Public Class MulticastGpioDataRoot
         ' Any update type other than MulticastGpioMessage returns an empty list.
         If GetType(T) Is GetType(MulticastGpioMessage) Then
             Dim msg As MulticastGpioMessage = TryCast(update, MulticastGpioMessage)
-            parentList.Add(Me)
             For Each PinChange In msg.PinChanges
+                parentList = New List(Of Object) From {Me}
                 Dim portForChange As MulticastGpioPort = FindPort(PinChange.LivewireChannel)
                 Dim expectedMinimumsize As Integer
                 If portForChange IsNot Nothing Then
@@ -158,7 +158,7 @@ Public Class MulticastGpioDataRoot
     ''' <summary>
     ''' searches for the first gpio port with the matching pinstate channel
     ''' </summary>
-    Public Function FindPort(ByVal lwChannelNumber As Integer) As MulticastGpioPort Implements IDataRoot.FindPort
+    Public Function FindPort(ByVal lwChannelNumber As Integer) As MulticastGpioPort
         Dim returnValue As MulticastGpioPort = Nothing
         Dim channelstring As String = lwChannelNumber.ToString
         For Each gpioPort As MulticastGpioPort In Me.Ports

@@ -129,7 +129,7 @@ Namespace MulticastGpio
             Dim aClient As MulticastGpioProtocolClient = TryCast(sender, MulticastGpioProtocolClient)
             If aClient IsNot Nothing Then
                 Dim aRudpPacket As RudpPacket = RudpPacket.FromBytes(e.Bytes)
-                Dim aMessage As CMessage2.CMessage2 = TryCast(aRudpPacket.ParsedPayload, CMessage2.CMessage2)
+                Dim aMessage As Net.Rudp.CMessage2.CMessage2 = TryCast(aRudpPacket.ParsedPayload, Net.Rudp.CMessage2.CMessage2)
 
                 ' Packets whose payload does not parse as a CMessage2 are dropped silently.
                 If aMessage IsNot Nothing Then
@@ -149,7 +149,10 @@ Namespace MulticastGpio
 
         Private Sub m_Objects_BubblePropertyChanging(ByVal sender As Object, e As ComponentModel.IBubblePropertyChangingEventArgs) Handles m_GpioRoot.BubblePropertyChanging, m_Clients.BubblePropertyChanging, m_PulseTimer.BubblePropertyChanging
             Dim EventArgs As IBubblePropertyChangingEventArgs = e.AppendObjectPath(Me)
-
+            Call OnBubblePropertyChanging(EventArgs)
+            If EventArgs.Cancelled Then
+                e.Cancel()
+            End If
         End Sub
 
         Protected Sub m_Clients_CollectionChanged(sender As Object, e As Collections.Concurrent.IConcurrentCollectionChangedEventArgs) Handles m_Clients.CollectionChanged
@@ -196,7 +199,7 @@ Namespace MulticastGpio
 
             ' Nothing is passed as the sender because this change comes from the timer, not from a
             ' client.
-            Dim Changes As IList(Of ComponentModel.IBubblePropertyChangingEventArgs) = DataRoot.PrepareUpdate(Of MulticastGpioMessage)(GpioMsg)
+            Dim Changes As IList(Of ComponentModel.IBubblePropertyChangingEventArgs) = m_GpioRoot.PrepareUpdate(Of MulticastGpioMessage)(GpioMsg)
             QueueUpdates(Nothing, Changes)
 
             ' Nothing is sent out for pulses marked Authoritative; they only update the local data
@@ -235,7 +238,7 @@ Namespace MulticastGpio
             End With
             GpioMsg.PinChanges.Add(aPinChange)
 
-            Dim Changes As IList(Of ComponentModel.IBubblePropertyChangingEventArgs) = DataRoot.PrepareUpdate(Of MulticastGpioMessage)(GpioMsg)
+            Dim Changes As IList(Of ComponentModel.IBubblePropertyChangingEventArgs) = m_GpioRoot.PrepareUpdate(Of MulticastGpioMessage)(GpioMsg)
             QueueUpdates(Nothing, Changes)
 
             If e.PulseItem.Authoritative = False Then
@@ -368,7 +371,8 @@ Namespace MulticastGpio
         End Sub
 
         Private Sub ProcessGpioMessage(ByVal sender As Object, msg As MulticastGpioMessage)
-            Dim ResponseMessage As New MulticastGpioMessage
+            Dim ResponseMessage As MulticastGpioMessage
+            Dim RidDataItem As ICMessage2Item = Nothing
             Dim FoundState As String = String.Empty
             Dim DesiredState As String = String.Empty
             Dim MidTag As Byte() = SsaMessage.MessageTypes.CMSG_MID
@@ -377,9 +381,8 @@ Namespace MulticastGpio
             If MidDataItem IsNot Nothing Then
                 ' The request's MID item is copied with its tag changed to RID so the requester
                 ' can match this response to its request.
-                Dim RidDataItem As ICMessage2Item = MidDataItem.ShallowCopy
+                RidDataItem = MidDataItem.ShallowCopy
                 RidDataItem.ItemTag = SsaMessage.MessageTypes.CMSG_RID
-                ResponseMessage.AdditionalDataItems.Add(RidDataItem)
             End If
 
             ' Only WRNI, WRIN, READ and INDI messages are handled; any other message type is
@@ -423,6 +426,8 @@ Namespace MulticastGpio
                                             FoundState = DesiredState.Substring(pinchg.Pin - 1, 1)
 
                                             'modify message for the outputting invocation.
+                                            ResponseMessage = New MulticastGpioMessage
+                                            If RidDataItem IsNot Nothing Then ResponseMessage.AdditionalDataItems.Add(RidDataItem)
 
                                             ResponseMessage.MessageType = SsaMessage.MessageTypes.CMSG_INDI 'reads return indications
 
@@ -467,11 +472,11 @@ Namespace MulticastGpio
                                 ' applied to the data tree straight away.
                                 If pinchg.PulseLength > 0 Then
                                     'received a pulse message to pass through to nodes
-                                    m_PulseTimer.AddPulse(msg, True)
+                                    m_PulseTimer.AddPulse(pinchg.LivewireChannel, pinchg.Pin, pinchg.PulseLength, pinchg.PinState, pinchg.GpioType, True)
 
                                 Else
 
-                                    Dim Changes As IList(Of ComponentModel.IBubblePropertyChangingEventArgs) = DataRoot.PrepareUpdate(Of MulticastGpioMessage)(msg)
+                                    Dim Changes As IList(Of ComponentModel.IBubblePropertyChangingEventArgs) = m_GpioRoot.PrepareUpdate(Of MulticastGpioMessage)(msg)
                                     ' Unlike timer-driven updates, the receiving client is passed
                                     ' as the sender here.
                                     QueueUpdates(sender, Changes)

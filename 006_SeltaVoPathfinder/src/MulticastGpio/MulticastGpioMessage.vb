@@ -87,7 +87,7 @@ Public Class MulticastGpioMessage
         Return result
     End Function
 
-    Public Function ToCMessage2() As CMessage2
+    Public Overloads Function ToCMessage2() As CMessage2
         Return ToCMessage2(Me)
     End Function
 
@@ -179,7 +179,7 @@ Public Class MulticastGpioMessage
             .MessageType = System.Text.Encoding.ASCII.GetString(msg.MessageTag)
 
             For Each itm As CMessage2Item In msg.Items
-                If itm.ItemTag.Length = 4 AndAlso itm.ItemTag(0) = 0 AndAlso itm.DataType = ItemDataTypes.Rc2Idt_RawData Then
+                If itm.ItemTag.Length = 4 AndAlso itm.ItemTag(0) = 0 AndAlso itm.DataType = ItemDataTypes.ByteArray Then
                     'Build Livewire channel
                     Array.ConstrainedCopy(itm.ItemTag, 1, lwChannel, 0, 2)
 
@@ -272,7 +272,7 @@ Public Class MulticastGpioMessage
                     'Setup Item Data
                     Dim btmp As Byte
                     'Setup data type to raw data.
-                    .DataType = ItemDataTypes.Rc2Idt_RawData
+                    .DataType = ItemDataTypes.ByteArray
 
                     If pin.GpioType = PinChange.Gpio_Type.GPI_Type Then
                         ' Only a state equal to Low, ignoring case, sends 1; any other value,

@@ -55,6 +55,20 @@ Public Class MulticastGpioPort
         Return Nothing
     End Function
 
+    Private Shared ReadOnly sm_NoAttributes As New Dictionary(Of String, String)
+
+    Public Overrides ReadOnly Property AttributeToPropertyNameLookup As Dictionary(Of String, String)
+        Get
+            Return sm_NoAttributes
+        End Get
+    End Property
+
+    Public Overrides ReadOnly Property PropertyNameToAttributeLookup As Dictionary(Of String, String)
+        Get
+            Return sm_NoAttributes
+        End Get
+    End Property
+
     Public Overrides Function ToString() As String
         Return Nothing
     End Function
@@ -99,7 +113,7 @@ Public Class MulticastGpioPort
         End Get
     End Property
 
-    <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.OnlyReadable)>
+    <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO)>
     Public Property Silent As Boolean
         Get
             Dim Result As Boolean
@@ -107,7 +121,7 @@ Public Class MulticastGpioPort
             Return Result
         End Get
         Set(value As Boolean)
-            Me.SetPropertyVb(Function() Me.Silent, Function() Me.m_Silent, value)
+            Me.SetProperty(Function() Me.Silent, Function() Me.m_Silent, value)
         End Set
     End Property
 

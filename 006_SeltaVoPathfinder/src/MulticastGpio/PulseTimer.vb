@@ -40,10 +40,10 @@ Namespace MulticastGpio
 		Private Const TICKTIME As Integer = 25
 		Private Shared sm_Logger As Logger = LogManager.GetLogger(GetType(ByteProtocolClient).FullName)
 
-		Public Event BubblePropertyChanged As BubblePropertyChangedEventHandler Implements IBubblingNotifier.BubblePropertyChanged
-		Public Event BubblePropertyChanging As BubblePropertyChangingEventHandler Implements IBubblingNotifier.BubblePropertyChanging
-		Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifier.PropertyChanged
-		Public Event PropertyChanging As PropertyChangingEventHandler Implements INotifier.PropertyChanging
+		Public Event BubblePropertyChanged As BubblePropertyChangedEventHandler Implements IBubbleNotifyPropertyChanged.BubblePropertyChanged
+		Public Event BubblePropertyChanging As BubblePropertyChangingEventHandler Implements IBubbleNotifyPropertyChanging.BubblePropertyChanging
+		Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+		Public Event PropertyChanging As PropertyChangingEventHandler Implements INotifyPropertyChanging.PropertyChanging
 
 		Protected Sub OnPropertyChanging(ByVal e As IPropertyChangingEventArgs)
 			RaiseEvent PropertyChanging(Me, e)

@@ -9,13 +9,14 @@ Namespace Sap2
 	<SapSubObjectListAttribute(GetType(MulticastGpioInterpreter))> _
 	Public Class MulticastGpioManager
 		Inherits SapObjectManagerBase(Of MulticastGpioInterpreter)
+		Implements IManager
 
 		Private Shared sm_IdentifyingPropertyName As String = "id"
 
 		Private m_Ready As Boolean = False
 
-		<SapPropertyAttribute(SapPropertyAttribute.ReadWriteAbilitys.Read_Insert_Update)> _
-		Public Property Ready() As Boolean
+		<SapPropertyAttribute(SapPropertyAttribute.ReadWriteAbilitys.RW)> _
+		Public Property Ready() As Boolean Implements IManager.Ready
 			Get
 				Return m_Ready
 			End Get
@@ -28,11 +29,12 @@ Namespace Sap2
 					OnPropertyChanged(New PropertyChangedEventArgs(Of Boolean)("Ready", Not Ready, Ready))
 
 					OnBubblePropertyChanged(New BubblePropertyChangedEventArgs(Of Boolean)(Me, "Ready", Not Ready, Ready))
+					RaiseEvent ReadyStateChanged(Me, New ReadyStateChangedEventArgs(value))
 				End If
 			End Set
 		End Property
 
-		<SapPropertyAttribute(SapPropertyAttribute.ReadWriteAbilitys.Read)> _
+		<SapPropertyAttribute(SapPropertyAttribute.ReadWriteAbilitys.RO)> _
 		Public ReadOnly Property DataStoreRunning() As Boolean
 			Get
 				Return True
@@ -40,6 +42,8 @@ Namespace Sap2
 		End Property
 
 		Public Event PropertyChanged As PropertyChangedEventHandler
+
+		Public Event ReadyStateChanged As EventHandler(Of ReadyStateChangedEventArgs) Implements IManager.ReadyStateChanged
 
 		Private Sub OnPropertyChanged(ByVal propertyChangedEventArgs As PropertyChangedEventArgs(Of Boolean))
 			RaiseEvent PropertyChanged(Me, propertyChangedEventArgs)

@@ -26,14 +26,14 @@ Public Class SsaMessageItem
     ''' </summary>
     Shared Function GetSsaMessageItem(ByVal tag As Byte(), ByVal data As UInt64) As SsaMessageItem
         Dim byt(7) As Byte
-        GetSsaMessageItem = New SsaMessageItem With {.ItemTag = tag, .DataType = CMessage2.ItemDataTypes.DTYP_UINT64}
+        GetSsaMessageItem = New SsaMessageItem With {.ItemTag = tag, .DataType = CMessage2.ItemDataTypes.QWord}
         byt = BitConverter.GetBytes(data)
         ' Reverses BitConverter output, which is little-endian when BitConverter.IsLittleEndian is
         ' True, as on x86 and x64.
         GetSsaMessageItem.Data = {byt(7), byt(6), byt(5), byt(4), byt(3), byt(2), byt(1), byt(0)}
     End Function
     Shared Function GetSsaMessageItem(ByVal tag As Byte(), ByVal data As Byte) As SsaMessageItem
-        Return New SsaMessageItem With {.ItemTag = tag, .DataType = CMessage2.ItemDataTypes.DTYP_BYTE, .Data = {data}}
+        Return New SsaMessageItem With {.ItemTag = tag, .DataType = CMessage2.ItemDataTypes.[Byte], .Data = {data}}
 
     End Function
 

@@ -206,10 +206,16 @@ Public MustInherit Class Gpio
             ' write is padded with x. For example, stored "hl" written "xh" gives "hh".
             value = Combine_PinStates(currentPinState, value, True)
 
+            ' Listeners up the tree may cancel the write.
+            Dim changing As New SeltaVo.ComponentModel.BubblePropertyChangingEventArgs(Of String)(Me, NameOf(PinStates), oldPinStates, value)
+            OnBubblePropertyChanging(changing)
+            If changing.Cancelled Then Return
+
             If m_ThreadLocker.TryEnterWriteLock(-1) Then
                 m_PinStates = value
                 m_ThreadLocker.ExitWriteLock()
             End If
+            OnBubblePropertyChanged(New SeltaVo.ComponentModel.BubblePropertyChangedEventArgs(Of String)(Me, NameOf(PinStates), oldPinStates, value))
 
             ' Pins only ever grow. Ids are 1-based strings matching positions in the state string,
             ' so a shorter state leaves the extra pins untouched.

@@ -56,7 +56,7 @@ Public Class GpioPinState
         End If
     End Sub
 
-    Private m_Threadlocker As New Threading.ReaderWriterLockSlim
+    Private m_Threadlocker As New System.Threading.ReaderWriterLockSlim
     Private m_PinState As String
     Private m_Id As String
 

@@ -392,7 +392,7 @@ Public Class CMessage2Item
                         End Select
 
                         If source.Data.Length >= addSize Then
-                            tempResult = source.Data.Take(Of Byte)(addSize).ToArray()
+                            tempResult = source.Data.Take(addSize).ToArray()
                         End If
 
                         If source.DataType = ItemDataTypes.Nested Then

@@ -106,7 +106,7 @@ Public MustInherit Class PathfinderCore_ManagementBase
                IsOperation(op, SapMessage.Operations.Nop) OrElse IsOperation(op, SapMessage.Operations.Error) Then
             sm_Logger.Debug("From home: {0}", message.ToMessageString())
         ElseIf Not m_ManagerStarted AndAlso IsOperation(op, SapMessage.Operations.Init) AndAlso
-               String.Equals(message.ObjectPath, Manager_SapObjectName, StringComparison.OrdinalIgnoreCase) Then
+               String.Equals(message.ObjectPath.Split(LwcpMessageBase.GetIdSeparator())(0), Manager_SapObjectName, StringComparison.OrdinalIgnoreCase) Then
             m_ManagerStarted = ProcessSapInit(message)
         Else
             m_PathfinderCore.Interpreter.ProcessMessage(m_ConnectionHome, message)

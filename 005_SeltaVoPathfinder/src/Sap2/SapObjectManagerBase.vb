@@ -61,6 +61,19 @@ Namespace Sap2
         End Property
 
 
+        ''' <summary>
+        ''' A manager stands once under the root: its name is its SapObject alias and its id is "0".
+        ''' </summary>
+        Public Overrides Function GetSapObjectName() As String
+            Return SapObject.GetSapObjectNameByType(Me.GetType())
+        End Function
+
+        Public Overrides ReadOnly Property SapId As String
+            Get
+                Return "0"
+            End Get
+        End Property
+
         'Super Simplified, essentially a collection/list object.
         Public Sub New()
             MyBase.New(True)

@@ -13,6 +13,7 @@ Namespace MulticastGpio
 ''' </summary>
 <SapObject("data", False, False)> _
 Public Class MulticastGpioDataRoot
+    Inherits SapObject
     Implements IThreadsafeBubblingNotifier
     Implements IDataRoot
 
@@ -93,6 +94,11 @@ Public Class MulticastGpioDataRoot
             If addedPort IsNot Nothing AndAlso Short.TryParse(addedPort.PortId, portnum) Then
                 OnPortAdded(New PortAddedEventArgs(portnum))
             End If
+            ' The SAP tree learns of the port, and of its Gpi and Gpo, through this notice.
+            If addedPort IsNot Nothing Then _SubObjectAdded(Me, New SubObjectAddRemoveEventArgs(addedPort, New List(Of ISapObject), Nothing, Nothing))
+        ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
+            Dim removedPort As MulticastGpioPort = TryCast(e.ChangedItem, MulticastGpioPort)
+            If removedPort IsNot Nothing Then _SubObjectRemoved(Me, New SubObjectAddRemoveEventArgs(removedPort, New List(Of ISapObject), Nothing, Nothing))
         End If
     End Sub
 
@@ -174,6 +180,20 @@ Public Class MulticastGpioDataRoot
 
     Public Function Serialize() As String Implements IDataRoot.Serialize
 
+    End Function
+
+    Public Overrides Function GetSapSubObjectLists() As Dictionary(Of String, IEnumerable)
+        Dim lists As Dictionary(Of String, IEnumerable) = MyBase.GetSapSubObjectLists()
+        lists.Add(NameOf(Ports), Ports)
+        Return lists
+    End Function
+
+    Public Overrides Function GetPropertyValueByName(ByVal propertyName As String) As Object
+        Return GetBasePropertyValueByName(propertyName)
+    End Function
+
+    Public Overrides Function SetPropertyValueByName(ByVal propertyName As String, ByVal value As String) As List(Of String)
+        Return New List(Of String)
     End Function
 
     Private Sub m_Ports_CollectionChanging(ByVal sender As Object, ByVal e As Collections.Concurrent.IConcurrentCollectionChangingEventArgs) Handles m_Ports.CollectionChanging

@@ -494,6 +494,26 @@ Namespace MulticastGpio
 
         End Sub
 
+        Private Sub m_GpioRoot_SubObjectAdded(ByVal sender As Object, ByVal e As SubObjectAddRemoveEventArgs) Handles m_GpioRoot.SubObjectAdded
+            _SubObjectAdded(sender, e)
+        End Sub
+
+        Private Sub m_GpioRoot_SubObjectRemoved(ByVal sender As Object, ByVal e As SubObjectAddRemoveEventArgs) Handles m_GpioRoot.SubObjectRemoved
+            _SubObjectRemoved(sender, e)
+        End Sub
+
+        Public Overrides Function GetSapSubObjectLists() As Dictionary(Of String, IEnumerable)
+            Dim lists As Dictionary(Of String, IEnumerable) = MyBase.GetSapSubObjectLists()
+            lists.Add(NameOf(MClients), MClients)
+            Return lists
+        End Function
+
+        Public Overrides Function GetSapSubObjects(ByVal includeSubObjectLists As Boolean, ByVal includeMounts As Boolean) As List(Of ISapObject)
+            Dim subObjects As List(Of ISapObject) = MyBase.GetSapSubObjects(includeSubObjectLists, includeMounts)
+            subObjects.Add(GpioDataRoot)
+            Return subObjects
+        End Function
+
     End Class
 
 End Namespace

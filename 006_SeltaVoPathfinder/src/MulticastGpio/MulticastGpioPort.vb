@@ -55,6 +55,19 @@ Public Class MulticastGpioPort
         Return Nothing
     End Function
 
+    Public Overrides ReadOnly Property SapId As String
+        Get
+            Return PortId
+        End Get
+    End Property
+
+    Public Overrides Function GetSapSubObjects(ByVal includeSubObjectLists As Boolean, ByVal includeMounts As Boolean) As List(Of ISapObject)
+        Dim subObjects As List(Of ISapObject) = MyBase.GetSapSubObjects(includeSubObjectLists, includeMounts)
+        subObjects.Add(Gpi)
+        subObjects.Add(Gpo)
+        Return subObjects
+    End Function
+
     Private Shared ReadOnly sm_NoAttributes As New Dictionary(Of String, String)
 
     Public Overrides ReadOnly Property AttributeToPropertyNameLookup As Dictionary(Of String, String)

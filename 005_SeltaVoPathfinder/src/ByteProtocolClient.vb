@@ -157,8 +157,15 @@ Public MustInherit Class ByteProtocolClient
         End Select
     End Sub
 
+    ''' <summary>
+    ''' Raised for every block of received bytes, after ParseBytes has seen it.
+    ''' </summary>
+    Public Event BytesRx(sender As Object, e As TimestampedBytesEventArgs)
+
     Private Sub m_Connection_BytesRx(sender As Object, e As ReceivedBytesEventArgs)
-        ParseBytes(New TimestampedBytesEventArgs(e.Bytes))
+        Dim args As New TimestampedBytesEventArgs(e.Bytes)
+        ParseBytes(args)
+        RaiseEvent BytesRx(Me, args)
     End Sub
 
 #End Region

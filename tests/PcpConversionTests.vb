@@ -92,3 +92,199 @@ Public Class PcpConversionTests
     End Sub
 
 End Class
+
+''' <summary>
+''' The core server (its own process) with the routing-server stand-in and two users, and the
+''' emulator started as its start does, logged in as op; shared by the PCP job tests.
+''' </summary>
+Public Class PcpEmulatorFixture
+    Implements IDisposable
+
+    Public Const CORE_PORT As Integer = 30713
+    Public Const PCP_PORT As Integer = 30714
+    Private m_Core As Process
+    Public ReadOnly Emulator As PathfinderClassicEmulatorWithListener
+
+    Public Sub New()
+        Dim here As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim data As String = IO.Path.Combine(IO.Path.GetTempPath(), "pcp-emulator-tests-" & Process.GetCurrentProcess.Id)
+        IO.Directory.CreateDirectory(data)
+        ' "SAP server on ..." once it listens; the port may still be held by an ending run.
+        For attempt As Integer = 1 To 5
+            m_Core = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" 127.0.0.1:{1} ""{2}"" ""{3}""", IO.Path.Combine(here, "PathfinderCoreServer.exe"), CORE_PORT, data, IO.Path.Combine(here, "routing.txt"))) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+            If m_Core.StandardOutput.ReadLine() IsNot Nothing Then Exit For
+            Threading.Thread.Sleep(1000)
+        Next
+        Sap("init Users#0.SapUser username=op, password=pw, passwordIsHash=False, isAdmin=True, securityPaths=._5, menuitems=Devices",
+            "init Users#0.SapUser username=guest, password=gg, passwordIsHash=False, isAdmin=False, securityPaths=._5, menuitems=Devices")
+        Emulator = PcpEmulator.EmulatorStart.Start("127.0.0.1:" & CORE_PORT, "op", "pw", PCP_PORT, IPAddress.Loopback)
+        Dim until As DateTime = DateTime.Now.AddSeconds(20)
+        ' Ready comes with the router list; the router's IOs come with its own sync.
+        Do Until (Emulator.Ready AndAlso Emulator.PfsInterpreter.DataRoot.GetRouter(1)?.IsSynced) OrElse DateTime.Now > until
+            Threading.Thread.Sleep(50)
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Sends SAP lines to the core and returns the lines it answers within half a second.
+    ''' </summary>
+    Public Function Sap(ParamArray lines() As String) As String
+        Using client As New TcpClient
+            client.Connect(IPAddress.Loopback, CORE_PORT)
+            Dim bytes As Byte() = Encoding.ASCII.GetBytes(String.Concat(lines.Select(Function(l) l & vbCrLf)))
+            client.GetStream.Write(bytes, 0, bytes.Length)
+            Threading.Thread.Sleep(500)
+            Dim received As New StringBuilder
+            Dim buffer(65535) As Byte
+            Do While client.Available > 0
+                received.Append(Encoding.ASCII.GetString(buffer, 0, client.GetStream.Read(buffer, 0, buffer.Length)))
+            Loop
+            Return received.ToString
+        End Using
+    End Function
+
+    ' Asks the core again until its answer holds expected (the emulator's set may still be on
+    ' its way).
+    Public Sub AssertSap(line As String, expected As String)
+        Dim answer As String = Sap(line)
+        Dim until As DateTime = DateTime.Now.AddSeconds(5)
+        Do Until answer.Contains(expected) OrElse DateTime.Now > until
+            answer = Sap(line)
+        Loop
+        Assert.Contains(expected, answer)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Emulator.Dispose()
+        m_Core.Kill()
+        m_Core.WaitForExit()
+    End Sub
+End Class
+
+''' <summary>
+''' A PCP client on loopback: sends commands and reads the framed replies.
+''' </summary>
+Public Class PcpTestClient
+    Implements IDisposable
+
+    Private ReadOnly m_Client As New TcpClient
+    Private m_LeftOver As String = String.Empty
+    Private ReadOnly m_Received As New Queue(Of PcpCommand)
+
+    Public Sub New()
+        m_Client.Connect(IPAddress.Loopback, PcpEmulatorFixture.PCP_PORT)
+        m_Client.GetStream.ReadTimeout = 5000
+    End Sub
+
+    Public Sub Send(command As PcpClientToServerCommands, Optional routerId As Integer = 0, Optional sourceId As Integer = 0, Optional destinationId As Integer = 0, Optional data As String = "")
+        Dim bytes As Byte() = Encoding.ASCII.GetBytes(New PcpCommand(command, routerId, sourceId, destinationId, data).ToString)
+        m_Client.GetStream.Write(bytes, 0, bytes.Length)
+    End Sub
+
+    ''' <summary>
+    ''' The next reply with that command; the ones before it are skipped.
+    ''' </summary>
+    Public Function Receive(command As PcpServerToClientCommands) As PcpCommand
+        Dim buffer(65535) As Byte
+        Do
+            Do While m_Received.Count > 0
+                Dim item As PcpCommand = m_Received.Dequeue
+                If item.Command = command Then Return item
+            Loop
+            Dim count As Integer = m_Client.GetStream.Read(buffer, 0, buffer.Length)
+            If count = 0 Then Return Nothing
+            For Each item In PcpCommand.ParseMessage(m_LeftOver & Encoding.ASCII.GetString(buffer, 0, count), m_LeftOver)
+                m_Received.Enqueue(item)
+            Next
+        Loop
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Client.Close()
+    End Sub
+End Class
+
+''' <summary>
+''' Issue 14's jobs, each run with PCP clients against the started emulator.
+''' </summary>
+Public Class PcpEmulatorTests
+    Implements IClassFixture(Of PcpEmulatorFixture)
+
+    Private ReadOnly m_Fixture As PcpEmulatorFixture
+    Private Shared ReadOnly E255 As String = PcpCommand.sm_End255
+
+    Public Sub New(fixture As PcpEmulatorFixture)
+        m_Fixture = fixture
+        Assert.True(fixture.Emulator.Ready)
+    End Sub
+
+    <Fact>
+    Public Sub Login_ChecksThePasswordAndTellsTheLevel()
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_NeedPassword)
+            Assert.NotNull(client.Receive(PcpServerToClientCommands.hdrSToC_LoginApproval))
+            For Each attempt In {({"op", "pw"}, "2"), ({"guest", "gg"}, "1"), ({"op", "wrong"}, "0"), ({"nobody", "pw"}, "0")}
+                client.Send(PcpClientToServerCommands.hdrCToS_RequestLogin, data:=String.Join(PcpCommand.sm_LoginBreaker, attempt.Item1))
+                Assert.Equal(attempt.Item2, client.Receive(PcpServerToClientCommands.hdrSToC_LoginLvl).Data)
+            Next
+            client.Send(PcpClientToServerCommands.hdrCToS_GetLicenseType)
+            Assert.True(String.IsNullOrEmpty(client.Receive(PcpServerToClientCommands.hdrSToC_LicType).Data))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RouterList_OpenAndNamesAndStats()
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_GetPBayList)
+            Assert.Equal("1_Studio|||Studio A router", client.Receive(PcpServerToClientCommands.hdrSToC_PBayList).Data)
+
+            client.Send(PcpClientToServerCommands.hdrCToS_RegisterRouterOpen, 1)
+            Assert.StartsWith("Name,#,Description", client.Receive(PcpServerToClientCommands.hdrSToC_PatchColNames).Data)
+            Dim names() As String = client.Receive(PcpServerToClientCommands.hdrSToC_PatchNames).Data.Split({PcpCommand.sm_EOE}, StringSplitOptions.None)
+            Assert.StartsWith("|||1_Mic1|||Studio mic", names(0))
+            Assert.Contains(E255 & "|||2_CD1|||CD player", names(0))
+            Assert.StartsWith("|||1_Out1|||Air out", names(1))
+            ' One "source␟destination␟lock␟..." stat per destination (the routes change in the route test).
+            Dim stats() As String = client.Receive(PcpServerToClientCommands.hdrSToC_PatchStats).Data.Split({PcpCommand.sm_EOE}, StringSplitOptions.None)
+            Assert.Equal({"1", "2"}, stats.Select(Function(stat) stat.Split({E255}, StringSplitOptions.None)(1)))
+            Assert.True(String.IsNullOrEmpty(client.Receive(PcpServerToClientCommands.hdrSToC_SceneChangeList).Data))
+
+            client.Send(PcpClientToServerCommands.hdrCToS_GetPatchNames, 1)
+            Assert.Contains("2_Out2", client.Receive(PcpServerToClientCommands.hdrSToC_PatchNames).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_RegisterRouterClose, 1)
+            client.Send(PcpClientToServerCommands.hdrCToS_GetPatchStat, 1)
+            Assert.Contains(E255 & "2" & E255 & "F", client.Receive(PcpServerToClientCommands.hdrSToC_PatchStats).Data)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RouteChange_ReachesTheRoutingServerAndEveryClientWithTheRouterOpen()
+        Using changer As New PcpTestClient, watcher As New PcpTestClient
+            For Each client In {changer, watcher}
+                client.Send(PcpClientToServerCommands.hdrCToS_RegisterRouterOpen, 1)
+                client.Receive(PcpServerToClientCommands.hdrSToC_SceneChangeList)
+            Next
+            changer.Send(PcpClientToServerCommands.hdrCToS_ChangeRoute, 1, 2, 1)
+            For Each client In {changer, watcher}
+                Assert.StartsWith("2" & E255 & "1" & E255 & "F", client.Receive(PcpServerToClientCommands.hdrSToC_PatchStats).Data)
+            Next
+            m_Fixture.AssertSap("get Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=1&t=undefined] CurrentSourcePath", "i=1&t=undefined] CurrentSourcePath=""tcp://127.0.0.1:93?l=SRC&d=src&i=2")
+
+            Dim destination2 As String = "get Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=2&t=undefined] "
+            changer.Send(PcpClientToServerCommands.hdrCToS_LockRoute, 1, 0, 2)
+            m_Fixture.AssertSap(destination2 & "LockState", "LockState=LockedUser")
+            changer.Send(PcpClientToServerCommands.hdrCToS_UnlockRoute, 1, 0, 2)
+            m_Fixture.AssertSap(destination2 & "LockState", "LockState=Unlocked")
+            changer.Send(PcpClientToServerCommands.hdrCToS_SetClearRouteFlag, 1, 0, 2)
+            m_Fixture.AssertSap(destination2 & "CurrentSourcePath", "CurrentSourcePath=""""")
+
+            changer.Send(PcpClientToServerCommands.hdrCToS_SearchRouters, data:="out")
+            Assert.Equal(String.Join(E255, String.Join(PcpCommand.sm_CHR252, 1, "D", 1, "Out1"), String.Join(PcpCommand.sm_CHR252, 1, "D", 2, "Out2")), changer.Receive(PcpServerToClientCommands.hdrSToC_SearchResults).Data)
+            changer.Send(PcpClientToServerCommands.hdrCToS_getLocationDetails, 1, 0, 1)
+            Assert.Contains("Destination - Out1", changer.Receive(PcpServerToClientCommands.hdrSToC_PointLocationData).Data)
+            changer.Send(PcpClientToServerCommands.hdrCToS_IoAddress, 1, 0, 2)
+            Assert.Equal("tcp://127.0.0.1:93?l=DST&d=dst&i=2&t=undefined", changer.Receive(PcpServerToClientCommands.hdrSToC_IoAddress).Data)
+        End Using
+    End Sub
+
+End Class

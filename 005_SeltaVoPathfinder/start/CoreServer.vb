@@ -6,8 +6,9 @@ Imports SeltaVo.Pathfinder.Sap2
 ''' <summary>
 ''' The start of the core server: a PathfinderCore with the Devices and Users managers, listening
 ''' for SAP clients on TCP until it is stopped (Ctrl-C).
-''' Usage: PathfinderCoreServer.exe [ip[:port]] [data directory]; 127.0.0.1:9600 and a "data"
-''' folder beside the program when not given.
+''' Usage: PathfinderCoreServer.exe [ip[:port]] [data directory] [routing data file]; 127.0.0.1:9600
+''' and a "data" folder beside the program when not given. With a routing data file, the routing
+''' server's stand-in (stubs/RoutingCore) adds its managers (Routers, Scenes, ...) from that file.
 ''' </summary>
 Public Module CoreServer
 
@@ -16,7 +17,7 @@ Public Module CoreServer
     ''' <summary>
     ''' Creates the core with its managers and a started TCP listener on endpoint ("ip[:port]").
     ''' </summary>
-    Public Function Start(Optional endpoint As String = DEFAULT_ENDPOINT, Optional dataDirectory As String = Nothing) As PathfinderCore
+    Public Function Start(Optional endpoint As String = DEFAULT_ENDPOINT, Optional dataDirectory As String = Nothing, Optional routingData As String = Nothing) As PathfinderCore
         If Not String.IsNullOrEmpty(dataDirectory) Then File.MasterSettings.sm_DefaultDatabaseDirectory = dataDirectory
         System.IO.Directory.CreateDirectory(File.MasterSettings.sm_DefaultDatabaseDirectory)
         Dim listenOn As IPEndPoint = File.MasterSettings.GetEndpoint(endpoint)
@@ -24,13 +25,14 @@ Public Module CoreServer
 
         Dim core As New PathfinderCore()
         core.AddManagers(New DeviceManager(), New SapUsers.SapUserList())
+        If Not String.IsNullOrEmpty(routingData) Then core.AddManagers(RoutingCore.StandInManager.Load(routingData).ToArray())
         core.AddListener(listenOn, Nothing, autostart:=True)
         Return core
     End Function
 
     Sub Main(args() As String)
         Dim endpoint As String = If(args.Length > 0, args(0), DEFAULT_ENDPOINT)
-        Dim core As PathfinderCore = Start(endpoint, If(args.Length > 1, args(1), Nothing))
+        Dim core As PathfinderCore = Start(endpoint, If(args.Length > 1, args(1), Nothing), If(args.Length > 2, args(2), Nothing))
         Console.WriteLine("SAP server on {0}, data in {1}; Ctrl-C stops it.", endpoint, File.MasterSettings.sm_DefaultDatabaseDirectory)
 
         Dim stopped As New Threading.ManualResetEvent(False)

@@ -1,6 +1,9 @@
+Imports SeltaVo.Pathfinder.Lwcp
 Imports SeltaVo.Pathfinder.Sap2
 Imports SeltaVo.Pathfinder.Sap2.SapUsers.Security
+Imports SeltaVo.Pathfinder.Internal.Routing
 Imports SeltaVo.Pathfinder.PCPConversion.Clients
+Imports SeltaVo.Pathfinder.PCPConversion.Routers
 
 ''' <summary>
 ''' The PCP/SAP engine behind PathfinderClassicEmulator: it answers the PCP commands of the
@@ -10,7 +13,12 @@ Imports SeltaVo.Pathfinder.PCPConversion.Clients
 Public Class PfsInterpreter
     Inherits SapObject
 
+    ''' <summary>
+    ''' Requests that wait for SAP replies: their trxi, from 19000 up, is the SyncItemId.
+    ''' </summary>
     Private ReadOnly m_PendingRequests As New List(Of PendingPcpRequestItem)
+    Private ReadOnly m_PendingReplies As New Dictionary(Of String, List(Of SapMessage))
+    Private Shared ReadOnly sm_RequestIdGenerator As New SyncIdGenerator(19000, 950)
 
     Public Event NeedRaiseDebugMessage(ByVal sender As Object, ByVal e As DebugMessageEventArgs)
     Public Event SceneListChanged As EventHandler(Of SceneListChangedEventArgs)
@@ -26,7 +34,32 @@ Public Class PfsInterpreter
     Public Property SapSecurity As IUserSecurity
 
     Protected Sub OnSendPcpMessage(command As PcpCommand, client As IPcpClient)
-        RaiseEvent SendPcpMessage(Me, New PcpMessageEventArgs(command, client))
+        If command IsNot Nothing Then RaiseEvent SendPcpMessage(Me, New PcpMessageEventArgs(command, client))
+    End Sub
+
+    Protected Sub OnSendSapMessage(message As SapMessage)
+        RaiseEvent SendSapMessage(Me, New SendSapMessageEventArgs(message))
+    End Sub
+
+    Private Sub OnDebug(text As String)
+        RaiseEvent NeedRaiseDebugMessage(Me, New DebugMessageEventArgs(text))
+    End Sub
+
+    ''' <summary>
+    ''' Sends a SAP Get whose replies (up to the one marked Done) come back to AnswerPending with
+    ''' the request.
+    ''' </summary>
+    Private Sub RequestFromSap(e As PcpMessageEventArgs, message As SapMessage)
+        Dim trxi As String = sm_RequestIdGenerator.GetNewSyncTxid().ToString
+        message.SystemItem_Done = True
+        If Not message.TrySetSystemItemByName(Of String)(SapMessageSystemItem.Types.Trxi, trxi) Then
+            message.SystemItemList.Add(New SapMessageSystemItem(SapMessageSystemItem.Types.Trxi, trxi))
+        End If
+        SyncLock m_PendingRequests
+            m_PendingRequests.Add(New PendingPcpRequestItem(e, trxi))
+            m_PendingReplies(trxi) = New List(Of SapMessage)
+        End SyncLock
+        OnSendSapMessage(message)
     End Sub
 
     ''' <summary>
@@ -34,18 +67,211 @@ Public Class PfsInterpreter
     ''' </summary>
     Public Sub ProcessPcpMessage(e As PcpMessageEventArgs)
         Dim message As PcpCommand = e.PcpMessage
+        Dim router As IRouter = DataRoot.GetRouter(message.RouterId)
         Select Case CType(message.Command, PcpClientToServerCommands)
             Case PcpClientToServerCommands.hdrCToS_UserPanelPing
                 OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_IsAliveResponse, message.RouterId, 0, 0, String.Empty), e.Client)
+
+            Case PcpClientToServerCommands.hdrCToS_NeedPassword
+                ' The client is told to send its name and password.
+                OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_LoginApproval, 0, 0, 0, String.Empty), e.Client)
+
+            Case PcpClientToServerCommands.hdrCToS_RequestLogin
+                ' Data: user, LoginBreaker, password. The user and its security are read from SAP.
+                Dim user As String = message.Data.Split({PcpCommand.sm_LoginBreaker}, 2, StringSplitOptions.None)(0)
+                RequestFromSap(e, New SapMessage(SapMessage.Operations.Get, UserPath(user), {"Password"}.ToList, Nothing))
+
+            Case PcpClientToServerCommands.hdrCToS_GetLicenseType
+                ' The emulator knows of no licence; the type is left empty.
+                OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_LicType, 0, 0, 0, String.Empty), e.Client)
+
+            Case PcpClientToServerCommands.hdrCToS_GetPBayList
+                ' One "id_name|||description" entry per router, in router id order.
+                Dim entries = From r As IRouter In DataRoot.Routers.Values Order By r.RouterId Select $"{r.RouterId}_{r.RouterName}|||{r.RouterDescription}"
+                OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_PBayList, 0, 0, 0, String.Join(PcpCommand.sm_End255, entries)), e.Client)
+
+            Case PcpClientToServerCommands.hdrCToS_RegisterRouterOpen
+                If router IsNot Nothing Then
+                    e.Client.AddOpenRouter(router.RouterId)
+                    For Each reply As PcpCommand In {router.Get_hdrSToC_PatchColNames, router.Get_hdrSToC_PatchNames, router.Get_hdrSToC_PatchStats, DataRoot.Get_hdrSToC_SceneChangeList(router.RouterId)}
+                        OnSendPcpMessage(reply, e.Client)
+                    Next
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_RegisterRouterClose
+                e.Client.RemoveOpenRouter(message.RouterId)
+
+            Case PcpClientToServerCommands.hdrCToS_GetPatchNames
+                OnSendPcpMessage(DataRoot.Get_hdrSToC_PatchNames(message.RouterId), e.Client)
+
+            Case PcpClientToServerCommands.hdrCToS_GetPatchStat
+                OnSendPcpMessage(DataRoot.Get_hdrSToC_PatchStats(message.RouterId), e.Client)
+
+            Case PcpClientToServerCommands.hdrCToS_ChangeRoute
+                ' The routing server makes the route; its indication updates the destination, and
+                ' the clients with the router open get the new stats.
+                Dim destination As IDestination = router?.GetDestination(message.DestinationId)
+                Dim source As ISource = router?.GetSource(message.SourceId)
+                If destination IsNot Nothing AndAlso source IsNot Nothing AndAlso Not destination.Locked Then
+                    SetOnSap(destination, "CurrentSourcePath", source.Path.ToString)
+                ElseIf router IsNot Nothing Then
+                    OnSendPcpMessage(router.Get_hdrSToC_PatchStats, e.Client)
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_LockRoute, PcpClientToServerCommands.hdrCToS_UnlockRoute
+                Dim destination As IDestination = router?.GetDestination(message.DestinationId)
+                If destination IsNot Nothing AndAlso router.CanLock Then
+                    Dim state As RoutableLockStates = If(message.Command = PcpClientToServerCommands.hdrCToS_LockRoute, RoutableLockStates.LockedUser, RoutableLockStates.Unlocked)
+                    SetOnSap(destination, "LockState", state.ToString)
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_SetClearRouteFlag
+                ' A route to source 0 clears the destination.
+                Dim destination As IDestination = router?.GetDestination(message.DestinationId)
+                If destination IsNot Nothing AndAlso Not destination.Locked Then
+                    SetOnSap(destination, "CurrentSourcePath", String.Empty)
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_SearchRouters
+                ' Each hit: router id, S or D, IO id and name, CHR252 between them.
+                Dim hits As New List(Of String)
+                For Each r As IRouter In DataRoot.Routers.Values.OrderBy(Function(x) x.RouterId)
+                    For Each io As IIO In r.GetAllSources.OrderBy(Function(x) x.Path.Sortable).Cast(Of IIO).Concat(r.GetAllDestinations.OrderBy(Function(x) x.Path.Sortable))
+                        If io.Name.IndexOf(message.Data, StringComparison.OrdinalIgnoreCase) >= 0 OrElse (io.Description IsNot Nothing AndAlso io.Description.IndexOf(message.Data, StringComparison.OrdinalIgnoreCase) >= 0) Then
+                            hits.Add(String.Join(PcpCommand.sm_CHR252, r.RouterId, If(TypeOf io Is IDestination, "D", "S"), io.Id, io.Name))
+                        End If
+                    Next
+                Next
+                OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_SearchResults, 0, 0, 0, String.Join(PcpCommand.sm_End255, hits)), e.Client)
+
+            Case PcpClientToServerCommands.hdrCToS_getLocationDetails
+                If router IsNot Nothing Then OnSendPcpMessage(router.Get_hdrCToS_getLocationDetails(message), e.Client)
+
+            Case PcpClientToServerCommands.hdrCToS_IoAddress
+                ' The path of the destination, or of the source when no destination is named.
+                Dim io As IIO = If(CType(router?.GetDestination(message.DestinationId), IIO), router?.GetSource(message.SourceId))
+                If io IsNot Nothing Then OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_IoAddress, message.RouterId, message.SourceId, message.DestinationId, io.Path.ToString), e.Client)
+
             Case Else
-                RaiseEvent NeedRaiseDebugMessage(Me, New DebugMessageEventArgs("PCP command not handled: " & PcpCommand.ToLoggingString(message, True)))
+                OnDebug("PCP command not handled: " & PcpCommand.ToLoggingString(message, True))
+        End Select
+    End Sub
+
+    Private Shared Function UserPath(user As String) As String
+        Return "Users#0.SapUser" & LwcpMessageBase.GetIdSeparator & SapMessage.EncapsulateObjectId(user)
+    End Function
+
+    Private Sub SetOnSap(io As IIO, propertyName As String, value As String)
+        Dim message As New SapMessage(SapMessage.Operations.Set, io.SapPathObjectPath, Nothing, Nothing)
+        message.PropertyList.Add(New SapMessageProperty(propertyName, value).ToString)
+        OnSendSapMessage(message)
+    End Sub
+
+    ''' <summary>
+    ''' Answers a request once its last SAP reply has come.
+    ''' </summary>
+    Private Sub AnswerPending(request As PcpMessageEventArgs, replies As IList(Of SapMessage))
+        Select Case CType(request.PcpMessage.Command, PcpClientToServerCommands)
+            Case PcpClientToServerCommands.hdrCToS_RequestLogin
+                ' First the user's password is checked, then its security tells the level. LoginLvl
+                ' data: 0 refused, 1 user, 2 administrator.
+                Dim parts() As String = request.PcpMessage.Data.Split({PcpCommand.sm_LoginBreaker}, 2, StringSplitOptions.None)
+                Dim level As Integer = 0
+                Dim found As New SapMessageProperty
+                Dim security As SapMessage = replies.FirstOrDefault(Function(m) m.TryGetProperty(UserSecurityBase.sm_IsAdmin_PropertyName, found))
+                If security IsNot Nothing Then
+                    level = If(UserSecurityBase.FromSapMessage(security).IsAdmin, 2, 1)
+                ElseIf replies.Any(Function(m) m.TryGetProperty("Password", found)) AndAlso CryptSharp.Crypter.CheckPassword(If(parts.Length > 1, parts(1), String.Empty), LwcpMessageProperty.CleanString(found.Value)) Then
+                    RequestFromSap(request, New SapMessage(SapMessage.Operations.Get, UserPath(parts(0)) & ".UserSecurity" & LwcpMessageBase.GetIdSeparator & SapMessage.EncapsulateObjectId(parts(0)), Nothing, Nothing))
+                    Return
+                End If
+                OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_LoginLvl, 0, 0, 0, level.ToString), request.Client)
         End Select
     End Sub
 
     ''' <summary>
-    ''' Takes in a SAP message from home.
+    ''' Takes in a SAP message from home: replies to pending requests, and the routers with their
+    ''' IOs.
     ''' </summary>
     Public Sub ProcessSapMessage(message As SapMessage)
+        Dim trxi As String = message.GetTrxi
+        Dim pending As PendingPcpRequestItem = Nothing
+        SyncLock m_PendingRequests
+            If trxi <> String.Empty AndAlso m_PendingReplies.ContainsKey(trxi) Then
+                m_PendingReplies(trxi).Add(message)
+                If message.SystemItem_Done Then pending = m_PendingRequests.FirstOrDefault(Function(p) p.SyncItemId = trxi)
+            End If
+        End SyncLock
+        If pending IsNot Nothing Then
+            Dim replies As List(Of SapMessage) = m_PendingReplies(trxi)
+            SyncLock m_PendingRequests
+                m_PendingRequests.Remove(pending)
+                m_PendingReplies.Remove(trxi)
+            End SyncLock
+            AnswerPending(pending.Message, replies)
+            Return
+        End If
+
+        Dim path As IList(Of String) = message.GetEnumeratedObjectPath(False)
+        If path.Count < 2 Then Return
+        If path(0).StartsWith("Routers", StringComparison.OrdinalIgnoreCase) Then
+            ProcessRouterMessage(message, path)
+        End If
+    End Sub
+
+    Private Sub ProcessRouterMessage(message As SapMessage, path As IList(Of String))
+        Dim routerId As Integer
+        If Not Integer.TryParse(LwcpMessageObjectFullName.Parse(path(1)).Id, routerId) Then Return
+        Dim router As IRouter = DataRoot.GetRouter(routerId)
+        If path.Count = 2 AndAlso IsRemoval(message) Then
+            If router IsNot Nothing AndAlso DataRoot.Routers.TryRemove(routerId, router) Then OnRouterDefinitionChanged(router, New RouterDefinitionChangedEventArgs(routerId))
+            Return
+        End If
+        If router Is Nothing Then
+            router = BaseRouter.CreateRouter(message)
+            If router Is Nothing OrElse Not DataRoot.Routers.TryAdd(routerId, router) Then Return
+            AddHandler router.RouterIoChanged, AddressOf Router_RouterIoChanged
+            AddHandler router.RouterDefinitionChanged, AddressOf OnRouterDefinitionChanged
+            AddHandler router.NeedSendSapMessage, AddressOf Router_NeedSendSapMessage
+            AddHandler router.IsSyncedChanged, AddressOf Router_IsSyncedChanged
+            ' The router's IOs come with its own sync.
+            router.BackgroundSyncRouter()
+        End If
+        If path.Count > 2 AndAlso IsRemoval(message) Then
+            router.RemoveIo(message)
+        Else
+            router.ProcessSapRouterMessage(message)
+        End If
+    End Sub
+
+    Private Shared Function IsRemoval(message As SapMessage) As Boolean
+        Return String.Equals(message.Operation, SapMessage.Operations.Del, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(message.Operation, "led", StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    Private Sub OnRouterDefinitionChanged(sender As Object, e As RouterDefinitionChangedEventArgs)
+        RaiseEvent SendRouterDefinitionChange(Me, e)
+    End Sub
+
+    ''' <summary>
+    ''' A new route or lock on a destination is sent, with the names, to the clients that have
+    ''' the router open.
+    ''' </summary>
+    Private Sub Router_RouterIoChanged(sender As Object, e As RouterIoChangedEventArgs)
+        If TypeOf e.Io Is IDestination AndAlso (e.PropertyName = "CurrentSourceId" OrElse e.PropertyName = "LockState") Then
+            RaiseEvent SendRouterDefinitionChange(Me, New RouterDefinitionChangedEventArgs(e.RouterId))
+        End If
+    End Sub
+
+    Private Sub Router_NeedSendSapMessage(sender As Object, e As SapMessage)
+        OnSendSapMessage(e)
+    End Sub
+
+    Private Sub Router_IsSyncedChanged(sender As Object, e As IsSyncedChangedEventArgs)
+        Dim router As IRouter = TryCast(sender, IRouter)
+        If router IsNot Nothing AndAlso e.IsSynced Then
+            router.SyncAllRouteStats()
+            RaiseEvent SendRouterDefinitionChange(Me, New RouterDefinitionChangedEventArgs(router.RouterId))
+        End If
     End Sub
 
     ''' <summary>
@@ -53,7 +279,10 @@ Public Class PfsInterpreter
     ''' </summary>
     Public Sub ClearClientFromPendingRequests(client As IPcpClient)
         SyncLock m_PendingRequests
-            m_PendingRequests.RemoveAll(Function(item) item.Message.Client Is client)
+            For Each item In m_PendingRequests.Where(Function(p) p.Message.Client Is client).ToList
+                m_PendingRequests.Remove(item)
+                m_PendingReplies.Remove(item.SyncItemId)
+            Next
         End SyncLock
     End Sub
 

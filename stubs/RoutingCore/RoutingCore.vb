@@ -1,0 +1,128 @@
+' Stand-in for the routing server behind the core server (not the real one): the managers
+' Routers#0, LegacyPanels#0, Scenes#0 and Clustering#0, read from a data file and served by the
+' core server's SAP interpreter like any other manager. Each line of the file is an object path
+' and its properties in SAP syntax ("Routers#0.AxiaAudioRouter#1 Name=Studio"); lines starting
+' with ' are comments. Objects are made along the path as needed. A set over SAP changes the
+' stored value, and the interpreter indicates it to the subscribers.
+Imports SeltaVo.Pathfinder.Sap2
+
+Public Class StandInObject
+    Inherits SapObject
+
+    Private ReadOnly m_Name As String
+    Private ReadOnly m_Id As String
+    Private ReadOnly m_Properties As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly m_Order As New List(Of String)
+    Private ReadOnly m_Children As New List(Of ISapObject)
+
+    Public Sub New(name As String, id As String)
+        m_Name = name
+        m_Id = id
+    End Sub
+
+    Public Overrides Function GetSapObjectName() As String
+        Return m_Name
+    End Function
+
+    Public Overrides ReadOnly Property SapId As String
+        Get
+            Return m_Id
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The child of that name and id, made and added when missing.
+    ''' </summary>
+    Public Function Child(name As String, id As String) As StandInObject
+        SyncLock m_Children
+            For Each c As StandInObject In m_Children
+                If String.Equals(c.m_Name, name, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(c.m_Id, id, StringComparison.OrdinalIgnoreCase) Then Return c
+            Next
+            Dim made As New StandInObject(name, id)
+            m_Children.Add(made)
+            Return made
+        End SyncLock
+    End Function
+
+    Public Overrides Function GetSapSubObjects(includeSubObjectLists As Boolean, includeMounts As Boolean) As List(Of ISapObject)
+        SyncLock m_Children
+            Return m_Children.ToList()
+        End SyncLock
+    End Function
+
+    Public Overrides Function GetPropertyNames() As List(Of String)
+        SyncLock m_Properties
+            Return m_Order.ToList()
+        End SyncLock
+    End Function
+
+    Public Overrides Function GetPropertyValueByName(propertyName As String) As Object
+        SyncLock m_Properties
+            Dim value As String = Nothing
+            If m_Properties.TryGetValue(propertyName, value) Then Return value
+        End SyncLock
+        Return MyBase.GetBasePropertyValueByName(propertyName)
+    End Function
+
+    Public Overrides Function SetPropertyValueByName(propertyName As String, value As String) As List(Of String)
+        Dim changed As New List(Of String)
+        Dim clean As String = SeltaVo.Pathfinder.Lwcp.LwcpMessageProperty.CleanString(value)
+        SyncLock m_Properties
+            Dim old As String = Nothing
+            If Not m_Properties.TryGetValue(propertyName, old) Then m_Order.Add(propertyName)
+            If old <> clean OrElse old Is Nothing Then
+                m_Properties(propertyName) = clean
+                changed.Add(propertyName)
+            End If
+        End SyncLock
+        Return changed
+    End Function
+End Class
+
+''' <summary>
+''' A top object of the data file (Routers#0, Scenes#0, ...), always ready.
+''' </summary>
+Public Class StandInManager
+    Inherits StandInObject
+    Implements IManager
+
+    Public Event ReadyStateChanged(sender As Object, e As ReadyStateChangedEventArgs) Implements IManager.ReadyStateChanged
+
+    Public Sub New(name As String, id As String)
+        MyBase.New(name, id)
+    End Sub
+
+    Public Property Ready As Boolean = True Implements IManager.Ready
+
+    ''' <summary>
+    ''' The managers the data file describes, in the order they first appear.
+    ''' </summary>
+    Public Shared Function Load(dataFile As String) As IList(Of StandInManager)
+        Dim managers As New List(Of StandInManager)
+        For Each line As String In IO.File.ReadAllLines(dataFile)
+            If String.IsNullOrWhiteSpace(line) OrElse line.TrimStart().StartsWith("'") Then Continue For
+            Dim message As SapMessage = SapMessage.Parse("indi " & line.Trim() & vbCrLf)
+            Dim path As IList(Of String) = message.GetEnumeratedObjectPath(False)
+            Dim target As StandInObject = Nothing
+            For Each part As String In path
+                Dim name As SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName = SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName.Parse(part)
+                Dim id As String = If(String.IsNullOrEmpty(name.Id), "0", name.Id)
+                If id.StartsWith("[") AndAlso id.EndsWith("]") Then id = id.Substring(1, id.Length - 2)
+                If target Is Nothing Then
+                    Dim manager As StandInManager = managers.FirstOrDefault(Function(m) String.Equals(m.GetSapObjectName, name.Name, StringComparison.OrdinalIgnoreCase))
+                    If manager Is Nothing Then
+                        manager = New StandInManager(name.Name, id)
+                        managers.Add(manager)
+                    End If
+                    target = manager
+                Else
+                    target = target.Child(name.Name, id)
+                End If
+            Next
+            For Each p As SapMessageProperty In message.GetPropertyList.Values
+                target.SetPropertyValueByName(p.Name, p.Value)
+            Next
+        Next
+        Return managers
+    End Function
+End Class

@@ -54,8 +54,8 @@ Public Class PcpConnectorTests
         Return listener
     End Function
 
-    Private Shared Function Frame(command As Integer, data As String) As String
-        Return Chr(2) & Chr(2) & Chr(command) & "000100000000" & data & Chr(3) & Chr(3)
+    Private Shared Function Frame(command As Integer, data As String, Optional routerId As String = "0001") As String
+        Return Chr(2) & Chr(2) & Chr(command) & routerId & "00000000" & data & Chr(3) & Chr(3)
     End Function
 
     <Fact>
@@ -130,6 +130,51 @@ Public Class PcpConnectorTests
             Threading.SpinWait.SpinUntil(Function() host.Debug.Contains("NextHuntFunctionCompleted"), 5000)
             Assert.Empty(host.Events)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub PcpLoginAndRouterList_ComeBackAsMessagesToClient()
+        ' The core server with the routing-server stand-in, in its own process, and a user made over SAP.
+        Dim here As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim data As String = IO.Path.Combine(IO.Path.GetTempPath(), "pcp-connector-tests-" & Process.GetCurrentProcess.Id)
+        Dim core = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" 127.0.197.10:9600 ""{1}"" ""{2}""", IO.Path.Combine(here, "PathfinderCoreServer.exe"), data, IO.Path.Combine(here, "routing.txt"))) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        Try
+            core.StandardOutput.ReadLine()
+            Dim sap As New TcpClient
+            Threading.SpinWait.SpinUntil(Function()
+                                             Try
+                                                 sap.Connect("127.0.197.10", 9600)
+                                             Catch ex As SocketException
+                                                 Threading.Thread.Sleep(100)
+                                             End Try
+                                             Return sap.Connected
+                                         End Function, 5000)
+            Using sap
+                Dim init As Byte() = Text.Encoding.ASCII.GetBytes("init Users#0.SapUser username=op, password=pw, passwordIsHash=False, isAdmin=True, securityPaths=._5, menuitems=Devices" & vbCrLf & "get Users#0.SapUser#op Password" & vbCrLf)
+                sap.GetStream.Write(init, 0, init.Length)
+                sap.GetStream.ReadTimeout = 5000
+                Assert.StartsWith("indi Users#0.SapUser#op Password=", New IO.StreamReader(sap.GetStream).ReadLine())
+            End Using
+            Using host As New Host
+                ' Hunting: a server that reports itself not ready for clients would be left at once.
+                host.Connector.AddServerToHunt("127.0.197.10")
+                host.Connector.StartHunting("op", "pw")
+                Assert.Equal({"Connected True", "Hunt 127.0.197.10"}, host.Take(2))
+                host.Connector.SendPcpMessageToCore(Frame(40, "op" & Chr(30) & Chr(30) & "pw"))
+                Assert.Equal({"Message " & Frame(40, "2", "0000")}, host.Take(1))
+                ' The router list fills as the emulator syncs.
+                Dim reply As String = String.Empty
+                Dim until As DateTime = DateTime.Now.AddSeconds(10)
+                Do Until reply.Contains("Studio") OrElse DateTime.Now > until
+                    host.Connector.SendPcpMessageToCore(Frame(41, String.Empty))
+                    reply = host.Take(1).SingleOrDefault
+                Loop
+                Assert.Equal("Message " & Frame(41, "1_Studio|||Studio A router", "0000"), reply)
+            End Using
+        Finally
+            core.Kill()
+            core.WaitForExit()
+        End Try
     End Sub
 
     <Fact>

@@ -738,14 +738,14 @@ Public Class PathfinderClassicEmulator
 
     ''' <summary>
     ''' Both values must be known: node states no longer "Undefined" and progress not empty.
-    ''' With empty node states any progress other than AllOk sets ReadyForClients; with node
-    ''' states only Synchronized does. This never sets it back to False.
+    ''' With empty node states AllOk sets ReadyForClients; with node states only Synchronized
+    ''' does. This never sets it back to False.
     ''' </summary>
     Private Sub CheckReadyForClientState(ByVal forceEvent As Boolean)
         If Not String.Equals(m_ConsolidatedNodeStates, "Undefined") AndAlso
                 m_SyncProgress <> String.Empty Then
             If m_ConsolidatedNodeStates.IsNullOrEmpty Then
-                If Not String.Equals(m_SyncProgress, Clustering.SyncProgress.AllOk.ToString) Then
+                If String.Equals(m_SyncProgress, Clustering.SyncProgress.AllOk.ToString) Then
                     ReadyForClients = True
                 End If
             Else

@@ -9,6 +9,7 @@ Public MustInherit Class InterpreterBase
     Inherits SeltaVo.Pathfinder.Sap2.SapObject
     Implements IInterpreter
     Implements IDisposable
+    Implements DeviceManagement.IDevice
 
 #Region " IDisposable Support "
 
@@ -93,6 +94,11 @@ Public MustInherit Class InterpreterBase
             m_ThreadLocker.ExitWriteLock()
         End If
     End Sub
+
+    ''' <summary>
+    ''' An interpreter is listed as a device of the Devices manager.
+    ''' </summary>
+    Public Property DeviceId As Guid Implements DeviceManagement.IDevice.DeviceId
 
     Public Property ShortId() As String Implements IInterpreter.ShortId
         Get

@@ -1,10 +1,14 @@
 ' Stand-in for the audio engine that VMIXControl drives (not the real engine): one mixer state
 ' held in this class, served over LWCP (TCP, default port 4010) and LWRP (TCP, default port 93)
 ' on one loopback address. Lines end in CRLF.
-'   LWCP  GET <object> <property>          -> indi <object> <property>=<value>
+'   LWCP  LOGIN unit user="user",pwd="<p>"  -> accepted (no reply)
+'         GET|SUB <object> <p>[,<p>]       -> indi <object> <p>=<value> for each property (SUB: the
+'                                             link gets every change anyway); without properties,
+'                                             every property the engine holds for the object; supv
+'                                             always answers whole (state, device_type, version)
 '         SET <object> <p>=<v>[,<p>=<v>]   -> stored, then indi <object> <p>=<v> to every LWCP link
-'         objects: VMIX.SUB#s.IN#i (State, Gain, TimeUp, TimeDown) and VMIX.SUB#s (Master_Gain,
-'         TimeUp, TimeDown); gains and times in tenths.
+'         objects: supv, AppControl (ShowProfID), VMIX.SUB#s.IN#i (State, Gain, TimeUp, TimeDown)
+'         and VMIX.SUB#s (Master_Gain, TimeUp, TimeDown); gains and times in tenths.
 '   LWRP  IP                               -> IP address <a> netmask <m> gateway <g> hostname <h>
 '         DST                              -> DST <n> ADDR:"<stream> <name>" for each destination
 '         DST <n> ADDR:"<stream> <name>"   -> stored, then that DST line to every LWRP link
@@ -32,6 +36,10 @@ Public Class Engine
         Me.Address = address
         Me.LwcpPort = lwcpPort
         Me.LwrpPort = lwrpPort
+        Values("supv state") = "READY"
+        Values("supv device_type") = "Engine"
+        Values("supv version") = "4.2.0"
+        Values("AppControl ShowProfID") = "1"
     End Sub
 
     Public Sub Start()
@@ -163,13 +171,20 @@ Public Class Engine
     Private Function Lwcp(ByVal line As String) As List(Of String)
         Dim replies As New List(Of String)
         Dim parts() As String = line.Trim().Split({" "c}, 3, StringSplitOptions.RemoveEmptyEntries)
-        If parts.Length < 3 Then Return replies
+        If parts.Length < 2 Then Return replies
         Select Case parts(0).ToUpperInvariant()
-            Case "GET"
-                For Each prop In parts(2).Split({" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
+            Case "GET", "SUB"
+                Dim props As IEnumerable(Of String)
+                If parts.Length = 3 AndAlso Not parts(1).Equals("supv", StringComparison.OrdinalIgnoreCase) Then
+                    props = parts(2).Split({" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
+                Else
+                    props = From k In Values.Keys Where k.StartsWith(parts(1) & " ", StringComparison.OrdinalIgnoreCase) Select k.Substring(parts(1).Length + 1)
+                End If
+                For Each prop In props.ToList()
                     replies.Add("indi " & parts(1) & " " & prop & "=" & GetValue(parts(1), prop))
                 Next
             Case "SET"
+                If parts.Length < 3 Then Return replies
                 For Each pair In parts(2).Split(","c)
                     Dim kv() As String = pair.Split({"="c}, 2)
                     If kv.Length = 2 Then SetValue(parts(1), kv(0).Trim(), kv(1).Trim())

@@ -3,7 +3,7 @@ Imports SeltaVo.Pathfinder.Sap2
 
 Namespace Lwcp
     Public Interface ILwcpRoot
-        Inherits IDataRoot
+        Inherits IDataRoot, ISapObject
 
         ReadOnly Property Children As IConcurrentCollection(Of ILwcpMessageObject)
 

@@ -7,7 +7,7 @@ Namespace Lwcp
     Public Class LwcpInterpreter
         Inherits InterpreterBase
         Implements ILwcpInterpreter
-        Implements IDivertsToDeviceBranch
+        Implements Sap2.IDivertsToDeviceBranch
 
         Public Event _devNewDeviceName As EventHandler
         Private Sub On_devNewDeviceName(ByVal deviceName As String)
@@ -199,7 +199,7 @@ Namespace Lwcp
                     For Each thisChild As ILwcpMessageObject In sourceList
                         Dim currentPrefix As String = If(prefix.IsNullOrEmpty, "", prefix & ".")
                         currentPrefix = currentPrefix & thisChild.FullName.ToString
-                        Dim objectAsLwcpObject As LwcpObject = TryCast(thisChild, LwcpObject)
+                        Dim objectAsLwcpObject As DataRoot.LwcpObject = TryCast(thisChild, DataRoot.LwcpObject)
                         If objectAsLwcpObject IsNot Nothing AndAlso Not objectAsLwcpObject.Verified Then
                             sb.Add(currentPrefix)
                         End If
@@ -213,7 +213,7 @@ Namespace Lwcp
                                 End If
                                 'End commit 300
                                 If ShouldInclude Then
-                                    Dim objectPropertyAsLwcpProperty As LwcpProperty = TryCast(thisProperty, LwcpProperty)
+                                    Dim objectPropertyAsLwcpProperty As DataRoot.LwcpProperty = TryCast(thisProperty, DataRoot.LwcpProperty)
                                     If objectPropertyAsLwcpProperty IsNot Nothing Then
                                         If Not objectPropertyAsLwcpProperty.Verified Then
                                             PropertyList.Add(objectPropertyAsLwcpProperty.Name)
@@ -278,7 +278,7 @@ Namespace Lwcp
                         For Each thisChild As ILwcpMessageObject In sourceList
                             Dim currentPrefix As String = If(prefix.IsNullOrEmpty, "", prefix & ".")
                             currentPrefix = currentPrefix & thisChild.FullName.ToString
-                            Dim objectAsLwcpObject As LwcpObject = TryCast(thisChild, LwcpObject)
+                            Dim objectAsLwcpObject As DataRoot.LwcpObject = TryCast(thisChild, DataRoot.LwcpObject)
                             If objectAsLwcpObject IsNot Nothing Then
                                 If Not objectAsLwcpObject.Verified Then
                                     Result = True
@@ -287,7 +287,7 @@ Namespace Lwcp
                             End If
                             'Check all of the properties for unverified ones.
                             For Each thisProperty As ILwcpMessageProperty In thisChild.GetProperties
-                                Dim objectPropertyAsLwcpProperty As LwcpProperty = TryCast(thisProperty, LwcpProperty)
+                                Dim objectPropertyAsLwcpProperty As DataRoot.LwcpProperty = TryCast(thisProperty, DataRoot.LwcpProperty)
                                 If objectPropertyAsLwcpProperty IsNot Nothing AndAlso Not objectPropertyAsLwcpProperty.Verified Then
                                     Result = False
                                     sb.Add(currentPrefix & " " & thisProperty.Name)
@@ -488,7 +488,6 @@ Namespace Lwcp
                 Me.m_LevelTwo_SyncComplete = False
                 Me.m_LevelOne_Syncing = False
                 Me.m_LevelOne_SyncComplete = False
-                Dim test As Boolean = client.Login_Submitted
                 m_ThreadLocker.ExitWriteLock()
             End If
             Me.SyncLwcpRoot_LevelOne(client)

@@ -17,7 +17,7 @@ Namespace Lwcp
             End Get
         End Property
 
-        Public Property Name As String
+        Public Property Name As String Implements ILwcpMessageObject.Name
             Get
                 Return FullName.Name
             End Get
@@ -30,7 +30,7 @@ Namespace Lwcp
             End Set
         End Property
 
-        Public Property Id As String
+        Public Property Id As String Implements ILwcpMessageObject.Id
             Get
                 Return FullName.Id
             End Get
@@ -63,6 +63,10 @@ Namespace Lwcp
         ''' </summary>
         Public Function GetChildren() As IEnumerable(Of ILwcpMessageObject) Implements ILwcpMessageObject.GetChildren
             Return Children.ToArray
+        End Function
+
+        Public Function GetChild(name As String) As ILwcpMessageObject Implements ILwcpMessageObject.GetChild
+            Return GetChildren.GetChildByName(name)
         End Function
 
         Public Function GetProperties() As IEnumerable(Of ILwcpMessageProperty) Implements ILwcpMessageObject.GetProperties

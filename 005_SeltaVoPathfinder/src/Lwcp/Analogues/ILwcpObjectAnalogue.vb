@@ -4,7 +4,7 @@ Namespace Lwcp.Analogues
     ''' A message object that also exposes its properties and bubbles change notifications.
     ''' </summary>
     Public Interface ILwcpObjectAnalogue
-        Inherits ILwcpMessageObject, Collections.Concurrent.Generic.IThreadsafeBubblingNotifier
+        Inherits ILwcpMessageObject, IThreadsafeBubblingNotifier
 
         ReadOnly Property Properties As IList(Of ILwcpMessageProperty)
         Sub UpdateObject(ByVal message As ILwcpMessage, ByVal treeDepth As Integer)

@@ -70,12 +70,12 @@ Namespace Lwcp.Analogues
     ''' <summary>
     ''' Sets verified to True.
     ''' </summary>
-    Public Sub Verify() Implements ILwcpMessageProperty.Verify
+    Public Sub Verify()
       ' Only the write lock is taken here and no change event is raised. Nothing in this class
       ' sets the flag back to False after construction.
       Me.ThreadLocker.TryDuringWriteLock(Sub() m_Verified = True)
     End Sub
-    Public Overrides Function ToString() As String Implements ILwcpMessageProperty.ToString
+    Public Overrides Function ToString() As String
       Return LwcpMessageProperty.ToString(Me, False)
     End Function
 
@@ -94,7 +94,7 @@ Namespace Lwcp.Analogues
     ''' SapObject Id 
     ''' </summary>
     <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "")> <SapObjectId()> _
-    Public ReadOnly Property Name As String Implements ILwcpMessageProperty.Name
+    Public Property Name As String Implements ILwcpMessageProperty.Name
       Get
         Dim result As String = String.Empty
         ' The starting value is what the getter returns if TryDuringReadLock leaves result
@@ -102,24 +102,30 @@ Namespace Lwcp.Analogues
         Me.ThreadLocker.TryDuringReadLock(Function() m_PropertyName, result)
         Return result
       End Get
+      Set(ByVal v As String)
+        Me.SetProperty(Function() Me.Name, Function() m_PropertyName, v)
+      End Set
     End Property
     ''' <summary>
     ''' The value...
     ''' </summary>
     <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "")> _
-    Public ReadOnly Property Value As String Implements ILwcpMessageProperty.Value
+    Public Property Value As String Implements ILwcpMessageProperty.Value
       Get
         Dim result As String = String.Empty
         Me.ThreadLocker.TryDuringReadLock(Function() m_PropertyValue, result)
         Return result
       End Get
+      Set(ByVal v As String)
+        Me.SetProperty(Function() Me.Value, Function() m_PropertyValue, v)
+      End Set
     End Property
 
     ''' <summary>
     ''' The Help Text associated with the property
     ''' </summary>
     <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "")> _
-    Public Property PropertyHelp As String Implements ILwcpMessageProperty.PropertyHelp
+    Public Property PropertyHelp As String
       Get
         Dim result As String = String.Empty
         Me.ThreadLocker.TryDuringReadLock(Function() m_PropertyHelp, result)
@@ -136,7 +142,7 @@ Namespace Lwcp.Analogues
     ''' The Syntax Type associated with the property
     ''' </summary>
     <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "")> _
-    Public Property PropertySyntaxType As String Implements ILwcpMessageProperty.PropertySyntaxType
+    Public Property PropertySyntaxType As String
       Get
         Dim result As String = String.Empty
         Me.ThreadLocker.TryDuringReadLock(Function() m_PropertySyntaxType, result)
@@ -152,7 +158,7 @@ Namespace Lwcp.Analogues
     ''' The Read/Write Ability associated with the property
     ''' </summary>
     <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "")> _
-    Public Property PropertyReadWriteAbility As String Implements ILwcpMessageProperty.PropertyReadWriteAbility
+    Public Property PropertyReadWriteAbility As String
       Get
         Dim result As String = String.Empty
         Me.ThreadLocker.TryDuringReadLock(Function() m_PropertyReadWriteAbility, result)
@@ -168,7 +174,7 @@ Namespace Lwcp.Analogues
     ''' LastUpdated
     ''' </summary>
     <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "")> _
-    Public ReadOnly Property LastUpdated As DateTimeOffset Implements ILwcpMessageProperty.LastUpdated
+    Public ReadOnly Property LastUpdated As DateTimeOffset
       Get
         ' An unassigned DateTimeOffset equals DateTimeOffset.MinValue, the same value the
         ' constructor stores. A failed read therefore looks like "never updated".
@@ -182,7 +188,7 @@ Namespace Lwcp.Analogues
     ''' Verified
     ''' </summary>
     <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "")> _
-    Public ReadOnly Property Verified As Boolean Implements ILwcpMessageProperty.Verified
+    Public ReadOnly Property Verified As Boolean
       Get
         ' An unassigned Boolean is False, so a failed read reports the property as not verified.
         Dim result As Boolean
@@ -211,20 +217,20 @@ Namespace Lwcp.Analogues
     ''' For instance a Property value wants to change. The Property Raises this event. Its owning Then raises the event passing itself As the sender.
     ''' And so on up the chain.
     ''' </summary>
-    Public Event BubblePropertyChanging(ByVal sender As Object, ByVal e As IBubblePropertyChangingEventArgs) Implements IBubblingNotifier.BubblePropertyChanging
+    Public Event BubblePropertyChanging(ByVal sender As Object, ByVal e As IBubblePropertyChangingEventArgs) Implements IBubbleNotifyPropertyChanging.BubblePropertyChanging
 
 
     ''' <summary>
     ''' Raised by a member when it wants to announce that is has changed.
     ''' This event bubbles up through the object hierarchy to the root object.
     ''' </summary>
-    Public Event BubblePropertyChanged(ByVal sender As Object, ByVal e As IBubblePropertyChangedEventArgs) Implements IBubblingNotifier.BubblePropertyChanged
+    Public Event BubblePropertyChanged(ByVal sender As Object, ByVal e As IBubblePropertyChangedEventArgs) Implements IBubbleNotifyPropertyChanged.BubblePropertyChanged
 
 
     ''' <summary>
     ''' Raises the PropertyChanging event.
     ''' </summary>
-    Protected Overridable Sub OnPropertyChanging(ByVal e As IPropertyChangingEventArgs) Implements IThreadsafeBubblingNotifier.OnPropertyChanging
+    Protected Overridable Sub OnPropertyChanging(ByVal e As IPropertyChangingEventArgs)
       ' Handlers run one after another on the thread that calls this method. With no subscribers,
       ' RaiseEvent does nothing.
       RaiseEvent PropertyChanging(Me, e)
@@ -234,7 +240,7 @@ Namespace Lwcp.Analogues
     ''' <summary>
     ''' Raises the PropertyChanged event.
     ''' </summary>
-    Protected Overridable Sub OnPropertyChanged(ByVal e As IPropertyChangedEventArgs) Implements IThreadsafeBubblingNotifier.OnPropertyChanged
+    Protected Overridable Sub OnPropertyChanged(ByVal e As IPropertyChangedEventArgs)
       RaiseEvent PropertyChanged(Me, e)
     End Sub
 
@@ -242,7 +248,7 @@ Namespace Lwcp.Analogues
     ''' <summary>
     ''' Raises the BubblePropertyChanging event.
     ''' </summary>
-    Protected Overridable Sub OnBubblePropertyChanging(ByVal e As IBubblePropertyChangingEventArgs) Implements IThreadsafeBubblingNotifier.OnBubblePropertyChanging
+    Protected Overridable Sub OnBubblePropertyChanging(ByVal e As IBubblePropertyChangingEventArgs)
       ' The sender is always this object. Each level of the hierarchy re-raises with itself as
       ' sender, so a handler sees the nearest child, not the origin.
       RaiseEvent BubblePropertyChanging(Me, e)
@@ -252,7 +258,7 @@ Namespace Lwcp.Analogues
     ''' <summary>
     ''' Raises the BubblePropertyChanged event.
     ''' </summary>
-    Protected Overridable Sub OnBubblePropertyChanged(ByVal e As IBubblePropertyChangedEventArgs) Implements IThreadsafeBubblingNotifier.OnBubblePropertyChanged
+    Protected Overridable Sub OnBubblePropertyChanged(ByVal e As IBubblePropertyChangedEventArgs)
       RaiseEvent BubblePropertyChanged(Me, e)
     End Sub
 

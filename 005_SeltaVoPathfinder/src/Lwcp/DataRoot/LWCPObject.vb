@@ -32,7 +32,7 @@ Namespace Lwcp.DataRoot
         ''' </summary>
         <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "", False, "", "")> _
         <SapObjectId()> _
-        Public Property FullName() As LwcpMessageObjectFullName
+        Public Property FullName() As LwcpMessageObjectFullName Implements ILwcpMessageObject.FullName
             Get
                 ' Built fresh on each read from Name and Id, each read under its own lock. Changes
                 ' made to the returned object do not flow back into this one.
@@ -49,7 +49,7 @@ Namespace Lwcp.DataRoot
         End Property
 
         <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "", False, "", "")> _
-        Public Property Name() As String
+        Public Property Name() As String Implements ILwcpMessageObject.Name
             Get
                 Dim RetVal As String = String.Empty
                 ' A timeout of -1 waits without limit. If the lock is not taken the getter returns
@@ -70,7 +70,7 @@ Namespace Lwcp.DataRoot
         End Property
 
         <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "", False, "", "")> _
-        Public Property Id() As String
+        Public Property Id() As String Implements ILwcpMessageObject.Id
             Get
                 Dim RetVal As String = String.Empty
                 If m_Threadlocker.TryEnterReadLock(-1) Then
@@ -92,11 +92,11 @@ Namespace Lwcp.DataRoot
         ''' </summary>
         Private WithEvents cm_ObjectChildren As SapObjectList(Of ILwcpObject)
         ' ILwcpMessageObject.Children
-        Private ReadOnly Property Children() As System.Collections.Generic.IList(Of Message.ILwcpMessageObject) Implements ILwcpMessageObject.Children
+        Private ReadOnly Property Children() As System.Collections.Generic.IList(Of ILwcpMessageObject) Implements ILwcpMessageObject.Children
             Get
                 ' ToList builds a new list, so adding to or removing from the result leaves the
                 ' tree unchanged.
-                Return ObjectChildren.Cast(Of Message.ILwcpMessageObject).ToList
+                Return ObjectChildren.Cast(Of ILwcpMessageObject).ToList
             End Get
         End Property
         ' Lwcp strongly-typed property for baked code implementations. 
@@ -114,7 +114,7 @@ Namespace Lwcp.DataRoot
         Private ReadOnly Property Properties() As System.Collections.Generic.IList(Of ILwcpMessageProperty) Implements ILwcpObject.Properties
             Get
                 ' A new list each call, so changes to it do not reach cm_ObjectProperties.
-                Return cm_ObjectProperties.Cast(Of Message.ILwcpMessageProperty).ToList
+                Return cm_ObjectProperties.Cast(Of ILwcpMessageProperty).ToList
             End Get
         End Property
 
@@ -328,15 +328,19 @@ Namespace Lwcp.DataRoot
             Return RetVal
         End Function
 
-        Public Function GetChildren() As IEnumerable(Of Message.ILwcpMessageObject) Implements Message.ILwcpMessageObject.GetChildren
+        Public Function GetChildren() As IEnumerable(Of ILwcpMessageObject) Implements ILwcpMessageObject.GetChildren
             Return Me.ObjectChildren.ToArray()
         End Function
 
-        Public Function GetProperties() As IEnumerable(Of Message.ILwcpMessageProperty) Implements Message.ILwcpMessageObject.GetProperties
+        Public Function GetChild(ByVal name As String) As ILwcpMessageObject Implements ILwcpMessageObject.GetChild
+            Return Me.GetChildren.GetChildByName(name)
+        End Function
+
+        Public Function GetProperties() As IEnumerable(Of ILwcpMessageProperty) Implements ILwcpMessageObject.GetProperties
             Return Me.ObjectProperties.ToArray()
         End Function
 
-        Public Function GetProperty(ByVal name As String) As Message.ILwcpMessageProperty Implements Message.ILwcpMessageObject.GetProperty
+        Public Function GetProperty(ByVal name As String) As ILwcpMessageProperty Implements ILwcpMessageObject.GetProperty
             Dim RetVal = Me.GetProperties.GetPropertyByName(name)
             Return RetVal
         End Function
@@ -546,7 +550,7 @@ Namespace Lwcp.DataRoot
 
         Private m_Verified As Boolean
         <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT, False, False, "", False, "", "")> _
-        Public ReadOnly Property Verified() As Boolean Implements ILwcpMessageProperty.Verified
+        Public ReadOnly Property Verified() As Boolean
             Get
                 Dim RetVal As Boolean
                 If m_Threadlocker.TryEnterReadLock(-1) Then

@@ -6,7 +6,7 @@ Namespace Lwcp.DataRoot
     ''' Object that represents data transmitted back and forth with the CoProcessor.
     ''' </summary>
     <Sap2.SapObject()> _
-    Public Class LwcpRoot : Inherits Sap2.SapObject : Implements DataRoot.ILwcpRoot : Implements DataRoot.ILwcpMessageObject
+    Public Class LwcpRoot : Inherits Sap2.SapObject : Implements ILwcpRoot : Implements ILwcpMessageObject
 
 
         ''' <summary>
@@ -25,7 +25,7 @@ Namespace Lwcp.DataRoot
         ''' Guards m_Name and m_Id; the field initializer runs before the constructor body, so the
         ''' lock already exists when New takes it.
         ''' </summary>
-        Protected m_Threadlocker As New Threading.ReaderWriterLockSlim
+        Protected m_Threadlocker As New System.Threading.ReaderWriterLockSlim
 
 #Region "Event defs"
 
@@ -40,7 +40,7 @@ Namespace Lwcp.DataRoot
         ''' <summary>
         ''' Built fresh from Name and Id on every read.
         ''' </summary>
-        Public Property FullName As LwcpMessageObjectFullName
+        Public Property FullName As LwcpMessageObjectFullName Implements ILwcpMessageObject.FullName
             Get
                 Dim returnValue As New LwcpMessageObjectFullName(Me.Name, Me.Id)
 
@@ -71,7 +71,7 @@ Namespace Lwcp.DataRoot
 
 #Region " Name Property"
 
-        Public Property Name As String
+        Public Property Name As String Implements ILwcpMessageObject.Name
             Get
                 Dim returnValue As String = String.Empty
 
@@ -97,7 +97,7 @@ Namespace Lwcp.DataRoot
 #Region "Id property."
 
 
-        Public Property Id As String
+        Public Property Id As String Implements ILwcpMessageObject.Id
             Get
                 Dim returnValue As String = String.Empty
 
@@ -123,13 +123,13 @@ Namespace Lwcp.DataRoot
         ''' <summary>
         ''' Returns a new list on each call; adding to or removing from it does not change Children.
         ''' </summary>
-        Private ReadOnly Property ILwcpMessageObject_Children As IList(Of ILwcpMessageObject) Implements DataRoot.ILwcpMessageObject.Children
+        Private ReadOnly Property ILwcpMessageObject_Children As IList(Of ILwcpMessageObject) Implements ILwcpMessageObject.Children
             Get
                 Return Me.Children.Cast(Of ILwcpMessageObject)().ToList()
             End Get
         End Property
 
-        Private ReadOnly Property ILwcpRoot_Children As Collections.Concurrent.Generic.IConcurrentCollection(Of ILwcpMessageObject) Implements DataRoot.ILwcpRoot.Children
+        Private ReadOnly Property ILwcpRoot_Children As Collections.Concurrent.Generic.IConcurrentCollection(Of ILwcpMessageObject) Implements ILwcpRoot.Children
             Get
                 ' Copies the children into a new collection on every access, so callers get a
                 ' snapshot.
@@ -370,7 +370,7 @@ Namespace Lwcp.DataRoot
             Dim returnValue As Object
             Dim currentType As Type = source.GetType
             Dim objectEnded As Boolean
-            Dim targetProperty As Reflection.PropertyInfo
+            Dim targetProperty As System.Reflection.PropertyInfo
             Dim hasIndexer As Boolean
 
             For Each proName As String In properties
@@ -379,7 +379,7 @@ Namespace Lwcp.DataRoot
                 targetProperty = currentType.GetProperty(proName)
 
                 If targetProperty Is Nothing Then
-                    Dim defaultMembers() As Reflection.MemberInfo = currentType.GetDefaultMembers()
+                    Dim defaultMembers() As System.Reflection.MemberInfo = currentType.GetDefaultMembers()
                     If defaultMembers.Count > 0 Then
                         Dim defaultProperty As String = defaultMembers.First().Name
 
@@ -441,7 +441,7 @@ Namespace Lwcp.DataRoot
             Dim currentObject As Object = source
             Dim currentType As Type = source.GetType
             Dim objectEnded As Boolean
-            Dim targetProperty As Reflection.PropertyInfo
+            Dim targetProperty As System.Reflection.PropertyInfo
             Dim hasIndexer As Boolean
             Dim defaultProperty As String
             Dim currentLwcpObject As LwcpObject
@@ -452,7 +452,7 @@ Namespace Lwcp.DataRoot
                 targetProperty = currentType.GetProperty(proName)
 
                 If targetProperty Is Nothing Then
-                    Dim defaultMembers() As Reflection.MemberInfo = currentType.GetDefaultMembers()
+                    Dim defaultMembers() As System.Reflection.MemberInfo = currentType.GetDefaultMembers()
                     If defaultMembers.Count > 0 Then
                         defaultProperty = defaultMembers.First().Name
 
@@ -515,6 +515,10 @@ Namespace Lwcp.DataRoot
             Return Children.Cast(Of ILwcpMessageObject)()
         End Function
 
+        Public Function GetChild(name As String) As ILwcpMessageObject Implements ILwcpMessageObject.GetChild
+            Return Me.GetChildren.GetChildByName(name)
+        End Function
+
         ''' <summary>
         ''' The root carries no LWCP properties of its own, so this is always an empty list and
         ''' GetProperty always returns Nothing.
@@ -527,7 +531,7 @@ Namespace Lwcp.DataRoot
             Return Nothing
         End Function
 
-        Public Function Serialize() As String
+        Public Function Serialize() As String Implements IDataRoot.Serialize
             Return String.Empty
         End Function
 
@@ -584,6 +588,7 @@ Namespace Lwcp.DataRoot
             If targetObject IsNot Nothing Then
                 ' message is never Nothing here, because targetObject can only be set when a
                 ' message exists.
+                TryCast(targetObject, LwcpObject)?.Verify()
                 For Each propString As String In message.PropertyList
                     property01 = LwcpMessageProperty.Parse(propString)
 
@@ -592,6 +597,17 @@ Namespace Lwcp.DataRoot
                     For Each propName As String In propertiesChanged
                         returnValue.Add(New SapObjectPropertyChangedEventArgs(targetObject, propName, Nothing))
                     Next
+
+                    ' What the device reports is verified; a property held in the object's own
+                    ' list (not one of its typed properties) takes the value there.
+                    Dim heldProperty As LwcpProperty = TryCast(TryCast(targetObject, ILwcpObject)?.Properties.GetPropertyByName(property01.Name), LwcpProperty)
+                    If heldProperty IsNot Nothing Then
+                        If heldProperty.Value <> property01.Value Then
+                            heldProperty.Value = property01.Value
+                            returnValue.Add(New SapObjectPropertyChangedEventArgs(heldProperty, "Value", Nothing))
+                        End If
+                        heldProperty.Verify()
+                    End If
 
                 Next
 

@@ -74,7 +74,7 @@ Namespace Lwcp.DataRoot
                      False,
                      "",
                      "")> _
-        Public Overridable Property FullName As LwcpMessageObjectFullName
+        Public Overridable Property FullName As LwcpMessageObjectFullName Implements ILwcpObject.FullName
             Get
                 ' The name part comes from the runtime type, so a subclass reports its own class
                 ' name and only the Id is stored. For a VMODE with Id "2" this builds the full
@@ -108,7 +108,7 @@ Namespace Lwcp.DataRoot
                      False,
                      "",
                      "")> _
-        Public Overridable Property Name As String
+        Public Overridable Property Name As String Implements ILwcpObject.Name
             Get
                 ' Always the runtime type name. The setter below discards its value, so Name
                 ' cannot be changed through this property.
@@ -135,7 +135,7 @@ Namespace Lwcp.DataRoot
                                 "",
                                 "")> _
         <SapObjectId()> _
-        Public Property Id() As String
+        Public Property Id() As String Implements ILwcpObject.Id
             Get
                 Dim returnval As String = String.Empty
                 ' A timeout of -1 waits without limit, so this either returns True or throws. The
@@ -282,6 +282,10 @@ Namespace Lwcp.DataRoot
         ''' <history>
         ''' 12/31/2012	Created
         ''' </history>
+        Public Function GetChild(name As String) As ILwcpMessageObject Implements ILwcpObject.GetChild
+            Return Me.GetChildren().GetChildByName(name)
+        End Function
+
         Public Function GetProperties() As IEnumerable(Of ILwcpMessageProperty) Implements ILwcpObject.GetProperties
             ' Only public properties carrying SapPropertyAttribute are listed, minus the generic
             ' base ones and any whose name starts with "Object". Dynamic entries in
@@ -341,7 +345,8 @@ Namespace Lwcp.DataRoot
                             ' With boolSkipGenerics set, the base identification properties are
                             ' dropped so only the object's own data remains. FriendlyName on this
                             ' class is decorated, so it is listed when the flag is False.
-                            If Not String.Equals(p.Name, SapObject.sm_FriendlyName) AndAlso Not String.Equals(p.Name, SapObject.sm_SapId_PropertyName) AndAlso Not String.Equals(p.Name, SapObject.sm_SapObjectType_PropertyName) AndAlso Not String.Equals(p.Name, SapObject.sm_SubVersion_PropertyName) Then
+                            ' StaticObject's own FullName, Name and Id are identification too.
+                            If Not String.Equals(p.Name, SapObject.sm_FriendlyName) AndAlso Not String.Equals(p.Name, SapObject.sm_SapId_PropertyName) AndAlso Not String.Equals(p.Name, SapObject.sm_SapObjectType_PropertyName) AndAlso Not String.Equals(p.Name, SapObject.sm_SubVersion_PropertyName) AndAlso GetType(StaticObject).GetProperty(p.Name) Is Nothing Then
                                 returnList.Add(p.Name)
                             End If
                         Else

@@ -113,9 +113,9 @@ Namespace Lwcp.DataRoot
             Me.OnBubblePropertyChanged(e.CopyAndAppendObjectPath(Me))
         End Sub
 
-        Public Event BubblePropertyChanged(ByVal sender As Object, ByVal e As IBubblePropertyChangedEventArgs) Implements INotifyBubblePropertyChanged.BubblePropertyChanged
+        Public Event BubblePropertyChanged(ByVal sender As Object, ByVal e As IBubblePropertyChangedEventArgs) Implements IBubbleNotifyPropertyChanged.BubblePropertyChanged
 
-        Public Event BubblePropertyChanging(ByVal sender As Object, ByVal e As IBubblePropertyChangingEventArgs) Implements INotifyBubblePropertyChanging.BubblePropertyChanging
+        Public Event BubblePropertyChanging(ByVal sender As Object, ByVal e As IBubblePropertyChangingEventArgs) Implements IBubbleNotifyPropertyChanging.BubblePropertyChanging
 
         Public Event PropertyChanged(ByVal sender As Object, ByVal e As IPropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
 
@@ -242,7 +242,7 @@ Namespace Lwcp.DataRoot
         ''' <value></value>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public ReadOnly Property ObjectChildren As SeltaVo.Collections.Concurrent.Generic.BubblingNotifyingCollection(Of ILwcpObjectAnalogue)
+        Public Overridable ReadOnly Property ObjectChildren As SeltaVo.Collections.Concurrent.Generic.BubblingNotifyingCollection(Of ILwcpObjectAnalogue)
             Get
                 Dim oc As SeltaVo.Collections.Concurrent.Generic.BubblingNotifyingCollection(Of ILwcpObjectAnalogue) = Nothing
 
@@ -318,7 +318,7 @@ Namespace Lwcp.DataRoot
 
             ' Reflection runs on every call. GetProperty calls this as well, and ToString calls it
             ' twice.
-            For Each pi As Reflection.PropertyInfo In Me.GetType.GetProperties
+            For Each pi As System.Reflection.PropertyInfo In Me.GetType.GetProperties
                 If (sapNames.Contains(pi.Name)) Then
                     ' ToString on the value throws when a decorated property returns Nothing, so
                     ' every SAP-decorated property must yield a value.
@@ -355,7 +355,7 @@ Namespace Lwcp.DataRoot
             ' Declare helper variables.
             Dim attributes() As Object
             ' cycle property infos of props that can be read...
-            For Each pi As Reflection.PropertyInfo In target.GetType().GetProperties()
+            For Each pi As System.Reflection.PropertyInfo In target.GetType().GetProperties()
                 ' scan all attributes of pi
                 attributes = pi.GetCustomAttributes(GetType(SapPropertyAttribute), False)
                 ' if any found than...

@@ -272,7 +272,7 @@ Namespace Lwcp.DataRoot.Generic.Element
             Return GetSeeds(Me)
         End Function
 
-        Public Shared Function GetSeeds(fader As FaCH) As List(Of String)
+        Public Shared Overloads Function GetSeeds(fader As FaCH) As List(Of String)
             Dim obj As New List(Of String)
             Dim SAPPropList As List(Of String) = StaticObject.GetSapDecoratedPropertyNames(fader, True)
 

@@ -10,7 +10,7 @@ Public Class Engine
     ''' Guards only swaps of the two engine references, not the contents of the Vmixer or
     ''' VmodeEngine.
     ''' </summary>
-    Protected m_ThreadLocker As New Threading.ReaderWriterLockSlim
+    Protected m_ThreadLocker As New System.Threading.ReaderWriterLockSlim
 
     ''' <summary>
     ''' Gets the Vmixer

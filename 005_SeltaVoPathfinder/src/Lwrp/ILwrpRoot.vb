@@ -4,6 +4,7 @@ Imports SeltaVo.Pathfinder.Sap2
 Namespace Lwrp
     Public Interface ILwrpRoot
         Inherits IDataRoot
+        Inherits ISapObject
 
         Property Ver As Ver
         Property Ip As Ip

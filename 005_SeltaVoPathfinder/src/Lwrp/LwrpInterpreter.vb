@@ -462,7 +462,7 @@ Namespace Lwrp
 
                     If m_ThreadLocker.TryEnterWriteLock(-1) Then
 
-                        m_LevelTwo_SyncCompleteTimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+                        m_LevelTwo_SyncCompleteTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
 
                         m_LevelTwo_SyncCompleteTimer_Set = False
                         m_LevelTwo_Syncing = False
@@ -481,7 +481,7 @@ Namespace Lwrp
                         ' The period is infinite, so the timer fires once after the check delay.
                         ' It is re-armed on every incomplete check.
                         m_LevelTwo_SyncCompleteTimer.Change(m_LevelTwo_SyncCompleteTimer_CheckDelay,
-                                                            TimeSpan.FromMilliseconds(Threading.Timeout.Infinite))
+                                                            TimeSpan.FromMilliseconds(System.Threading.Timeout.Infinite))
                         m_LevelTwo_SyncCompleteTimer_Set = True
 
                         m_ThreadLocker.ExitWriteLock()
@@ -720,14 +720,14 @@ Namespace Lwrp
 
                 If client IsNot Nothing Then
 
-                    If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                    If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
 
                         AddHandler client.LwrpCommandRx, clientCommandRxHandler
 
                         AddHandler client.Connection_Established,
                             AddressOf ConnectionEstablished
 
-                    ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                    ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
 
                         RemoveHandler client.LwrpCommandRx, clientCommandRxHandler
 

@@ -559,9 +559,9 @@ Namespace Lwrp
             If e.ChangedItem IsNot Nothing Then
                 Dim gpInput As Elements.Gpio = TryCast(e.ChangedItem, Elements.Gpio)
                 If gpInput IsNot Nothing Then
-                    If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                    If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                         AddHandler gpInput.NeedGpioName, AddressOf m_Gpios_NeedGpioName
-                    ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                    ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
                         RemoveHandler gpInput.NeedGpioName, AddressOf m_Gpios_NeedGpioName
                     End If
                 End If
@@ -803,7 +803,7 @@ Namespace Lwrp
         ''' <summary>
         ''' Returns exactly what ToString returns.
         ''' </summary>
-        Public Function Serialize() As String
+        Public Function Serialize() As String Implements IDataRoot.Serialize
             Return Me.ToString()
         End Function
 
@@ -812,7 +812,7 @@ Namespace Lwrp
         ''' exception from any element is logged, and the text built so far is returned. The order
         ''' is Set, Ver, Ip, Src, Dst, Icom, Gpo, Cfg, Gpi, Levels.
         ''' </summary>
-        Public Shared Function ToString(target As LwrpRoot) As String
+        Public Overloads Shared Function ToString(target As LwrpRoot) As String
             Dim returnString As String = String.Empty
 
 

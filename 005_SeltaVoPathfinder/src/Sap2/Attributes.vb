@@ -65,6 +65,9 @@ Namespace Sap2
         Public Property IsSimpleUi As Boolean
         Public Property UiDescription As String
         Public Property UiAlias As String
+        ''' <summary>Set by the LWRP elements; nothing reads them yet.</summary>
+        Public Property Unwatched As Boolean
+        Public Property isFullySupported As Boolean
 
         ''' <summary>
         ''' None is 0 and is the default. Inserting a member renumbers every member after it.

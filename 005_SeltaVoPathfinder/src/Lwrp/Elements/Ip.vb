@@ -179,9 +179,9 @@ Namespace Lwrp.Elements
             ' a shared property, so the argument passed to GetValue is ignored. A value that is
             ' Nothing or empty is left out, so an Ip with no values set renders as the element
             ' name followed by CRLF.
-            For Each field As Reflection.PropertyInfo In typeOfAttributeNames.GetProperties()
+            For Each field As System.Reflection.PropertyInfo In typeOfAttributeNames.GetProperties()
                 If field IsNot Nothing Then
-                    Dim matchingProperty As Reflection.PropertyInfo = source.GetType().GetProperty(field.Name)
+                    Dim matchingProperty As System.Reflection.PropertyInfo = source.GetType().GetProperty(field.Name)
                     If matchingProperty IsNot Nothing Then
                         Dim value As Object = matchingProperty.GetValue(source, New Object() {})
                         If value IsNot Nothing Then

@@ -36,7 +36,7 @@ Namespace Lwrp.Elements
             Return True
         End Function
 
-        Public Function ShallowCopy() As Lvl
+        Public Overloads Function ShallowCopy() As Lvl
             Return ShallowCopy(Me)
         End Function
         Public Overloads Overrides Function Equals(target As ILwrpIndexedElement) As Boolean

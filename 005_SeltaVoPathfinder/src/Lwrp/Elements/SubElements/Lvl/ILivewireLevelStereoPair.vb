@@ -5,7 +5,7 @@ Imports SeltaVo.Pathfinder.Lwrp.Elements.SubElements
 Namespace Lwrp.Elements.SubElements.Lvl
 
     Public Interface ILivewireLevelStereoPair
-        Inherits ILwrpIndexedElement
+        Inherits ILwrpIndexedElement, ILivewireLevel
 
         ''' <summary>
         ''' Redeclared here, so implementers must map ToString to it with an Implements clause.

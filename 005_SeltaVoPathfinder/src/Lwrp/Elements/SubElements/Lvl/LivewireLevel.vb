@@ -95,14 +95,12 @@ Namespace Lwrp.Elements.SubElements.Lvl
 #End Region
 
 #Region "Clip_State"
-    Public Overridable Property Clip_State As String
+    Public Overridable ReadOnly Property Clip_State As String
       Get
         Dim returnValue As String = String.Empty
         m_ThreadLocker.TryDuringReadLock(Of String)(Function() m_Clip_State, returnValue, -1)
         Return returnValue
       End Get
-      Set(ByVal value As String)
-      End Set
     End Property
 
     Public NotInheritable Class Clip_States
@@ -113,14 +111,12 @@ Namespace Lwrp.Elements.SubElements.Lvl
 #End Region
 
 #Region "Low_State"
-    Public Overridable Property Low_State As String
+    Public Overridable ReadOnly Property Low_State As String
       Get
         Dim returnValue As String = String.Empty
         m_ThreadLocker.TryDuringReadLock(Of String)(Function() m_Low_State, returnValue, -1)
         Return returnValue
       End Get
-      Set(ByVal value As String)
-      End Set
     End Property
 
     Public NotInheritable Class Low_States

@@ -5,10 +5,22 @@
 '         SET <object> <p>=<v>[,<p>=<v>]   -> stored, then indi <object> <p>=<v> to every LWCP link
 '         objects: VMIX.SUB#s.IN#i (State, Gain, TimeUp, TimeDown) and VMIX.SUB#s (Master_Gain,
 '         TimeUp, TimeDown); gains and times in tenths.
-'   LWRP  IP                               -> IP address <a> netmask <m> gateway <g> hostname <h>
-'         DST                              -> DST <n> ADDR:"<stream> <name>" for each destination
-'         DST <n> ADDR:"<stream> <name>"   -> stored, then that DST line to every LWRP link
+'   LWRP  (the engine as an LWRP device; its port and password are settings: arguments or fields)
+'         LOGIN [pwd]                      -> nothing, or ERROR 1004 invalid password
+'         PASSWD <old> <new>               -> password changed, or ERROR 1004 invalid password
+'         VER                              -> VER LWRP:.. DEVN:.. SYSV:.. NSRC NDST NGPI NGPO (counts of the state)
+'         IP [key value ...]               -> IP address <a> netmask <m> gateway <g> hostname <h>
+'         SET | ICOM [ATTR:v ...]          -> the section's line; attributes given are stored first
+'         SRC | DST | INP | MIX [n [ATTR:v ...]] -> one line per element (SRC <n> PSNM:"..." ...);
+'                                             attributes given are stored first
+'         CFG GPO [n ATTR:v ...]           -> CFG GPO <n> NAME:.. lines, likewise
+'         GPI | GPO [n <pins> [DURATION:ms]] -> GPI|GPO <n> <pins> lines; x keeps a pin, h/l sets it,
+'                                             a DURATION sets it back after ms
+'         ADD GPI | ADD GPO                -> the current GPI or GPO lines
+'         BEGIN ... EXE|END                -> the lines between run together at EXE (or END)
+'         SAVE                             -> nothing;  anything else -> ERROR 1000 bad command
 '         MTR OCH|ICH <n>                  -> MTR OCH|ICH <n> PEEK:<l>:<r> RMS:<l>:<r> (tenths of dB)
+'         Every change is sent to every LWRP link as the element's line (DST <n> ADDR:"..." ...).
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.IO
@@ -17,11 +29,16 @@ Public Class Engine
     Public ReadOnly Address As String
     Public ReadOnly LwcpPort, LwrpPort As Integer
     Public HostName As String = "Engine"
+    Public DeviceName As String = "Engine"
+    Public Password As String = ""
 
     ' The whole state, guarded by Lock.
     Private ReadOnly Lock As New Object
     Private ReadOnly Values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-    Private ReadOnly Destinations As New SortedDictionary(Of Integer, String)
+    ' LWRP elements: "SRC", "DST", "INP", "MIX", "CFG GPO" -> number -> attributes; "SET", "ICOM" -> number 0.
+    Private ReadOnly Elements As New Dictionary(Of String, SortedDictionary(Of Integer, Dictionary(Of String, String)))(StringComparer.OrdinalIgnoreCase)
+    ' "GPI", "GPO" -> port -> pin states, e.g. "hhlhh".
+    Private ReadOnly Ports As New Dictionary(Of String, SortedDictionary(Of Integer, String))(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly Meters As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly LwcpLinks As New List(Of StreamWriter)
     Private ReadOnly LwrpLinks As New List(Of StreamWriter)
@@ -95,18 +112,49 @@ Public Class Engine
     End Sub
 
     Public Function GetDestination(ByVal n As Integer) As String
-        SyncLock Lock
-            Dim v As String = Nothing
-            Destinations.TryGetValue(n, v)
-            Return v
-        End SyncLock
+        Return GetAttribute("DST", n, "ADDR")
     End Function
 
     ''' <summary>Routes a stream to destination n and tells every LWRP link.</summary>
     Public Sub SetDestination(ByVal n As Integer, ByVal addr As String)
+        SetAttribute("DST", n, "ADDR", addr)
+    End Sub
+
+    Public Function GetAttribute(ByVal element As String, ByVal n As Integer, ByVal attr As String) As String
         SyncLock Lock
-            Destinations(n) = addr
-            Broadcast(LwrpLinks, DstLine(n))
+            Dim v As String = Nothing
+            If Elements.ContainsKey(element) AndAlso Elements(element).ContainsKey(n) Then Elements(element)(n).TryGetValue(attr, v)
+            Return v
+        End SyncLock
+    End Function
+
+    ''' <summary>Changes an attribute of an LWRP element on the device side and tells every LWRP link.</summary>
+    Public Sub SetAttribute(ByVal element As String, ByVal n As Integer, ByVal attr As String, ByVal value As String)
+        SyncLock Lock
+            Attributes(element, n)(attr) = value
+            Broadcast(LwrpLinks, ElementLine(element, n))
+        End SyncLock
+    End Sub
+
+    Public Function GetPins(ByVal kind As String, ByVal n As Integer) As String
+        SyncLock Lock
+            Dim v As String = Nothing
+            If Ports.ContainsKey(kind) Then Ports(kind).TryGetValue(n, v)
+            Return v
+        End SyncLock
+    End Function
+
+    ''' <summary>Sets the pins of GPI or GPO port n on the device side (x keeps a pin) and tells every LWRP link.</summary>
+    Public Sub SetPins(ByVal kind As String, ByVal n As Integer, ByVal pins As String)
+        SyncLock Lock
+            If Not Ports.ContainsKey(kind) Then Ports(kind.ToUpperInvariant()) = New SortedDictionary(Of Integer, String)
+            Dim current As String = If(GetPins(kind, n), "")
+            Dim result As New Text.StringBuilder(current.PadRight(Math.Max(current.Length, pins.Length), "h"c))
+            For i = 0 To pins.Length - 1
+                If Char.ToLowerInvariant(pins(i)) <> "x"c Then result(i) = Char.ToLowerInvariant(pins(i))
+            Next
+            Ports(kind)(n) = result.ToString()
+            Broadcast(LwrpLinks, kind.ToUpperInvariant() & " " & n & " " & Ports(kind)(n))
         End SyncLock
     End Sub
 
@@ -133,6 +181,7 @@ Public Class Engine
         Dim Stream = Client.GetStream()
         Dim Reader As New StreamReader(Stream, Text.Encoding.ASCII)
         Dim Writer As New StreamWriter(Stream, Text.Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
+        Dim Batch As List(Of String) = Nothing
         SyncLock Lock
             Links.Add(Writer)
         End SyncLock
@@ -144,7 +193,7 @@ Public Class Engine
                 SyncLock Lock
                     Received.Enqueue(line)
                     If Received.Count > 2000 Then Received.Dequeue()
-                    For Each reply In If(isLwcp, Lwcp(line), Lwrp(line))
+                    For Each reply In If(isLwcp, Lwcp(line), Lwrp(line, Batch))
                         Writer.WriteLine(reply)
                     Next
                 End SyncLock
@@ -178,24 +227,80 @@ Public Class Engine
         Return replies
     End Function
 
-    ' Called under Lock.
-    Private Function Lwrp(ByVal line As String) As List(Of String)
+    ' Called under Lock. Batch holds the lines of a BEGIN batch of this link.
+    Private Function Lwrp(ByVal line As String, ByRef Batch As List(Of String)) As List(Of String)
         Dim replies As New List(Of String)
         Dim parts() As String = line.Trim().Split({" "c}, 3, StringSplitOptions.RemoveEmptyEntries)
+        Dim command As String = parts(0).ToUpperInvariant()
+        Dim rest As String = If(parts.Length > 1, line.Trim().Substring(parts(0).Length).Trim(), "")
         Dim n As Integer
-        Select Case parts(0).ToUpperInvariant()
+        If Batch IsNot Nothing AndAlso command <> "EXE" AndAlso command <> "END" Then
+            Batch.Add(line)
+            Return replies
+        End If
+        Select Case command
+            Case "BEGIN"
+                Batch = New List(Of String)
+            Case "EXE", "END"
+                Dim lines As List(Of String) = If(Batch, New List(Of String))
+                Batch = Nothing
+                For Each batchLine In lines
+                    replies.AddRange(Lwrp(batchLine, Batch))
+                Next
+            Case "LOGIN"
+                If rest <> Password Then replies.Add("ERROR 1004 invalid password")
+            Case "PASSWD"
+                Dim words() As String = line.Trim().Split(" "c)
+                If words.Length = 3 AndAlso words(1) = Password Then Password = words(2) Else replies.Add("ERROR 1004 invalid password")
+            Case "SAVE"
+            Case "VER"
+                replies.Add("VER LWRP:1.0 DEVN:" & Quote(DeviceName) & " SYSV:1.0 NSRC:" & Count("SRC") & " NDST:" & Count("DST") &
+                            " NGPI:" & If(Ports.ContainsKey("GPI"), Ports("GPI").Count, 0) & " NGPO:" & If(Ports.ContainsKey("GPO"), Ports("GPO").Count, 0))
             Case "IP"
-                replies.Add("IP address " & Address & " netmask 255.0.0.0 gateway 0.0.0.0 hostname " & HostName)
-            Case "DST"
-                If parts.Length = 1 Then
-                    For Each d In Destinations.Keys
-                        replies.Add(DstLine(d))
-                    Next
-                ElseIf Integer.TryParse(parts(1), n) Then
-                    If parts.Length = 3 AndAlso parts(2).StartsWith("ADDR:", StringComparison.OrdinalIgnoreCase) Then
-                        SetDestination(n, parts(2).Substring(5).Trim(""""c))
-                    Else
-                        replies.Add(DstLine(n))
+                Dim words() As String = rest.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                For i = 0 To words.Length - 2 Step 2
+                    If words(i).Equals("hostname", StringComparison.OrdinalIgnoreCase) Then HostName = words(i + 1).Trim(""""c)
+                Next
+                Dim ipLine As String = "IP address " & Address & " netmask 255.0.0.0 gateway 0.0.0.0 hostname " & HostName
+                If words.Length > 0 Then Broadcast(LwrpLinks, ipLine) Else replies.Add(ipLine)
+            Case "SET", "ICOM"
+                If rest = "" Then
+                    replies.Add(ElementLine(command, 0))
+                Else
+                    ApplyAttributes(command, 0, rest)
+                End If
+            Case "SRC", "DST", "INP", "MIX", "CFG"
+                Dim element As String = command
+                If command = "CFG" Then
+                    If Not rest.ToUpperInvariant().StartsWith("GPO") Then Return Bad(replies)
+                    element = "CFG GPO"
+                    rest = rest.Substring(3).Trim()
+                End If
+                Dim words() As String = rest.Split({" "c}, 2, StringSplitOptions.RemoveEmptyEntries)
+                If words.Length = 0 Then
+                    If Elements.ContainsKey(element) Then replies.AddRange(Elements(element).Keys.Select(Function(k) ElementLine(element, k)))
+                ElseIf Not Integer.TryParse(words(0), n) Then
+                    Return Bad(replies)
+                ElseIf words.Length = 1 Then
+                    replies.Add(ElementLine(element, n))
+                Else
+                    ApplyAttributes(element, n, words(1))
+                End If
+            Case "GPI", "GPO", "ADD"
+                Dim kind As String = command
+                If command = "ADD" Then kind = rest.ToUpperInvariant() : rest = ""
+                If kind <> "GPI" AndAlso kind <> "GPO" Then Return Bad(replies)
+                Dim words() As String = rest.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                If words.Length = 0 Then
+                    If Ports.ContainsKey(kind) Then replies.AddRange(Ports(kind).Select(Function(p) kind & " " & p.Key & " " & p.Value))
+                ElseIf words.Length < 2 OrElse Not Integer.TryParse(words(0), n) Then
+                    Return Bad(replies)
+                Else
+                    Dim before As String = GetPins(kind, n)
+                    SetPins(kind, n, words(1))
+                    Dim ms As Integer
+                    If before IsNot Nothing AndAlso words.Length > 2 AndAlso words(2).ToUpperInvariant().StartsWith("DURATION:") AndAlso Integer.TryParse(words(2).Substring(9), ms) Then
+                        Threading.Tasks.Task.Delay(ms).ContinueWith(Sub(t) SetPins(kind, n, before))
                     End If
                 End If
             Case "MTR"
@@ -205,12 +310,47 @@ Public Class Engine
                     If Not Meters.TryGetValue(channel, level) Then level = "PEEK:-600:-600 RMS:-700:-700"
                     replies.Add("MTR " & channel & " " & level)
                 End If
+            Case Else
+                Return Bad(replies)
         End Select
         Return replies
     End Function
 
-    Private Function DstLine(ByVal n As Integer) As String
-        Return "DST " & n & " ADDR:""" & GetDestination(n) & """"
+    Private Shared Function Bad(ByVal replies As List(Of String)) As List(Of String)
+        replies.Add("ERROR 1000 bad command")
+        Return replies
+    End Function
+
+    ' Called under Lock: stores ATTR:value pairs (values may be quoted) and tells every LWRP link.
+    Private Sub ApplyAttributes(ByVal element As String, ByVal n As Integer, ByVal pairs As String)
+        For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(pairs, "([\w.]+):(""[^""]*""|\S*)")
+            Attributes(element, n)(m.Groups(1).Value.ToUpperInvariant()) = m.Groups(2).Value.Trim(""""c)
+        Next
+        Broadcast(LwrpLinks, ElementLine(element, n))
+    End Sub
+
+    ' Called under Lock.
+    Private Function Attributes(ByVal element As String, ByVal n As Integer) As Dictionary(Of String, String)
+        If Not Elements.ContainsKey(element) Then Elements(element.ToUpperInvariant()) = New SortedDictionary(Of Integer, Dictionary(Of String, String))
+        If Not Elements(element).ContainsKey(n) Then Elements(element)(n) = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Return Elements(element)(n)
+    End Function
+
+    Private Function Count(ByVal element As String) As Integer
+        Return If(Elements.ContainsKey(element), Elements(element).Count, 0)
+    End Function
+
+    ' "DST 2 ADDR:"239.192.0.3" NAME:Out", "SET ADIP:..."; an ADDR is always quoted.
+    Private Function ElementLine(ByVal element As String, ByVal n As Integer) As String
+        Dim result As String = element.ToUpperInvariant() & If(element = "SET" OrElse element = "ICOM", "", " " & n)
+        For Each kv In Attributes(element, n)
+            result &= " " & kv.Key & ":" & If(kv.Key = "ADDR", """" & kv.Value & """", Quote(kv.Value))
+        Next
+        Return result
+    End Function
+
+    Private Shared Function Quote(ByVal value As String) As String
+        Return If(value = "" OrElse value.Contains(" ") OrElse value.Contains("."), """" & value & """", value)
     End Function
 
     Private Shared Sub Broadcast(ByVal Links As List(Of StreamWriter), ByVal line As String)
@@ -225,11 +365,11 @@ Public Class Engine
 End Class
 
 Module Program
-    ''' <summary>Engine.exe [address] [LWCP port] [LWRP port]; defaults 127.0.0.1 4010 93.</summary>
+    ''' <summary>Engine.exe [address] [LWCP port] [LWRP port] [LWRP password]; defaults 127.0.0.1 4010 93, no password.</summary>
     Sub Main(ByVal args() As String)
         Dim Stand As New Engine(If(args.Length > 0, args(0), "127.0.0.1"),
                                 If(args.Length > 1, CInt(args(1)), 4010),
-                                If(args.Length > 2, CInt(args(2)), 93))
+                                If(args.Length > 2, CInt(args(2)), 93)) With {.Password = If(args.Length > 3, args(3), "")}
         Stand.Start()
         Console.WriteLine("Engine stand-in on " & Stand.Address & ", LWCP " & Stand.LwcpPort & ", LWRP " & Stand.LwrpPort)
         Threading.Thread.Sleep(Threading.Timeout.Infinite)

@@ -604,6 +604,7 @@ Namespace Lwrp
                     ' SyncComplete requires Version, so this must be set before level two can
                     ' finish.
                     m_LwrpRoot_LevelTwo_SyncState.Version = True
+                    m_LevelOne_SyncComplete = True
 
                     levelTwo_SyncComplete = m_LevelTwo_SyncComplete
 
@@ -856,7 +857,7 @@ Namespace Lwrp
 
                     If pinState IsNot Nothing Then
 
-                        Dim enumeratedPath As IList(Of String) = LwcpMessageBase.GetEnumeratedObjectPath(a_objectPath)
+                        Dim enumeratedPath As IList(Of String) = LwcpMessageBase.GetEnumeratedObjectPath(a_objectPath, False)
 
                         Dim id As Integer
 
@@ -1241,7 +1242,7 @@ Namespace Lwrp
 
                     finalValue = DeviceTypes.axiaxnode_mic
 
-                ElseIf (deviceTypeLookup = "axiaxnode.sdi") Then
+                ElseIf (deviceTypeLookup = Elements.Ver.DeviceNames.XNode_Sdi) Then
 
                     finalValue = DeviceTypes.axiaxnode_sdi
 

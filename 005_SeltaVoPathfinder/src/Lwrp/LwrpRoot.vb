@@ -746,7 +746,7 @@ Namespace Lwrp
             Dim foundValue As Object
 
             ' Writes one key=value line per Ver attribute name, except the LWRP version and system
-            ' version names. The value comes from a public property of source named like the
+            ' version names. The value comes from a public property of source.Ver named like the
             ' attribute-name property. A missing property, or a value that is Nothing or empty,
             ' produces no line.
             For Each namePropertyInfo In GetType(Lwrp.Elements.Ver.AttributeNames).GetProperties
@@ -757,9 +757,9 @@ Namespace Lwrp
                         propertyValueString = propertyValue.ToString()
 
                         If propertyValueString <> Lwrp.Elements.Ver.AttributeNames.LwrpVersion AndAlso propertyValueString <> Lwrp.Elements.Ver.AttributeNames.SystemVersion Then
-                            foundProperty = source.GetType().GetProperty(namePropertyInfo.Name)
+                            foundProperty = source.m_Ver.GetType().GetProperty(namePropertyInfo.Name)
                             If foundProperty IsNot Nothing Then
-                                foundValue = foundProperty.GetValue(source, Nothing)
+                                foundValue = foundProperty.GetValue(source.m_Ver, Nothing)
 
                                 If foundValue IsNot Nothing Then
                                     Dim foundValueString = foundValue.ToString()
@@ -790,7 +790,7 @@ Namespace Lwrp
             returnString &= vbCrLf
             returnString &= source.m_Dst.ToString()
             returnString &= vbCrLf
-            returnString &= "[passwd]"
+            returnString &= "[passwd]" & vbCrLf
 
             returnString &= source.m_Passwd
             returnString &= vbCrLf

@@ -169,6 +169,14 @@ Namespace Lwrp.Elements
         Public Overrides Function GetLwrpName() As String
             Return LwrpRoot.ElementNames.Ip
         End Function
+        ''' <summary>
+        ''' IP pairs its keys and values with a space, as ToString writes them: IP address 10.0.0.5.
+        ''' </summary>
+        Public Overrides Function GenerateLwrpChangeCommand(propertyName As String, propertyValue As String) As String
+            Dim attributeName As String = String.Empty
+            If Not PropertyNameToAttributeLookup.TryGetValue(propertyName, attributeName) Then Return String.Empty
+            Return String.Format("{0} {1} {2}", GetLwrpName(), attributeName, propertyValue)
+        End Function
         Public Overloads Shared Function ToString(source As Ip) As String
             Dim output As String = LwrpRoot.ElementNames.Ip
 

@@ -35,7 +35,7 @@ Namespace Lwrp.Elements
 
         Public Overrides Function ToString() As String
             Dim returnValue As String = String.Empty
-            For Each elementList In GetSapSubObjectLists().Values
+            For Each elementList In GetSapSubObjectLists().Values.OfType(Of ILwrpIndexedElementList)()
                 returnValue &= elementList.ToString()
             Next
             Return returnValue

@@ -26,11 +26,15 @@ Public Class MulticastGpioTests
         Public ReadOnly Main As Thread
         Public ReadOnly Ack As SapMessage
 
-        Public Sub New(port As Integer)
+        Public Sub New(ParamArray login() As String)
+            Dim probe As New TcpListener(IPAddress.Loopback, 0)                   ' a free port of its own
+            probe.Start()
+            Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+            probe.Stop()
             Home = New HomeStandIn(port)
-            Main = New Thread(Sub() MulticastGpioManagement.Main({"-h", "127.0.0.1", "--port=" & port})) With {.IsBackground = True}
+            Main = New Thread(Sub() MulticastGpioManagement.Main({"-h", "127.0.0.1", "--port=" & port}.Concat(login).ToArray())) With {.IsBackground = True}
             Main.Start()
-            Assert.True(Home.WaitForProcess(sm_Wait))
+            Assert.True(Home.WaitForProcess(sm_Wait), "no process; Main alive: " & Main.IsAlive & ", exit code: " & Environment.ExitCode)
             Home.InitManager()
             Ack = Home.WaitFor(Function(m) m.Operation = "ack", sm_Wait)
         End Sub
@@ -101,7 +105,8 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job1_StartsConnectsAndAcknowledgesTheManagerInit()
-        Using run As New Run(9731)
+        Using run As New Run("-u", "mgpio", "/password=pw")
+            Assert.Contains("login mgpio pw", run.Home.Log)
             Assert.NotNull(run.Ack)
             Assert.Equal("multicastgpios#0", run.Ack.ObjectPath)
             run.Home.Send("get multicastgpios#0")
@@ -111,7 +116,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job2_InterpreterAndPortAppearInTheTree()
-        Using run As New Run(9732)
+        Using run As New Run()
             run.InitChannelOne("239.192.66.2")
             run.Home.Send("get " & sm_Gpi1)
             Assert.NotNull(run.Home.WaitFor(PinStatesIndi(sm_Gpi1, "hhhhh"), sm_Wait))
@@ -120,7 +125,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job3_ConsoleMessageChangesPinsAndHomeSeesIt()
-        Using run As New Run(9733), console As New Console("239.192.66.3")
+        Using run As New Run(), console As New Console("239.192.66.3")
             run.InitChannelOne("239.192.66.3")
             run.Home.Send("sub " & sm_Gpi1)
             Thread.Sleep(200)
@@ -131,7 +136,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job4_HomeSetsGpoAndAWrniGoesOut()
-        Using run As New Run(9734), node As New Console("239.192.66.4")
+        Using run As New Run(), node As New Console("239.192.66.4")
             run.InitChannelOne("239.192.66.4")
             run.Home.Send("set " & sm_Gpo1 & " PinStates=""hhlhh""")
             Dim wrni As CMessage2 = node.Receive("WRNI")
@@ -145,7 +150,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job5_ReadGetsAnIndiReplyPerPin()
-        Using run As New Run(9735), console As New Console("239.192.66.5")
+        Using run As New Run(), console As New Console("239.192.66.5")
             run.InitChannelOne("239.192.66.5")
             Dim mid As New CMessage2Item With {.ItemTag = {&HFF, &HFF, &HFF, &HFF}, .DataType = ItemDataTypes.QWord, .Data = {0, 0, 0, 0, 0, 0, 0, 7}}
             console.Send("READ", Console.Pin(1, 8, 0), Console.Pin(1, 7, 0), mid)  ' GPO pins 1 and 2
@@ -163,7 +168,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job6_PulseSetsThePinAndSetsItBack()
-        Using run As New Run(9736), console As New Console("239.192.66.6")
+        Using run As New Run(), console As New Console("239.192.66.6")
             run.InitChannelOne("239.192.66.6")
             run.Home.Send("sub " & sm_Gpo1)
             Thread.Sleep(200)
@@ -177,7 +182,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job7_ShutdownReleasesMainWithItsExitCode()
-        Using run As New Run(9737)
+        Using run As New Run()
             MulticastGpioManagement.Shutdown()
             Assert.True(run.Main.Join(sm_Wait))
             Assert.Equal(0, Environment.ExitCode)
@@ -186,7 +191,11 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub NoHome_MainEndsWithExitCodeOne()
-        Dim main As New Thread(Sub() MulticastGpioManagement.Main({"-p", "9739"})) With {.IsBackground = True}
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)                       ' a port nothing listens on
+        probe.Start()
+        Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim main As New Thread(Sub() MulticastGpioManagement.Main({"-p", port.ToString()})) With {.IsBackground = True}
         main.Start()
         Assert.True(main.Join(sm_Wait))
         Assert.Equal(1, Environment.ExitCode)

@@ -16,6 +16,8 @@ Public Class HomeStandIn
 
     Public ReadOnly Property Core As PathfinderCore
     Public ReadOnly Property Received As New BlockingCollection(Of SapMessage)
+    ''' <summary>Every line received, in order; WaitFor takes from Received only.</summary>
+    Public ReadOnly Property Log As New ConcurrentQueue(Of String)
     Private m_Process As ISapClient
     Private ReadOnly m_ProcessConnected As New ManualResetEvent(False)
 
@@ -23,6 +25,11 @@ Public Class HomeStandIn
         Core = New PathfinderCore()
         AddHandler Core.Interpreter.SubObjectAdded, AddressOf Interpreter_SubObjectAdded
         Core.AddListener(New IPEndPoint(IPAddress.Loopback, port), autostart:=True)
+        ' The listener opens its socket on a thread of its own: return once it listens.
+        Dim until As DateTime = DateTime.UtcNow.AddSeconds(5)
+        While DateTime.UtcNow < until AndAlso Not NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners().Any(Function(l) l.Port = port)
+            Thread.Sleep(20)
+        End While
     End Sub
 
     Private Sub Interpreter_SubObjectAdded(ByVal sender As Object, ByVal e As SubObjectAddRemoveEventArgs)
@@ -33,6 +40,7 @@ Public Class HomeStandIn
                                          Dim message As SapMessage = TryCast(m.Message, SapMessage)
                                          If message Is Nothing Then Return
                                          Console.WriteLine("< " & message.ToMessageString(False))
+                                         Log.Enqueue(message.ToMessageString(False))
                                          Received.Add(message)
                                      End Sub
         m_ProcessConnected.Set()

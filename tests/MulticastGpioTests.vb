@@ -11,11 +11,14 @@ Imports SeltaVo.Pathfinder.Sap2
 ''' <summary>
 ''' The multicast GPIO process (006) run from its Main against the home stand-in, one test a job.
 ''' Multicast stays on this machine: .ci/run routes 239.192.0.0/16 to the loopback device. Main
-''' keeps one process-wide instance, so these tests run one after another (one class).
+''' keeps one process-wide instance, so these tests run one after another (one class); home's core
+''' server keeps its data in the process-wide data directory, so they share a collection with 005's.
 ''' </summary>
+<Collection("PathfinderCore data directory")>
 Public Class MulticastGpioTests
     Private Const NODEPORT As Integer = 2060
     Private Shared ReadOnly sm_Wait As TimeSpan = TimeSpan.FromSeconds(5)
+    Private Shared ReadOnly sm_DataDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "pf006-" & Guid.NewGuid().ToString("N"))).FullName
     Private Shared ReadOnly sm_Gpo1 As String = HomeStandIn.DataPath(0) & ".MulticastGpioPort#1.Gpo#1"
     Private Shared ReadOnly sm_Gpi1 As String = HomeStandIn.DataPath(0) & ".MulticastGpioPort#1.Gpi#1"
 
@@ -31,7 +34,7 @@ Public Class MulticastGpioTests
             probe.Start()
             Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
             probe.Stop()
-            Home = New HomeStandIn(port)
+            Home = New HomeStandIn(port, sm_DataDir)
             Main = New Thread(Sub() MulticastGpioManagement.Main({"-h", "127.0.0.1", "--port=" & port}.Concat(login).ToArray())) With {.IsBackground = True}
             Main.Start()
             Assert.True(Home.WaitForProcess(sm_Wait), "no process; Main alive: " & Main.IsAlive & ", exit code: " & Environment.ExitCode)
@@ -45,6 +48,13 @@ Public Class MulticastGpioTests
             Home.InitPort(0, 1, False)
             Home.Send("get " & sm_Gpo1)
             Assert.NotNull(Home.WaitFor(Function(m) m.ObjectPath = sm_Gpo1, sm_Wait))
+        End Sub
+
+        ''' <summary>Subscribes home to path; the answer to a get after it shows the process has it.</summary>
+        Public Sub Subscribe(path As String)
+            Home.Send("sub " & path)
+            Home.Send("get " & path)
+            Assert.NotNull(Home.WaitFor(Function(m) m.ObjectPath = path, sm_Wait))
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -127,8 +137,7 @@ Public Class MulticastGpioTests
     Public Sub Job3_ConsoleMessageChangesPinsAndHomeSeesIt()
         Using run As New Run(), console As New Console("239.192.66.3")
             run.InitChannelOne("239.192.66.3")
-            run.Home.Send("sub " & sm_Gpi1)
-            Thread.Sleep(200)
+            run.Subscribe(sm_Gpi1)
             console.Send("INDI", Console.Pin(1, 12, 1))                           ' GPI pin 2 low
             Assert.NotNull(run.Home.WaitFor(PinStatesIndi(sm_Gpi1, "hlhhh"), sm_Wait))
         End Using
@@ -170,8 +179,7 @@ Public Class MulticastGpioTests
     Public Sub Job6_PulseSetsThePinAndSetsItBack()
         Using run As New Run(), console As New Console("239.192.66.6")
             run.InitChannelOne("239.192.66.6")
-            run.Home.Send("sub " & sm_Gpo1)
-            Thread.Sleep(200)
+            run.Subscribe(sm_Gpo1)
             console.Send("WRNI", Console.Pin(1, 8, &HC0 Or 20))                     ' GPO pin 1 low for 200 ms
             Dim started As DateTime = DateTime.UtcNow
             Assert.NotNull(run.Home.WaitFor(PinStatesIndi(sm_Gpo1, "lhhhh"), sm_Wait))

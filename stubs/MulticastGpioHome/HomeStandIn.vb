@@ -1,8 +1,8 @@
 ' Stand-in for home, the core process of the full system that starts the multicast GPIO process
-' and is not in this repository. It runs 005's core server (PathfinderCore with a SAP listener on
-' 127.0.0.1) and, once the process has connected, sends it over SAP what home would: the init of
-' its manager (multicastgpios), of an interpreter (multicast group and port) and of its ports
-' (Livewire channels), and any other SAP line. What the process sends back is kept in Received
+' and is not in this repository. It runs the core server's start (005's CoreServer.Start: the
+' PathfinderCore with its managers, SAP on 127.0.0.1) and, once the process has connected, sends it
+' over SAP what home would: the init of its manager (multicastgpios), of an interpreter (multicast
+' group and port) and of its ports (Livewire channels), and any other SAP line. What the process sends back is kept in Received
 ' and written to the console. Nothing more: it mounts nothing and commands no device.
 Imports System.Collections.Concurrent
 Imports System.Net
@@ -21,10 +21,10 @@ Public Class HomeStandIn
     Private m_Process As ISapClient
     Private ReadOnly m_ProcessConnected As New ManualResetEvent(False)
 
-    Public Sub New(ByVal port As Integer)
-        Core = New PathfinderCore()
+    ''' <summary>dataDirectory: where the core server keeps its users; its default when Nothing.</summary>
+    Public Sub New(ByVal port As Integer, Optional ByVal dataDirectory As String = Nothing)
+        Core = PathfinderCoreServer.CoreServer.Start("127.0.0.1:" & port, dataDirectory)
         AddHandler Core.Interpreter.SubObjectAdded, AddressOf Interpreter_SubObjectAdded
-        Core.AddListener(New IPEndPoint(IPAddress.Loopback, port), autostart:=True)
         ' The listener opens its socket on a thread of its own: return once it listens.
         Dim until As DateTime = DateTime.UtcNow.AddSeconds(5)
         While DateTime.UtcNow < until AndAlso Not NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners().Any(Function(l) l.Port = port)

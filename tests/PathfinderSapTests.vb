@@ -9,6 +9,7 @@ Imports SeltaVo.Pathfinder.Sap2.SapUsers
 ''' 005 part 1: a SapInterpreter with the Devices and Users managers at its root, fed through the
 ''' in-process SAP link (SapInternalListener / SapInternalClient).
 ''' </summary>
+<Collection("PathfinderCore data directory")>
 Partial Public Class PathfinderSapTests
 
     ''' <summary>

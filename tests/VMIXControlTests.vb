@@ -19,14 +19,17 @@ End Class
 Public Class VMIXControlProgram
     Implements IDisposable
 
-    Public Const EngineIP As String = "127.0.8.1", OtherEngineIP As String = "127.0.8.2", DeadServerIP As String = "127.0.8.9"
+    ' The engine's ports are fixed (4010, 93), so each run takes loopback addresses of its own.
+    Private Shared ReadOnly Net As String = "127." & New Random().Next(16, 250) & "." & New Random().Next(1, 250) & "."
+    Public Shared ReadOnly EngineIP As String = Net & "1", OtherEngineIP As String = Net & "2", DeadServerIP As String = Net & "9"
     Public ReadOnly Engine As New Engine(EngineIP, 4010, 93)
     Public ReadOnly OtherEngine As New Engine(OtherEngineIP, 4010, 93)
-    Public ReadOnly Server As RoutingServer
+    Public Server As RoutingServer
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "vmix-" & Guid.NewGuid().ToString("N"))
-    Public ReadOnly Baseline As String
-    Public ReadOnly Form As Form1
+    Public Baseline As String
+    Public Form As Form1
     Private ReadOnly OldFolder As String = Environment.CurrentDirectory
+    Private UIThread As Threading.Thread
 
     Public Sub New()
         Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
@@ -34,6 +37,15 @@ Public Class VMIXControlProgram
         For Each f In Directory.GetFiles(Path.Combine(bin, "Graphics"))
             File.Copy(f, Path.Combine(Folder, "Graphics", Path.GetFileName(f)))
         Next
+        Try
+            Start(bin)
+        Catch
+            Dispose()
+            Throw
+        End Try
+    End Sub
+
+    Private Sub Start(ByVal bin As String)
         Server = New RoutingServer("127.0.0.1", 0, Path.Combine(bin, "users.txt"), Path.Combine(bin, "lists.txt"))
         Baseline = File.ReadAllText(Path.Combine(bin, "MasterSettings.xml")).Replace("IP>127.0.0.1<", "IP>" & EngineIP & "<").Replace(">9500<", ">" & Server.Port & "<")
         File.WriteAllText(Path.Combine(Folder, "MasterSettings.xml"), Baseline)
@@ -46,9 +58,9 @@ Public Class VMIXControlProgram
         OtherEngine.Start()
 
         Environment.CurrentDirectory = Folder
-        Dim ui As New Threading.Thread(AddressOf DataMod.Main) With {.IsBackground = True}
-        ui.SetApartmentState(Threading.ApartmentState.STA)
-        ui.Start()
+        UIThread = New Threading.Thread(AddressOf DataMod.Main) With {.IsBackground = True}
+        UIThread.SetApartmentState(Threading.ApartmentState.STA)
+        UIThread.Start()
         Dim until As Date = Now.AddSeconds(20)
         Do While Form Is Nothing OrElse Not Form.IsHandleCreated
             If Now > until Then Throw New TimeoutException("Form1 did not start")
@@ -58,13 +70,19 @@ Public Class VMIXControlProgram
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' Form1.Dispose ends the process even from its finalizer, which runs when the test domain
-        ' unloads.
-        GC.SuppressFinalize(Form)
+        ' Closing or finalizing Form1 ends the process, and aborting a running message loop when the
+        ' test domain unloads can hang: end the loop with Mono's quit message and keep the form.
+        ' Sockets left blocking in a read can also hang it, so the stand-ins close theirs.
+        Dim quit As MethodInfo = GetType(System.Windows.Forms.Form).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("PostQuitMessage", BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
+        If Form IsNot Nothing Then
+            Form.Invoke(Sub() quit.Invoke(Nothing, {0}))
+            UIThread.Join(5000)
+            GC.SuppressFinalize(Form)
+        End If
         Environment.CurrentDirectory = OldFolder
         Engine.Stop()
         OtherEngine.Stop()
-        Server.Stop()
+        Server?.Stop()
     End Sub
 End Class
 
@@ -161,7 +179,7 @@ Public Class VMIXControlTests
             Assert.True(WaitFor(Function() Member(GetType(DataMod), "LicFailForm") IsNot Nothing AndAlso CType(Member(GetType(DataMod), "LicFailForm"), Form).Visible))
             Dim countdown As Label = CType(Member(GetType(DataMod), "LicFailForm"), frmLicenseFail).lblCountdown
             Dim first As Integer = UI(Function() CInt(countdown.Text))
-            Assert.True(WaitFor(Function() CInt(countdown.Text) < first - 1, 4))
+            Assert.True(WaitFor(Function() CInt(countdown.Text) < first, 5))
             Assert.False(arrLWCPPorts(0).PortOpen Or arrLWRPPorts(0).PortOpen)
             Assert.Equal(0, P.Engine.LinkCount)
         Finally

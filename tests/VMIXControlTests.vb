@@ -67,6 +67,11 @@ Public Class VMIXControlProgram
             Threading.Thread.Sleep(50)
             Form = VMIXControlTests.Member(GetType(DataMod), "MasterForm")
         Loop
+        ' The tests start once the program has logged in and opened the engine ports.
+        Do Until arrLWCPPorts(0).PortOpen AndAlso arrLWRPPorts(0).PortOpen
+            If Now > until Then Throw New TimeoutException("VMIXControl did not connect")
+            Threading.Thread.Sleep(50)
+        Loop
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -176,10 +181,10 @@ Public Class VMIXControlTests
         P.Server.LicenseText = "License PathfinderPC Server"
         Try
             Restart()
-            Assert.True(WaitFor(Function() Member(GetType(DataMod), "LicFailForm") IsNot Nothing AndAlso CType(Member(GetType(DataMod), "LicFailForm"), Form).Visible))
-            Dim countdown As Label = CType(Member(GetType(DataMod), "LicFailForm"), frmLicenseFail).lblCountdown
-            Dim first As Integer = UI(Function() CInt(countdown.Text))
-            Assert.True(WaitFor(Function() CInt(countdown.Text) < first, 5))
+            Dim countdown As Func(Of Integer) = Function() CInt(CType(Member(GetType(DataMod), "LicFailForm"), frmLicenseFail).lblCountdown.Text)
+            Assert.True(WaitFor(Function() Application.OpenForms.OfType(Of frmLicenseFail)().Any(Function(f) f.Visible)))
+            Dim first As Integer = UI(countdown)
+            Assert.True(WaitFor(Function() countdown() < first, 5))
             Assert.False(arrLWCPPorts(0).PortOpen Or arrLWRPPorts(0).PortOpen)
             Assert.Equal(0, P.Engine.LinkCount)
         Finally
@@ -187,7 +192,9 @@ Public Class VMIXControlTests
             UI(Sub()
                    CType(Member(GetType(DataMod), "LicFailTimer"), Timer).Enabled = False
                    GetType(DataMod).GetField("licFailCountDown", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, 30)
-                   CType(Member(GetType(DataMod), "LicFailForm"), Form).Close()
+                   For Each f In Application.OpenForms.OfType(Of frmLicenseFail)().ToList()
+                       f.Close()
+                   Next
                End Sub)
             P.Server.LicenseText = "License No License - Demo Mode"
             Restart()
@@ -197,8 +204,11 @@ Public Class VMIXControlTests
     <Fact>
     Public Sub Job03_WrongPasswordShowsLoginFailureAndKeepsTheEnginePortsClosed()
         Try
-            Restart(Sub(s) s.PFPassword = "Wrong")
-            Assert.True(WaitFor(Function() Form.lblPFServer.Text = "Login Failure"))
+            ' The second restart closes ports that never opened: that must not open them.
+            For i = 1 To 2
+                Restart(Sub(s) s.PFPassword = "Wrong")
+                Assert.True(WaitFor(Function() Form.lblPFServer.Text = "Login Failure"))
+            Next
             Assert.True(WaitFor(Function() P.Engine.LinkCount = 0))
             Threading.Thread.Sleep(500)
             Assert.False(arrLWCPPorts(0).PortOpen Or arrLWRPPorts(0).PortOpen)

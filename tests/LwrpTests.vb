@@ -149,8 +149,11 @@ Partial Public Class PathfinderSapTests
                 Dim client As LwrpClient = interpreter.Clients.OfType(Of LwrpClient)().First()
                 interpreter.BackgroundConnectAndSync()
                 WaitFor(Function() client.LoginState = LoginStates.LoginFailed)
-                Thread.Sleep(2200)
-                Assert.Equal(LoginStates.LoginFailed, client.LoginState)
+                Thread.Sleep(2200)   ' past the client's 2 s "no error, so accepted" timer
+                Using sap As New LineClient(port)
+                    sap.Send("get Devices#0.LwrpDevice#1.LwrpInterpreter#0.LwrpClient#[tcp://127.0.9.2:19302/] LoginState" & vbCrLf)
+                    Assert.Equal({"indi Devices#0.LwrpDevice#1.LwrpInterpreter#0.LwrpClient#[tcp://127.0.9.2:19302/] LoginState=LoginFailed"}, sap.ReadUntilPong())
+                End Using
             End Sub)
     End Sub
 

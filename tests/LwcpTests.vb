@@ -1,8 +1,19 @@
 Imports System.Net
 Imports System.Threading
 Imports SeltaVo.Pathfinder
-Imports SeltaVo.Pathfinder.DeviceManagement.Devices.TORVAVO
 Imports SeltaVo.Pathfinder.Lwcp
+Imports SeltaVo.Pathfinder.Sap2
+
+''' <summary>
+''' A device of the Devices manager holding an LWCP interpreter, as LwrpDevice holds an LWRP one.
+''' </summary>
+<SapObject("LwcpDevice")>
+Public Class LwcpDevice
+    Inherits LwrpDevice
+    Public Sub New(interpreter As LwcpInterpreter, id As String)
+        MyBase.New(interpreter, id)
+    End Sub
+End Class
 
 ''' <summary>
 ''' 005 part 5: the LWCP interpreter against the engine stand-in (stubs/Engine, LWCP on 127.0.10.1,
@@ -11,61 +22,40 @@ Imports SeltaVo.Pathfinder.Lwcp
 Partial Public Class PathfinderSapTests
 
     ''' <summary>
-    ''' The engine stand-in, and the core with its Devices manager and an interpreter in it, as the
-    ''' README's example creates them; test gets the SAP port, the interpreter and the engine.
+    ''' The engine stand-in, and an interpreter for it in a device of the core server's Devices manager,
+    ''' as the README's example creates them; test gets the SAP port, the interpreter and the engine.
     ''' </summary>
     Private Shared Sub WithInterpreter(enginePort As Integer, test As Action(Of Integer, LwcpInterpreter, EngineStub.Engine), Optional template As Templates.ILwcpTemplate = Nothing, Optional element As Boolean = False)
         Dim engine As New EngineStub.Engine("127.0.10.1", enginePort, enginePort + 50)
         engine.Start()
-        Dim port As Integer = FreePort()
-        Dim core As New PathfinderCore()
-        Dim devices As New Sap2.DeviceManager()
-        core.AddManagers(devices, New Sap2.SapUsers.SapUserList())
-        core.AddListener(New IPEndPoint(IPAddress.Loopback, port), Nothing, autostart:=True)
-
-        Dim connection As New Net.Tcp.TcpClient(Nothing, 0, IPAddress.Parse("127.0.10.1"), enginePort)
-        Dim interpreter As LwcpInterpreter = If(element, New LwcpInterpreter_Element(New LwcpClient(connection)), New LwcpInterpreter(New LwcpClient(connection)))
-        If template Is Nothing Then template = New Templates.Generic.Engine.Engine(1, 1)
-        template.SeedUpdates(interpreter.LwcpDataRoot)
-        devices.TryAdd(interpreter, Nothing)
         Try
-            test(port, interpreter, engine)
+            WithCore(Sub(port, core)
+                         Dim devices As DeviceManager = DirectCast(core.SapDataRoot, IEnumerable).OfType(Of DeviceManager)().First()
+                         Dim client As New LwcpClient(New Net.Tcp.TcpClient(Nothing, 0, IPAddress.Parse("127.0.10.1"), enginePort))
+                         Dim interpreter As LwcpInterpreter = If(element, New LwcpInterpreter_Element(client), New LwcpInterpreter(client))
+                         If template Is Nothing Then template = New Templates.Generic.Engine.Engine(1, 1)
+                         template.SeedUpdates(interpreter.LwcpDataRoot)
+                         devices.TryAdd(New LwcpDevice(interpreter, "1"), Nothing)
+                         Try
+                             test(port, interpreter, engine)
+                         Finally
+                             interpreter.Dispose()
+                             devices.SilentClear()
+                         End Try
+                     End Sub)
         Finally
-            interpreter.Dispose()
-            core.StopListeners()
             engine.Stop()
         End Try
     End Sub
-
-    ''' <summary>
-    ''' Connects and waits for both levels of the sync.
-    ''' </summary>
-    Private Shared Sub ConnectAndSync(interpreter As LwcpInterpreter)
-        Dim levelOne As New ManualResetEventSlim(), levelTwo As New ManualResetEventSlim()
-        AddHandler interpreter.LevelOne_SyncComplete, Sub(s, e) levelOne.Set()
-        AddHandler interpreter.LevelTwo_SyncComplete, Sub(s, e) levelTwo.Set()
-        interpreter.BackgroundConnectAndSync()
-        Assert.True(levelOne.Wait(5000))
-        Assert.True(levelTwo.Wait(5000))
-    End Sub
-
-    ''' <summary>
-    ''' Reads up to the line that ends in the change; the first values of the sync may still be
-    ''' arriving before it.
-    ''' </summary>
-    Private Shared Function ReadChangeOf(client As LineClient, change As String) As String
-        Dim line As String
-        Do
-            line = client.ReadLine()
-        Loop Until line Is Nothing OrElse line.EndsWith(" " & change)
-        Return line
-    End Function
 
     <Fact>
     Public Sub LwcpConnectsLogsInAndSyncsBothLevels()
         WithInterpreter(19400, Sub(port, interpreter, engine)
             engine.SetValue("VMIX.SUB#1.IN#2", "GAIN", "-35")
+            Dim levelOne As New ManualResetEventSlim()
+            AddHandler interpreter.LevelOne_SyncComplete, Sub(s, e) levelOne.Set()
             ConnectAndSync(interpreter)
+            Assert.True(levelOne.IsSet)
             Dim lines = engine.ReceivedLines()
             Assert.StartsWith("LOGIN unit user=""user""", lines(0))
             Assert.Equal("GET SUPV STATE", lines(1))
@@ -82,10 +72,10 @@ Partial Public Class PathfinderSapTests
             ConnectAndSync(interpreter)
             WaitFor(Function() interpreter.LwcpDataRoot.GetLwcpPropertyValue("VMIX.SUB#1.IN#1", "State") = "ON")
             Using client As New LineClient(port)
-                client.Send("get Devices#0.LwcpInterpreter#0.LwcpRoot#0.supv#0" & vbCrLf)
-                Assert.Equal("indi Devices#0.LwcpInterpreter#0.LwcpRoot#0.supv#0 state=READY, device_type=Engine, version=""4.2.0"", FriendlyName=supv", client.ReadLine())
-                client.Send("get Devices#0.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1.IN#1 State" & vbCrLf)
-                Assert.Equal("indi Devices#0.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1.IN#1 State=ON", client.ReadLine())
+                client.Send("get Devices#0.LwcpDevice#1.LwcpInterpreter#0.LwcpRoot#0.supv#0" & vbCrLf)
+                Assert.Equal("indi Devices#0.LwcpDevice#1.LwcpInterpreter#0.LwcpRoot#0.supv#0 state=READY, device_type=Engine, version=""4.2.0"", FriendlyName=supv", client.ReadLine())
+                client.Send("get Devices#0.LwcpDevice#1.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1.IN#1 State" & vbCrLf)
+                Assert.Equal("indi Devices#0.LwcpDevice#1.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1.IN#1 State=ON", client.ReadLine())
             End Using
         End Sub)
     End Sub
@@ -94,14 +84,14 @@ Partial Public Class PathfinderSapTests
     Public Sub LwcpSapSetGoesToTheEngineAndItsIndiComesBack()
         WithInterpreter(19402, Sub(port, interpreter, engine)
             ConnectAndSync(interpreter)
-            Const path As String = "Devices#0.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1.IN#3"
+            Const path As String = "Devices#0.LwcpDevice#1.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1.IN#3"
             Using setter As New LineClient(port), watcher As New LineClient(port)
                 watcher.Send("sub " & path & vbCrLf)
                 watcher.ReadUntilPong()
                 setter.Send("set " & path & " GAIN=-12" & vbCrLf)
                 WaitFor(Function() engine.ReceivedLines().Contains("SET VMIX.SUB#1.IN#3 GAIN=-12"))
                 Assert.Equal("-12", engine.GetValue("VMIX.SUB#1.IN#3", "GAIN"))
-                Assert.Equal("indi " & path & " GAIN=-12", ReadChangeOf(watcher, "GAIN=-12"))
+                Assert.True(WaitForLine(watcher, Function(l) l = "indi " & path & " GAIN=-12"))
                 Assert.Equal("-12", interpreter.LwcpDataRoot.GetLwcpPropertyValue("VMIX.SUB#1.IN#3", "GAIN"))
             End Using
         End Sub)
@@ -112,10 +102,10 @@ Partial Public Class PathfinderSapTests
         WithInterpreter(19403, Sub(port, interpreter, engine)
             ConnectAndSync(interpreter)
             Using watcher As New LineClient(port)
-                watcher.Send("sub Devices#0.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1" & vbCrLf)
+                watcher.Send("sub Devices#0.LwcpDevice#1.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1" & vbCrLf)
                 watcher.ReadUntilPong()
                 engine.SetValue("VMIX.SUB#1", "Master_Gain", "-6")
-                Assert.Equal("indi Devices#0.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1 Master_Gain=-6", ReadChangeOf(watcher, "Master_Gain=-6"))
+                Assert.True(WaitForLine(watcher, Function(l) l = "indi Devices#0.LwcpDevice#1.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1 Master_Gain=-6"))
             End Using
             Assert.Equal("-6", interpreter.LwcpDataRoot.GetLwcpPropertyValue("VMIX.SUB#1", "Master_Gain"))
         End Sub)

@@ -169,6 +169,14 @@ Namespace Lwrp.Elements
         Public Overrides Function GetLwrpName() As String
             Return LwrpRoot.ElementNames.Ip
         End Function
+        ''' <summary>
+        ''' IP pairs its keys and values with a space, as ToString writes them: IP address 10.0.0.5.
+        ''' </summary>
+        Public Overrides Function GenerateLwrpChangeCommand(propertyName As String, propertyValue As String) As String
+            Dim attributeName As String = String.Empty
+            If Not PropertyNameToAttributeLookup.TryGetValue(propertyName, attributeName) Then Return String.Empty
+            Return String.Format("{0} {1} {2}", GetLwrpName(), attributeName, propertyValue)
+        End Function
         Public Overloads Shared Function ToString(source As Ip) As String
             Dim output As String = LwrpRoot.ElementNames.Ip
 
@@ -179,9 +187,9 @@ Namespace Lwrp.Elements
             ' a shared property, so the argument passed to GetValue is ignored. A value that is
             ' Nothing or empty is left out, so an Ip with no values set renders as the element
             ' name followed by CRLF.
-            For Each field As Reflection.PropertyInfo In typeOfAttributeNames.GetProperties()
+            For Each field As System.Reflection.PropertyInfo In typeOfAttributeNames.GetProperties()
                 If field IsNot Nothing Then
-                    Dim matchingProperty As Reflection.PropertyInfo = source.GetType().GetProperty(field.Name)
+                    Dim matchingProperty As System.Reflection.PropertyInfo = source.GetType().GetProperty(field.Name)
                     If matchingProperty IsNot Nothing Then
                         Dim value As Object = matchingProperty.GetValue(source, New Object() {})
                         If value IsNot Nothing Then

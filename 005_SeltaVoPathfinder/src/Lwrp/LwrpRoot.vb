@@ -10,46 +10,10 @@ Imports SeltaVo.Pathfinder.Sap2
 
 Namespace Lwrp
     <SapObject()>
-    Public Class LwrpRoot
+    Partial Public Class LwrpRoot
         Inherits SapObject
         Implements ILwrpRoot
 
-        ''' <summary>
-        ''' FindElement locates a parent's nested type by the exact name "ElementNames" and compares
-        ''' these values case-insensitively with an element name. On a match it reads the parent's
-        ''' public property whose name equals the matching property here, so renaming a property
-        ''' here changes which parent property is read. These values are also the Select Case labels
-        ''' in FindOrCreateObject; as shared properties they are read at run time.
-        ''' </summary>
-        Public Class ElementNames
-            Public Shared Property Lvl As String = "LVL"
-            Public Shared Property [Set] As String = "SET"
-            Public Shared Property Ver As String = "VER"
-            Public Shared Property Ip As String = "IP"
-            Public Shared Property Src As String = "SRC"
-            Public Shared Property Dst As String = "DST"
-            Public Shared Property Gpi As String = "GPI"
-            Public Shared Property Gpo As String = "GPO"
-            Public Shared Property Add As String = "ADD"
-            Public Shared Property Del As String = "DEL"
-            Public Shared Property Stat As String = "STAT"
-            Public Shared Property Cfg As String = "CFG"
-            Public Shared Property Icom As String = "ICOM"
-            Public Shared Property Login As String = "LOGIN"
-            Public Shared Property Password As String = "PASSWD"
-            Public Shared Property Save As String = "SAVE"
-            Public Shared Property Begin As String = "BEGIN"
-            Public Shared Property Exe As String = "EXE"
-            Public Shared Property [End] As String = "END"
-            Public Shared Property Mtr As String = "MTR"
-            Public Shared Property [Error] As String = "ERROR"
-            Public Shared Property AddGpi As String = "ADD GPI"
-            Public Shared Property AddGpo As String = "ADD GPO"
-            Public Shared Property Ich As String = "ICH"
-            Public Shared Property Och As String = "OCH"
-            Public Shared Property Inp As String = "INP"
-            Public Shared Property Mix As String = "MIX"
-        End Class
 
 
 #Region "Class members"
@@ -595,9 +559,9 @@ Namespace Lwrp
             If e.ChangedItem IsNot Nothing Then
                 Dim gpInput As Elements.Gpio = TryCast(e.ChangedItem, Elements.Gpio)
                 If gpInput IsNot Nothing Then
-                    If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                    If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                         AddHandler gpInput.NeedGpioName, AddressOf m_Gpios_NeedGpioName
-                    ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                    ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
                         RemoveHandler gpInput.NeedGpioName, AddressOf m_Gpios_NeedGpioName
                     End If
                 End If
@@ -782,7 +746,7 @@ Namespace Lwrp
             Dim foundValue As Object
 
             ' Writes one key=value line per Ver attribute name, except the LWRP version and system
-            ' version names. The value comes from a public property of source named like the
+            ' version names. The value comes from a public property of source.Ver named like the
             ' attribute-name property. A missing property, or a value that is Nothing or empty,
             ' produces no line.
             For Each namePropertyInfo In GetType(Lwrp.Elements.Ver.AttributeNames).GetProperties
@@ -793,9 +757,9 @@ Namespace Lwrp
                         propertyValueString = propertyValue.ToString()
 
                         If propertyValueString <> Lwrp.Elements.Ver.AttributeNames.LwrpVersion AndAlso propertyValueString <> Lwrp.Elements.Ver.AttributeNames.SystemVersion Then
-                            foundProperty = source.GetType().GetProperty(namePropertyInfo.Name)
+                            foundProperty = source.m_Ver.GetType().GetProperty(namePropertyInfo.Name)
                             If foundProperty IsNot Nothing Then
-                                foundValue = foundProperty.GetValue(source, Nothing)
+                                foundValue = foundProperty.GetValue(source.m_Ver, Nothing)
 
                                 If foundValue IsNot Nothing Then
                                     Dim foundValueString = foundValue.ToString()
@@ -826,7 +790,7 @@ Namespace Lwrp
             returnString &= vbCrLf
             returnString &= source.m_Dst.ToString()
             returnString &= vbCrLf
-            returnString &= "[passwd]"
+            returnString &= "[passwd]" & vbCrLf
 
             returnString &= source.m_Passwd
             returnString &= vbCrLf
@@ -839,7 +803,7 @@ Namespace Lwrp
         ''' <summary>
         ''' Returns exactly what ToString returns.
         ''' </summary>
-        Public Function Serialize() As String
+        Public Function Serialize() As String Implements IDataRoot.Serialize
             Return Me.ToString()
         End Function
 
@@ -848,7 +812,7 @@ Namespace Lwrp
         ''' exception from any element is logged, and the text built so far is returned. The order
         ''' is Set, Ver, Ip, Src, Dst, Icom, Gpo, Cfg, Gpi, Levels.
         ''' </summary>
-        Public Shared Function ToString(target As LwrpRoot) As String
+        Public Overloads Shared Function ToString(target As LwrpRoot) As String
             Dim returnString As String = String.Empty
 
 

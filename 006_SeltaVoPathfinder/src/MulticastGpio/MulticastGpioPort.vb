@@ -55,6 +55,33 @@ Public Class MulticastGpioPort
         Return Nothing
     End Function
 
+    Public Overrides ReadOnly Property SapId As String
+        Get
+            Return PortId
+        End Get
+    End Property
+
+    Public Overrides Function GetSapSubObjects(ByVal includeSubObjectLists As Boolean, ByVal includeMounts As Boolean) As List(Of ISapObject)
+        Dim subObjects As List(Of ISapObject) = MyBase.GetSapSubObjects(includeSubObjectLists, includeMounts)
+        subObjects.Add(Gpi)
+        subObjects.Add(Gpo)
+        Return subObjects
+    End Function
+
+    Private Shared ReadOnly sm_NoAttributes As New Dictionary(Of String, String)
+
+    Public Overrides ReadOnly Property AttributeToPropertyNameLookup As Dictionary(Of String, String)
+        Get
+            Return sm_NoAttributes
+        End Get
+    End Property
+
+    Public Overrides ReadOnly Property PropertyNameToAttributeLookup As Dictionary(Of String, String)
+        Get
+            Return sm_NoAttributes
+        End Get
+    End Property
+
     Public Overrides Function ToString() As String
         Return Nothing
     End Function
@@ -99,7 +126,7 @@ Public Class MulticastGpioPort
         End Get
     End Property
 
-    <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.OnlyReadable)>
+    <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO)>
     Public Property Silent As Boolean
         Get
             Dim Result As Boolean
@@ -107,7 +134,7 @@ Public Class MulticastGpioPort
             Return Result
         End Get
         Set(value As Boolean)
-            Me.SetPropertyVb(Function() Me.Silent, Function() Me.m_Silent, value)
+            Me.SetProperty(Function() Me.Silent, Function() Me.m_Silent, value)
         End Set
     End Property
 

@@ -13,6 +13,7 @@ Namespace MulticastGpio
 ''' </summary>
 <SapObject("data", False, False)> _
 Public Class MulticastGpioDataRoot
+    Inherits SapObject
     Implements IThreadsafeBubblingNotifier
     Implements IDataRoot
 
@@ -54,7 +55,7 @@ Public Class MulticastGpioDataRoot
             m_ThreadLocker.ExitWriteLock()
         End If
     End Sub
-    Public ReadOnly Property ThreadLocker As ReaderWriterLockSlim Implements IThreadSafe.ThreadLocker
+    Public ReadOnly Property ThreadLocker As ReaderWriterLockSlim Implements IThreadsafeNotifier.ThreadLocker
         Get
             Return m_ThreadLocker
         End Get
@@ -93,6 +94,11 @@ Public Class MulticastGpioDataRoot
             If addedPort IsNot Nothing AndAlso Short.TryParse(addedPort.PortId, portnum) Then
                 OnPortAdded(New PortAddedEventArgs(portnum))
             End If
+            ' The SAP tree learns of the port, and of its Gpi and Gpo, through this notice.
+            If addedPort IsNot Nothing Then _SubObjectAdded(Me, New SubObjectAddRemoveEventArgs(addedPort, New List(Of ISapObject), Nothing, Nothing))
+        ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
+            Dim removedPort As MulticastGpioPort = TryCast(e.ChangedItem, MulticastGpioPort)
+            If removedPort IsNot Nothing Then _SubObjectRemoved(Me, New SubObjectAddRemoveEventArgs(removedPort, New List(Of ISapObject), Nothing, Nothing))
         End If
     End Sub
 
@@ -100,7 +106,7 @@ Public Class MulticastGpioDataRoot
     ''' Only builds pending property-changing requests, one per pin change that maps to a known port
     ''' and a valid pin. Nothing is applied here.
     ''' </summary>
-    Public Function PrepareUpdate(Of T)(ByVal update As T) As System.Collections.Generic.IList(Of ComponentModel.IBubblePropertyChangingEventArgs) Implements IDataRoot.PrepareUpdate
+    Public Function PrepareUpdate(Of T)(ByVal update As T) As System.Collections.Generic.IList(Of ComponentModel.IBubblePropertyChangingEventArgs)
         Dim returnalue As New List(Of IBubblePropertyChangingEventArgs)
         Dim parentList As New List(Of Object)
         Dim finalPropertyNewvalue As Object = Nothing
@@ -110,8 +116,8 @@ Public Class MulticastGpioDataRoot
         ' Any update type other than MulticastGpioMessage returns an empty list.
         If GetType(T) Is GetType(MulticastGpioMessage) Then
             Dim msg As MulticastGpioMessage = TryCast(update, MulticastGpioMessage)
-            parentList.Add(Me)
             For Each PinChange In msg.PinChanges
+                parentList = New List(Of Object) From {Me}
                 Dim portForChange As MulticastGpioPort = FindPort(PinChange.LivewireChannel)
                 Dim expectedMinimumsize As Integer
                 If portForChange IsNot Nothing Then
@@ -158,7 +164,7 @@ Public Class MulticastGpioDataRoot
     ''' <summary>
     ''' searches for the first gpio port with the matching pinstate channel
     ''' </summary>
-    Public Function FindPort(ByVal lwChannelNumber As Integer) As MulticastGpioPort Implements IDataRoot.FindPort
+    Public Function FindPort(ByVal lwChannelNumber As Integer) As MulticastGpioPort
         Dim returnValue As MulticastGpioPort = Nothing
         Dim channelstring As String = lwChannelNumber.ToString
         For Each gpioPort As MulticastGpioPort In Me.Ports
@@ -174,6 +180,20 @@ Public Class MulticastGpioDataRoot
 
     Public Function Serialize() As String Implements IDataRoot.Serialize
 
+    End Function
+
+    Public Overrides Function GetSapSubObjectLists() As Dictionary(Of String, IEnumerable)
+        Dim lists As Dictionary(Of String, IEnumerable) = MyBase.GetSapSubObjectLists()
+        lists.Add(NameOf(Ports), Ports)
+        Return lists
+    End Function
+
+    Public Overrides Function GetPropertyValueByName(ByVal propertyName As String) As Object
+        Return GetBasePropertyValueByName(propertyName)
+    End Function
+
+    Public Overrides Function SetPropertyValueByName(ByVal propertyName As String, ByVal value As String) As List(Of String)
+        Return New List(Of String)
     End Function
 
     Private Sub m_Ports_CollectionChanging(ByVal sender As Object, ByVal e As Collections.Concurrent.IConcurrentCollectionChangingEventArgs) Handles m_Ports.CollectionChanging

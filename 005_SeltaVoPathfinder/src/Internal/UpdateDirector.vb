@@ -24,19 +24,19 @@ Namespace Internal
         Protected m_UpdateResetEvent As AutoResetEvent
         Protected m_StopUpdateThread As Boolean
         Protected m_ThreadLocker As New ReaderWriterLockSlim
-        Public ReadOnly Property ThreadLocker() As ReaderWriterLockSlim Implements SeltaVo.ComponentModel.IThreadsafeNotifier.ThreadLocker
+        Public ReadOnly Property ThreadLocker() As ReaderWriterLockSlim Implements IThreadsafeNotifier.ThreadLocker
             Get
                 Return Me.m_ThreadLocker
             End Get
         End Property
 
-        Public Event BubblePropertyChanged As SeltaVo.ComponentModel.BubblePropertyChangedEventHandler Implements ComponentModel.IBubblePropertyChangeNotifier.BubblePropertyChanged
+        Public Event BubblePropertyChanged As SeltaVo.ComponentModel.BubblePropertyChangedEventHandler Implements ComponentModel.IBubbleNotifyPropertyChanged.BubblePropertyChanged
 
-        Public Event BubblePropertyChanging As SeltaVo.ComponentModel.BubblePropertyChangingEventHandler Implements ComponentModel.IBubblePropertyChangeNotifier.BubblePropertyChanging
+        Public Event BubblePropertyChanging As SeltaVo.ComponentModel.BubblePropertyChangingEventHandler Implements ComponentModel.IBubbleNotifyPropertyChanging.BubblePropertyChanging
 
-        Public Event PropertyChanged As SeltaVo.ComponentModel.PropertyChangedEventHandler Implements ComponentModel.IPropertyChangeNotifier.PropertyChanged
+        Public Event PropertyChanged As SeltaVo.ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
 
-        Public Event PropertyChanging As SeltaVo.ComponentModel.PropertyChangingEventHandler Implements ComponentModel.IPropertyChangeNotifier.PropertyChanging
+        Public Event PropertyChanging As SeltaVo.ComponentModel.PropertyChangingEventHandler Implements ComponentModel.INotifyPropertyChanging.PropertyChanging
 
         Protected Overridable Sub OnPropertyChanging(ByVal e As SeltaVo.ComponentModel.IPropertyChangingEventArgs)
             RaiseEvent PropertyChanging(Me, e)
@@ -128,7 +128,7 @@ Namespace Internal
                     ' otherwise this pass throws.
                     Dim objRef = CType(updateItem.ObjectPath, List(Of Object)).Last()
                     Dim objType = objRef.GetType
-                    Dim propInfo As Reflection.PropertyInfo
+                    Dim propInfo As System.Reflection.PropertyInfo
                     Dim propName = updateItem.PropertyName
                     Dim propValue = updateItem.ProposedValue
                     propInfo = objType.GetProperty(propName)

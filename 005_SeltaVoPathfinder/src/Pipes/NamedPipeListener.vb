@@ -67,7 +67,7 @@ Namespace Pipes
             If pipeName Is Nothing Then
                 _Ex = New ArgumentNullException("pipeName", "pipeName is Nothing.")
             ElseIf pipeName.Length = 0 Then
-                _Ex = New ArgumentException("pipeName", "pipeName is a zero-length string.")
+                _Ex = New ArgumentException("pipeName is a zero-length string.", "pipeName")
             End If
 
             If Not _Ex Is Nothing Then

@@ -142,18 +142,18 @@ Namespace Serial
 		''' <summary>
 		''' Begins the connection to the device.
 		''' </summary>
-		Sub ConnectBlocking()
+		Sub ConnectBlocking() Implements IConnection.ConnectBlocking
 			sm_Logger.Log(LogLevel.Trace, ".Connect: Calling Open Method.")
 			' The state becomes Connecting before Open, and Established or Disconnected after it,
 			' so listeners see the attempt begin and end.
-			Me.LastConnectionState = Lwcp.ConnectionStates.Connecting
+			Me.LastConnectionState = ConnectionStates.Connecting
 			Me.Open()
 
 			' Established is reported only if the port really opened.
 			If Me.Connected Then
-				Me.LastConnectionState = Lwcp.ConnectionStates.Established
+				Me.LastConnectionState = ConnectionStates.Established
 			Else
-				Me.LastConnectionState = Lwcp.ConnectionStates.Disconnected
+				Me.LastConnectionState = ConnectionStates.Disconnected
 			End If
 			sm_Logger.Log(LogLevel.Trace, ".Connect: Called Open Method. Connected: {0}", Me.Connected)
 		End Sub
@@ -171,7 +171,7 @@ Namespace Serial
 			' The state is set to Disconnected only when the port reports closed after Close.
 			Me.Close()
 			If Not Me.Connected Then
-				Me.LastConnectionState = Lwcp.ConnectionStates.Disconnected
+				Me.LastConnectionState = ConnectionStates.Disconnected
 			End If
 		End Sub
 
@@ -214,17 +214,17 @@ Namespace Serial
 		''' Receives the specified buffer.
 		''' </summary>
 		''' <param name="buffer">The buffer.</param>
-		Function Receive(buffer() As Byte) As Integer Implements Core.ConnectionContainers.IConnection.Receive
-            Read(buffer, 0, BytesToRead)
+		Function Receive(buffer() As Byte) As Integer
+            Return Read(buffer, 0, Math.Min(buffer.Length, BytesToRead))
 
 		End Function
 
 
-        Public Function GetLocalEndpointUri() As Uri
+        Public Function GetLocalEndpointUri() As Uri Implements IConnection.GetLocalEndpointUri
             Return GetLocalEndpointUri(Me)
         End Function
 
-        Public Function GetRemoteEndpointUri() As Uri
+        Public Function GetRemoteEndpointUri() As Uri Implements IConnection.GetRemoteEndpointUri
             Return GetLocalEndpointUri(Me)
         End Function
 
@@ -705,7 +705,7 @@ Namespace Serial
         Public Property LastConnectionState As ConnectionStates Implements IConnection.LastConnectionState
             Get
                 ' Disconnected is the fallback returned if the read lock is not entered.
-                Dim result As Lwcp.ConnectionStates = Lwcp.ConnectionStates.Disconnected
+                Dim result As ConnectionStates = ConnectionStates.Disconnected
                 If m_ThreadLocker.TryEnterReadLock(System.Threading.Timeout.Infinite) Then
                     result = m_LastConnectionState
                     m_ThreadLocker.ExitReadLock()

@@ -615,7 +615,7 @@ Namespace File.StackingEvents
         ''' Writes one event as an EventGroup element filled into the embedded template. ToCopy and
         ''' Ingest_FromPaste both depend on that element name.
         ''' </summary>
-        Public Shared Function ToXML(source As StackingEvent) As XElement
+        Public Overloads Shared Function ToXML(source As StackingEvent) As XElement
             Dim ns As XNamespace = ""
             Dim nsName_Event As XName = ns.GetName("StackEvent")
             Dim nsName_Group As XName = ns.GetName("EventGroup")
@@ -724,7 +724,7 @@ Namespace File.StackingEvents
         ''' Makes a deep copy. Every qualifier and action is cloned rather than shared. Parent is
         ''' not copied, so the clone's Index is -1 until it is added to a group.
         ''' </summary>
-        Public Shared Function Clone(source As StackingEvent) As StackingEvent
+        Public Overloads Shared Function Clone(source As StackingEvent) As StackingEvent
             Dim result As New StackingEvent
 
             With result
@@ -773,7 +773,7 @@ Namespace File.StackingEvents
         ''' Wraps one or more events as EventGroup elements under a cleared template root. This is
         ''' the text that Ingest_FromPaste reads back.
         ''' </summary>
-        Public Shared Function ToCopy(ByRef sources() As StackingEvent) As String
+        Public Overloads Shared Function ToCopy(ByRef sources() As StackingEvent) As String
             Dim result As String
             Dim xdDocument As XDocument
 
@@ -885,10 +885,9 @@ Namespace File.StackingEvents
 
                 Dim anIndex As Integer
                 Dim tValue As TimeType
-                ' A unit key matches if it appears anywhere in the lowered text, not only as a
-                ' whole word, and the first match ends the search. Because of this, the words
-                ' around the number decide which unit is picked.
-                For Each tKey As String In KnownSuffixes.Keys
+                ' A unit key matches if it appears anywhere in the lowered text. Longer keys are
+                ' tried first, so "minutes" is a minute and not the "s" of a second.
+                For Each tKey As String In KnownSuffixes.Keys.OrderByDescending(Function(k) k.Length)
                     If lowerValue Like String.Format("*{0}*", tKey) Then
                         delimiter = tKey
                         tValue = KnownSuffixes(tKey)
@@ -896,11 +895,11 @@ Namespace File.StackingEvents
                     End If
                 Next
 
-                ' The prefix is everything before the first occurrence of the chosen unit key in
-                ' the original text. For "2 min", the prefix is "2 ", which parses to 2, and the
-                ' result is 2 minutes before clamping.
-                anIndex = value.IndexOf(delimiter)
-                Dim prefix As String = value.Substring(0, anIndex)
+                ' The prefix is everything before the first occurrence of the chosen unit key.
+                ' For "2 min", the prefix is "2 ", which parses to 2, and the result is 2 minutes
+                ' before clamping. Text with no unit is all prefix, in milliseconds.
+                anIndex = lowerValue.IndexOf(delimiter)
+                Dim prefix As String = If(anIndex < 0, value, value.Substring(0, anIndex))
                 numeric_prefix = Import_DelayCaption_Prefix(prefix)
 
                 Select Case tValue

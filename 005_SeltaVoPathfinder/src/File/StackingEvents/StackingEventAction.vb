@@ -83,6 +83,10 @@ Partial Public Class StackingEventAction
         End Set
     End Property
 
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
     Public Sub New(type As String)
         MyBase.new(type)
 
@@ -235,7 +239,7 @@ Partial Public Class StackingEventAction
     ''' <param name="source"></param>
     ''' <returns></returns>
     ''' <remarks>This is to assist with translation</remarks>
-    Public Shared Function ToXML(ByRef source As StackingEventAction) As XElement
+    Public Overloads Shared Function ToXML(ByRef source As StackingEventAction) As XElement
         ' The element name is the type string, so it must be a valid XML name.
         Dim element As XElement = New XElement(source.strType)
         Dim trait As String
@@ -270,7 +274,7 @@ Partial Public Class StackingEventAction
     ''' <param name="sources">The objects to convert</param>
     ''' <returns>An XML element that can be converted to string</returns>
     ''' <remarks></remarks>
-    Public Shared Function ToCopy(ByRef sources As StackingEventAction()) As XElement
+    Public Overloads Shared Function ToCopy(ByRef sources As StackingEventAction()) As XElement
         ' Wraps the actions in a new StackingEvent, one list per FullRole, so the clipboard text
         ' has the same form that Ingest_FromPaste reads.
         Dim se As New StackingEvent()

@@ -186,6 +186,10 @@ Namespace File.StackingEvents
 #End Region
 
 #Region "Virtual Methods"
+        ''' <summary>
+        ''' Position in the parent's list, -1 without a parent.
+        ''' </summary>
+        Public MustOverride ReadOnly Property Index As Integer
         Public MustOverride Function Clone() As Object Implements System.ICloneable.Clone, IStackingEventBase.Clone
         Public MustOverride Function ToXML() As XElement Implements IStackingEventBase.ToXML
         Public MustOverride Function ToCopy() As String Implements IStackingEventBase.ToCopy

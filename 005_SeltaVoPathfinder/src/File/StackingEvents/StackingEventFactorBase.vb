@@ -52,11 +52,7 @@ Namespace File.StackingEvents
         ''' <value></value>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Shadows ReadOnly Property Index() As Integer Implements IStackingEventFactor.Index
-            Get
-                Return MyBase.Index
-            End Get
-        End Property
+        Public MustOverride Overrides ReadOnly Property Index() As Integer Implements IStackingEventFactor.Index
 
         ''' <summary>
         ''' Gets the Kind of stacking event this is. (operation, input, ects)

@@ -108,6 +108,19 @@ Namespace File.StackingEvents
 
 
         ''' <summary>
+        ''' The type as an element whose children carry the columns Ingest_FromCachedGetList reads.
+        ''' </summary>
+        Public Shared Function ToXML(source As StackingEventFactorType) As XElement
+            Return New XElement("StackingEventFactorType", New XElement("Avail", source.Avail), New XElement("ID", source.ID),
+                                New XElement("Name", source.Name), New XElement("Description", source.Description),
+                                New XElement("Role", source.Role), New XElement("XMLName", source.XmlElementName))
+        End Function
+
+        Public Shared Function ToCopy(source As StackingEventFactorType) As String
+            Return ToXML(source).ToString()
+        End Function
+
+        ''' <summary>
         ''' Traits are not copied; the clone gets its own empty list from the constructor.
         ''' </summary>
         Public Shared Function Clone(ByRef source As StackingEventFactorType) As StackingEventFactorType

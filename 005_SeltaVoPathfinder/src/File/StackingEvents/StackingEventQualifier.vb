@@ -96,7 +96,7 @@ Namespace File.StackingEvents
       Return str
     End Function
 
-    Public Shared Function Clone(source As StackingEventQualifier) As StackingEventQualifier
+    Public Overloads Shared Function Clone(source As StackingEventQualifier) As StackingEventQualifier
       Dim target As New StackingEventQualifier, trait As String
 
       With target
@@ -189,7 +189,7 @@ Namespace File.StackingEvents
       Return item
 
     End Function
-    Public Shared Function ToXML(ByRef source As StackingEventQualifier) As XElement
+    Public Overloads Shared Function ToXML(ByRef source As StackingEventQualifier) As XElement
 
       Dim xe As XElement = New XElement(source.strType), trait As String, value As String
 
@@ -222,7 +222,7 @@ Namespace File.StackingEvents
 
     End Function
 
-    Public Shared Function ToCopy(ByRef sources() As StackingEventQualifier) As XElement
+    Public Overloads Shared Function ToCopy(ByRef sources() As StackingEventQualifier) As XElement
       ' The clones are wrapped in a temporary event so the copied text is event XML, the form
       ' Ingest_FromPaste reads. Cloning keeps the caller's instances out of that event.
       Dim stackingEvent As New StackingEvent, xe As XElement

@@ -213,7 +213,7 @@ Namespace Internal.Routing
                 .Direction = PathIO.PathIODirectionType.dst
                 .Level = routerId
                 .HostIOID = ioId
-                .IOType = Pathfinder.Local.Data.SystemIoTypes.Virtual
+                .IOType = Pathfinder.SystemIoTypes.Virtual
             End With
 
             Return oOutPath

@@ -71,7 +71,7 @@ Namespace Internal.Routing
                 .Direction = PathIO.PathIODirectionType.src
                 .Level = routerId
                 .HostIOID = ioId
-                .IOType = Pathfinder.Local.Data.SystemIoTypes.Virtual
+                .IOType = Pathfinder.SystemIoTypes.Virtual
             End With
 
             Return oOutPath

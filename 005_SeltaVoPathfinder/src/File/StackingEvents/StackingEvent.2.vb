@@ -1,6 +1,0 @@
-Namespace File.StackingEvents
-    Partial Public Class StackingEvent
-
-
-    End Class
-End Namespace

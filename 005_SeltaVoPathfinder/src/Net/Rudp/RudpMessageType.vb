@@ -9,5 +9,7 @@ Namespace Net.Rudp
         RESULT = 84
         ACK = 65
         NACK = 78
+        ''' <summary>The reliable-delivery message that 006 sends twice: a message-layer MESSGE.</summary>
+        Rm_ReliableDelivery = MESSGE
     End Enum
 End Namespace

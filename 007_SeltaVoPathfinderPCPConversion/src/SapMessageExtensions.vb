@@ -7,6 +7,7 @@ Public Module SapMessageExtensions
     ''' Returns the value of the first Trxi system item. Returns an empty string when there is
     ''' none.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetTrxi(message As SapMessage) As String
         Dim returnValue As String = String.Empty
         For Each systemItem As LwcpMessageSystemItem In message.SystemItemList
@@ -39,6 +40,7 @@ Public Module SapMessageExtensions
     ''' Splits at the first id separator only, so later separators stay in the value. Example:
     ''' "key&lt;sep&gt;[a&lt;sep&gt;b]" gives ("key", "a&lt;sep&gt;b").
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function SplitSapObjectId(target As String) As KeyValuePair(Of String, String)
         Dim parts() As String
         Dim key As String
@@ -63,6 +65,25 @@ Public Module SapMessageExtensions
             End If
         End If
         Return returnValue
+    End Function
+
+    ''' <summary>
+    ''' The type of the last object in the message's path: "Routers#0.VirtualRouter#3" gives
+    ''' "VirtualRouter".
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function GetMessageObjectType(message As SapMessage) As String
+        Dim parts As IList(Of String) = message.GetEnumeratedObjectPath(False)
+        If parts.Count = 0 Then Return String.Empty
+        Return parts(parts.Count - 1).Split({LwcpMessageBase.GetIdSeparator()}, 2)(0)
+    End Function
+
+    ''' <summary>
+    ''' The id of the last object in an object path, as the SAP message form gives it.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function GetMessageObjectId(objectPath As String) As String
+        Return Sap2.SapMessageExtensions.GetMessageObjectId(New SapMessage(SapMessage.Operations.Indi, objectPath))
     End Function
 
 End Module

@@ -259,7 +259,7 @@ Namespace Lwrp.Elements
             Catch ex As Exception
                 sm_Logger.Error($"HostName Checker Error - {ex.Message} HostnameArgument={hostname}")
                 System.Threading.Thread.Sleep(10 * 1000)
-                Diagnostics.Debugger.Break()
+                System.Diagnostics.Debugger.Break()
             End Try
 
             Return returnValue

@@ -714,7 +714,7 @@ Public MustInherit Class DataStore(Of T)
 
         End If
 
-        If Not Object.Equals(actionQueries, String.Empty) Then
+        If Not String.IsNullOrEmpty(actionQueries.Query) Then
             ' Only the synchronous path checks the result; the InsertAsync result is kept but not
             ' acted on.
             If synchronously Then

@@ -415,6 +415,13 @@ Public Class DatabaseAccess
                     ' The cleanup sweep runs once a minute while the engine is running.
                     m_CleanupTimer.Interval = 60000
                     m_DatabasePath = dataPath
+                    ' A worker that has run cannot be started again; a new one takes its place.
+                    If m_AsyncDataThread.ThreadState <> System.Threading.ThreadState.Unstarted Then
+                        m_AsyncDataThread = New System.Threading.Thread(AddressOf Me.ProcessAsyncDataTransactions)
+                        m_AsyncDataThread.Name = "ProcessAsyncDataTransactions"
+                        m_AsyncDataThreadCancel = False
+                        m_CanClose = False
+                    End If
                     m_AsyncDataThread.Start()
                     m_CleanupTimer.Enabled = True
                     m_DataEngineRunning = True

@@ -31,12 +31,12 @@ Public Class MD5Crypter
     Public Function Crypt(password As String, options As CrypterOptions) As String
         Dim crypterVariant As Object = Nothing
         Dim apache As Boolean = options IsNot Nothing AndAlso options.TryGetValue(CrypterOption.Variant, crypterVariant) AndAlso CType(crypterVariant, MD5CrypterVariant) = MD5CrypterVariant.Apache
-        Dim saltBytes(5) As Byte
+        Dim saltBytes(7) As Byte
         Using rng = RandomNumberGenerator.Create()
             rng.GetBytes(saltBytes)
         End Using
         Dim salt As New StringBuilder
-        For Each b In saltBytes.Concat(saltBytes.Take(2))
+        For Each b In saltBytes
             salt.Append(ITOA64(b And 63))
         Next
         Return Hash(password, salt.ToString(), If(apache, "$apr1$", "$1$"))

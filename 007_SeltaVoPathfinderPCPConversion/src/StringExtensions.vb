@@ -6,6 +6,7 @@ Public Module StringExtensions
     ''' Replaces only the first occurrence. A null or empty oldValue, or one longer than target,
     ''' leaves target unchanged. Example: ("a_b_c", "_", "-") gives "a-b_c".
     ''' </summary>
+    <Extension()>
     Public Function ReplaceFirst(target As String,
                                  oldValue As String,
                                  newValue As String,
@@ -31,6 +32,14 @@ Public Module StringExtensions
             End If
         End If
         Return returnValue
+    End Function
+
+    ''' <summary>
+    ''' String.Format with the format as the target: "{0}-{1}".Fmt(1, 2) gives "1-2".
+    ''' </summary>
+    <Extension()>
+    Public Function Fmt(format As String, ParamArray args() As Object) As String
+        Return String.Format(format, args)
     End Function
 
 End Module

@@ -9,6 +9,7 @@ Class clsTCPServer
     Private threadListener As System.Threading.Thread
     Private collClients As Collection
     Private SendLock As ReaderWriterLock = New ReaderWriterLock
+    Private intConnections As Integer
 
     Friend Event ClientConnected(ByVal lngSubID As Long)
     Friend Event ClientDisconnected(ByVal lngSubID As Long)
@@ -103,15 +104,18 @@ Class clsTCPServer
                 Dim client As clsTCPConnector = New clsTCPConnector()
                 client.ReceivedDataCallback = AddressOf ClientReceivedData
                 client.ClosedClientReport = AddressOf ClientClosed
-                client.AcceptConnection(WinsockClient)
                 client.strEOM = PortInfo.PortEOM
-                ' The client ID is the connect time as 14 digits with the client count plus one
-                ' appended, so with two clients connected the third gets "3" added to make 15
-                ' digits. CLng then turns this digit string into the Long ID.
-                Dim lngID As String = Format(Now, "yyyyMMddhhmmss")
-                lngID = lngID & (collClients.Count + 1).ToString
+                ' The client ID is the connect time as 14 digits (24-hour clock) with a running
+                ' connection number appended, so no two clients share an ID. CLng then turns this
+                ' digit string into the Long ID.
+                Dim lngID As String = Format(Now, "yyyyMMddHHmmss")
+                intConnections = intConnections Mod 9999 + 1
+                lngID = lngID & intConnections.ToString
                 client.SocketID = CLng(lngID)
                 collClients.Add(client)
+                ' The receive thread starts only now, so the first data is framed, carries the
+                ' ID and can be answered.
+                client.AcceptConnection(WinsockClient)
                 ' Init data is sent once to each client as it connects.
                 If PortInfo.PortInitData <> Nothing Then
                     client.SendData(PortInfo.PortInitData)
@@ -210,9 +214,10 @@ Class clsTCPServer
                     objClient.SendData(strData)
                 Next
             End If
-            SendLock.ReleaseWriterLock()
         Catch ex As Exception
             Throw New Exception("TCP Server SendData Error - " & Err.Description)
+        Finally
+            If SendLock.IsWriterLockHeld Then SendLock.ReleaseWriterLock()
         End Try
 
     End Sub

@@ -100,37 +100,67 @@ End Class
 Public Class PcpEmulatorFixture
     Implements IDisposable
 
-    Public Const CORE_PORT As Integer = 30713
-    Public Const PCP_PORT As Integer = 30714
-    Private m_Core As Process
-    Public ReadOnly Emulator As PathfinderClassicEmulatorWithListener
+    Public Const CORE_PORT As Integer = 30715
+    Public Const PCP_PORT As Integer = 30716
+    Private ReadOnly m_Core, m_Emulator As Process
 
     Public Sub New()
         Dim here As String = AppDomain.CurrentDomain.BaseDirectory
         Dim data As String = IO.Path.Combine(IO.Path.GetTempPath(), "pcp-emulator-tests-" & Process.GetCurrentProcess.Id)
         IO.Directory.CreateDirectory(data)
-        ' "SAP server on ..." once it listens; the port may still be held by an ending run.
+        m_Core = Start(here, "PathfinderCoreServer.exe", String.Format("127.0.0.1:{0} ""{1}"" ""{2}""", CORE_PORT, data, IO.Path.Combine(here, "routing.txt")))
+        Try
+            Sap("init Users#0.SapUser username=op, password=pw, passwordIsHash=False, isAdmin=True, securityPaths=._5, menuitems=Devices",
+                "init Users#0.SapUser username=guest, password=gg, passwordIsHash=False, isAdmin=False, securityPaths=._5, menuitems=Devices")
+            ' "Ready; PCP clients on port ..." once it has logged in, synced and listens.
+            m_Emulator = Start(here, "PcpEmulator.exe", String.Format("127.0.0.1:{0} op pw {1} 127.0.0.1", CORE_PORT, PCP_PORT))
+            ' The router's IOs and the scene's steps come with their own syncs after Ready.
+            Using client As New PcpTestClient
+                Dim until As DateTime = DateTime.Now.AddSeconds(30)
+                Do
+                    client.Send(PcpClientToServerCommands.hdrCToS_GetPatchNames, 1)
+                    Dim names As String = client.Receive(PcpServerToClientCommands.hdrSToC_PatchNames).Data
+                    client.Send(PcpClientToServerCommands.hdrCToS_GetSceneRoutingInfo, data:="Morning")
+                    client.Send(PcpClientToServerCommands.hdrCToS_UserPanelPing)
+                    If client.Receive(Nothing).Command = PcpServerToClientCommands.hdrSToC_RtsMadeInScene AndAlso If(names, "").Contains("Out2") Then Exit Do
+                    Threading.Thread.Sleep(100)
+                Loop Until DateTime.Now > until
+            End Using
+        Catch
+            Dispose()
+            Throw
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Runs a program of the output folder under mono and waits for its first line (it listens);
+    ''' the port may still be held by an ending run, so it tries again.
+    ''' </summary>
+    Private Shared Function Start(here As String, program As String, arguments As String) As Process
+        Dim started As Process = Nothing
         For attempt As Integer = 1 To 5
-            m_Core = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" 127.0.0.1:{1} ""{2}"" ""{3}""", IO.Path.Combine(here, "PathfinderCoreServer.exe"), CORE_PORT, data, IO.Path.Combine(here, "routing.txt"))) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
-            If m_Core.StandardOutput.ReadLine() IsNot Nothing Then Exit For
+            started = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1}", IO.Path.Combine(here, program), arguments)) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+            started.BeginErrorReadLine()
+            If started.StandardOutput.ReadLine() IsNot Nothing Then Exit For
             Threading.Thread.Sleep(1000)
         Next
-        Sap("init Users#0.SapUser username=op, password=pw, passwordIsHash=False, isAdmin=True, securityPaths=._5, menuitems=Devices",
-            "init Users#0.SapUser username=guest, password=gg, passwordIsHash=False, isAdmin=False, securityPaths=._5, menuitems=Devices")
-        Emulator = PcpEmulator.EmulatorStart.Start("127.0.0.1:" & CORE_PORT, "op", "pw", PCP_PORT, IPAddress.Loopback)
-        Dim until As DateTime = DateTime.Now.AddSeconds(20)
-        ' Ready comes with the router list; the router's IOs come with its own sync.
-        Do Until (Emulator.Ready AndAlso Emulator.PfsInterpreter.DataRoot.GetRouter(1)?.IsSynced) OrElse DateTime.Now > until
-            Threading.Thread.Sleep(50)
-        Loop
-    End Sub
+        Return started
+    End Function
 
     ''' <summary>
     ''' Sends SAP lines to the core and returns the lines it answers within half a second.
     ''' </summary>
     Public Function Sap(ParamArray lines() As String) As String
         Using client As New TcpClient
-            client.Connect(IPAddress.Loopback, CORE_PORT)
+            ' The listener may still be starting.
+            For attempt As Integer = 1 To 50
+                Try
+                    client.Connect(IPAddress.Loopback, CORE_PORT)
+                    Exit For
+                Catch ex As SocketException When attempt < 50
+                    Threading.Thread.Sleep(100)
+                End Try
+            Next
             Dim bytes As Byte() = Encoding.ASCII.GetBytes(String.Concat(lines.Select(Function(l) l & vbCrLf)))
             client.GetStream.Write(bytes, 0, bytes.Length)
             Threading.Thread.Sleep(500)
@@ -155,9 +185,12 @@ Public Class PcpEmulatorFixture
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Emulator.Dispose()
-        m_Core.Kill()
-        m_Core.WaitForExit()
+        For Each started In {m_Emulator, m_Core}
+            If started IsNot Nothing AndAlso Not started.HasExited Then
+                started.Kill()
+                started.WaitForExit()
+            End If
+        Next
     End Sub
 End Class
 
@@ -172,8 +205,16 @@ Public Class PcpTestClient
     Private ReadOnly m_Received As New Queue(Of PcpCommand)
 
     Public Sub New()
-        m_Client.Connect(IPAddress.Loopback, PcpEmulatorFixture.PCP_PORT)
-        m_Client.GetStream.ReadTimeout = 5000
+        ' Ready is told just before the listener starts.
+        For attempt As Integer = 1 To 50
+            Try
+                m_Client.Connect(IPAddress.Loopback, PcpEmulatorFixture.PCP_PORT)
+                Exit For
+            Catch ex As SocketException When attempt < 50
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        m_Client.GetStream.ReadTimeout = 15000
     End Sub
 
     Public Sub Send(command As PcpClientToServerCommands, Optional routerId As Integer = 0, Optional sourceId As Integer = 0, Optional destinationId As Integer = 0, Optional data As String = "")
@@ -182,14 +223,14 @@ Public Class PcpTestClient
     End Sub
 
     ''' <summary>
-    ''' The next reply with that command; the ones before it are skipped.
+    ''' The next reply with that command (Nothing: any command); the ones before it are skipped.
     ''' </summary>
-    Public Function Receive(command As PcpServerToClientCommands) As PcpCommand
+    Public Function Receive(command As PcpServerToClientCommands?) As PcpCommand
         Dim buffer(65535) As Byte
         Do
             Do While m_Received.Count > 0
                 Dim item As PcpCommand = m_Received.Dequeue
-                If item.Command = command Then Return item
+                If Not command.HasValue OrElse item.Command = command.Value Then Return item
             Loop
             Dim count As Integer = m_Client.GetStream.Read(buffer, 0, buffer.Length)
             If count = 0 Then Return Nothing
@@ -215,7 +256,6 @@ Public Class PcpEmulatorTests
 
     Public Sub New(fixture As PcpEmulatorFixture)
         m_Fixture = fixture
-        Assert.True(fixture.Emulator.Ready)
     End Sub
 
     <Fact>
@@ -284,6 +324,24 @@ Public Class PcpEmulatorTests
             Assert.Contains("Destination - Out1", changer.Receive(PcpServerToClientCommands.hdrSToC_PointLocationData).Data)
             changer.Send(PcpClientToServerCommands.hdrCToS_IoAddress, 1, 0, 2)
             Assert.Equal("tcp://127.0.0.1:93?l=DST&d=dst&i=2&t=undefined", changer.Receive(PcpServerToClientCommands.hdrSToC_IoAddress).Data)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Scenes_ListStepsAndActivation()
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_GetSceneList)
+            Assert.Equal("Morning", client.Receive(PcpServerToClientCommands.hdrSToC_SceneChangeList).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_GetSceneRoutingInfo, data:="Morning")
+            Assert.StartsWith("1" & PcpCommand.sm_CHR252 & "set Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=2", client.Receive(PcpServerToClientCommands.hdrSToC_RtsMadeInScene).Data)
+
+            ' Silently: nothing comes back before the answer to the ping.
+            client.Send(PcpClientToServerCommands.hdrCToS_ActivateSceneSilent, data:="Morning")
+            client.Send(PcpClientToServerCommands.hdrCToS_UserPanelPing)
+            Assert.Equal(PcpServerToClientCommands.hdrSToC_IsAliveResponse, CType(client.Receive(Nothing).Command, PcpServerToClientCommands))
+            m_Fixture.AssertSap("get Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=2&t=undefined] CurrentSourcePath", "CurrentSourcePath=""tcp://127.0.0.1:93?l=SRC&d=src&i=1")
+            client.Send(PcpClientToServerCommands.hdrCToS_ActivateScene, data:="Morning")
+            Assert.Equal("Scene Morning activated", client.Receive(PcpServerToClientCommands.hdrSToC_MessageToDisplay).Data)
         End Using
     End Sub
 

@@ -4,6 +4,7 @@ Imports SeltaVo.Pathfinder.Sap2.SapUsers.Security
 Imports SeltaVo.Pathfinder.Internal.Routing
 Imports SeltaVo.Pathfinder.PCPConversion.Clients
 Imports SeltaVo.Pathfinder.PCPConversion.Routers
+Imports SeltaVo.Pathfinder.PCPConversion.Scenes
 
 ''' <summary>
 ''' The PCP/SAP engine behind PathfinderClassicEmulator: it answers the PCP commands of the
@@ -152,6 +153,46 @@ Public Class PfsInterpreter
                 Dim io As IIO = If(CType(router?.GetDestination(message.DestinationId), IIO), router?.GetSource(message.SourceId))
                 If io IsNot Nothing Then OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_IoAddress, message.RouterId, message.SourceId, message.DestinationId, io.Path.ToString), e.Client)
 
+            Case PcpClientToServerCommands.hdrCToS_GetSceneList
+                OnSendPcpMessage(DataRoot.Get_hdrSToC_SceneChangeList(message.RouterId), e.Client)
+
+            Case PcpClientToServerCommands.hdrCToS_GetSceneRoutingInfo
+                ' The scene's steps in order, "order CHR252 change message", joined by End255.
+                Dim scene As Scene = GetScene(message.Data)
+                If scene IsNot Nothing Then
+                    Dim steps = From item As ISceneItem In scene.SceneItems Order By item.OrderIndex Select item.OrderIndex & PcpCommand.sm_CHR252 & item.ChangeMessage.ToMessageString(False)
+                    OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_RtsMadeInScene, message.RouterId, 0, 0, String.Join(PcpCommand.sm_End255, steps)), e.Client)
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_ActivateScene, PcpClientToServerCommands.hdrCToS_ActivateSceneSilent
+                ' Each step's change goes to SAP in order; only the plain activation tells the client.
+                Dim scene As Scene = GetScene(message.Data)
+                If scene IsNot Nothing Then
+                    For Each item As ISceneItem In scene.SceneItems.OrderBy(Function(i) i.OrderIndex)
+                        OnSendSapMessage(item.ChangeMessage.ShallowCopy)
+                    Next
+                    If message.Command = PcpClientToServerCommands.hdrCToS_ActivateScene Then
+                        OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_MessageToDisplay, message.RouterId, 0, 0, "Scene " & scene.SceneName & " activated"), e.Client)
+                    End If
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_DeleteScene
+                OnSendSapMessage(New SapMessage(SapMessage.Operations.Del, Scene.SCENE_ROOT_PLUS_ID_SEPERATOR & SapMessage.EncapsulateObjectId(message.Data), Nothing, Nothing))
+
+            Case PcpClientToServerCommands.hdrCToS_AddSceneChange
+                ' The scene (data: its name) is written again over SAP with the route as its last step.
+                Dim destination As IDestination = router?.GetDestination(message.DestinationId)
+                Dim source As ISource = router?.GetSource(message.SourceId)
+                If destination IsNot Nothing AndAlso source IsNot Nothing Then
+                    Dim scene As Scene = GetScene(message.Data)
+                    Dim steps As New List(Of SapMessage)
+                    If scene IsNot Nothing Then steps.AddRange(scene.SceneItems.OrderBy(Function(i) i.OrderIndex).Select(Function(i) i.ChangeMessage))
+                    steps.Add(SetMessage(destination, "CurrentSourcePath", source.Path.ToString))
+                    For Each sapMessage As SapMessage In Scene.GenerateSceneCreationSapMessages(message.Data, steps)
+                        OnSendSapMessage(sapMessage)
+                    Next
+                End If
+
             Case Else
                 OnDebug("PCP command not handled: " & PcpCommand.ToLoggingString(message, True))
         End Select
@@ -161,11 +202,21 @@ Public Class PfsInterpreter
         Return "Users#0.SapUser" & LwcpMessageBase.GetIdSeparator & SapMessage.EncapsulateObjectId(user)
     End Function
 
-    Private Sub SetOnSap(io As IIO, propertyName As String, value As String)
+    Private Shared Function SetMessage(io As IIO, propertyName As String, value As String) As SapMessage
         Dim message As New SapMessage(SapMessage.Operations.Set, io.SapPathObjectPath, Nothing, Nothing)
         message.PropertyList.Add(New SapMessageProperty(propertyName, value).ToString)
-        OnSendSapMessage(message)
+        Return message
+    End Function
+
+    Private Sub SetOnSap(io As IIO, propertyName As String, value As String)
+        OnSendSapMessage(SetMessage(io, propertyName, value))
     End Sub
+
+    Private Function GetScene(name As String) As Scene
+        Dim scene As Scene = Nothing
+        DataRoot.Scenes.TryGetValue(If(name, String.Empty), scene)
+        Return scene
+    End Function
 
     ''' <summary>
     ''' Answers a request once its last SAP reply has come.
@@ -216,7 +267,39 @@ Public Class PfsInterpreter
         If path.Count < 2 Then Return
         If path(0).StartsWith("Routers", StringComparison.OrdinalIgnoreCase) Then
             ProcessRouterMessage(message, path)
+        ElseIf path(0).StartsWith("Scenes", StringComparison.OrdinalIgnoreCase) Then
+            ProcessSceneMessage(message, path)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Scenes#0.Scene#name makes the scene (and syncs it); its SceneItem#n, with order and
+    ''' changeMessage, are its steps.
+    ''' </summary>
+    Private Sub ProcessSceneMessage(message As SapMessage, path As IList(Of String))
+        Dim name As String = LwcpMessageObjectFullName.Parse(path(1)).Id
+        If name.StartsWith("[") AndAlso name.EndsWith("]") Then name = name.Substring(1, name.Length - 2)
+        Dim scene As Scene = GetScene(name)
+        If path.Count = 2 AndAlso IsRemoval(message) Then
+            If scene IsNot Nothing AndAlso DataRoot.Scenes.TryRemove(name, scene) Then RaiseEvent SceneListChanged(Me, New SceneListChangedEventArgs(scene, System.ComponentModel.ListChangedType.ItemDeleted))
+            Return
+        End If
+        If String.IsNullOrEmpty(name) Then Return
+        If scene Is Nothing Then
+            scene = New Scene(name)
+            If Not DataRoot.Scenes.TryAdd(name, scene) Then Return
+            AddHandler scene.NeedSendSapMessage, AddressOf Router_NeedSendSapMessage
+            scene.SendSyncMessages()
+            RaiseEvent SceneListChanged(Me, New SceneListChangedEventArgs(scene, System.ComponentModel.ListChangedType.ItemAdded))
+        End If
+        Dim order As Integer
+        Dim orderProperty As New SapMessageProperty, changeProperty As New SapMessageProperty
+        If path.Count = 3 AndAlso message.TryGetProperty(Scene.ORDER_PROPERTY_NAME, orderProperty) AndAlso Integer.TryParse(orderProperty.Value, order) AndAlso message.TryGetProperty(Scene.CHANGE_MESSAGE_PROPERTY_NAME, changeProperty) Then
+            Dim change As SapMessage = SapMessage.Parse(LwcpMessageProperty.CleanString(changeProperty.Value) & vbCrLf)
+            If change IsNot Nothing AndAlso scene.GetSceneItem(order) Is Nothing Then scene.SceneItems.TryAdd(New SceneItem(order, change), Nothing)
+        End If
+        Dim trxi As Integer
+        If message.SystemItem_Done AndAlso Integer.TryParse(message.GetTrxi, trxi) AndAlso trxi > Scene.SCENE_SYNC_ITERATOR_BASE AndAlso trxi <= Scene.SCENE_SYNC_ITERATOR_BASE + Scene.SCENE_MAX_ITERATOR Then scene.IsSynced = True
     End Sub
 
     Private Sub ProcessRouterMessage(message As SapMessage, path As IList(Of String))

@@ -6,8 +6,8 @@ Imports SeltaVo.Pathfinder.Sap2
 ''' The host's part for the PCP emulator: a SAP client to the core server, the emulator with its
 ''' listener on it, and the login; once the login is accepted, the user's security, the sync and
 ''' the ready state are asked for, and the emulator listens for PCP clients when Ready.
-''' Usage: PcpEmulator.exe [core ip[:port]] [user] [password] [listen port]; 127.0.0.1:9600,
-''' Admin, Admin and 5200 when not given.
+''' Usage: PcpEmulator.exe [core ip[:port]] [user] [password] [listen port] [listen address];
+''' 127.0.0.1:9600, Admin, Admin, 5200 and all interfaces when not given.
 ''' </summary>
 Public Module EmulatorStart
 
@@ -33,7 +33,7 @@ Public Module EmulatorStart
     Sub Main(args() As String)
         Dim endpoint As String = If(args.Length > 0, args(0), "127.0.0.1:9600")
         Dim port As Integer = If(args.Length > 3, CInt(args(3)), 5200)
-        Dim emulator As PathfinderClassicEmulatorWithListener = Start(endpoint, If(args.Length > 1, args(1), "Admin"), If(args.Length > 2, args(2), "Admin"), port)
+        Dim emulator As PathfinderClassicEmulatorWithListener = Start(endpoint, If(args.Length > 1, args(1), "Admin"), If(args.Length > 2, args(2), "Admin"), port, If(args.Length > 4, IPAddress.Parse(args(4)), Nothing))
         AddHandler emulator.ReadyStateChanged, Sub(sender, e) If e.ReadyState Then Console.WriteLine("Ready; PCP clients on port {0}. Ctrl-C stops it.", port)
         Dim stopped As New Threading.ManualResetEvent(False)
         AddHandler Console.CancelKeyPress, Sub(sender, e)

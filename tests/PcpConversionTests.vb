@@ -345,4 +345,19 @@ Public Class PcpEmulatorTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UserPanel_OpensWithItsPropertiesAndAControlActionReachesSap()
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_OpenUserPanel, data:="Desk")
+            Dim properties As New List(Of String)
+            For i As Integer = 1 To 3
+                properties.Add(client.Receive(PcpServerToClientCommands.hdrSToC_PanelProperty).Data)
+            Next
+            Assert.Equal({String.Join(E255, "Desk", "Color", "Blue"), String.Join(E255, "Desk", "MicButton", "Label", "Mic"), String.Join(E255, "Desk", "MicButton", "Lit", "False")}, properties.OrderBy(Function(p) p))
+
+            client.Send(PcpClientToServerCommands.hdrCToS_PanelControlAction, data:=String.Join(E255, "Desk", "MicButton", "Lit", "True"))
+            m_Fixture.AssertSap("get LegacyPanels#0.LegacyPanel#Desk.UserControl#MicButton Lit", "Lit=True")
+        End Using
+    End Sub
+
 End Class

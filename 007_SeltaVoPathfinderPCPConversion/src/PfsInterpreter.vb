@@ -193,6 +193,25 @@ Public Class PfsInterpreter
                     Next
                 End If
 
+            Case PcpClientToServerCommands.hdrCToS_OpenUserPanel
+                ' Data: the panel's name; its properties and its controls' properties come back.
+                If DataRoot.Panels.ContainsKey(If(message.Data, String.Empty)) Then
+                    e.Client.AddOpenUserPanel(message.Data)
+                    For Each reply As PcpCommand In DataRoot.GetCurrentPanelPropertyPcpMessages(message.Data, True)
+                        OnSendPcpMessage(reply, e.Client)
+                    Next
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_PanelControlAction
+                ' Data as in PanelProperty: panel, control, property and value, End255 between them.
+                Dim parts() As String = If(message.Data, String.Empty).Split({PcpCommand.sm_End255}, StringSplitOptions.None)
+                Dim panel As UserPanels.IUserPanel = Nothing
+                If parts.Length = 4 AndAlso DataRoot.Panels.TryGetValue(parts(0), panel) AndAlso panel.GetControl(parts(1)) IsNot Nothing Then
+                    Dim action As New SapMessage(SapMessage.Operations.Set, panel.GetControl(parts(1)).SapPath.ObjectPath, Nothing, Nothing)
+                    action.PropertyList.Add(New SapMessageProperty(parts(2), parts(3)).ToString)
+                    OnSendSapMessage(action)
+                End If
+
             Case Else
                 OnDebug("PCP command not handled: " & PcpCommand.ToLoggingString(message, True))
         End Select
@@ -269,7 +288,29 @@ Public Class PfsInterpreter
             ProcessRouterMessage(message, path)
         ElseIf path(0).StartsWith("Scenes", StringComparison.OrdinalIgnoreCase) Then
             ProcessSceneMessage(message, path)
+        ElseIf path(0).StartsWith("LegacyPanels", StringComparison.OrdinalIgnoreCase) Then
+            ProcessPanelMessage(message, path)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' LegacyPanels#0.LegacyPanel#name makes the panel (and syncs it); the messages below it are
+    ''' its properties and controls. A change is sent to the clients that have it open.
+    ''' </summary>
+    Private Sub ProcessPanelMessage(message As SapMessage, path As IList(Of String))
+        Dim name As String = LwcpMessageObjectFullName.Parse(path(1)).Id
+        Dim panel As UserPanels.IUserPanel = Nothing
+        If Not DataRoot.Panels.TryGetValue(name, panel) Then
+            panel = UserPanels.UserPanel.CreatePanel(message)
+            If panel Is Nothing OrElse Not DataRoot.Panels.TryAdd(name, panel) Then Return
+            AddHandler panel.NeedSendSapMessage, AddressOf Router_NeedSendSapMessage
+            AddHandler panel.PanelDefinitionChanged, Sub(sender, e) RaiseEvent SendPanelDefinitionChange(Me, e)
+            AddHandler panel.PanelPropertyChanged, Sub(sender, e) RaiseEvent SendPanelDefinitionChange(Me, New PanelDefinitionChangedEventArgs(name))
+            panel.SendSyncMessages()
+        End If
+        Dim createdControl As Boolean = False
+        panel.ProcessSapUserPanelMessage(message, createdControl)
+        If createdControl Then RaiseEvent SendPanelDefinitionChange(Me, New PanelDefinitionChangedEventArgs(name))
     End Sub
 
     ''' <summary>

@@ -100,7 +100,7 @@ Partial Public Class PathfinderSapTests
 
     <Fact>
     Public Sub UserCreatedOverSapIsWrittenWithAnApr1Hash()
-        Using server As New CoreProcess(19601)
+        Using server As New CoreProcess(FreePort())
             server.SendAsLocal("init Users#0.SapUser username=ann, password=secret1")
             Dim line As String = server.Htpasswd().Single()
             Assert.StartsWith("ann:$apr1$", line)
@@ -112,7 +112,7 @@ Partial Public Class PathfinderSapTests
 
     <Fact>
     Public Sub ClientFromAnotherHostLogsInWithTheRightPasswordOnly()
-        Using server As New CoreProcess(19602)
+        Using server As New CoreProcess(FreePort())
             server.SendAsLocal("init Users#0.SapUser username=ann, password=secret1")
             Using client As LineClient = server.Connect(sm_Remote)
                 client.Send("login ann wrong" & vbCrLf & "get Devices#0 Ping" & vbCrLf & "login . user=ann, password=wrong" & vbCrLf &
@@ -125,7 +125,7 @@ Partial Public Class PathfinderSapTests
 
     <Fact>
     Public Sub ReadOnlyPathIsGotButNotSetAndFullAccessSetsIt()
-        Using server As New CoreProcess(19603)
+        Using server As New CoreProcess(FreePort())
             server.SendAsLocal("init Users#0.SapUser username=ann, password=secret1", "init Users#0.SapUser username=bob, password=first",
                                "set Users#0.SapUser#ann.UserSecurity#ann SecurityPaths=""Users#0.SapUser#bob_ReadOnly""")
             Dim before() As String = server.Htpasswd()
@@ -164,12 +164,12 @@ Partial Public Class PathfinderSapTests
 
     <Fact>
     Public Sub SecuritySettingsAreKeptInTheDatabaseOverARestart()
-        Using server As New CoreProcess(19604)
+        Using server As New CoreProcess(FreePort())
             server.SendAsLocal("init Users#0.SapUser username=ann, password=secret1",
                                "set Users#0.SapUser#ann.UserSecurity#ann SecurityPaths=""Devices#0_ReadOnly""")
             WaitFor(Function() StoredSecurityPaths(server, "ann") = "Devices#0_2")
 
-            server.Start(19605)
+            server.Start(FreePort())
             Using ann As LineClient = server.Connect(sm_Remote)
                 ann.Send("login ann secret1" & vbCrLf & "get Devices#0 Ping" & vbCrLf & "get Users#0.SapUser#ann Username" & vbCrLf)
                 Assert.Equal({"login successful", "indi Devices#0 Ping=Pong", "indi NONE"}, Enumerable.Range(0, 3).Select(Function(n) ann.ReadLine()).ToArray())
@@ -179,7 +179,7 @@ Partial Public Class PathfinderSapTests
 
     <Fact>
     Public Sub ChangedPasswordAndRemovedUserFollowInTheFile()
-        Using server As New CoreProcess(19606)
+        Using server As New CoreProcess(FreePort())
             server.SendAsLocal("init Users#0.SapUser username=ann, password=secret1", "init Users#0.SapUser username=bob, password=first")
             Assert.Equal(2, server.Htpasswd().Length)
 

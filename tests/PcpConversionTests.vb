@@ -187,7 +187,11 @@ Public Class PcpEmulatorFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each started In {m_Emulator, m_Core}
             If started IsNot Nothing AndAlso Not started.HasExited Then
-                started.Kill()
+                Try
+                    started.Kill()
+                Catch ex As InvalidOperationException
+                    ' It ended between the check and the kill.
+                End Try
                 started.WaitForExit()
             End If
         Next

@@ -11,11 +11,14 @@ Imports SeltaVo.Pathfinder.Sap2
 ''' <summary>
 ''' The multicast GPIO process (006) run from its Main against the home stand-in, one test a job.
 ''' Multicast stays on this machine: .ci/run routes 239.192.0.0/16 to the loopback device. Main
-''' keeps one process-wide instance, so these tests run one after another (one class).
+''' keeps one process-wide instance, so these tests run one after another (one class); home's core
+''' server keeps its data in the process-wide data directory, so they share a collection with 005's.
 ''' </summary>
+<Collection("PathfinderCore data directory")>
 Public Class MulticastGpioTests
     Private Const NODEPORT As Integer = 2060
     Private Shared ReadOnly sm_Wait As TimeSpan = TimeSpan.FromSeconds(5)
+    Private Shared ReadOnly sm_DataDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "pf006-" & Guid.NewGuid().ToString("N"))).FullName
     Private Shared ReadOnly sm_Gpo1 As String = HomeStandIn.DataPath(0) & ".MulticastGpioPort#1.Gpo#1"
     Private Shared ReadOnly sm_Gpi1 As String = HomeStandIn.DataPath(0) & ".MulticastGpioPort#1.Gpi#1"
 
@@ -26,11 +29,15 @@ Public Class MulticastGpioTests
         Public ReadOnly Main As Thread
         Public ReadOnly Ack As SapMessage
 
-        Public Sub New(port As Integer)
-            Home = New HomeStandIn(port)
-            Main = New Thread(Sub() MulticastGpioManagement.Main({"-h", "127.0.0.1", "--port=" & port})) With {.IsBackground = True}
+        Public Sub New(ParamArray login() As String)
+            Dim probe As New TcpListener(IPAddress.Loopback, 0)                   ' a free port of its own
+            probe.Start()
+            Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+            probe.Stop()
+            Home = New HomeStandIn(port, sm_DataDir)
+            Main = New Thread(Sub() MulticastGpioManagement.Main({"-h", "127.0.0.1", "--port=" & port}.Concat(login).ToArray())) With {.IsBackground = True}
             Main.Start()
-            Assert.True(Home.WaitForProcess(sm_Wait))
+            Assert.True(Home.WaitForProcess(sm_Wait), "no process; Main alive: " & Main.IsAlive & ", exit code: " & Environment.ExitCode)
             Home.InitManager()
             Ack = Home.WaitFor(Function(m) m.Operation = "ack", sm_Wait)
         End Sub
@@ -41,6 +48,13 @@ Public Class MulticastGpioTests
             Home.InitPort(0, 1, False)
             Home.Send("get " & sm_Gpo1)
             Assert.NotNull(Home.WaitFor(Function(m) m.ObjectPath = sm_Gpo1, sm_Wait))
+        End Sub
+
+        ''' <summary>Subscribes home to path; the answer to a get after it shows the process has it.</summary>
+        Public Sub Subscribe(path As String)
+            Home.Send("sub " & path)
+            Home.Send("get " & path)
+            Assert.NotNull(Home.WaitFor(Function(m) m.ObjectPath = path, sm_Wait))
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -101,7 +115,8 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job1_StartsConnectsAndAcknowledgesTheManagerInit()
-        Using run As New Run(9731)
+        Using run As New Run("-u", "mgpio", "/password=pw")
+            Assert.Contains("login mgpio pw", run.Home.Log)
             Assert.NotNull(run.Ack)
             Assert.Equal("multicastgpios#0", run.Ack.ObjectPath)
             run.Home.Send("get multicastgpios#0")
@@ -111,7 +126,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job2_InterpreterAndPortAppearInTheTree()
-        Using run As New Run(9732)
+        Using run As New Run()
             run.InitChannelOne("239.192.66.2")
             run.Home.Send("get " & sm_Gpi1)
             Assert.NotNull(run.Home.WaitFor(PinStatesIndi(sm_Gpi1, "hhhhh"), sm_Wait))
@@ -120,10 +135,9 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job3_ConsoleMessageChangesPinsAndHomeSeesIt()
-        Using run As New Run(9733), console As New Console("239.192.66.3")
+        Using run As New Run(), console As New Console("239.192.66.3")
             run.InitChannelOne("239.192.66.3")
-            run.Home.Send("sub " & sm_Gpi1)
-            Thread.Sleep(200)
+            run.Subscribe(sm_Gpi1)
             console.Send("INDI", Console.Pin(1, 12, 1))                           ' GPI pin 2 low
             Assert.NotNull(run.Home.WaitFor(PinStatesIndi(sm_Gpi1, "hlhhh"), sm_Wait))
         End Using
@@ -131,7 +145,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job4_HomeSetsGpoAndAWrniGoesOut()
-        Using run As New Run(9734), node As New Console("239.192.66.4")
+        Using run As New Run(), node As New Console("239.192.66.4")
             run.InitChannelOne("239.192.66.4")
             run.Home.Send("set " & sm_Gpo1 & " PinStates=""hhlhh""")
             Dim wrni As CMessage2 = node.Receive("WRNI")
@@ -145,7 +159,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job5_ReadGetsAnIndiReplyPerPin()
-        Using run As New Run(9735), console As New Console("239.192.66.5")
+        Using run As New Run(), console As New Console("239.192.66.5")
             run.InitChannelOne("239.192.66.5")
             Dim mid As New CMessage2Item With {.ItemTag = {&HFF, &HFF, &HFF, &HFF}, .DataType = ItemDataTypes.QWord, .Data = {0, 0, 0, 0, 0, 0, 0, 7}}
             console.Send("READ", Console.Pin(1, 8, 0), Console.Pin(1, 7, 0), mid)  ' GPO pins 1 and 2
@@ -163,10 +177,9 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job6_PulseSetsThePinAndSetsItBack()
-        Using run As New Run(9736), console As New Console("239.192.66.6")
+        Using run As New Run(), console As New Console("239.192.66.6")
             run.InitChannelOne("239.192.66.6")
-            run.Home.Send("sub " & sm_Gpo1)
-            Thread.Sleep(200)
+            run.Subscribe(sm_Gpo1)
             console.Send("WRNI", Console.Pin(1, 8, &HC0 Or 20))                     ' GPO pin 1 low for 200 ms
             Dim started As DateTime = DateTime.UtcNow
             Assert.NotNull(run.Home.WaitFor(PinStatesIndi(sm_Gpo1, "lhhhh"), sm_Wait))
@@ -177,7 +190,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub Job7_ShutdownReleasesMainWithItsExitCode()
-        Using run As New Run(9737)
+        Using run As New Run()
             MulticastGpioManagement.Shutdown()
             Assert.True(run.Main.Join(sm_Wait))
             Assert.Equal(0, Environment.ExitCode)
@@ -186,7 +199,11 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub NoHome_MainEndsWithExitCodeOne()
-        Dim main As New Thread(Sub() MulticastGpioManagement.Main({"-p", "9739"})) With {.IsBackground = True}
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)                       ' a port nothing listens on
+        probe.Start()
+        Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim main As New Thread(Sub() MulticastGpioManagement.Main({"-p", port.ToString()})) With {.IsBackground = True}
         main.Start()
         Assert.True(main.Join(sm_Wait))
         Assert.Equal(1, Environment.ExitCode)

@@ -462,7 +462,7 @@ Namespace Lwrp
 
                     If m_ThreadLocker.TryEnterWriteLock(-1) Then
 
-                        m_LevelTwo_SyncCompleteTimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+                        m_LevelTwo_SyncCompleteTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
 
                         m_LevelTwo_SyncCompleteTimer_Set = False
                         m_LevelTwo_Syncing = False
@@ -481,7 +481,7 @@ Namespace Lwrp
                         ' The period is infinite, so the timer fires once after the check delay.
                         ' It is re-armed on every incomplete check.
                         m_LevelTwo_SyncCompleteTimer.Change(m_LevelTwo_SyncCompleteTimer_CheckDelay,
-                                                            TimeSpan.FromMilliseconds(Threading.Timeout.Infinite))
+                                                            TimeSpan.FromMilliseconds(System.Threading.Timeout.Infinite))
                         m_LevelTwo_SyncCompleteTimer_Set = True
 
                         m_ThreadLocker.ExitWriteLock()
@@ -604,6 +604,7 @@ Namespace Lwrp
                     ' SyncComplete requires Version, so this must be set before level two can
                     ' finish.
                     m_LwrpRoot_LevelTwo_SyncState.Version = True
+                    m_LevelOne_SyncComplete = True
 
                     levelTwo_SyncComplete = m_LevelTwo_SyncComplete
 
@@ -720,14 +721,14 @@ Namespace Lwrp
 
                 If client IsNot Nothing Then
 
-                    If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                    If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
 
                         AddHandler client.LwrpCommandRx, clientCommandRxHandler
 
                         AddHandler client.Connection_Established,
                             AddressOf ConnectionEstablished
 
-                    ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                    ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
 
                         RemoveHandler client.LwrpCommandRx, clientCommandRxHandler
 
@@ -856,7 +857,7 @@ Namespace Lwrp
 
                     If pinState IsNot Nothing Then
 
-                        Dim enumeratedPath As IList(Of String) = LwcpMessageBase.GetEnumeratedObjectPath(a_objectPath)
+                        Dim enumeratedPath As IList(Of String) = LwcpMessageBase.GetEnumeratedObjectPath(a_objectPath, False)
 
                         Dim id As Integer
 
@@ -1241,7 +1242,7 @@ Namespace Lwrp
 
                     finalValue = DeviceTypes.axiaxnode_mic
 
-                ElseIf (deviceTypeLookup = "axiaxnode.sdi") Then
+                ElseIf (deviceTypeLookup = Elements.Ver.DeviceNames.XNode_Sdi) Then
 
                     finalValue = DeviceTypes.axiaxnode_sdi
 

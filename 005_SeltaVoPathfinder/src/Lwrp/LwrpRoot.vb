@@ -559,9 +559,9 @@ Namespace Lwrp
             If e.ChangedItem IsNot Nothing Then
                 Dim gpInput As Elements.Gpio = TryCast(e.ChangedItem, Elements.Gpio)
                 If gpInput IsNot Nothing Then
-                    If e.ListChangedType = ComponentModel.ListChangedType.ItemAdded Then
+                    If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
                         AddHandler gpInput.NeedGpioName, AddressOf m_Gpios_NeedGpioName
-                    ElseIf e.ListChangedType = ComponentModel.ListChangedType.ItemDeleted Then
+                    ElseIf e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then
                         RemoveHandler gpInput.NeedGpioName, AddressOf m_Gpios_NeedGpioName
                     End If
                 End If
@@ -746,7 +746,7 @@ Namespace Lwrp
             Dim foundValue As Object
 
             ' Writes one key=value line per Ver attribute name, except the LWRP version and system
-            ' version names. The value comes from a public property of source named like the
+            ' version names. The value comes from a public property of source.Ver named like the
             ' attribute-name property. A missing property, or a value that is Nothing or empty,
             ' produces no line.
             For Each namePropertyInfo In GetType(Lwrp.Elements.Ver.AttributeNames).GetProperties
@@ -757,9 +757,9 @@ Namespace Lwrp
                         propertyValueString = propertyValue.ToString()
 
                         If propertyValueString <> Lwrp.Elements.Ver.AttributeNames.LwrpVersion AndAlso propertyValueString <> Lwrp.Elements.Ver.AttributeNames.SystemVersion Then
-                            foundProperty = source.GetType().GetProperty(namePropertyInfo.Name)
+                            foundProperty = source.m_Ver.GetType().GetProperty(namePropertyInfo.Name)
                             If foundProperty IsNot Nothing Then
-                                foundValue = foundProperty.GetValue(source, Nothing)
+                                foundValue = foundProperty.GetValue(source.m_Ver, Nothing)
 
                                 If foundValue IsNot Nothing Then
                                     Dim foundValueString = foundValue.ToString()
@@ -790,7 +790,7 @@ Namespace Lwrp
             returnString &= vbCrLf
             returnString &= source.m_Dst.ToString()
             returnString &= vbCrLf
-            returnString &= "[passwd]"
+            returnString &= "[passwd]" & vbCrLf
 
             returnString &= source.m_Passwd
             returnString &= vbCrLf
@@ -803,7 +803,7 @@ Namespace Lwrp
         ''' <summary>
         ''' Returns exactly what ToString returns.
         ''' </summary>
-        Public Function Serialize() As String
+        Public Function Serialize() As String Implements IDataRoot.Serialize
             Return Me.ToString()
         End Function
 
@@ -812,7 +812,7 @@ Namespace Lwrp
         ''' exception from any element is logged, and the text built so far is returned. The order
         ''' is Set, Ver, Ip, Src, Dst, Icom, Gpo, Cfg, Gpi, Levels.
         ''' </summary>
-        Public Shared Function ToString(target As LwrpRoot) As String
+        Public Overloads Shared Function ToString(target As LwrpRoot) As String
             Dim returnString As String = String.Empty
 
 

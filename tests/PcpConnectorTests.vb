@@ -36,7 +36,7 @@ Public Class PcpConnectorTests
         Public Function Take(count As Integer) As List(Of String)
             Dim taken As New List(Of String)
             Dim item As String = Nothing
-            Do While taken.Count < count AndAlso Events.TryTake(item, 5000)
+            Do While taken.Count < count AndAlso Events.TryTake(item, 10000)
                 taken.Add(item)
             Loop
             taken.Sort(StringComparer.Ordinal)

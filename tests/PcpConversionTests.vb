@@ -350,6 +350,18 @@ Public Class PcpEmulatorTests
     End Sub
 
     <Fact>
+    Public Sub Meters_ListOpenAndAGainChangeReachesTheDevice()
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_GetVirtMeterPoints, 1)
+            Assert.Equal(String.Join(PcpCommand.sm_CHR252, "S", 1, "Mic1"), client.Receive(PcpServerToClientCommands.hdrSToC_VirtualMeter).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_OpenMeter, 1, 1)
+            Assert.Equal(String.Join(E255, "Mic1", -12, "GainMin=-120,GainMax=120,HasOnOff=False"), client.Receive(PcpServerToClientCommands.hdrSToC_MeterInfo).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_GainChange, 1, 1, data:="-30")
+            m_Fixture.AssertSap("get Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0.LwrpRoot#0.Src#1 InputGain", "InputGain=-30")
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UserPanel_OpensWithItsPropertiesAndAControlActionReachesSap()
         Using client As New PcpTestClient
             client.Send(PcpClientToServerCommands.hdrCToS_OpenUserPanel, data:="Desk")

@@ -24,8 +24,20 @@ Public Module CoreServer
         If listenOn Is Nothing Then Throw New ArgumentException("Not an endpoint (ip[:port]): " & endpoint)
 
         Dim core As New PathfinderCore()
-        core.AddManagers(New DeviceManager(), New SapUsers.SapUserList())
-        If Not String.IsNullOrEmpty(routingData) Then core.AddManagers(RoutingCore.StandInManager.Load(routingData).ToArray())
+        Dim devices As New DeviceManager()
+        core.AddManagers(devices, New SapUsers.SapUserList())
+        If Not String.IsNullOrEmpty(routingData) Then
+            For Each manager As RoutingCore.StandInManager In RoutingCore.StandInManager.Load(routingData)
+                ' The routing server's devices go into the core's own Devices manager.
+                If manager.GetSapObjectName = devices.GetSapObjectName Then
+                    For Each device As RoutingCore.StandInObject In manager.GetSapSubObjects(False, False)
+                        devices.TryAdd(device, Nothing)
+                    Next
+                Else
+                    core.AddManagers(manager)
+                End If
+            Next
+        End If
         core.AddListener(listenOn, Nothing, autostart:=True)
         Return core
     End Function

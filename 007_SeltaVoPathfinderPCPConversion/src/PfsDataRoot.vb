@@ -12,6 +12,10 @@ Public Class PfsDataRoot
     Public ReadOnly Property Routers As New ConcurrentDictionary(Of Integer, IRouter)
     Public ReadOnly Property Scenes As New ConcurrentDictionary(Of String, Scene)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Property Panels As New ConcurrentDictionary(Of String, IUserPanel)(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>
+    ''' The routing devices, by their part of the object path ("AxiaRoutingAudioDevice#1").
+    ''' </summary>
+    Public ReadOnly Property Devices As New ConcurrentDictionary(Of String, SapDevices.IPcpSapDevice)(StringComparer.OrdinalIgnoreCase)
 
     Public Function GetRouter(routerId As Integer) As IRouter
         Dim router As IRouter = Nothing

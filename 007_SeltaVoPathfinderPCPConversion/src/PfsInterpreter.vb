@@ -4,6 +4,7 @@ Imports SeltaVo.Pathfinder.Sap2.SapUsers.Security
 Imports SeltaVo.Pathfinder.Internal.Routing
 Imports SeltaVo.Pathfinder.PCPConversion.Clients
 Imports SeltaVo.Pathfinder.PCPConversion.Routers
+Imports SeltaVo.Pathfinder.PCPConversion.Routers.Livewire.IOs
 Imports SeltaVo.Pathfinder.PCPConversion.Scenes
 
 ''' <summary>
@@ -20,6 +21,10 @@ Public Class PfsInterpreter
     Private ReadOnly m_PendingRequests As New List(Of PendingPcpRequestItem)
     Private ReadOnly m_PendingReplies As New Dictionary(Of String, List(Of SapMessage))
     Private Shared ReadOnly sm_RequestIdGenerator As New SyncIdGenerator(19000, 950)
+    ''' <summary>
+    ''' The gain objects the open meters follow, with the clients that have each open.
+    ''' </summary>
+    Private WithEvents m_MeterSubscriptions As New SubscriptionCache
 
     Public Event NeedRaiseDebugMessage(ByVal sender As Object, ByVal e As DebugMessageEventArgs)
     Public Event SceneListChanged As EventHandler(Of SceneListChangedEventArgs)
@@ -212,9 +217,75 @@ Public Class PfsInterpreter
                     OnSendSapMessage(action)
                 End If
 
+            Case PcpClientToServerCommands.hdrCToS_OpenMeter, PcpClientToServerCommands.hdrCToS_CloseMeter
+                ' A meter follows the gain object of the IO's device: the first client to open it
+                ' subscribes over SAP, the last to close it unsubscribes. Opening answers MeterInfo,
+                ' "name␟gain in dB␟gain abilities".
+                Dim io As LivewireIO = GetMeterIo(router, message)
+                Dim subscription As SapMessage = io?.GenerateGainSubscriptionMessage
+                If io IsNot Nothing AndAlso message.Command = PcpClientToServerCommands.hdrCToS_OpenMeter Then
+                    If subscription IsNot Nothing Then m_MeterSubscriptions.AddSubsription(subscription, e.Client.Id)
+                    Dim abilities As String = io.GetGainAbilitiesPcpData
+                    OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_MeterInfo, message.RouterId, message.SourceId, message.DestinationId, String.Join(PcpCommand.sm_End255, io.Name, io.GetPcpGainValue, abilities)), e.Client)
+                ElseIf subscription IsNot Nothing Then
+                    m_MeterSubscriptions.RemoveSubscription(subscription, e.Client.Id)
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_GainChange, PcpClientToServerCommands.hdrCToS_MeterFaderButton
+                ' Data: the gain; for a fader button, the button (ChannelOn, PGM1 to PGM4) and its
+                ' state (True or False), End255 between them. The device's control object is set
+                ' over SAP.
+                Dim io As LivewireIO = GetMeterIo(router, message)
+                Dim parts() As String = If(message.Data, String.Empty).Split({PcpCommand.sm_End255}, 2, StringSplitOptions.None)
+                Dim change As SapMessage = Nothing
+                If io IsNot Nothing AndAlso message.Command = PcpClientToServerCommands.hdrCToS_GainChange Then
+                    change = io.GetGainControlChangeMessage(DevicePath(io), message.Data)
+                ElseIf io IsNot Nothing AndAlso parts.Length = 2 Then
+                    change = io.GetGainControlChangeMessage(DevicePath(io), parts(1), parts(0))
+                End If
+                If change IsNot Nothing Then OnSendSapMessage(change)
+
+            Case PcpClientToServerCommands.hdrCToS_GetVirtMeterPoints
+                ' The router's points that have a meter, "S|D␝id␝name" each, End255 between them.
+                Dim points As New List(Of String)
+                If router IsNot Nothing AndAlso router.HasMeters Then
+                    For Each io As IIO In router.GetAllSources.OrderBy(Function(x) x.Id).Cast(Of IIO).Concat(router.GetAllDestinations.OrderBy(Function(x) x.Id))
+                        Dim isDestination As Boolean = TypeOf io Is IDestination
+                        If GetMeterIo(router, New PcpCommand(message.Command, router.RouterId, If(isDestination, 0, io.Id), If(isDestination, io.Id, 0), String.Empty)) IsNot Nothing Then
+                            points.Add(String.Join(PcpCommand.sm_CHR252, If(isDestination, "D", "S"), io.Id, io.Name))
+                        End If
+                    Next
+                End If
+                OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_VirtualMeter, message.RouterId, 0, 0, String.Join(PcpCommand.sm_End255, points)), e.Client)
+
             Case Else
                 OnDebug("PCP command not handled: " & PcpCommand.ToLoggingString(message, True))
         End Select
+    End Sub
+
+    ''' <summary>
+    ''' The Livewire IO a meter command names (the destination, else the source), its routing
+    ''' device taken from the device that its SapDeviceIoPath names; Nothing without a device.
+    ''' </summary>
+    Private Function GetMeterIo(router As IRouter, message As PcpCommand) As LivewireIO
+        Dim io As LivewireIO = TryCast(If(CType(router?.GetDestination(message.DestinationId), IIO), router?.GetSource(message.SourceId)), LivewireIO)
+        If io IsNot Nothing AndAlso io.RoutingDevice Is Nothing AndAlso Not String.IsNullOrEmpty(io.SapDeviceIoPath?.ObjectPath) Then
+            Dim path As IList(Of String) = io.SapDeviceIoPath.GetEnumeratedObjectPath(False)
+            Dim device As SapDevices.IPcpSapDevice = Nothing
+            If path.Count > 1 AndAlso DataRoot.Devices.TryGetValue(path(1), device) Then io.RoutingDevice = device
+        End If
+        Return If(io?.RoutingDevice Is Nothing, Nothing, io)
+    End Function
+
+    ''' <summary>
+    ''' The device's object path, the first two parts of the IO's SapDeviceIoPath.
+    ''' </summary>
+    Private Shared Function DevicePath(io As IIO) As String
+        Return String.Join(SapMessage.GetObjectSeparator, io.SapDeviceIoPath.GetEnumeratedObjectPath(False).Take(2))
+    End Function
+
+    Private Sub m_MeterSubscriptions_NeedsSubscription(sender As Object, e As SendSapMessageEventArgs) Handles m_MeterSubscriptions.NeedsSubscription, m_MeterSubscriptions.NeedsUnSubscription
+        OnSendSapMessage(e.Message)
     End Sub
 
     Private Shared Function UserPath(user As String) As String
@@ -290,6 +361,26 @@ Public Class PfsInterpreter
             ProcessSceneMessage(message, path)
         ElseIf path(0).StartsWith("LegacyPanels", StringComparison.OrdinalIgnoreCase) Then
             ProcessPanelMessage(message, path)
+        ElseIf path(0).StartsWith("Devices", StringComparison.OrdinalIgnoreCase) AndAlso path.Count = 2 Then
+            ProcessDeviceMessage(message, path(1))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Devices#0.Type#id makes the device (BaseDevice.GetNewDevice, audio or GPIO devices only)
+    ''' that the IOs' SapDeviceIoPath names; later messages set its properties.
+    ''' </summary>
+    Private Sub ProcessDeviceMessage(message As SapMessage, key As String)
+        Dim device As SapDevices.IPcpSapDevice = Nothing
+        If IsRemoval(message) Then
+            DataRoot.Devices.TryRemove(key, device)
+        ElseIf DataRoot.Devices.TryGetValue(key, device) Then
+            For Each p As SapMessageProperty In message.GetPropertyList.Values
+                device.SetPropertyValueByName(p.Name, p.Value)
+            Next
+        Else
+            device = SapDevices.BaseDevice.GetNewDevice(message)
+            If device IsNot Nothing Then DataRoot.Devices.TryAdd(key, device)
         End If
     End Sub
 

@@ -3,11 +3,15 @@
 ' core server's SAP interpreter like any other manager. Each line of the file is an object path
 ' and its properties in SAP syntax ("Routers#0.AxiaAudioRouter#1 Name=Studio"); lines starting
 ' with ' are comments. Objects are made along the path as needed. A set over SAP changes the
-' stored value, and the interpreter indicates it to the subscribers.
+' stored value, and the interpreter indicates it to the subscribers. The objects under Devices#0
+' are the routing server's devices; the core server's start puts them in its own Devices manager.
 Imports SeltaVo.Pathfinder.Sap2
 
 Public Class StandInObject
     Inherits SapObject
+    Implements SeltaVo.Pathfinder.DeviceManagement.IDevice
+
+    Public Property DeviceId As Guid = Guid.NewGuid Implements SeltaVo.Pathfinder.DeviceManagement.IDevice.DeviceId
 
     Private ReadOnly m_Name As String
     Private ReadOnly m_Id As String

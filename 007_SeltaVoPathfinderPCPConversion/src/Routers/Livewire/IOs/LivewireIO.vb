@@ -445,12 +445,13 @@ Namespace Routers.Livewire.IOs
 
         Public Function GetLwrpControlRoot(devicePath As String) As SapMessage
             Dim retMsg As SapMessage = Nothing, lwrpRoot As String
-            lwrpRoot = $"{devicePath}{SapMessage.GetObjectSeparator}LwrpInterpreter{SapMessage.GetObjectSeparator}LwrpRoot"
+            lwrpRoot = $"{devicePath}{SapMessage.GetObjectSeparator}LwrpInterpreter#0{SapMessage.GetObjectSeparator}LwrpRoot#0"
             If IsDestination Then
                 lwrpRoot = $"{lwrpRoot}{SapMessage.GetObjectSeparator}Dst#{HostIo}"
             Else
                 lwrpRoot = $"{lwrpRoot}{SapMessage.GetObjectSeparator}Src#{HostIo}"
             End If
+            retMsg = New SapMessage(SapMessage.Operations.Set, lwrpRoot, New List(Of String), New List(Of SapMessageSystemItem))
             Return retMsg
         End Function
 

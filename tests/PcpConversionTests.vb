@@ -376,4 +376,29 @@ Public Class PcpEmulatorTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UserPanel_ButtonPressStoreAndSilenceSubscription()
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_UserPanelButtonPress, data:=String.Join(E255, "Booth", "TalkButton", "True"))
+            m_Fixture.AssertSap("get LegacyPanels#0.LegacyPanel#Booth.UserControl#TalkButton Pressed", "Pressed=True")
+            ' The stored definition comes back over SAP and its control is on the panel.
+            client.Send(PcpClientToServerCommands.hdrCToS_StoreUserPanel, data:=String.Join(E255, "Booth", "<Panel><Control><Type>Label</Type><Name>OnAir</Name></Control></Panel>"))
+            m_Fixture.AssertSap("get LegacyPanels#0.LegacyPanel#Booth PanelFileXml", "<Name>OnAir</Name>")
+            Threading.Thread.Sleep(500)
+            client.Send(PcpClientToServerCommands.hdrCToS_OpenUserPanel, data:="Booth")
+            Dim properties As New List(Of String)
+            Do Until properties.Contains(String.Join(E255, "Booth", "OnAir", "Type", "Label"))
+                properties.Add(client.Receive(PcpServerToClientCommands.hdrSToC_PanelProperty).Data)
+            Loop
+
+            ' Silence on router 1's source 1: a change of its device object comes to the client.
+            client.Send(PcpClientToServerCommands.hdrCToS_ChangeSilenceSubscrip, 1, data:="1_0")
+            Threading.Thread.Sleep(500)
+            m_Fixture.Sap("set Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0.LwrpRoot#0.Src#1 Silence=True")
+            Dim change As PcpCommand = client.Receive(PcpServerToClientCommands.hdrSToC_UnitStateChange)
+            Assert.Equal({1, 1, 0}, {change.RouterId, change.SourceId, change.DestinationId})
+            Assert.Equal("Silence=True", change.Data)
+        End Using
+    End Sub
+
 End Class

@@ -1,3 +1,4 @@
+Imports System.Collections.Concurrent
 Imports SeltaVo.Pathfinder.Lwcp
 Imports SeltaVo.Pathfinder.Sap2
 Imports SeltaVo.Pathfinder.Sap2.SapUsers.Security
@@ -25,6 +26,13 @@ Public Class PfsInterpreter
     ''' The gain objects the open meters follow, with the clients that have each open.
     ''' </summary>
     Private WithEvents m_MeterSubscriptions As New SubscriptionCache
+    ''' <summary>
+    ''' The device objects of the points whose silence clients follow, the point's silence key
+    ''' by object path, and the clients by id.
+    ''' </summary>
+    Private WithEvents m_SilenceSubscriptions As New SubscriptionCache
+    Private ReadOnly m_SilencePoints As New ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly m_SilenceClients As New ConcurrentDictionary(Of String, IPcpClient)
 
     Public Event NeedRaiseDebugMessage(ByVal sender As Object, ByVal e As DebugMessageEventArgs)
     Public Event SceneListChanged As EventHandler(Of SceneListChangedEventArgs)
@@ -258,6 +266,59 @@ Public Class PfsInterpreter
                 End If
                 OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_VirtualMeter, message.RouterId, 0, 0, String.Join(PcpCommand.sm_End255, points)), e.Client)
 
+            Case PcpClientToServerCommands.hdrCToS_UserPanelButtonPress
+                ' Data: panel, button and state (True pressed, False released), End255 between
+                ' them; the button's Pressed property is set over SAP.
+                Dim parts() As String = If(message.Data, String.Empty).Split({PcpCommand.sm_End255}, StringSplitOptions.None)
+                Dim panel As UserPanels.IUserPanel = Nothing
+                If parts.Length = 3 AndAlso DataRoot.Panels.TryGetValue(parts(0), panel) AndAlso panel.GetControl(parts(1)) IsNot Nothing Then
+                    Dim press As New SapMessage(SapMessage.Operations.Set, panel.GetControl(parts(1)).SapPath.ObjectPath, Nothing, Nothing)
+                    press.PropertyList.Add(New SapMessageProperty("Pressed", parts(2)).ToString)
+                    OnSendSapMessage(press)
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_ChangeSilenceSubscrip
+                ' The client's silence list for the router is replaced: the device objects of the
+                ' points it drops are unsubscribed and those of the new ones subscribed (once for
+                ' all clients).
+                Dim client As PcpClientTcp = TryCast(e.Client, PcpClientTcp)
+                If client IsNot Nothing Then
+                    Dim prefix As String = message.RouterId & "_"
+                    Dim oldList As New SilenceSubsriptionList, newList As SilenceSubsriptionList = SilenceSubsriptionList.GetSilenceListFromMessage(message)
+                    oldList.AddRange(client.SilenceList.Where(Function(k) k.StartsWith(prefix)))
+                    Dim changes As SilenceSubsriptionList.CompareResults = SilenceSubsriptionList.CompareSilenceLists(oldList, newList)
+                    m_SilenceClients(client.Id) = client
+                    For Each key As String In changes.UnsubscribeFrom.Concat(changes.SubscribeTo)
+                        Dim path As String = SilencePath(key)
+                        If path Is Nothing Then Continue For
+                        m_SilencePoints(path) = key
+                        If changes.SubscribeTo.Contains(key) Then
+                            m_SilenceSubscriptions.AddSubsription(New SapMessage(SapMessage.Operations.Sub, path, Nothing, Nothing), client.Id)
+                        Else
+                            m_SilenceSubscriptions.RemoveSubscription(New SapMessage(SapMessage.Operations.Sub, path, Nothing, Nothing), client.Id)
+                        End If
+                    Next
+                    Dim kept As New SilenceSubsriptionList
+                    kept.AddRange(client.SilenceList.Where(Function(k) Not k.StartsWith(prefix)).Concat(newList))
+                    client.SilenceList = kept
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_StoreUserPanel
+                ' Data: the panel's name and its definition (PanelFileXml), End255 between them. A
+                ' panel the emulator knows is set, a new one is made (init) over SAP.
+                Dim parts() As String = If(message.Data, String.Empty).Split({PcpCommand.sm_End255}, 2, StringSplitOptions.None)
+                If parts.Length = 2 AndAlso parts(0) <> String.Empty Then
+                    Dim store As SapMessage
+                    If DataRoot.Panels.ContainsKey(parts(0)) Then
+                        store = New SapMessage(SapMessage.Operations.Set, UserPanels.UserPanel.sm_Panels_Root & SapMessage.GetObjectSeparator & UserPanels.UserPanel.sm_Panel_Request_Type & LwcpMessageBase.GetIdSeparator & SapMessage.EncapsulateObjectId(parts(0)), Nothing, Nothing)
+                    Else
+                        store = New SapMessage(SapMessage.Operations.Init, UserPanels.UserPanel.sm_Panels_Root & SapMessage.GetObjectSeparator & UserPanels.UserPanel.sm_Panel_Request_Type, Nothing, Nothing)
+                        store.PropertyList.Add(New SapMessageProperty("Name", parts(0)).ToString)
+                    End If
+                    store.PropertyList.Add(New SapMessageProperty(UserPanels.UserPanel.sm_PanelFileXMLPropertyName, parts(1)).ToString)
+                    OnSendSapMessage(store)
+                End If
+
             Case Else
                 OnDebug("PCP command not handled: " & PcpCommand.ToLoggingString(message, True))
         End Select
@@ -284,7 +345,34 @@ Public Class PfsInterpreter
         Return String.Join(SapMessage.GetObjectSeparator, io.SapDeviceIoPath.GetEnumeratedObjectPath(False).Take(2))
     End Function
 
-    Private Sub m_MeterSubscriptions_NeedsSubscription(sender As Object, e As SendSapMessageEventArgs) Handles m_MeterSubscriptions.NeedsSubscription, m_MeterSubscriptions.NeedsUnSubscription
+    ''' <summary>
+    ''' The device object of a silence key's point ("router_source_0", "router_0_destination");
+    ''' Nothing when the point or its device path is unknown.
+    ''' </summary>
+    Private Function SilencePath(key As String) As String
+        Dim ids() As Integer = key.Split("_"c).Select(Function(part) CInt(part)).ToArray
+        Dim router As IRouter = DataRoot.GetRouter(ids(0))
+        Dim io As IIO = If(ids(1) > 0, CType(router?.GetSource(ids(1)), IIO), router?.GetDestination(ids(2)))
+        Return If(String.IsNullOrEmpty(io?.SapDeviceIoPath?.ObjectPath), Nothing, io.SapDeviceIoPath.ObjectPath)
+    End Function
+
+    ''' <summary>
+    ''' A change of a followed device object goes to the clients that follow it as UnitStateChange
+    ''' for the point, data its properties ("name=value"), End255 between them.
+    ''' </summary>
+    Private Sub SendSilenceChange(message As SapMessage)
+        Dim key As String = Nothing
+        Dim clients = m_SilenceSubscriptions.GetClientList(message)
+        If clients Is Nothing OrElse Not m_SilencePoints.TryGetValue(message.ObjectPath, key) Then Return
+        Dim ids() As Integer = key.Split("_"c).Select(Function(part) CInt(part)).ToArray
+        Dim change As New PcpCommand(PcpServerToClientCommands.hdrSToC_UnitStateChange, ids(0), ids(1), ids(2), String.Join(PcpCommand.sm_End255, message.PropertyList))
+        For Each id As String In clients.Keys
+            Dim client As IPcpClient = Nothing
+            If m_SilenceClients.TryGetValue(id, client) Then OnSendPcpMessage(change, client)
+        Next
+    End Sub
+
+    Private Sub m_MeterSubscriptions_NeedsSubscription(sender As Object, e As SendSapMessageEventArgs) Handles m_MeterSubscriptions.NeedsSubscription, m_MeterSubscriptions.NeedsUnSubscription, m_SilenceSubscriptions.NeedsSubscription, m_SilenceSubscriptions.NeedsUnSubscription
         OnSendSapMessage(e.Message)
     End Sub
 
@@ -353,6 +441,7 @@ Public Class PfsInterpreter
             Return
         End If
 
+        If m_SilenceSubscriptions.ContainsSubscriptions(message) Then SendSilenceChange(message)
         Dim path As IList(Of String) = message.GetEnumeratedObjectPath(False)
         If path.Count < 2 Then Return
         If path(0).StartsWith("Routers", StringComparison.OrdinalIgnoreCase) Then
@@ -499,6 +588,13 @@ Public Class PfsInterpreter
                 m_PendingReplies.Remove(item.SyncItemId)
             Next
         End SyncLock
+        ' Its silence subscriptions end with it.
+        Dim tcpClient As PcpClientTcp = TryCast(client, PcpClientTcp)
+        If tcpClient IsNot Nothing AndAlso m_SilenceClients.TryRemove(tcpClient.Id, Nothing) Then
+            For Each path As String In tcpClient.SilenceList.Select(AddressOf SilencePath).Where(Function(p) p IsNot Nothing)
+                m_SilenceSubscriptions.RemoveSubscription(New SapMessage(SapMessage.Operations.Sub, path, Nothing, Nothing), tcpClient.Id)
+            Next
+        End If
     End Sub
 
     Public Overrides Function GetSapObjectName() As String

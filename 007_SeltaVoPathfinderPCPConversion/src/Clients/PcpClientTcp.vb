@@ -34,6 +34,11 @@ Namespace Clients
 
         Public ReadOnly Property Id As String Implements IPcpClient.Id
 
+        ''' <summary>
+        ''' The points whose silence the client follows ("router_source_0", "router_0_destination").
+        ''' </summary>
+        Public Property SilenceList As New SilenceSubsriptionList
+
         Public Sub BeginReceive()
             If m_Client Is Nothing Then Return
             Try

@@ -350,6 +350,18 @@ Public Class PcpEmulatorTests
     End Sub
 
     <Fact>
+    Public Sub Meters_ListOpenAndAGainChangeReachesTheDevice()
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_GetVirtMeterPoints, 1)
+            Assert.Equal(String.Join(PcpCommand.sm_CHR252, "S", 1, "Mic1"), client.Receive(PcpServerToClientCommands.hdrSToC_VirtualMeter).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_OpenMeter, 1, 1)
+            Assert.Equal(String.Join(E255, "Mic1", -12, "GainMin=-120,GainMax=120,HasOnOff=False"), client.Receive(PcpServerToClientCommands.hdrSToC_MeterInfo).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_GainChange, 1, 1, data:="-30")
+            m_Fixture.AssertSap("get Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0.LwrpRoot#0.Src#1 InputGain", "InputGain=-30")
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UserPanel_OpensWithItsPropertiesAndAControlActionReachesSap()
         Using client As New PcpTestClient
             client.Send(PcpClientToServerCommands.hdrCToS_OpenUserPanel, data:="Desk")
@@ -361,6 +373,31 @@ Public Class PcpEmulatorTests
 
             client.Send(PcpClientToServerCommands.hdrCToS_PanelControlAction, data:=String.Join(E255, "Desk", "MicButton", "Lit", "True"))
             m_Fixture.AssertSap("get LegacyPanels#0.LegacyPanel#Desk.UserControl#MicButton Lit", "Lit=True")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UserPanel_ButtonPressStoreAndSilenceSubscription()
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_UserPanelButtonPress, data:=String.Join(E255, "Booth", "TalkButton", "True"))
+            m_Fixture.AssertSap("get LegacyPanels#0.LegacyPanel#Booth.UserControl#TalkButton Pressed", "Pressed=True")
+            ' The stored definition comes back over SAP and its control is on the panel.
+            client.Send(PcpClientToServerCommands.hdrCToS_StoreUserPanel, data:=String.Join(E255, "Booth", "<Panel><Control><Type>Label</Type><Name>OnAir</Name></Control></Panel>"))
+            m_Fixture.AssertSap("get LegacyPanels#0.LegacyPanel#Booth PanelFileXml", "<Name>OnAir</Name>")
+            Threading.Thread.Sleep(500)
+            client.Send(PcpClientToServerCommands.hdrCToS_OpenUserPanel, data:="Booth")
+            Dim properties As New List(Of String)
+            Do Until properties.Contains(String.Join(E255, "Booth", "OnAir", "Type", "Label"))
+                properties.Add(client.Receive(PcpServerToClientCommands.hdrSToC_PanelProperty).Data)
+            Loop
+
+            ' Silence on router 1's source 1: a change of its device object comes to the client.
+            client.Send(PcpClientToServerCommands.hdrCToS_ChangeSilenceSubscrip, 1, data:="1_0")
+            Threading.Thread.Sleep(500)
+            m_Fixture.Sap("set Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0.LwrpRoot#0.Src#1 Silence=True")
+            Dim change As PcpCommand = client.Receive(PcpServerToClientCommands.hdrSToC_UnitStateChange)
+            Assert.Equal({1, 1, 0}, {change.RouterId, change.SourceId, change.DestinationId})
+            Assert.Equal("Silence=True", change.Data)
         End Using
     End Sub
 

@@ -174,6 +174,7 @@ Public Class PcpConnectorTests
         Finally
             core.Kill()
             core.WaitForExit()
+            IO.Directory.Delete(data, True)
         End Try
     End Sub
 

@@ -280,7 +280,7 @@ Public Class PcpEmulatorTests
     Public Sub RouterList_OpenAndNamesAndStats()
         Using client As New PcpTestClient
             client.Send(PcpClientToServerCommands.hdrCToS_GetPBayList)
-            Assert.Equal("1_Studio|||Studio A router", client.Receive(PcpServerToClientCommands.hdrSToC_PBayList).Data)
+            Assert.Equal("1_Studio|||Studio A router" & E255 & "2_Virtual|||Virtual router", client.Receive(PcpServerToClientCommands.hdrSToC_PBayList).Data)
 
             client.Send(PcpClientToServerCommands.hdrCToS_RegisterRouterOpen, 1)
             Assert.StartsWith("Name,#,Description", client.Receive(PcpServerToClientCommands.hdrSToC_PatchColNames).Data)
@@ -346,6 +346,22 @@ Public Class PcpEmulatorTests
             m_Fixture.AssertSap("get Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=2&t=undefined] CurrentSourcePath", "CurrentSourcePath=""tcp://127.0.0.1:93?l=SRC&d=src&i=1")
             client.Send(PcpClientToServerCommands.hdrCToS_ActivateScene, data:="Morning")
             Assert.Equal("Scene Morning activated", client.Receive(PcpServerToClientCommands.hdrSToC_MessageToDisplay).Data)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VirtualRouter_PointsInfoDetailsAndAStoreOfUnknownPoints()
+        Dim C252 As String = PcpCommand.sm_CHR252
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_GetVirtRoutePoints, 1)
+            Assert.StartsWith("00010001" & C252 & "1_Mic1" & E255 & "00010002" & C252 & "2_CD1" & PcpCommand.sm_EOE, client.Receive(PcpServerToClientCommands.hdrSToC_VirtRoutePoints).Data)
+            ' The virtual source's base point is found by its path: Mic1 of router 1.
+            client.Send(PcpClientToServerCommands.hdrCToS_GetVirtFullRouterInfo, 2)
+            Assert.Equal(String.Join(C252, "1_VMic", "00010001", "Mic via virtual") & PcpCommand.sm_EOE, client.Receive(PcpServerToClientCommands.hdrSToC_FullPbayInfo).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_GetVirtPointDetails, 2, 1)
+            Assert.Equal(String.Join(C252, 0, "00010001", "tcp://127.0.0.1:93?l=SRC&d=src&i=1&t=undefined"), client.Receive(PcpServerToClientCommands.hdrSToC_VPPointDetails).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_StoreVirtualRouter, data:="Bad" & PcpCommand.sm_EOE & String.Join(C252, "1_VX", "00090002", "x") & PcpCommand.sm_EOE)
+            Assert.Equal("Virtual router Bad not stored: unknown points", client.Receive(PcpServerToClientCommands.hdrSToC_MessageToDisplay).Data)
         End Using
     End Sub
 

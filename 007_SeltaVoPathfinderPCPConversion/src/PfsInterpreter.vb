@@ -6,6 +6,8 @@ Imports SeltaVo.Pathfinder.Internal.Routing
 Imports SeltaVo.Pathfinder.PCPConversion.Clients
 Imports SeltaVo.Pathfinder.PCPConversion.Routers
 Imports SeltaVo.Pathfinder.PCPConversion.Routers.Livewire.IOs
+Imports SeltaVo.Pathfinder.PCPConversion.Routers.Virtual
+Imports SeltaVo.Pathfinder.PCPConversion.Routers.Virtual.IOs
 Imports SeltaVo.Pathfinder.PCPConversion.Scenes
 
 ''' <summary>
@@ -33,6 +35,10 @@ Public Class PfsInterpreter
     Private WithEvents m_SilenceSubscriptions As New SubscriptionCache
     Private ReadOnly m_SilencePoints As New ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly m_SilenceClients As New ConcurrentDictionary(Of String, IPcpClient)
+    ''' <summary>
+    ''' New virtual routers whose creation over SAP is awaited, by the creation's trxi.
+    ''' </summary>
+    Private ReadOnly m_PendingVRouterCreates As New ConcurrentDictionary(Of String, PendingVRouterCreate)
 
     Public Event NeedRaiseDebugMessage(ByVal sender As Object, ByVal e As DebugMessageEventArgs)
     Public Event SceneListChanged As EventHandler(Of SceneListChangedEventArgs)
@@ -319,6 +325,65 @@ Public Class PfsInterpreter
                     OnSendSapMessage(store)
                 End If
 
+            Case PcpClientToServerCommands.hdrCToS_GetVirtRoutePoints
+                ' The router's points a virtual router can be built on, "reference␝id_name" each
+                ' (the reference is router and IO id, 4 hex digits each), sources EOE destinations.
+                If router IsNot Nothing Then
+                    Dim points = Function(ios As IEnumerable(Of IIO)) String.Join(PcpCommand.sm_End255, ios.OrderBy(Function(io) io.Id).Select(Function(io) Reference(router, io) & PcpCommand.sm_CHR252 & io.Id & "_" & io.Name))
+                    OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_VirtRoutePoints, router.RouterId, 0, 0, points(router.GetAllSources) & PcpCommand.sm_EOE & points(router.GetAllDestinations)), e.Client)
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_GetVirtFullRouterInfo
+                Dim virtualRouter As VirtualRouter = TryCast(router, VirtualRouter)
+                If virtualRouter IsNot Nothing Then
+                    ResolveReferences(virtualRouter, Nothing)
+                    OnSendPcpMessage(virtualRouter.Get_hdrSToC_FullPBayInfo, e.Client)
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_GetVirtPointDetails
+                ' The base points of a virtual point, "order␝reference␝path" each.
+                Dim virtualRouter As VirtualRouter = TryCast(router, VirtualRouter)
+                Dim point As IVirtualIo = TryCast(If(CType(router?.GetDestination(message.DestinationId), IIO), router?.GetSource(message.SourceId)), IVirtualIo)
+                If virtualRouter IsNot Nothing AndAlso point IsNot Nothing Then
+                    ResolveReferences(virtualRouter, Nothing)
+                    Dim details = point.BaseIos.OrderBy(Function(b) b.OrderIndex).Select(Function(b) String.Join(PcpCommand.sm_CHR252, b.OrderIndex, b.Reference, b.Path))
+                    OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_VPPointDetails, message.RouterId, message.SourceId, message.DestinationId, String.Join(PcpCommand.sm_End255, details)), e.Client)
+                End If
+
+            Case PcpClientToServerCommands.hdrCToS_StoreVirtualRouter
+                ' Data: the name, EOE, the sources, EOE, the destinations, each "id_name␝references␝
+                ' description" as in FullPbayInfo (references comma separated). Router 0 is a new
+                ' router: it is made first and its points once the routing server has given its id.
+                Dim sections() As String = If(message.Data, String.Empty).Split({PcpCommand.sm_EOE}, StringSplitOptions.None)
+                Dim original As VirtualRouter = TryCast(router, VirtualRouter)
+                If sections.Length = 3 AndAlso (original IsNot Nothing OrElse message.RouterId = 0) Then
+                    Dim stored As New VirtualRouter(message.RouterId, sections(0))
+                    For i As Integer = 1 To 2
+                        For Each entry As String In sections(i).Split({PcpCommand.sm_End255}, StringSplitOptions.RemoveEmptyEntries)
+                            Dim fields() As String = entry.Split({PcpCommand.sm_CHR252}, StringSplitOptions.None)
+                            Dim idName() As String = fields(0).Split({"_"c}, 2)
+                            Dim point As VirtualIo = If(i = 1, CType(New VirtualSource(CInt(idName(0)), idName(1), If(fields.Length > 2, fields(2), String.Empty), If(fields.Length > 1, fields(1), String.Empty)), VirtualIo), New VirtualDestination(CInt(idName(0)), idName(1), If(fields.Length > 2, fields(2), String.Empty), If(fields.Length > 1, fields(1), String.Empty)))
+                            point.Path = New PathIO With {.Level = message.RouterId.ToString, .Direction = If(i = 1, PathIO.PathIODirectionType.src, PathIO.PathIODirectionType.dst), .HostIOID = idName(0), .IOType = SystemIoTypes.Virtual}
+                            For Each base As VirtualBaseIo In point.BaseIos
+                                base.Path = FindPath(base.Reference, i = 2)
+                            Next
+                            If i = 1 Then stored.AddSource(point) Else stored.AddDestination(point)
+                        Next
+                    Next
+                    Dim unknown As Boolean = stored.GetAllSources.Cast(Of IVirtualIo).Concat(stored.GetAllDestinations.Cast(Of IVirtualIo)).Any(Function(point) point.BaseIos.Any(Function(b) b.Path Is Nothing))
+                    If unknown OrElse Not VirtualRouter.ValidateTempRouter(stored) Then
+                        OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_MessageToDisplay, message.RouterId, 0, 0, "Virtual router " & sections(0) & " not stored: unknown points"), e.Client)
+                    ElseIf original Is Nothing Then
+                        Dim create As SapMessage = VirtualRouter.GetRouterCreationSapMessage(stored)
+                        m_PendingVRouterCreates(create.GetTrxi) = New PendingVRouterCreate(create.GetTrxi, stored)
+                        OnSendSapMessage(create)
+                    Else
+                        For Each change As SapMessage In VirtualRouter.GenerateDifferencingMessages(original, stored)
+                            OnSendSapMessage(change)
+                        Next
+                    End If
+                End If
+
             Case Else
                 OnDebug("PCP command not handled: " & PcpCommand.ToLoggingString(message, True))
         End Select
@@ -370,6 +435,47 @@ Public Class PfsInterpreter
             Dim client As IPcpClient = Nothing
             If m_SilenceClients.TryGetValue(id, client) Then OnSendPcpMessage(change, client)
         Next
+    End Sub
+
+    ''' <summary>
+    ''' A point's reference: its router's and its own id, 4 hex digits each.
+    ''' </summary>
+    Private Shared Function Reference(router As IRouter, io As IIO) As String
+        Return router.RouterId.ToString("X4") & io.Id.ToString("X4")
+    End Function
+
+    ''' <summary>
+    ''' The path of the real point a reference names; Nothing when there is none.
+    ''' </summary>
+    Private Function FindPath(reference As String, destination As Boolean) As PathIO
+        Dim routerId, ioId As Integer
+        If reference Is Nothing OrElse reference.Length <> 8 OrElse Not Integer.TryParse(reference.Substring(0, 4), Globalization.NumberStyles.HexNumber, Nothing, routerId) OrElse Not Integer.TryParse(reference.Substring(4), Globalization.NumberStyles.HexNumber, Nothing, ioId) Then Return Nothing
+        Dim router As IRouter = DataRoot.GetRouter(routerId)
+        Return If(destination, CType(router?.GetDestination(ioId), IIO), router?.GetSource(ioId))?.Path
+    End Function
+
+    ''' <summary>
+    ''' Fills the references of a virtual router's pending points: each base point's path is
+    ''' looked up among the real routers' sources or destinations. A point whose base points are
+    ''' all found leaves the pending list, and the router may then be synced.
+    ''' </summary>
+    Private Sub ResolveReferences(sender As Object, e As NeedReferenceEventArgs)
+        Dim virtualRouter As VirtualRouter = DirectCast(sender, VirtualRouter)
+        For Each pending In virtualRouter.PendingReferences.ToList
+            Dim isDestination As Boolean = TypeOf pending.Key Is IDestination
+            For Each base As VirtualBaseIo In pending.Key.BaseIos.Where(Function(b) b.Path IsNot Nothing AndAlso b.Reference = String.Empty).ToList
+                For Each r As IRouter In DataRoot.Routers.Values.Where(Function(x) Not x.IsVirtual)
+                    Dim found As IIO = If(isDestination, r.GetAllDestinations.Cast(Of IIO), r.GetAllSources.Cast(Of IIO)).FirstOrDefault(Function(io) Object.Equals(io.Path, base.Path))
+                    If found IsNot Nothing Then base.Reference = Reference(r, found)
+                Next
+            Next
+            If pending.Key.BaseIos.All(Function(b) b.Reference <> String.Empty) Then
+                virtualRouter.PendingReferences.TryRemove(pending.Key, Nothing)
+            Else
+                pending.Value.Attempts += 1
+            End If
+        Next
+        virtualRouter.CheckSync()
     End Sub
 
     Private Sub m_MeterSubscriptions_NeedsSubscription(sender As Object, e As SendSapMessageEventArgs) Handles m_MeterSubscriptions.NeedsSubscription, m_MeterSubscriptions.NeedsUnSubscription, m_SilenceSubscriptions.NeedsSubscription, m_SilenceSubscriptions.NeedsUnSubscription
@@ -439,6 +545,20 @@ Public Class PfsInterpreter
             End SyncLock
             AnswerPending(pending.Message, replies)
             Return
+        End If
+        ' The reply to a new virtual router's creation names its id: its points are made then.
+        Dim create As PendingVRouterCreate = Nothing
+        If trxi <> String.Empty AndAlso m_PendingVRouterCreates.TryRemove(trxi, create) Then
+            Dim newId As Integer
+            If Integer.TryParse(message.GetMessageObjectId, newId) Then
+                create.Router.RouterId = newId
+                For Each point As IIO In create.Router.GetAllSources.Cast(Of IIO).Concat(create.Router.GetAllDestinations)
+                    point.Path.Level = newId.ToString
+                Next
+                For Each pointMessage As SapMessage In VirtualRouter.GetIoCreationSapMessages(create.Router)
+                    OnSendSapMessage(pointMessage)
+                Next
+            End If
         End If
 
         If m_SilenceSubscriptions.ContainsSubscriptions(message) Then SendSilenceChange(message)
@@ -538,6 +658,7 @@ Public Class PfsInterpreter
             AddHandler router.RouterDefinitionChanged, AddressOf OnRouterDefinitionChanged
             AddHandler router.NeedSendSapMessage, AddressOf Router_NeedSendSapMessage
             AddHandler router.IsSyncedChanged, AddressOf Router_IsSyncedChanged
+            If TypeOf router Is VirtualRouter Then AddHandler DirectCast(router, VirtualRouter).NeedReference, AddressOf ResolveReferences
             ' The router's IOs come with its own sync.
             router.BackgroundSyncRouter()
         End If

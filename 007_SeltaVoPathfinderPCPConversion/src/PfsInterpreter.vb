@@ -384,6 +384,16 @@ Public Class PfsInterpreter
                     End If
                 End If
 
+            Case PcpClientToServerCommands.hdrCToS_SendDeviceCommand
+                ' Data: a command line for the device of the point (the destination, else the
+                ' source); its LWRP interpreter sends it (SendLwrpCommand over SAP).
+                Dim io As LivewireIO = GetMeterIo(router, message)
+                If io IsNot Nothing AndAlso Not String.IsNullOrEmpty(message.Data) Then
+                    Dim command As New SapMessage(SapMessage.Operations.Set, DevicePath(io) & SapMessage.GetObjectSeparator & "LwrpInterpreter" & LwcpMessageBase.GetIdSeparator & "0", Nothing, Nothing)
+                    command.PropertyList.Add(New SapMessageProperty("SendLwrpCommand", message.Data).ToString)
+                    OnSendSapMessage(command)
+                End If
+
             Case Else
                 OnDebug("PCP command not handled: " & PcpCommand.ToLoggingString(message, True))
         End Select

@@ -114,15 +114,17 @@ Public Class PcpEmulatorFixture
                 "init Users#0.SapUser username=guest, password=gg, passwordIsHash=False, isAdmin=False, securityPaths=._5, menuitems=Devices")
             ' "Ready; PCP clients on port ..." once it has logged in, synced and listens.
             m_Emulator = Start(here, "PcpEmulator.exe", String.Format("127.0.0.1:{0} op pw {1} 127.0.0.1", CORE_PORT, PCP_PORT))
-            ' The router's IOs and the scene's steps come with their own syncs after Ready.
+            ' The routers' IOs and the scene's steps come with their own syncs after Ready.
             Using client As New PcpTestClient
                 Dim until As DateTime = DateTime.Now.AddSeconds(30)
                 Do
                     client.Send(PcpClientToServerCommands.hdrCToS_GetPatchNames, 1)
                     Dim names As String = client.Receive(PcpServerToClientCommands.hdrSToC_PatchNames).Data
+                    client.Send(PcpClientToServerCommands.hdrCToS_GetVirtFullRouterInfo, 2)
+                    names &= client.Receive(PcpServerToClientCommands.hdrSToC_FullPbayInfo).Data
                     client.Send(PcpClientToServerCommands.hdrCToS_GetSceneRoutingInfo, data:="Morning")
                     client.Send(PcpClientToServerCommands.hdrCToS_UserPanelPing)
-                    If client.Receive(Nothing).Command = PcpServerToClientCommands.hdrSToC_RtsMadeInScene AndAlso If(names, "").Contains("Out2") Then Exit Do
+                    If client.Receive(Nothing).Command = PcpServerToClientCommands.hdrSToC_RtsMadeInScene AndAlso If(names, "").Contains("Out2") AndAlso names.Contains("VMic") Then Exit Do
                     Threading.Thread.Sleep(100)
                 Loop Until DateTime.Now > until
             End Using

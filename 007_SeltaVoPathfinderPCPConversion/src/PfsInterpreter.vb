@@ -358,11 +358,16 @@ Public Class PfsInterpreter
                 Dim original As VirtualRouter = TryCast(router, VirtualRouter)
                 If sections.Length = 3 AndAlso (original IsNot Nothing OrElse message.RouterId = 0) Then
                     Dim stored As New VirtualRouter(message.RouterId, sections(0))
+                    Dim unknown As Boolean = False, id As Integer
                     For i As Integer = 1 To 2
                         For Each entry As String In sections(i).Split({PcpCommand.sm_End255}, StringSplitOptions.RemoveEmptyEntries)
                             Dim fields() As String = entry.Split({PcpCommand.sm_CHR252}, StringSplitOptions.None)
                             Dim idName() As String = fields(0).Split({"_"c}, 2)
-                            Dim point As VirtualIo = If(i = 1, CType(New VirtualSource(CInt(idName(0)), idName(1), If(fields.Length > 2, fields(2), String.Empty), If(fields.Length > 1, fields(1), String.Empty)), VirtualIo), New VirtualDestination(CInt(idName(0)), idName(1), If(fields.Length > 2, fields(2), String.Empty), If(fields.Length > 1, fields(1), String.Empty)))
+                            If idName.Length < 2 OrElse Not Integer.TryParse(idName(0), id) Then
+                                unknown = True
+                                Continue For
+                            End If
+                            Dim point As VirtualIo = If(i = 1, CType(New VirtualSource(id, idName(1), If(fields.Length > 2, fields(2), String.Empty), If(fields.Length > 1, fields(1), String.Empty)), VirtualIo), New VirtualDestination(id, idName(1), If(fields.Length > 2, fields(2), String.Empty), If(fields.Length > 1, fields(1), String.Empty)))
                             point.Path = New PathIO With {.Level = message.RouterId.ToString, .Direction = If(i = 1, PathIO.PathIODirectionType.src, PathIO.PathIODirectionType.dst), .HostIOID = idName(0), .IOType = SystemIoTypes.Virtual}
                             For Each base As VirtualBaseIo In point.BaseIos
                                 base.Path = FindPath(base.Reference, i = 2)
@@ -370,7 +375,7 @@ Public Class PfsInterpreter
                             If i = 1 Then stored.AddSource(point) Else stored.AddDestination(point)
                         Next
                     Next
-                    Dim unknown As Boolean = stored.GetAllSources.Cast(Of IVirtualIo).Concat(stored.GetAllDestinations.Cast(Of IVirtualIo)).Any(Function(point) point.BaseIos.Any(Function(b) b.Path Is Nothing))
+                    unknown = unknown OrElse stored.GetAllSources.Cast(Of IVirtualIo).Concat(stored.GetAllDestinations.Cast(Of IVirtualIo)).Any(Function(point) point.BaseIos.Any(Function(b) b.Path Is Nothing))
                     If unknown OrElse Not VirtualRouter.ValidateTempRouter(stored) Then
                         OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_MessageToDisplay, message.RouterId, 0, 0, "Virtual router " & sections(0) & " not stored: unknown points"), e.Client)
                     ElseIf original Is Nothing Then

@@ -114,15 +114,17 @@ Public Class PcpEmulatorFixture
                 "init Users#0.SapUser username=guest, password=gg, passwordIsHash=False, isAdmin=False, securityPaths=._5, menuitems=Devices")
             ' "Ready; PCP clients on port ..." once it has logged in, synced and listens.
             m_Emulator = Start(here, "PcpEmulator.exe", String.Format("127.0.0.1:{0} op pw {1} 127.0.0.1", CORE_PORT, PCP_PORT))
-            ' The router's IOs and the scene's steps come with their own syncs after Ready.
+            ' The routers' IOs and the scene's steps come with their own syncs after Ready.
             Using client As New PcpTestClient
                 Dim until As DateTime = DateTime.Now.AddSeconds(30)
                 Do
                     client.Send(PcpClientToServerCommands.hdrCToS_GetPatchNames, 1)
                     Dim names As String = client.Receive(PcpServerToClientCommands.hdrSToC_PatchNames).Data
+                    client.Send(PcpClientToServerCommands.hdrCToS_GetVirtFullRouterInfo, 2)
+                    names &= client.Receive(PcpServerToClientCommands.hdrSToC_FullPbayInfo).Data
                     client.Send(PcpClientToServerCommands.hdrCToS_GetSceneRoutingInfo, data:="Morning")
                     client.Send(PcpClientToServerCommands.hdrCToS_UserPanelPing)
-                    If client.Receive(Nothing).Command = PcpServerToClientCommands.hdrSToC_RtsMadeInScene AndAlso If(names, "").Contains("Out2") Then Exit Do
+                    If client.Receive(Nothing).Command = PcpServerToClientCommands.hdrSToC_RtsMadeInScene AndAlso If(names, "").Contains("Out2") AndAlso names.Contains("VMic") Then Exit Do
                     Threading.Thread.Sleep(100)
                 Loop Until DateTime.Now > until
             End Using
@@ -280,7 +282,7 @@ Public Class PcpEmulatorTests
     Public Sub RouterList_OpenAndNamesAndStats()
         Using client As New PcpTestClient
             client.Send(PcpClientToServerCommands.hdrCToS_GetPBayList)
-            Assert.Equal("1_Studio|||Studio A router", client.Receive(PcpServerToClientCommands.hdrSToC_PBayList).Data)
+            Assert.Equal("1_Studio|||Studio A router" & E255 & "2_Virtual|||Virtual router", client.Receive(PcpServerToClientCommands.hdrSToC_PBayList).Data)
 
             client.Send(PcpClientToServerCommands.hdrCToS_RegisterRouterOpen, 1)
             Assert.StartsWith("Name,#,Description", client.Receive(PcpServerToClientCommands.hdrSToC_PatchColNames).Data)
@@ -350,6 +352,22 @@ Public Class PcpEmulatorTests
     End Sub
 
     <Fact>
+    Public Sub VirtualRouter_PointsInfoDetailsAndAStoreOfUnknownPoints()
+        Dim C252 As String = PcpCommand.sm_CHR252
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_GetVirtRoutePoints, 1)
+            Assert.StartsWith("00010001" & C252 & "1_Mic1" & E255 & "00010002" & C252 & "2_CD1" & PcpCommand.sm_EOE, client.Receive(PcpServerToClientCommands.hdrSToC_VirtRoutePoints).Data)
+            ' The virtual source's base point is found by its path: Mic1 of router 1.
+            client.Send(PcpClientToServerCommands.hdrCToS_GetVirtFullRouterInfo, 2)
+            Assert.Equal(String.Join(C252, "1_VMic", "00010001", "Mic via virtual") & PcpCommand.sm_EOE, client.Receive(PcpServerToClientCommands.hdrSToC_FullPbayInfo).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_GetVirtPointDetails, 2, 1)
+            Assert.Equal(String.Join(C252, 0, "00010001", "tcp://127.0.0.1:93?l=SRC&d=src&i=1&t=undefined"), client.Receive(PcpServerToClientCommands.hdrSToC_VPPointDetails).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_StoreVirtualRouter, data:="Bad" & PcpCommand.sm_EOE & String.Join(C252, "1_VX", "00090002", "x") & PcpCommand.sm_EOE)
+            Assert.Equal("Virtual router Bad not stored: unknown points", client.Receive(PcpServerToClientCommands.hdrSToC_MessageToDisplay).Data)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Meters_ListOpenAndAGainChangeReachesTheDevice()
         Using client As New PcpTestClient
             client.Send(PcpClientToServerCommands.hdrCToS_GetVirtMeterPoints, 1)
@@ -358,6 +376,9 @@ Public Class PcpEmulatorTests
             Assert.Equal(String.Join(E255, "Mic1", -12, "GainMin=-120,GainMax=120,HasOnOff=False"), client.Receive(PcpServerToClientCommands.hdrSToC_MeterInfo).Data)
             client.Send(PcpClientToServerCommands.hdrCToS_GainChange, 1, 1, data:="-30")
             m_Fixture.AssertSap("get Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0.LwrpRoot#0.Src#1 InputGain", "InputGain=-30")
+            ' A device command goes to the point's device.
+            client.Send(PcpClientToServerCommands.hdrCToS_SendDeviceCommand, 1, 1, data:="SRC 1 NAME:Mic")
+            m_Fixture.AssertSap("get Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0 SendLwrpCommand", "SendLwrpCommand=""SRC 1 NAME:Mic""")
         End Using
     End Sub
 

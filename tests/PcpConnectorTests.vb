@@ -165,11 +165,11 @@ Public Class PcpConnectorTests
                 ' The router list fills as the emulator syncs.
                 Dim reply As String = String.Empty
                 Dim until As DateTime = DateTime.Now.AddSeconds(10)
-                Do Until reply.Contains("Studio") OrElse DateTime.Now > until
+                Do Until reply.Contains("Virtual") OrElse DateTime.Now > until
                     host.Connector.SendPcpMessageToCore(Frame(41, String.Empty))
                     reply = host.Take(1).SingleOrDefault
                 Loop
-                Assert.Equal("Message " & Frame(41, "1_Studio|||Studio A router", "0000"), reply)
+                Assert.Equal("Message " & Frame(41, "1_Studio|||Studio A router" & SeltaVo.Pathfinder.PCPConversion.PcpCommand.sm_End255 & "2_Virtual|||Virtual router", "0000"), reply)
             End Using
         Finally
             core.Kill()

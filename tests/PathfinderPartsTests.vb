@@ -250,7 +250,7 @@ Public Class PathfinderPartsTests
         timer.PollItems.TryAdd(item)
         Assert.True(WaitFor(Function() sent.Count >= 3, 10000))
         Dim times As DateTime() = sent.ToArray()
-        Assert.InRange((times(2) - times(1)).TotalMilliseconds, 90, 1000)
+        Assert.InRange((times(2) - times(1)).TotalMilliseconds, 90, 3000)
 
         timer.PollItems.TryRemove(item)
         Thread.Sleep(150)

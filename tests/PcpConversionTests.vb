@@ -376,6 +376,9 @@ Public Class PcpEmulatorTests
             Assert.Equal(String.Join(E255, "Mic1", -12, "GainMin=-120,GainMax=120,HasOnOff=False"), client.Receive(PcpServerToClientCommands.hdrSToC_MeterInfo).Data)
             client.Send(PcpClientToServerCommands.hdrCToS_GainChange, 1, 1, data:="-30")
             m_Fixture.AssertSap("get Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0.LwrpRoot#0.Src#1 InputGain", "InputGain=-30")
+            ' The device's new gain (tenths of a dB) comes back to the client with the meter open.
+            Do Until client.Receive(PcpServerToClientCommands.hdrSToC_MeterInfo).Data = String.Join(E255, "Mic1", -3, "GainMin=-120,GainMax=120,HasOnOff=False")
+            Loop
             ' A device command goes to the point's device.
             client.Send(PcpClientToServerCommands.hdrCToS_SendDeviceCommand, 1, 1, data:="SRC 1 NAME:Mic")
             m_Fixture.AssertSap("get Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0 SendLwrpCommand", "SendLwrpCommand=""SRC 1 NAME:Mic""")

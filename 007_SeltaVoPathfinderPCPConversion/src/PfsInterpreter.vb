@@ -25,9 +25,12 @@ Public Class PfsInterpreter
     Private ReadOnly m_PendingReplies As New Dictionary(Of String, List(Of SapMessage))
     Private Shared ReadOnly sm_RequestIdGenerator As New SyncIdGenerator(19000, 950)
     ''' <summary>
-    ''' The gain objects the open meters follow, with the clients that have each open.
+    ''' The gain objects the open meters follow, with the clients that have each open, the
+    ''' meter's point (router, source and destination id) by object path, and the clients by id.
     ''' </summary>
     Private WithEvents m_MeterSubscriptions As New SubscriptionCache
+    Private ReadOnly m_MeterPoints As New ConcurrentDictionary(Of String, Integer())(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly m_MeterClients As New ConcurrentDictionary(Of String, IPcpClient)
     ''' <summary>
     ''' The device objects of the points whose silence clients follow, the point's silence key
     ''' by object path, and the clients by id.
@@ -238,7 +241,11 @@ Public Class PfsInterpreter
                 Dim io As LivewireIO = GetMeterIo(router, message)
                 Dim subscription As SapMessage = io?.GenerateGainSubscriptionMessage
                 If io IsNot Nothing AndAlso message.Command = PcpClientToServerCommands.hdrCToS_OpenMeter Then
-                    If subscription IsNot Nothing Then m_MeterSubscriptions.AddSubsription(subscription, e.Client.Id)
+                    If subscription IsNot Nothing Then
+                        m_MeterPoints(subscription.ObjectPath) = {message.RouterId, message.SourceId, message.DestinationId}
+                        m_MeterClients(e.Client.Id) = e.Client
+                        m_MeterSubscriptions.AddSubsription(subscription, e.Client.Id)
+                    End If
                     Dim abilities As String = io.GetGainAbilitiesPcpData
                     OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_MeterInfo, message.RouterId, message.SourceId, message.DestinationId, String.Join(PcpCommand.sm_End255, io.Name, io.GetPcpGainValue, abilities)), e.Client)
                 ElseIf subscription IsNot Nothing Then
@@ -453,6 +460,25 @@ Public Class PfsInterpreter
     End Sub
 
     ''' <summary>
+    ''' A gain change of a meter's object (its gain in tenths of a dB) gives the point that gain
+    ''' and goes to the clients with the meter open, as MeterInfo.
+    ''' </summary>
+    Private Sub SendMeterChange(message As SapMessage)
+        Dim ids() As Integer = Nothing
+        Dim clients = m_MeterSubscriptions.GetClientList(message)
+        If clients Is Nothing OrElse Not m_MeterPoints.TryGetValue(message.ObjectPath, ids) Then Return
+        Dim point As New PcpCommand(PcpServerToClientCommands.hdrSToC_MeterInfo, ids(0), ids(1), ids(2), String.Empty)
+        Dim io As LivewireIO = GetMeterIo(DataRoot.GetRouter(ids(0)), point)
+        Dim gain As SapMessageProperty = message.GetPropertyList.Values.FirstOrDefault(Function(p) p.Name.EndsWith("Gain", StringComparison.OrdinalIgnoreCase))
+        If io Is Nothing OrElse String.IsNullOrEmpty(gain.Name) OrElse io.SetPropertyValueByName("Gain", gain.Value).Count = 0 Then Return
+        point.Data = String.Join(PcpCommand.sm_End255, io.Name, io.GetPcpGainValue, io.GetGainAbilitiesPcpData)
+        For Each id As String In clients.Keys
+            Dim client As IPcpClient = Nothing
+            If m_MeterClients.TryGetValue(id, client) Then OnSendPcpMessage(point, client)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' A point's reference: its router's and its own id, 4 hex digits each.
     ''' </summary>
     Private Shared Function Reference(router As IRouter, io As IIO) As String
@@ -577,6 +603,7 @@ Public Class PfsInterpreter
         End If
 
         If m_SilenceSubscriptions.ContainsSubscriptions(message) Then SendSilenceChange(message)
+        If m_MeterSubscriptions.ContainsSubscriptions(message) Then SendMeterChange(message)
         Dim path As IList(Of String) = message.GetEnumeratedObjectPath(False)
         If path.Count < 2 Then Return
         If path(0).StartsWith("Routers", StringComparison.OrdinalIgnoreCase) Then
@@ -724,7 +751,12 @@ Public Class PfsInterpreter
                 m_PendingReplies.Remove(item.SyncItemId)
             Next
         End SyncLock
-        ' Its silence subscriptions end with it.
+        ' Its meter and silence subscriptions end with it.
+        If m_MeterClients.TryRemove(client.Id, Nothing) Then
+            For Each path As String In m_MeterPoints.Keys
+                m_MeterSubscriptions.RemoveSubscription(New SapMessage(SapMessage.Operations.Sub, path, Nothing, Nothing), client.Id)
+            Next
+        End If
         Dim tcpClient As PcpClientTcp = TryCast(client, PcpClientTcp)
         If tcpClient IsNot Nothing AndAlso m_SilenceClients.TryRemove(tcpClient.Id, Nothing) Then
             For Each path As String In tcpClient.SilenceList.Select(AddressOf SilencePath).Where(Function(p) p IsNot Nothing)

@@ -215,14 +215,14 @@ Namespace Routers.Livewire.IOs
                 ioType = LivewireIO.GetIoTypeFromName(Name, IsDestination, RoutingDevice.DeviceType)
                 ' Without a RoutingDevice the type stays Unknown, no case matches, and the method
                 ' returns Nothing.
-                devicePath = $"Devices{SapMessage.GetObjectSeparator}{RoutingDevice.DeviceTypeSapName:s}{LwcpMessageBase.GetIdSeparator}{RoutingDevice.PathId.ToString}"
+                devicePath = $"Devices{LwcpMessageBase.GetIdSeparator}0{SapMessage.GetObjectSeparator}{RoutingDevice.DeviceTypeSapName:s}{LwcpMessageBase.GetIdSeparator}{RoutingDevice.PathId.ToString}"
             End If
 
             Select Case ioType
                 Case LivewireIoTypes.AudioSource, LivewireIoTypes.AudioDest, LivewireIoTypes.AESSource, LivewireIoTypes.AESDest, LivewireIoTypes.MicSource, LivewireIoTypes.IportEncoderLw, LivewireIoTypes.IportDecoderLw, LivewireIoTypes.XNodeAudio
                     ' All LWRP-managed types share one root under Devices 0. Sources subscribe to
                     ' Src and destinations to Dst, keyed by HostIo.
-                    lwrpRoot = $"{devicePath}{SapMessage.GetObjectSeparator}LwrpInterpreter{LwcpMessageBase.GetIdSeparator}LwrpRoot{LwcpMessageBase.GetIdSeparator}0{SapMessage.GetObjectSeparator}Devices{LwcpMessageBase.GetIdSeparator}0"
+                    lwrpRoot = $"{devicePath}{SapMessage.GetObjectSeparator}LwrpInterpreter{LwcpMessageBase.GetIdSeparator}0{SapMessage.GetObjectSeparator}LwrpRoot{LwcpMessageBase.GetIdSeparator}0"
                     If Not IsDestination Then
                         lwrpIoPath = $"{lwrpRoot}{SapMessage.GetObjectSeparator}Src{LwcpMessageBase.GetIdSeparator}{HostIo}"
                     Else

@@ -282,7 +282,7 @@ Public Class PcpEmulatorTests
     Public Sub RouterList_OpenAndNamesAndStats()
         Using client As New PcpTestClient
             client.Send(PcpClientToServerCommands.hdrCToS_GetPBayList)
-            Assert.Equal("1_Studio|||Studio A router" & E255 & "2_Virtual|||Virtual router", client.Receive(PcpServerToClientCommands.hdrSToC_PBayList).Data)
+            Assert.StartsWith("1_Studio|||Studio A router" & E255 & "2_Virtual|||Virtual router", client.Receive(PcpServerToClientCommands.hdrSToC_PBayList).Data)
 
             client.Send(PcpClientToServerCommands.hdrCToS_RegisterRouterOpen, 1)
             Assert.StartsWith("Name,#,Description", client.Receive(PcpServerToClientCommands.hdrSToC_PatchColNames).Data)
@@ -364,6 +364,16 @@ Public Class PcpEmulatorTests
             Assert.Equal(String.Join(C252, 0, "00010001", "tcp://127.0.0.1:93?l=SRC&d=src&i=1&t=undefined"), client.Receive(PcpServerToClientCommands.hdrSToC_VPPointDetails).Data)
             client.Send(PcpClientToServerCommands.hdrCToS_StoreVirtualRouter, data:="Bad" & PcpCommand.sm_EOE & String.Join(C252, "1_VX", "00090002", "x") & PcpCommand.sm_EOE)
             Assert.Equal("Virtual router Bad not stored: unknown points", client.Receive(PcpServerToClientCommands.hdrSToC_MessageToDisplay).Data)
+            ' A router of known points is made over SAP and comes back in the router list.
+            client.Send(PcpClientToServerCommands.hdrCToS_StoreVirtualRouter, data:="Night" & PcpCommand.sm_EOE & String.Join(C252, "1_VN", "00010001", "Night mic") & PcpCommand.sm_EOE)
+            Dim list As String = String.Empty
+            For attempt As Integer = 1 To 50
+                client.Send(PcpClientToServerCommands.hdrCToS_GetPBayList)
+                list = client.Receive(PcpServerToClientCommands.hdrSToC_PBayList).Data
+                If list.Contains("3_Night") Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Assert.Contains(E255 & "3_Night", list)
         End Using
     End Sub
 
@@ -412,6 +422,14 @@ Public Class PcpEmulatorTests
             client.Send(PcpClientToServerCommands.hdrCToS_OpenUserPanel, data:="Booth")
             Dim properties As New List(Of String)
             Do Until properties.Contains(String.Join(E255, "Booth", "OnAir", "Type", "Label"))
+                properties.Add(client.Receive(PcpServerToClientCommands.hdrSToC_PanelProperty).Data)
+            Loop
+            ' A new panel is made over SAP and then opens with its control.
+            client.Send(PcpClientToServerCommands.hdrCToS_StoreUserPanel, data:=String.Join(E255, "Lobby", "<Panel><Control><Type>Label</Type><Name>Sign</Name></Control></Panel>"))
+            m_Fixture.AssertSap("get LegacyPanels#0.LegacyPanel#Lobby PanelFileXml", "<Name>Sign</Name>")
+            Threading.Thread.Sleep(500)
+            client.Send(PcpClientToServerCommands.hdrCToS_OpenUserPanel, data:="Lobby")
+            Do Until properties.Contains(String.Join(E255, "Lobby", "Sign", "Type", "Label"))
                 properties.Add(client.Receive(PcpServerToClientCommands.hdrSToC_PanelProperty).Data)
             Loop
 

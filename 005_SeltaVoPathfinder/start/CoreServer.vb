@@ -35,6 +35,7 @@ Public Module CoreServer
                     Next
                 Else
                     core.AddManagers(manager)
+                    core.Interpreter.AddIntercept("^(init|create|del|nuke) " & manager.GetSapObjectName & "#0\.", AddressOf manager.InitOrDelete)
                 End If
             Next
         End If

@@ -3,7 +3,8 @@
 ' core server's SAP interpreter like any other manager. Each line of the file is an object path
 ' and its properties in SAP syntax ("Routers#0.AxiaAudioRouter#1 Name=Studio"); lines starting
 ' with ' are comments. Objects are made along the path as needed. A set over SAP changes the
-' stored value, and the interpreter indicates it to the subscribers. The objects under Devices#0
+' stored value, and the interpreter indicates it to the subscribers; so it does for an object
+' made or removed (init, del) under a manager. The objects under Devices#0
 ' are the routing server's devices; the core server's start puts them in its own Devices manager.
 Imports SeltaVo.Pathfinder.Sap2
 
@@ -17,7 +18,7 @@ Public Class StandInObject
     Private ReadOnly m_Id As String
     Private ReadOnly m_Properties As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly m_Order As New List(Of String)
-    Private ReadOnly m_Children As New List(Of ISapObject)
+    Protected ReadOnly m_Children As New List(Of ISapObject)
 
     Public Sub New(name As String, id As String)
         m_Name = name
@@ -97,6 +98,41 @@ Public Class StandInManager
     End Sub
 
     Public Property Ready As Boolean = True Implements IManager.Ready
+
+    ''' <summary>
+    ''' Carries out an init or del of a child of this manager, as the core's start hands them on
+    ''' (an intercept): "init Routers#0.VirtualRouter name=X" makes VirtualRouter#n, n the next
+    ''' free number where the ids are numbers and else the name; "del Routers#0.VirtualRouter#n"
+    ''' removes it. The core indicates either to the subscribers. Deeper paths go on to the core.
+    ''' </summary>
+    Public Function InitOrDelete(message As SapMessage) As InterceptResult
+        Dim path As IList(Of String) = message.GetEnumeratedObjectPath(False)
+        If path.Count <> 2 Then Return New InterceptResult(True, False)
+        Dim name As SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName = SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName.Parse(path(1))
+        Dim id As String = If(name.Id, String.Empty).Trim("["c, "]"c)
+        Dim children As List(Of ISapObject) = GetSapSubObjects(False, False)
+        Dim child As StandInObject = children.Cast(Of StandInObject).FirstOrDefault(Function(c) String.Equals(c.GetSapObjectNameWithId, name.Name & SeltaVo.Pathfinder.Lwcp.LwcpMessageBase.GetIdSeparator & id, StringComparison.OrdinalIgnoreCase))
+        If {SapMessage.Operations.Del, SapMessage.Operations.Nuke}.Contains(message.Operation, StringComparer.OrdinalIgnoreCase) Then
+            If child Is Nothing Then Return New InterceptResult(False, False)
+            SyncLock m_Children
+                m_Children.Remove(child)
+            End SyncLock
+            _SubObjectRemoved(Me, New SubObjectAddRemoveEventArgs(child, New List(Of ISapObject), Nothing, message))
+            Return New InterceptResult(False, False)
+        End If
+        If id = String.Empty Then
+            Dim numbers = children.Select(Function(c) c.SapId).Where(Function(i) i.All(AddressOf Char.IsDigit))
+            Dim given As SapMessageProperty = message.GetPropertyList.Values.FirstOrDefault(Function(p) String.Equals(p.Name, "Name", StringComparison.OrdinalIgnoreCase))
+            id = If(children.Count > 0 AndAlso numbers.Count = children.Count, (numbers.Select(AddressOf Integer.Parse).Max + 1).ToString, given.Value)
+        End If
+        If String.IsNullOrEmpty(id) OrElse child IsNot Nothing Then Return New InterceptResult(False, False)
+        child = Me.Child(name.Name, id)
+        For Each p As SapMessageProperty In message.GetPropertyList.Values
+            child.SetPropertyValueByName(p.Name, p.Value)
+        Next
+        _SubObjectAdded(Me, New SubObjectAddRemoveEventArgs(child, New List(Of ISapObject), Nothing, message))
+        Return New InterceptResult(False, False)
+    End Function
 
     ''' <summary>
     ''' The managers the data file describes, in the order they first appear.

@@ -124,7 +124,8 @@ Public Class PcpEmulatorFixture
                     names &= client.Receive(PcpServerToClientCommands.hdrSToC_FullPbayInfo).Data
                     client.Send(PcpClientToServerCommands.hdrCToS_GetSceneRoutingInfo, data:="Morning")
                     client.Send(PcpClientToServerCommands.hdrCToS_UserPanelPing)
-                    If client.Receive(Nothing).Command = PcpServerToClientCommands.hdrSToC_RtsMadeInScene AndAlso If(names, "").Contains("Out2") AndAlso names.Contains("VMic") Then Exit Do
+                    Dim steps As PcpCommand = client.Receive(Nothing)
+                    If steps.Command = PcpServerToClientCommands.hdrSToC_RtsMadeInScene AndAlso Not String.IsNullOrEmpty(steps.Data) AndAlso If(names, "").Contains("Out2") AndAlso names.Contains("VMic") Then Exit Do
                     Threading.Thread.Sleep(100)
                 Loop Until DateTime.Now > until
             End Using
@@ -246,6 +247,26 @@ Public Class PcpTestClient
         Loop
     End Function
 
+    ''' <summary>
+    ''' Asks again (a ping after each ask marks the end of its answers) until the answer holds
+    ''' expected, for what the routing server makes and the emulator then syncs; the last answer.
+    ''' </summary>
+    Public Function AskUntil(command As PcpClientToServerCommands, routerId As Integer, data As String, answer As PcpServerToClientCommands, expected As String) As String
+        Dim last As String = String.Empty
+        For attempt As Integer = 1 To 50
+            Send(command, routerId, data:=data)
+            Send(PcpClientToServerCommands.hdrCToS_UserPanelPing)
+            Dim reply As PcpCommand = Receive(Nothing)
+            Do Until reply.Command = PcpServerToClientCommands.hdrSToC_IsAliveResponse
+                If reply.Command = answer Then last = If(reply.Data, String.Empty)
+                reply = Receive(Nothing)
+            Loop
+            If last.Contains(expected) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Return last
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         m_Client.Close()
     End Sub
@@ -293,7 +314,8 @@ Public Class PcpEmulatorTests
             ' One "source␟destination␟lock␟..." stat per destination (the routes change in the route test).
             Dim stats() As String = client.Receive(PcpServerToClientCommands.hdrSToC_PatchStats).Data.Split({PcpCommand.sm_EOE}, StringSplitOptions.None)
             Assert.Equal({"1", "2"}, stats.Select(Function(stat) stat.Split({E255}, StringSplitOptions.None)(1)))
-            Assert.True(String.IsNullOrEmpty(client.Receive(PcpServerToClientCommands.hdrSToC_SceneChangeList).Data))
+            ' The router's scenes: those whose route steps are on it.
+            Assert.Contains("Morning", client.Receive(PcpServerToClientCommands.hdrSToC_SceneChangeList).Data.Split({E255}, StringSplitOptions.None))
 
             client.Send(PcpClientToServerCommands.hdrCToS_GetPatchNames, 1)
             Assert.Contains("2_Out2", client.Receive(PcpServerToClientCommands.hdrSToC_PatchNames).Data)
@@ -336,8 +358,8 @@ Public Class PcpEmulatorTests
     <Fact>
     Public Sub Scenes_ListStepsAndActivation()
         Using client As New PcpTestClient
-            client.Send(PcpClientToServerCommands.hdrCToS_GetSceneList)
-            Assert.Equal("Morning", client.Receive(PcpServerToClientCommands.hdrSToC_SceneChangeList).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_GetSceneList, 1)
+            Assert.Contains("Morning", client.Receive(PcpServerToClientCommands.hdrSToC_SceneChangeList).Data.Split({E255}, StringSplitOptions.None))
             client.Send(PcpClientToServerCommands.hdrCToS_GetSceneRoutingInfo, data:="Morning")
             Assert.StartsWith("1" & PcpCommand.sm_CHR252 & "set Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=2", client.Receive(PcpServerToClientCommands.hdrSToC_RtsMadeInScene).Data)
 
@@ -348,6 +370,12 @@ Public Class PcpEmulatorTests
             m_Fixture.AssertSap("get Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=2&t=undefined] CurrentSourcePath", "CurrentSourcePath=""tcp://127.0.0.1:93?l=SRC&d=src&i=1")
             client.Send(PcpClientToServerCommands.hdrCToS_ActivateScene, data:="Morning")
             Assert.Equal("Scene Morning activated", client.Receive(PcpServerToClientCommands.hdrSToC_MessageToDisplay).Data)
+
+            ' A route added to a new scene: the routing server makes the scene and its step, and
+            ' they come back to the emulator.
+            client.Send(PcpClientToServerCommands.hdrCToS_AddSceneChange, 1, 2, 1, "Evening")
+            Dim steps As String = client.AskUntil(PcpClientToServerCommands.hdrCToS_GetSceneRoutingInfo, 1, "Evening", PcpServerToClientCommands.hdrSToC_RtsMadeInScene, "set")
+            Assert.Equal("1" & PcpCommand.sm_CHR252 & "set Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=1&t=undefined] CurrentSourcePath=""tcp://127.0.0.1:93?l=SRC&d=src&i=2&t=undefined""", steps)
         End Using
     End Sub
 
@@ -364,16 +392,12 @@ Public Class PcpEmulatorTests
             Assert.Equal(String.Join(C252, 0, "00010001", "tcp://127.0.0.1:93?l=SRC&d=src&i=1&t=undefined"), client.Receive(PcpServerToClientCommands.hdrSToC_VPPointDetails).Data)
             client.Send(PcpClientToServerCommands.hdrCToS_StoreVirtualRouter, data:="Bad" & PcpCommand.sm_EOE & String.Join(C252, "1_VX", "00090002", "x") & PcpCommand.sm_EOE)
             Assert.Equal("Virtual router Bad not stored: unknown points", client.Receive(PcpServerToClientCommands.hdrSToC_MessageToDisplay).Data)
-            ' A router of known points is made over SAP and comes back in the router list.
+            ' A router of known points is made over SAP, then its points under the id it was given;
+            ' it comes back with them.
             client.Send(PcpClientToServerCommands.hdrCToS_StoreVirtualRouter, data:="Night" & PcpCommand.sm_EOE & String.Join(C252, "1_VN", "00010001", "Night mic") & PcpCommand.sm_EOE)
-            Dim list As String = String.Empty
-            For attempt As Integer = 1 To 50
-                client.Send(PcpClientToServerCommands.hdrCToS_GetPBayList)
-                list = client.Receive(PcpServerToClientCommands.hdrSToC_PBayList).Data
-                If list.Contains("3_Night") Then Exit For
-                Threading.Thread.Sleep(100)
-            Next
-            Assert.Contains(E255 & "3_Night", list)
+            Assert.Equal(String.Join(C252, "1_VN", "00010001", "Night mic") & PcpCommand.sm_EOE, client.AskUntil(PcpClientToServerCommands.hdrCToS_GetVirtFullRouterInfo, 3, "", PcpServerToClientCommands.hdrSToC_FullPbayInfo, "00010001"))
+            client.Send(PcpClientToServerCommands.hdrCToS_GetPBayList)
+            Assert.Contains(E255 & "3_Night", client.Receive(PcpServerToClientCommands.hdrSToC_PBayList).Data)
         End Using
     End Sub
 
@@ -392,6 +416,9 @@ Public Class PcpEmulatorTests
             ' A device command goes to the point's device.
             client.Send(PcpClientToServerCommands.hdrCToS_SendDeviceCommand, 1, 1, data:="SRC 1 NAME:Mic")
             m_Fixture.AssertSap("get Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0 SendLwrpCommand", "SendLwrpCommand=""SRC 1 NAME:Mic""")
+            ' The routing server holds no events: the list is empty.
+            client.Send(PcpClientToServerCommands.hdrCToS_GetEvents)
+            Assert.True(String.IsNullOrEmpty(client.Receive(PcpServerToClientCommands.hdrSToC_EventList).Data))
         End Using
     End Sub
 

@@ -406,6 +406,10 @@ Public Class PfsInterpreter
                     OnSendSapMessage(command)
                 End If
 
+            Case PcpClientToServerCommands.hdrCToS_GetEvents
+                ' The routing server holds no events, so the list is empty.
+                OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_EventList, message.RouterId, 0, 0, String.Empty), e.Client)
+
             Case Else
                 OnDebug("PCP command not handled: " & PcpCommand.ToLoggingString(message, True))
         End Select
@@ -679,7 +683,8 @@ Public Class PfsInterpreter
         Dim orderProperty As New SapMessageProperty, changeProperty As New SapMessageProperty
         If path.Count = 3 AndAlso message.TryGetProperty(Scene.ORDER_PROPERTY_NAME, orderProperty) AndAlso Integer.TryParse(orderProperty.Value, order) AndAlso message.TryGetProperty(Scene.CHANGE_MESSAGE_PROPERTY_NAME, changeProperty) Then
             Dim change As SapMessage = SapMessage.Parse(LwcpMessageProperty.CleanString(changeProperty.Value) & vbCrLf)
-            If change IsNot Nothing AndAlso scene.GetSceneItem(order) Is Nothing Then scene.SceneItems.TryAdd(New SceneItem(order, change), Nothing)
+            ' A route (a change on a router's IO) is a RouteSceneItem, which gives the scene its router.
+            If change IsNot Nothing AndAlso scene.GetSceneItem(order) Is Nothing Then scene.SceneItems.TryAdd(If(change.ObjectPath.StartsWith("Routers", StringComparison.OrdinalIgnoreCase), New RouteSceneItem(order, change), New SceneItem(order, change)), Nothing)
         End If
         Dim trxi As Integer
         If message.SystemItem_Done AndAlso Integer.TryParse(message.GetTrxi, trxi) AndAlso trxi > Scene.SCENE_SYNC_ITERATOR_BASE AndAlso trxi <= Scene.SCENE_SYNC_ITERATOR_BASE + Scene.SCENE_MAX_ITERATOR Then scene.IsSynced = True

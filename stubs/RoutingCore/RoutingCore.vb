@@ -4,7 +4,7 @@
 ' and its properties in SAP syntax ("Routers#0.AxiaAudioRouter#1 Name=Studio"); lines starting
 ' with ' are comments. Objects are made along the path as needed. A set over SAP changes the
 ' stored value, and the interpreter indicates it to the subscribers; so it does for an object
-' made or removed (init, del) under a manager. The objects under Devices#0
+' made or removed (init, del) under a manager's objects. The objects under Devices#0
 ' are the routing server's devices; the core server's start puts them in its own Devices manager.
 Imports SeltaVo.Pathfinder.Sap2
 
@@ -44,6 +44,8 @@ Public Class StandInObject
                 If String.Equals(c.m_Name, name, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(c.m_Id, id, StringComparison.OrdinalIgnoreCase) Then Return c
             Next
             Dim made As New StandInObject(name, id)
+            AddHandler made.SubObjectAdded, Sub(sender, e) _SubObjectAdded(sender, e)
+            AddHandler made.SubObjectRemoved, Sub(sender, e) _SubObjectRemoved(sender, e)
             m_Children.Add(made)
             Return made
         End SyncLock
@@ -82,6 +84,58 @@ Public Class StandInObject
         End SyncLock
         Return changed
     End Function
+    ''' <summary>
+    ''' Carries out an init or del of an object under this one, as the core's start hands them on
+    ''' (an intercept): "init Routers#0.VirtualRouter name=X" makes VirtualRouter#n, n the id
+    ''' property, else the next free number where the ids are numbers, else the name; "del
+    ''' Routers#0.VirtualRouter#n" removes it. A virtual source or destination made with a level
+    ''' gets its Path (of that level and its id) and ClassicId. The core indicates either to the
+    ''' subscribers; an init asking for $INDI is answered with the new object (a get of it).
+    ''' </summary>
+    Public Function InitOrDelete(message As SapMessage) As InterceptResult
+        Dim path As IList(Of String) = message.GetEnumeratedObjectPath(False)
+        Dim parent As StandInObject = Me
+        For Each part As String In path.Skip(1).Take(path.Count - 2)
+            Dim partName As SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName = SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName.Parse(part)
+            parent = parent.GetSapSubObjects(False, False).Cast(Of StandInObject).FirstOrDefault(Function(c) String.Equals(c.m_Name, partName.Name, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(c.m_Id, If(partName.Id, String.Empty).Trim("["c, "]"c), StringComparison.OrdinalIgnoreCase))
+            If parent Is Nothing Then Return New InterceptResult(False, False)
+        Next
+        Dim name As SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName = SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName.Parse(path.Last)
+        Dim id As String = If(name.Id, String.Empty).Trim("["c, "]"c)
+        Dim children As List(Of ISapObject) = parent.GetSapSubObjects(False, False)
+        Dim child As StandInObject = children.Cast(Of StandInObject).FirstOrDefault(Function(c) String.Equals(c.GetSapObjectNameWithId, name.Name & SeltaVo.Pathfinder.Lwcp.LwcpMessageBase.GetIdSeparator & id, StringComparison.OrdinalIgnoreCase))
+        If {SapMessage.Operations.Del, SapMessage.Operations.Nuke}.Contains(message.Operation, StringComparer.OrdinalIgnoreCase) Then
+            If child Is Nothing Then Return New InterceptResult(False, False)
+            SyncLock parent.m_Children
+                parent.m_Children.Remove(child)
+            End SyncLock
+            parent._SubObjectRemoved(parent, New SubObjectAddRemoveEventArgs(child, New List(Of ISapObject), Nothing, message))
+            Return New InterceptResult(False, False)
+        End If
+        Dim given As Dictionary(Of String, SapMessageProperty) = message.GetPropertyList
+        If id = String.Empty AndAlso given.ContainsKey("id") Then id = given("id").Value
+        If id = String.Empty Then
+            Dim numbers = children.Select(Function(c) c.SapId).Where(Function(i) i.All(AddressOf Char.IsDigit))
+            id = If(numbers.Count = children.Count, (numbers.Select(AddressOf Integer.Parse).DefaultIfEmpty(0).Max + 1).ToString, If(given.ContainsKey("Name"), given("Name").Value, String.Empty))
+        End If
+        If String.IsNullOrEmpty(id) OrElse child IsNot Nothing Then Return New InterceptResult(False, False)
+        child = parent.Child(name.Name, id)
+        For Each p As SapMessageProperty In given.Values
+            child.SetPropertyValueByName(p.Name, p.Value)
+        Next
+        If name.Name.StartsWith("Virtual") AndAlso (name.Name.EndsWith("Source") OrElse name.Name.EndsWith("Destination")) AndAlso given.ContainsKey("level") Then
+            child.SetPropertyValueByName("Path", New SeltaVo.Pathfinder.Net.PathIO With {.Level = given("level").Value, .Direction = If(name.Name.EndsWith("Source"), SeltaVo.Pathfinder.Net.PathIO.PathIODirectionType.src, SeltaVo.Pathfinder.Net.PathIO.PathIODirectionType.dst), .HostIOID = id, .IOType = SeltaVo.Pathfinder.SystemIoTypes.Virtual}.ToString)
+            child.SetPropertyValueByName("ClassicId", id)
+        End If
+        parent._SubObjectAdded(parent, New SubObjectAddRemoveEventArgs(child, New List(Of ISapObject), Nothing, message))
+        If Not message.SystemItem_Indi Then Return New InterceptResult(False, False)
+        message.SystemItem_Indi = False
+        message.Operation = SapMessage.Operations.Get
+        message.ObjectPath = String.Join(SapMessage.GetObjectSeparator, path.Take(path.Count - 1).Concat({child.GetSapObjectNameWithId}))
+        message.PropertyList.Clear()
+        Return New InterceptResult(True, False)
+    End Function
+
 End Class
 
 ''' <summary>
@@ -98,41 +152,6 @@ Public Class StandInManager
     End Sub
 
     Public Property Ready As Boolean = True Implements IManager.Ready
-
-    ''' <summary>
-    ''' Carries out an init or del of a child of this manager, as the core's start hands them on
-    ''' (an intercept): "init Routers#0.VirtualRouter name=X" makes VirtualRouter#n, n the next
-    ''' free number where the ids are numbers and else the name; "del Routers#0.VirtualRouter#n"
-    ''' removes it. The core indicates either to the subscribers. Deeper paths go on to the core.
-    ''' </summary>
-    Public Function InitOrDelete(message As SapMessage) As InterceptResult
-        Dim path As IList(Of String) = message.GetEnumeratedObjectPath(False)
-        If path.Count <> 2 Then Return New InterceptResult(True, False)
-        Dim name As SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName = SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName.Parse(path(1))
-        Dim id As String = If(name.Id, String.Empty).Trim("["c, "]"c)
-        Dim children As List(Of ISapObject) = GetSapSubObjects(False, False)
-        Dim child As StandInObject = children.Cast(Of StandInObject).FirstOrDefault(Function(c) String.Equals(c.GetSapObjectNameWithId, name.Name & SeltaVo.Pathfinder.Lwcp.LwcpMessageBase.GetIdSeparator & id, StringComparison.OrdinalIgnoreCase))
-        If {SapMessage.Operations.Del, SapMessage.Operations.Nuke}.Contains(message.Operation, StringComparer.OrdinalIgnoreCase) Then
-            If child Is Nothing Then Return New InterceptResult(False, False)
-            SyncLock m_Children
-                m_Children.Remove(child)
-            End SyncLock
-            _SubObjectRemoved(Me, New SubObjectAddRemoveEventArgs(child, New List(Of ISapObject), Nothing, message))
-            Return New InterceptResult(False, False)
-        End If
-        If id = String.Empty Then
-            Dim numbers = children.Select(Function(c) c.SapId).Where(Function(i) i.All(AddressOf Char.IsDigit))
-            Dim given As SapMessageProperty = message.GetPropertyList.Values.FirstOrDefault(Function(p) String.Equals(p.Name, "Name", StringComparison.OrdinalIgnoreCase))
-            id = If(children.Count > 0 AndAlso numbers.Count = children.Count, (numbers.Select(AddressOf Integer.Parse).Max + 1).ToString, given.Value)
-        End If
-        If String.IsNullOrEmpty(id) OrElse child IsNot Nothing Then Return New InterceptResult(False, False)
-        child = Me.Child(name.Name, id)
-        For Each p As SapMessageProperty In message.GetPropertyList.Values
-            child.SetPropertyValueByName(p.Name, p.Value)
-        Next
-        _SubObjectAdded(Me, New SubObjectAddRemoveEventArgs(child, New List(Of ISapObject), Nothing, message))
-        Return New InterceptResult(False, False)
-    End Function
 
     ''' <summary>
     ''' The managers the data file describes, in the order they first appear.

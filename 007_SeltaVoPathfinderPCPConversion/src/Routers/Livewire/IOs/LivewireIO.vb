@@ -232,7 +232,7 @@ Namespace Routers.Livewire.IOs
                 Case LivewireIoTypes.VMIXFaderIn
                     'subscribe to vmix object
                     'FADER GAIN CURRENT "-1001"
-                    lwrpRoot = $"{devicePath}{SapMessage.GetObjectSeparator}LwcpInterpreter{LwcpMessageBase.GetIdSeparator}LwcpRoot{LwcpMessageBase.GetIdSeparator}0{SapMessage.GetObjectSeparator}VMIX{LwcpMessageBase.GetIdSeparator}0"
+                    lwrpRoot = $"{devicePath}{SapMessage.GetObjectSeparator}LwcpInterpreter{LwcpMessageBase.GetIdSeparator}0{SapMessage.GetObjectSeparator}LwcpRoot{LwcpMessageBase.GetIdSeparator}0{SapMessage.GetObjectSeparator}VMIX{LwcpMessageBase.GetIdSeparator}0"
                     ' The fader name needs at least three space-separated tokens after VMIX, with
                     ' the first and third numeric. For example, "VMIX 1 IN 3" gives "1 IN 3",
                     ' which becomes SUB 1 and IN 3.
@@ -251,7 +251,7 @@ Namespace Routers.Livewire.IOs
                 Case LivewireIoTypes.VMIXSUBOut
                     'subscribe to vmix object
                     'FADER GAIN CURRENT "-1001"
-                    lwrpRoot = $"{devicePath}{SapMessage.GetObjectSeparator}LwcpInterpreter{LwcpMessageBase.GetIdSeparator}LwcpRoot{LwcpMessageBase.GetIdSeparator}0{SapMessage.GetObjectSeparator}VMIX{LwcpMessageBase.GetIdSeparator}0"
+                    lwrpRoot = $"{devicePath}{SapMessage.GetObjectSeparator}LwcpInterpreter{LwcpMessageBase.GetIdSeparator}0{SapMessage.GetObjectSeparator}LwcpRoot{LwcpMessageBase.GetIdSeparator}0{SapMessage.GetObjectSeparator}VMIX{LwcpMessageBase.GetIdSeparator}0"
                     ' The name must both start with VMIX and end with Sub, with a numeric first
                     ' token. For example, "VMIX 2 Sub" gives "2 Sub", which becomes SUB 2.
                     If m_Name.StartsWith("VMIX", StringComparison.OrdinalIgnoreCase) AndAlso m_Name.EndsWith("Sub", StringComparison.OrdinalIgnoreCase) Then
@@ -267,7 +267,7 @@ Namespace Routers.Livewire.IOs
                     If lwrpIoPath <> String.Empty Then retMsg = New SapMessage(SapMessage.Operations.Sub, lwrpIoPath, New List(Of String), New List(Of SapMessageSystemItem))
                 Case LivewireIoTypes.ElementFaderIn
                     'subscribe to element object
-                    lwrpRoot = $"{devicePath}{SapMessage.GetObjectSeparator}LwcpInterpreter{LwcpMessageBase.GetIdSeparator}LwcpRoot{LwcpMessageBase.GetIdSeparator}0"
+                    lwrpRoot = $"{devicePath}{SapMessage.GetObjectSeparator}LwcpInterpreter{LwcpMessageBase.GetIdSeparator}0{SapMessage.GetObjectSeparator}LwcpRoot{LwcpMessageBase.GetIdSeparator}0"
                     If m_Name.StartsWith("Channel", StringComparison.OrdinalIgnoreCase) Then
                         ' For example, "Channel 5" gives "5". The path uses the trimmed text
                         ' rather than the parsed integer, so "05" stays "05" in the path. A name

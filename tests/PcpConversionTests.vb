@@ -57,6 +57,17 @@ Public Class PcpConversionTests
     End Sub
 
     <Fact>
+    Public Sub EngineFaders_GainChangeAndMeterSubscription()
+        Dim engine = SapDevices.BaseDevice.GetNewDevice(SeltaVo.Pathfinder.Sap2.SapMessage.Parse("indi Devices#0.AxiaRoutingAudioDevice#2 DeviceType=Engine, PathId=2, HasAudio=True" & vbCrLf))
+        Dim fader As New Routers.Livewire.IOs.LivewireAudioDestination With {.Name = "Channel 1", .RoutingDevice = engine}
+        Assert.Equal({"Fader_Gain=-20"}, fader.GetGainControlChangeMessage("Devices#0.AxiaRoutingAudioDevice#2", "-20").PropertyList)
+        Assert.Equal({"Fader_Gain=-3276.8"}, fader.GetGainControlChangeMessage("Devices#0.AxiaRoutingAudioDevice#2", "-80").PropertyList)
+        ' A VMIX input's meter follows its object under the device's LWCP interpreter.
+        Dim vmixInput As New Routers.Livewire.IOs.LivewireAudioDestination With {.Name = "VMIX 1 IN 3", .RoutingDevice = engine}
+        Assert.Equal("Devices#0.AxiaRoutingAudioDevice#2.LwcpInterpreter#0.LwcpRoot#0.VMIX#0.SUB#1.IN#3", vmixInput.GenerateGainSubscriptionMessage.ObjectPath)
+    End Sub
+
+    <Fact>
     Public Sub Listener_CarriesFramesBetweenClientAndEmulator()
         Using emulator = StartEmulator(30711), client As New TcpClient
             client.Connect(IPAddress.Loopback, 30711)

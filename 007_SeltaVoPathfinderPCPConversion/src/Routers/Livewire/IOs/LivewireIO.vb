@@ -368,7 +368,6 @@ Namespace Routers.Livewire.IOs
                             If ButtonData.IsNullOrEmpty Then
                                 Dim gainValue As String = value
                                 Dim dblValue As Double
-                                gainValue = "0"
                                 If Double.TryParse(gainValue.Replace("""", "").Trim(), dblValue) Then
                                     If dblValue <= -79 Then gainValue = "-3276.8"
                                     retMsg.PropertyList.Add($"{ELEMENT_FADER_GAIN}={gainValue}")

@@ -27,25 +27,16 @@ Partial Public Class PathfinderSapTests
     ''' </summary>
     Private Shared Sub WithInterpreter(enginePort As Integer, test As Action(Of Integer, LwcpInterpreter, EngineStub.Engine), Optional template As Templates.ILwcpTemplate = Nothing, Optional element As Boolean = False)
         Dim engine As New EngineStub.Engine("127.0.10.1", enginePort, enginePort + 50)
-        engine.Start()
-        Try
-            WithCore(Sub(port, core)
-                         Dim devices As DeviceManager = DirectCast(core.SapDataRoot, IEnumerable).OfType(Of DeviceManager)().First()
-                         Dim client As New LwcpClient(New Net.Tcp.TcpClient(Nothing, 0, IPAddress.Parse("127.0.10.1"), enginePort))
-                         Dim interpreter As LwcpInterpreter = If(element, New LwcpInterpreter_Element(client), New LwcpInterpreter(client))
-                         If template Is Nothing Then template = New Templates.Generic.Engine.Engine(1, 1)
-                         template.SeedUpdates(interpreter.LwcpDataRoot)
-                         devices.TryAdd(New LwcpDevice(interpreter, "1"), Nothing)
-                         Try
-                             test(port, interpreter, engine)
-                         Finally
-                             interpreter.Dispose()
-                             devices.SilentClear()
-                         End Try
-                     End Sub)
-        Finally
-            engine.Stop()
-        End Try
+        WithEngineDevice(engine,
+                         Function()
+                             Dim client As New LwcpClient(New Net.Tcp.TcpClient(Nothing, 0, IPAddress.Parse("127.0.10.1"), enginePort))
+                             Dim interpreter As LwcpInterpreter = If(element, New LwcpInterpreter_Element(client), New LwcpInterpreter(client))
+                             If template Is Nothing Then template = New Templates.Generic.Engine.Engine(1, 1)
+                             template.SeedUpdates(interpreter.LwcpDataRoot)
+                             Return interpreter
+                         End Function,
+                         Function(interpreter) New LwcpDevice(interpreter, "1"),
+                         Sub(port, interpreter) test(port, interpreter, engine))
     End Sub
 
     <Fact>

@@ -69,15 +69,26 @@ Partial Public Class PathfinderSapTests
     Private Shared Sub WithLwrpDevice(address As String, password As String, prepare As Action(Of Engine), test As Action(Of Integer, Engine, LwrpInterpreter))
         Dim engine As New Engine(address, 19301, 19302) With {.Password = "secret"}
         prepare(engine)
+        WithEngineDevice(engine,
+                         Function() New LwrpInterpreter(New LwrpClient(New Net.Tcp.TcpClient(Nothing, 0, IPAddress.Parse(address), engine.LwrpPort))) With {.Password = password},
+                         Function(interpreter) New LwrpDevice(interpreter, "1"),
+                         Sub(port, interpreter) test(port, engine, interpreter))
+    End Sub
+
+    ''' <summary>
+    ''' Starts the engine stand-in and a core, makes the interpreter once the core runs, adds it to the
+    ''' core's Devices manager in the device makeDevice gives, and runs test with the SAP port and the
+    ''' interpreter; then disposes the interpreter, empties the Devices manager and stops the engine.
+    ''' </summary>
+    Private Shared Sub WithEngineDevice(Of TInterpreter As InterpreterBase)(engine As Engine, makeInterpreter As Func(Of TInterpreter), makeDevice As Func(Of TInterpreter, LwrpDevice), test As Action(Of Integer, TInterpreter))
         engine.Start()
         Try
             WithCore(Sub(port, core)
                          Dim devices As DeviceManager = DirectCast(core.SapDataRoot, IEnumerable).OfType(Of DeviceManager)().First()
-                         Dim client As New LwrpClient(New Net.Tcp.TcpClient(Nothing, 0, IPAddress.Parse(address), engine.LwrpPort))
-                         Dim interpreter As New LwrpInterpreter(client) With {.Password = password}
-                         devices.TryAdd(New LwrpDevice(interpreter, "1"), Nothing)
+                         Dim interpreter As TInterpreter = makeInterpreter()
+                         devices.TryAdd(makeDevice(interpreter), Nothing)
                          Try
-                             test(port, engine, interpreter)
+                             test(port, interpreter)
                          Finally
                              interpreter.Dispose()
                              devices.SilentClear()

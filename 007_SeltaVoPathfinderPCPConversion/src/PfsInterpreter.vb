@@ -172,7 +172,7 @@ Public Class PfsInterpreter
 
             Case PcpClientToServerCommands.hdrCToS_IoAddress
                 ' The path of the destination, or of the source when no destination is named.
-                Dim io As IIO = If(CType(router?.GetDestination(message.DestinationId), IIO), router?.GetSource(message.SourceId))
+                Dim io As IIO = GetPoint(router, message)
                 If io IsNot Nothing Then OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_IoAddress, message.RouterId, message.SourceId, message.DestinationId, io.Path.ToString), e.Client)
 
             Case PcpClientToServerCommands.hdrCToS_GetSceneList
@@ -227,12 +227,7 @@ Public Class PfsInterpreter
             Case PcpClientToServerCommands.hdrCToS_PanelControlAction
                 ' Data as in PanelProperty: panel, control, property and value, End255 between them.
                 Dim parts() As String = If(message.Data, String.Empty).Split({PcpCommand.sm_End255}, StringSplitOptions.None)
-                Dim panel As UserPanels.IUserPanel = Nothing
-                If parts.Length = 4 AndAlso DataRoot.Panels.TryGetValue(parts(0), panel) AndAlso panel.GetControl(parts(1)) IsNot Nothing Then
-                    Dim action As New SapMessage(SapMessage.Operations.Set, panel.GetControl(parts(1)).SapPath.ObjectPath, Nothing, Nothing)
-                    action.PropertyList.Add(New SapMessageProperty(parts(2), parts(3)).ToString)
-                    OnSendSapMessage(action)
-                End If
+                If parts.Length = 4 Then SetOnControl(parts(0), parts(1), parts(2), parts(3))
 
             Case PcpClientToServerCommands.hdrCToS_OpenMeter, PcpClientToServerCommands.hdrCToS_CloseMeter
                 ' A meter follows the gain object of the IO's device: the first client to open it
@@ -283,12 +278,7 @@ Public Class PfsInterpreter
                 ' Data: panel, button and state (True pressed, False released), End255 between
                 ' them; the button's Pressed property is set over SAP.
                 Dim parts() As String = If(message.Data, String.Empty).Split({PcpCommand.sm_End255}, StringSplitOptions.None)
-                Dim panel As UserPanels.IUserPanel = Nothing
-                If parts.Length = 3 AndAlso DataRoot.Panels.TryGetValue(parts(0), panel) AndAlso panel.GetControl(parts(1)) IsNot Nothing Then
-                    Dim press As New SapMessage(SapMessage.Operations.Set, panel.GetControl(parts(1)).SapPath.ObjectPath, Nothing, Nothing)
-                    press.PropertyList.Add(New SapMessageProperty("Pressed", parts(2)).ToString)
-                    OnSendSapMessage(press)
-                End If
+                If parts.Length = 3 Then SetOnControl(parts(0), parts(1), "Pressed", parts(2))
 
             Case PcpClientToServerCommands.hdrCToS_ChangeSilenceSubscrip
                 ' The client's silence list for the router is replaced: the device objects of the
@@ -350,7 +340,7 @@ Public Class PfsInterpreter
             Case PcpClientToServerCommands.hdrCToS_GetVirtPointDetails
                 ' The base points of a virtual point, "order␝reference␝path" each.
                 Dim virtualRouter As VirtualRouter = TryCast(router, VirtualRouter)
-                Dim point As IVirtualIo = TryCast(If(CType(router?.GetDestination(message.DestinationId), IIO), router?.GetSource(message.SourceId)), IVirtualIo)
+                Dim point As IVirtualIo = TryCast(GetPoint(router, message), IVirtualIo)
                 If virtualRouter IsNot Nothing AndAlso point IsNot Nothing Then
                     ResolveReferences(virtualRouter, Nothing)
                     Dim details = point.BaseIos.OrderBy(Function(b) b.OrderIndex).Select(Function(b) String.Join(PcpCommand.sm_CHR252, b.OrderIndex, b.Reference, b.Path))
@@ -420,7 +410,7 @@ Public Class PfsInterpreter
     ''' device taken from the device that its SapDeviceIoPath names; Nothing without a device.
     ''' </summary>
     Private Function GetMeterIo(router As IRouter, message As PcpCommand) As LivewireIO
-        Dim io As LivewireIO = TryCast(If(CType(router?.GetDestination(message.DestinationId), IIO), router?.GetSource(message.SourceId)), LivewireIO)
+        Dim io As LivewireIO = TryCast(GetPoint(router, message), LivewireIO)
         If io IsNot Nothing AndAlso io.RoutingDevice Is Nothing AndAlso Not String.IsNullOrEmpty(io.SapDeviceIoPath?.ObjectPath) Then
             Dim path As IList(Of String) = io.SapDeviceIoPath.GetEnumeratedObjectPath(False)
             Dim device As SapDevices.IPcpSapDevice = Nothing
@@ -428,6 +418,24 @@ Public Class PfsInterpreter
         End If
         Return If(io?.RoutingDevice Is Nothing, Nothing, io)
     End Function
+
+    ''' <summary>
+    ''' The point a command names: its destination, else its source; Nothing when there is none.
+    ''' </summary>
+    Private Shared Function GetPoint(router As IRouter, message As PcpCommand) As IIO
+        Return If(CType(router?.GetDestination(message.DestinationId), IIO), router?.GetSource(message.SourceId))
+    End Function
+
+    ''' <summary>
+    ''' Sets a property of a panel's control over SAP; nothing when the panel or control is unknown.
+    ''' </summary>
+    Private Sub SetOnControl(panelName As String, controlName As String, propertyName As String, value As String)
+        Dim panel As UserPanels.IUserPanel = Nothing
+        If Not DataRoot.Panels.TryGetValue(panelName, panel) OrElse panel.GetControl(controlName) Is Nothing Then Return
+        Dim change As New SapMessage(SapMessage.Operations.Set, panel.GetControl(controlName).SapPath.ObjectPath, Nothing, Nothing)
+        change.PropertyList.Add(New SapMessageProperty(propertyName, value).ToString)
+        OnSendSapMessage(change)
+    End Sub
 
     ''' <summary>
     ''' The device's object path, the first two parts of the IO's SapDeviceIoPath.

@@ -36,13 +36,21 @@ Public Class StandInObject
     End Property
 
     ''' <summary>
+    ''' The child of that name and id; Nothing when there is none.
+    ''' </summary>
+    Public Function FindChild(name As String, id As String) As StandInObject
+        SyncLock m_Children
+            Return m_Children.Cast(Of StandInObject).FirstOrDefault(Function(c) String.Equals(c.m_Name, name, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(c.m_Id, id, StringComparison.OrdinalIgnoreCase))
+        End SyncLock
+    End Function
+
+    ''' <summary>
     ''' The child of that name and id, made and added when missing.
     ''' </summary>
     Public Function Child(name As String, id As String) As StandInObject
         SyncLock m_Children
-            For Each c As StandInObject In m_Children
-                If String.Equals(c.m_Name, name, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(c.m_Id, id, StringComparison.OrdinalIgnoreCase) Then Return c
-            Next
+            Dim found As StandInObject = FindChild(name, id)
+            If found IsNot Nothing Then Return found
             Dim made As New StandInObject(name, id)
             AddHandler made.SubObjectAdded, Sub(sender, e) _SubObjectAdded(sender, e)
             AddHandler made.SubObjectRemoved, Sub(sender, e) _SubObjectRemoved(sender, e)
@@ -97,13 +105,12 @@ Public Class StandInObject
         Dim parent As StandInObject = Me
         For Each part As String In path.Skip(1).Take(path.Count - 2)
             Dim partName As SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName = SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName.Parse(part)
-            parent = parent.GetSapSubObjects(False, False).Cast(Of StandInObject).FirstOrDefault(Function(c) String.Equals(c.m_Name, partName.Name, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(c.m_Id, If(partName.Id, String.Empty).Trim("["c, "]"c), StringComparison.OrdinalIgnoreCase))
+            parent = parent.FindChild(partName.Name, If(partName.Id, String.Empty).Trim("["c, "]"c))
             If parent Is Nothing Then Return New InterceptResult(False, False)
         Next
         Dim name As SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName = SeltaVo.Pathfinder.Lwcp.LwcpMessageObjectFullName.Parse(path.Last)
         Dim id As String = If(name.Id, String.Empty).Trim("["c, "]"c)
-        Dim children As List(Of ISapObject) = parent.GetSapSubObjects(False, False)
-        Dim child As StandInObject = children.Cast(Of StandInObject).FirstOrDefault(Function(c) String.Equals(c.GetSapObjectNameWithId, name.Name & SeltaVo.Pathfinder.Lwcp.LwcpMessageBase.GetIdSeparator & id, StringComparison.OrdinalIgnoreCase))
+        Dim child As StandInObject = parent.FindChild(name.Name, id)
         If {SapMessage.Operations.Del, SapMessage.Operations.Nuke}.Contains(message.Operation, StringComparer.OrdinalIgnoreCase) Then
             If child Is Nothing Then Return New InterceptResult(False, False)
             SyncLock parent.m_Children
@@ -115,10 +122,11 @@ Public Class StandInObject
         Dim given As Dictionary(Of String, SapMessageProperty) = message.GetPropertyList
         If id = String.Empty AndAlso given.ContainsKey("id") Then id = given("id").Value
         If id = String.Empty Then
+            Dim children As List(Of ISapObject) = parent.GetSapSubObjects(False, False)
             Dim numbers = children.Select(Function(c) c.SapId).Where(Function(i) i.All(AddressOf Char.IsDigit))
             id = If(numbers.Count = children.Count, (numbers.Select(AddressOf Integer.Parse).DefaultIfEmpty(0).Max + 1).ToString, If(given.ContainsKey("Name"), given("Name").Value, String.Empty))
         End If
-        If String.IsNullOrEmpty(id) OrElse child IsNot Nothing Then Return New InterceptResult(False, False)
+        If String.IsNullOrEmpty(id) OrElse parent.FindChild(name.Name, id) IsNot Nothing Then Return New InterceptResult(False, False)
         child = parent.Child(name.Name, id)
         For Each p As SapMessageProperty In given.Values
             child.SetPropertyValueByName(p.Name, p.Value)

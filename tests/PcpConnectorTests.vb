@@ -54,6 +54,17 @@ Public Class PcpConnectorTests
         Return listener
     End Function
 
+    ''' <summary>
+    ''' The host hunts over the one server, as user ann, and is connected; the server's end.
+    ''' </summary>
+    Private Shared Function Hunting(host As Host, server As TcpListener, password As String) As Socket
+        Dim ip As String = CType(server.LocalEndpoint, IPEndPoint).Address.ToString
+        host.Connector.AddServerToHunt(ip)
+        host.Connector.StartHunting("ann", password)
+        Assert.Equal({"Connected True", "Hunt " & ip}, host.Take(2))
+        Return server.AcceptSocket()
+    End Function
+
     Private Shared Function Frame(command As Integer, data As String, Optional routerId As String = "0001") As String
         Return Chr(2) & Chr(2) & Chr(command) & routerId & "00000000" & data & Chr(3) & Chr(3)
     End Function
@@ -71,6 +82,17 @@ Public Class PcpConnectorTests
             Assert.Equal({"Connected True", "Hunt 127.0.197.2"}, host.Take(2))
         End Using
         alive.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub RefusedLogin_MovesTheHuntOn()
+        Dim refusing = Server("127.0.197.11")
+        Using host As New Host, socket = Hunting(host, refusing, "wrong")
+            socket.Send(Text.Encoding.ASCII.GetBytes("login failed" & vbCrLf))
+            ' Its only server refused: the round is over and the hunt pauses.
+            Assert.Equal({"Connected False", "Hunt Paused"}, host.Take(2))
+        End Using
+        refusing.Stop()
     End Sub
 
     <Fact>
@@ -182,10 +204,7 @@ Public Class PcpConnectorTests
     Public Sub ShutDown_EndsConnectionAndEmulator_DebugMessagesOfBoth()
         Dim listener = Server("127.0.197.9")
         Using host As New Host
-            host.Connector.AddServerToHunt("127.0.197.9")
-            host.Connector.StartHunting("ann", "pw")
-            host.Take(2)
-            Dim socket = listener.AcceptSocket()
+            Dim socket = Hunting(host, listener, "pw")
             ' The emulator answers a ping and reports a command it does not know.
             host.Connector.SendPcpMessageToCore(Frame(37, String.Empty) & Frame(99, String.Empty))
             Assert.Equal({"Message " & Frame(37, String.Empty)}, host.Take(1))

@@ -349,13 +349,23 @@ Public Class PcpEmulatorTests
             Next
             m_Fixture.AssertSap("get Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=1&t=undefined] CurrentSourcePath", "i=1&t=undefined] CurrentSourcePath=""tcp://127.0.0.1:93?l=SRC&d=src&i=2")
 
+            ' A lock comes back in the stats (T), and a locked destination's route is not cleared.
             Dim destination2 As String = "get Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=2&t=undefined] "
             changer.Send(PcpClientToServerCommands.hdrCToS_LockRoute, 1, 0, 2)
             m_Fixture.AssertSap(destination2 & "LockState", "LockState=LockedUser")
+            Do Until watcher.Receive(PcpServerToClientCommands.hdrSToC_PatchStats).Data.Contains(E255 & "2" & E255 & "T")
+            Loop
+            changer.Send(PcpClientToServerCommands.hdrCToS_SetClearRouteFlag, 1, 0, 2)
             changer.Send(PcpClientToServerCommands.hdrCToS_UnlockRoute, 1, 0, 2)
             m_Fixture.AssertSap(destination2 & "LockState", "LockState=Unlocked")
+            Do Until watcher.Receive(PcpServerToClientCommands.hdrSToC_PatchStats).Data.Contains(E255 & "2" & E255 & "F")
+            Loop
+            Assert.DoesNotContain("CurrentSourcePath=""""", m_Fixture.Sap(destination2 & "CurrentSourcePath"))
+            ' Cleared: the clients see no source routed to it.
             changer.Send(PcpClientToServerCommands.hdrCToS_SetClearRouteFlag, 1, 0, 2)
             m_Fixture.AssertSap(destination2 & "CurrentSourcePath", "CurrentSourcePath=""""")
+            Do Until watcher.Receive(PcpServerToClientCommands.hdrSToC_PatchStats).Data.Contains("0" & E255 & "2" & E255 & "F")
+            Loop
 
             changer.Send(PcpClientToServerCommands.hdrCToS_SearchRouters, data:="out")
             Assert.Equal(String.Join(E255, String.Join(PcpCommand.sm_CHR252, 1, "D", 1, "Out1"), String.Join(PcpCommand.sm_CHR252, 1, "D", 2, "Out2")), changer.Receive(PcpServerToClientCommands.hdrSToC_SearchResults).Data)
@@ -417,19 +427,49 @@ Public Class PcpEmulatorTests
         Using client As New PcpTestClient
             client.Send(PcpClientToServerCommands.hdrCToS_GetVirtMeterPoints, 1)
             Assert.Equal(String.Join(PcpCommand.sm_CHR252, "S", 1, "Mic1"), client.Receive(PcpServerToClientCommands.hdrSToC_VirtualMeter).Data)
+            ' Opening shows the gain the device holds (tenths of a dB).
+            m_Fixture.Sap("set Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0.LwrpRoot#0.Src#1 InputGain=-55")
             client.Send(PcpClientToServerCommands.hdrCToS_OpenMeter, 1, 1)
-            Assert.Equal(String.Join(E255, "Mic1", -12, "GainMin=-120,GainMax=120,HasOnOff=False"), client.Receive(PcpServerToClientCommands.hdrSToC_MeterInfo).Data)
+            Assert.Equal(String.Join(E255, "Mic1", -5.5, "GainMin=-120,GainMax=120,HasOnOff=False"), client.Receive(PcpServerToClientCommands.hdrSToC_MeterInfo).Data)
             client.Send(PcpClientToServerCommands.hdrCToS_GainChange, 1, 1, data:="-30")
             m_Fixture.AssertSap("get Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0.LwrpRoot#0.Src#1 InputGain", "InputGain=-30")
-            ' The device's new gain (tenths of a dB) comes back to the client with the meter open.
+            ' The device's new gain comes back to the client with the meter open.
             Do Until client.Receive(PcpServerToClientCommands.hdrSToC_MeterInfo).Data = String.Join(E255, "Mic1", -3, "GainMin=-120,GainMax=120,HasOnOff=False")
             Loop
+            ' An LWRP point has no buttons: a meter-fader button sends nothing.
+            client.Send(PcpClientToServerCommands.hdrCToS_MeterFaderButton, 1, 1, data:=String.Join(E255, "ChannelOn", "True"))
+            Threading.Thread.Sleep(500)
+            Assert.Contains("InputGain=-30", m_Fixture.Sap("get Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0.LwrpRoot#0.Src#1 InputGain"))
             ' A device command goes to the point's device.
             client.Send(PcpClientToServerCommands.hdrCToS_SendDeviceCommand, 1, 1, data:="SRC 1 NAME:Mic")
             m_Fixture.AssertSap("get Devices#0.AxiaRoutingAudioDevice#1.LwrpInterpreter#0 SendLwrpCommand", "SendLwrpCommand=""SRC 1 NAME:Mic""")
             ' The routing server holds no events: the list is empty.
             client.Send(PcpClientToServerCommands.hdrCToS_GetEvents)
             Assert.True(String.IsNullOrEmpty(client.Receive(PcpServerToClientCommands.hdrSToC_EventList).Data))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EmptyData_IsAnsweredAsAWrongValueAndTheEmulatorRunsOn()
+        Using client As New PcpTestClient
+            client.Send(PcpClientToServerCommands.hdrCToS_RequestLogin)
+            Assert.Equal("0", client.Receive(PcpServerToClientCommands.hdrSToC_LoginLvl).Data)
+            client.Send(PcpClientToServerCommands.hdrCToS_SearchRouters)
+            Assert.True(String.IsNullOrEmpty(client.Receive(PcpServerToClientCommands.hdrSToC_SearchResults).Data))
+            client.Send(PcpClientToServerCommands.hdrCToS_DeleteScene)
+            client.Send(PcpClientToServerCommands.hdrCToS_ChangeSilenceSubscrip, 1)
+            client.Send(PcpClientToServerCommands.hdrCToS_UserPanelPing)
+            Assert.Equal(PcpServerToClientCommands.hdrSToC_IsAliveResponse, CType(client.Receive(Nothing).Command, PcpServerToClientCommands))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RefusedLogin_EndsTheStart()
+        Dim here As String = AppDomain.CurrentDomain.BaseDirectory
+        Using refused As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" 127.0.0.1:{1} op wrong {2} 127.0.0.1", IO.Path.Combine(here, "PcpEmulator.exe"), PcpEmulatorFixture.CORE_PORT, PcpEmulatorFixture.PCP_PORT + 1)) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            If Not refused.WaitForExit(30000) Then refused.Kill()
+            Assert.Equal("Login refused.", refused.StandardOutput.ReadLine)
+            Assert.Equal(1, refused.ExitCode)
         End Using
     End Sub
 

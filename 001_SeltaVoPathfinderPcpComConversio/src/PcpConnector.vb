@@ -128,7 +128,7 @@ Public Class PcpConnector
 
     ''' <summary>
     ''' After the login the emulator asks for the user's security, syncs, and asks whether the
-    ''' server is ready for clients.
+    ''' server is ready for clients; a refused login moves the hunt to the next server.
     ''' </summary>
     Private Sub m_Emulator_LoginAcceptedChanged(sender As Object, e As PCPConversion.LoginAcceptedEventArgs) Handles m_Emulator.LoginAcceptedChanged
         Dim emulator = TryCast(sender, PCPConversion.PathfinderClassicEmulator)
@@ -136,6 +136,8 @@ Public Class PcpConnector
             emulator.RequestUserSecurity(If(m_UserName = String.Empty, "NoAccess", m_UserName))
             emulator.StartSync()
             emulator.SyncReadyForClientsState()
+        ElseIf Not e.Accepted Then
+            m_Manager.HandleFailure()
         End If
     End Sub
 

@@ -1127,7 +1127,7 @@ Public Class PathfinderClassicEmulator
             Dim DoEvent As Boolean = False
 
             If m_ThreadLocker.TryEnterWriteLock(Timeout.Infinite) = True Then
-                If Not m_LoginAccepted = value Then
+                If Not m_LoginAccepted = value OrElse Not value Then
                     m_LoginAccepted = value
                     DoEvent = True
                 End If

@@ -101,7 +101,7 @@ Public Class PfsInterpreter
 
             Case PcpClientToServerCommands.hdrCToS_RequestLogin
                 ' Data: user, LoginBreaker, password. The user and its security are read from SAP.
-                Dim user As String = message.Data.Split({PcpCommand.sm_LoginBreaker}, 2, StringSplitOptions.None)(0)
+                Dim user As String = If(message.Data, String.Empty).Split({PcpCommand.sm_LoginBreaker}, 2, StringSplitOptions.None)(0)
                 RequestFromSap(e, New SapMessage(SapMessage.Operations.Get, UserPath(user), {"Password"}.ToList, Nothing))
 
             Case PcpClientToServerCommands.hdrCToS_GetLicenseType
@@ -160,7 +160,7 @@ Public Class PfsInterpreter
                 Dim hits As New List(Of String)
                 For Each r As IRouter In DataRoot.Routers.Values.OrderBy(Function(x) x.RouterId)
                     For Each io As IIO In r.GetAllSources.OrderBy(Function(x) x.Path.Sortable).Cast(Of IIO).Concat(r.GetAllDestinations.OrderBy(Function(x) x.Path.Sortable))
-                        If io.Name.IndexOf(message.Data, StringComparison.OrdinalIgnoreCase) >= 0 OrElse (io.Description IsNot Nothing AndAlso io.Description.IndexOf(message.Data, StringComparison.OrdinalIgnoreCase) >= 0) Then
+                        If Not String.IsNullOrEmpty(message.Data) AndAlso (io.Name.IndexOf(message.Data, StringComparison.OrdinalIgnoreCase) >= 0 OrElse (io.Description IsNot Nothing AndAlso io.Description.IndexOf(message.Data, StringComparison.OrdinalIgnoreCase) >= 0)) Then
                             hits.Add(String.Join(PcpCommand.sm_CHR252, r.RouterId, If(TypeOf io Is IDestination, "D", "S"), io.Id, io.Name))
                         End If
                     Next
@@ -199,7 +199,7 @@ Public Class PfsInterpreter
                 End If
 
             Case PcpClientToServerCommands.hdrCToS_DeleteScene
-                OnSendSapMessage(New SapMessage(SapMessage.Operations.Del, Scene.SCENE_ROOT_PLUS_ID_SEPERATOR & SapMessage.EncapsulateObjectId(message.Data), Nothing, Nothing))
+                If Not String.IsNullOrEmpty(message.Data) Then OnSendSapMessage(New SapMessage(SapMessage.Operations.Del, Scene.SCENE_ROOT_PLUS_ID_SEPERATOR & SapMessage.EncapsulateObjectId(message.Data), Nothing, Nothing))
 
             Case PcpClientToServerCommands.hdrCToS_AddSceneChange
                 ' The scene (data: its name) is written again over SAP with the route as its last step.
@@ -232,7 +232,7 @@ Public Class PfsInterpreter
             Case PcpClientToServerCommands.hdrCToS_OpenMeter, PcpClientToServerCommands.hdrCToS_CloseMeter
                 ' A meter follows the gain object of the IO's device: the first client to open it
                 ' subscribes over SAP, the last to close it unsubscribes. Opening answers MeterInfo,
-                ' "name␟gain in dB␟gain abilities".
+                ' "name␟gain in dB␟gain abilities", with the gain read from the device's object.
                 Dim io As LivewireIO = GetMeterIo(router, message)
                 Dim subscription As SapMessage = io?.GenerateGainSubscriptionMessage
                 If io IsNot Nothing AndAlso message.Command = PcpClientToServerCommands.hdrCToS_OpenMeter Then
@@ -240,9 +240,10 @@ Public Class PfsInterpreter
                         m_MeterPoints(subscription.ObjectPath) = {message.RouterId, message.SourceId, message.DestinationId}
                         m_MeterClients(e.Client.Id) = e.Client
                         m_MeterSubscriptions.AddSubsription(subscription, e.Client.Id)
+                        RequestFromSap(e, New SapMessage(SapMessage.Operations.Get, subscription.ObjectPath, Nothing, Nothing))
+                    Else
+                        OnSendPcpMessage(MeterInfo(io, message), e.Client)
                     End If
-                    Dim abilities As String = io.GetGainAbilitiesPcpData
-                    OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_MeterInfo, message.RouterId, message.SourceId, message.DestinationId, String.Join(PcpCommand.sm_End255, io.Name, io.GetPcpGainValue, abilities)), e.Client)
                 ElseIf subscription IsNot Nothing Then
                     m_MeterSubscriptions.RemoveSubscription(subscription, e.Client.Id)
                 End If
@@ -481,14 +482,25 @@ Public Class PfsInterpreter
         If clients Is Nothing OrElse Not m_MeterPoints.TryGetValue(message.ObjectPath, ids) Then Return
         Dim point As New PcpCommand(PcpServerToClientCommands.hdrSToC_MeterInfo, ids(0), ids(1), ids(2), String.Empty)
         Dim io As LivewireIO = GetMeterIo(DataRoot.GetRouter(ids(0)), point)
-        Dim gain As SapMessageProperty = message.GetPropertyList.Values.FirstOrDefault(Function(p) p.Name.EndsWith("Gain", StringComparison.OrdinalIgnoreCase))
-        If io Is Nothing OrElse String.IsNullOrEmpty(gain.Name) OrElse io.SetPropertyValueByName("Gain", gain.Value).Count = 0 Then Return
-        point.Data = String.Join(PcpCommand.sm_End255, io.Name, io.GetPcpGainValue, io.GetGainAbilitiesPcpData)
+        If io Is Nothing OrElse Not TakeGain(io, message) Then Return
+        point = MeterInfo(io, point)
         For Each id As String In clients.Keys
             Dim client As IPcpClient = Nothing
             If m_MeterClients.TryGetValue(id, client) Then OnSendPcpMessage(point, client)
         Next
     End Sub
+
+    ''' <summary>
+    ''' The point takes the gain (in tenths of a dB) of its device object's message, if it holds one.
+    ''' </summary>
+    Private Shared Function TakeGain(io As LivewireIO, message As SapMessage) As Boolean
+        Dim gain As SapMessageProperty = message.GetPropertyList.Values.FirstOrDefault(Function(p) p.Name.EndsWith("Gain", StringComparison.OrdinalIgnoreCase))
+        Return Not String.IsNullOrEmpty(gain.Name) AndAlso io.SetPropertyValueByName("Gain", gain.Value).Count > 0
+    End Function
+
+    Private Shared Function MeterInfo(io As LivewireIO, point As PcpCommand) As PcpCommand
+        Return New PcpCommand(PcpServerToClientCommands.hdrSToC_MeterInfo, point.RouterId, point.SourceId, point.DestinationId, String.Join(PcpCommand.sm_End255, io.Name, io.GetPcpGainValue, io.GetGainAbilitiesPcpData))
+    End Function
 
     ''' <summary>
     ''' A point's reference: its router's and its own id, 4 hex digits each.
@@ -563,7 +575,7 @@ Public Class PfsInterpreter
             Case PcpClientToServerCommands.hdrCToS_RequestLogin
                 ' First the user's password is checked, then its security tells the level. LoginLvl
                 ' data: 0 refused, 1 user, 2 administrator.
-                Dim parts() As String = request.PcpMessage.Data.Split({PcpCommand.sm_LoginBreaker}, 2, StringSplitOptions.None)
+                Dim parts() As String = If(request.PcpMessage.Data, String.Empty).Split({PcpCommand.sm_LoginBreaker}, 2, StringSplitOptions.None)
                 Dim level As Integer = 0
                 Dim found As New SapMessageProperty
                 Dim security As SapMessage = replies.FirstOrDefault(Function(m) m.TryGetProperty(UserSecurityBase.sm_IsAdmin_PropertyName, found))
@@ -574,6 +586,13 @@ Public Class PfsInterpreter
                     Return
                 End If
                 OnSendPcpMessage(New PcpCommand(PcpServerToClientCommands.hdrSToC_LoginLvl, 0, 0, 0, level.ToString), request.Client)
+            Case PcpClientToServerCommands.hdrCToS_OpenMeter
+                Dim io As LivewireIO = GetMeterIo(DataRoot.GetRouter(request.PcpMessage.RouterId), request.PcpMessage)
+                If io Is Nothing Then Return
+                For Each reply As SapMessage In replies
+                    TakeGain(io, reply)
+                Next
+                OnSendPcpMessage(MeterInfo(io, request.PcpMessage), request.Client)
         End Select
     End Sub
 

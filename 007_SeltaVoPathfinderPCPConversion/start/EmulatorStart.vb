@@ -7,7 +7,7 @@ Imports SeltaVo.Pathfinder.Sap2
 ''' listener on it, and the login; once the login is accepted, the user's security, the sync and
 ''' the ready state are asked for, and the emulator listens for PCP clients when Ready.
 ''' Usage: PcpEmulator.exe [core ip[:port]] [user] [password] [listen port] [listen address];
-''' 127.0.0.1:9600, Admin, Admin, 5200 and all interfaces when not given.
+''' 127.0.0.1:9600, Admin, Admin, 5200 and all interfaces when not given. A refused login ends it (exit code 1).
 ''' </summary>
 Public Module EmulatorStart
 
@@ -23,6 +23,7 @@ Public Module EmulatorStart
                                                           emulator.SyncReadyForClientsState()
                                                       Else
                                                           Console.WriteLine("Login refused.")
+                                                          Environment.Exit(1)
                                                       End If
                                                   End Sub
         client.ConnectBlocking()

@@ -95,7 +95,8 @@ Public Class StandInObject
     ''' <summary>
     ''' Carries out an init or del of an object under this one, as the core's start hands them on
     ''' (an intercept): "init Routers#0.VirtualRouter name=X" makes VirtualRouter#n, n the id
-    ''' property, else the next free number where the ids are numbers, else the name; "del
+    ''' property (a VirtualBaseIo's: its OrderIndex, which 007 deletes it by), else the next free
+    ''' number where the ids are numbers, else the name; "del
     ''' Routers#0.VirtualRouter#n" removes it. A virtual source or destination made with a level
     ''' gets its Path (of that level and its id) and ClassicId. The core indicates either to the
     ''' subscribers; an init asking for $INDI is answered with the new object (a get of it).
@@ -121,6 +122,7 @@ Public Class StandInObject
         End If
         Dim given As Dictionary(Of String, SapMessageProperty) = message.GetPropertyList
         If id = String.Empty AndAlso given.ContainsKey("id") Then id = given("id").Value
+        If id = String.Empty AndAlso name.Name = "VirtualBaseIo" AndAlso given.ContainsKey("OrderIndex") Then id = given("OrderIndex").Value
         If id = String.Empty Then
             Dim children As List(Of ISapObject) = parent.GetSapSubObjects(False, False)
             Dim numbers = children.Select(Function(c) c.SapId).Where(Function(i) i.All(AddressOf Char.IsDigit))

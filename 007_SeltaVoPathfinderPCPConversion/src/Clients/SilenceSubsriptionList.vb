@@ -28,7 +28,7 @@ Namespace Clients
             Dim returnValue As SilenceSubsriptionList = New SilenceSubsriptionList
             Dim rInt As Integer = 0
             Dim colInt As Integer = 0
-            If message.Data.Length > 0 Then
+            If Not String.IsNullOrEmpty(message.Data) Then
                 For Each mappingPair As String In message.Data.Split(","c)
                     ' Pairs without exactly one underscore are skipped. So are parts that are
                     ' zero, negative or not numeric.

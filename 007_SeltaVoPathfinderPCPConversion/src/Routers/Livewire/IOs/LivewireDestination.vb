@@ -146,8 +146,8 @@ Namespace Routers.Livewire.IOs
             End Set
         End Property
         ''' <summary>
-        ''' Only ExternalLock and InternalSofwareLock count as locked. TransparentLock,
-        ''' OutOfService, NoLock and any unlisted value give False.
+        ''' ExternalLock, InternalSofwareLock, LockedUser and LockedSystem count as locked.
+        ''' TransparentLock, OutOfService, NoLock and any unlisted value give False.
         ''' </summary>
         Public ReadOnly Property Locked As Boolean Implements IDestination.Locked
             Get
@@ -156,7 +156,7 @@ Namespace Routers.Livewire.IOs
                 Select Case LockState
                     Case RoutableLockStates.ExternalLock
                         returnValue = True
-                    Case RoutableLockStates.InternalSofwareLock
+                    Case RoutableLockStates.InternalSofwareLock, RoutableLockStates.LockedUser, RoutableLockStates.LockedSystem
                         returnValue = True
                     Case RoutableLockStates.NoLock
                         returnValue = False
@@ -257,8 +257,7 @@ Namespace Routers.Livewire.IOs
                     Select Case prop.Name.ToLower
                         Case "name"
                             Name = prop.Value
-                        ' Cases with no body are accepted and change nothing. Because lockstate is
-                        ' one of them, LockState is not updated from these messages.
+                        ' Cases with no body are accepted and change nothing.
                         Case "lastcontact"
                         Case "routeriotype"
                         Case "routerlevel"
@@ -287,12 +286,13 @@ Namespace Routers.Livewire.IOs
                         Case "previoussource"
 
                         Case "currentsourcepath"
-                            If PathIO.TryParse(prop.Value, io) Then
-                                CurrentSourcePath = io
-                            End If
+                            ' A value that does not parse (a cleared route) leaves no source routed.
+                            CurrentSourcePath = If(PathIO.TryParse(prop.Value, io), io, New PathIO)
                         Case "previoussourcepath"
 
                         Case "lockstate"
+                            Dim state As RoutableLockStates
+                            If [Enum].TryParse(prop.Value, True, state) Then LockState = state
 
                         Case "classicid"
 

@@ -424,7 +424,8 @@ Namespace Routers.Livewire.IOs
                             If retMsg.PropertyList.Count = 0 Then retMsg = Nothing
                         End If
                     Case Else
-                        retMsg = Me.GetLwrpControlRoot(devicePath)
+                        ' An LWRP point takes a gain only; a button sends nothing.
+                        retMsg = If(ButtonData.IsNullOrEmpty, Me.GetLwrpControlRoot(devicePath), Nothing)
                         If retMsg IsNot Nothing Then
                             If Me.IsDestination Then
                                 ' Destinations set OutputGain and sources set InputGain.

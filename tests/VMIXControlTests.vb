@@ -293,12 +293,17 @@ Public Class VMIXControlTests
         Assert.Equal("Mixer7", arrVMIXHosts(0).strEngineHostName)
     End Sub
 
-    <Fact>
-    Public Sub Job08_TakingASourceRoutesItOnTheEngine()
+    ''' <summary>The first fader's source selector, opened once the sources are loaded.</summary>
+    Private Function OpenSourceSelector() As frmSourceSelector
         Assert.True(Connected())
         Assert.True(WaitFor(Function() SourceAddresses.RowUpperBound = 2))
         [Call](arrFaders(0), "lblSource_Click", Nothing, EventArgs.Empty)
-        Dim selector As frmSourceSelector = UI(Function() Application.OpenForms.OfType(Of frmSourceSelector)().Single())
+        Return UI(Function() Application.OpenForms.OfType(Of frmSourceSelector)().Single())
+    End Function
+
+    <Fact>
+    Public Sub Job08_TakingASourceRoutesItOnTheEngine()
+        Dim selector As frmSourceSelector = OpenSourceSelector()
         Assert.Equal(3, UI(Function() selector.DataGridSources.Rows.Count))
         UI(Sub()
                selector.DataGridSources.ClearSelection()
@@ -373,6 +378,41 @@ Public Class VMIXControlTests
             Assert.Equal("PFServer - 127.0.0.1", UI(Function() Form.lblPFServer.Text))
         Finally
             Restart()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Job12_DoubleClickTakesTheSourceClosesTheSelectorAndTheWindowRunsOn()
+        Dim selector As frmSourceSelector = OpenSourceSelector()
+        ' The grid's own double-click, as a mouse gives it.
+        UI(Sub()
+               selector.DataGridSources.ClearSelection()
+               selector.DataGridSources.Rows(2).Selected = True
+               GetType(DataGridView).GetMethod("OnDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(selector.DataGridSources, {EventArgs.Empty})
+           End Sub)
+        Assert.True(WaitFor(Function() selector.IsDisposed))
+        Assert.True(WaitFor(Function() P.Engine.GetDestination(64) = "239.192.0.3 <CD 1>"))
+        Assert.True(WaitFor(Function() Text(arrFaders(0), "lblSource") = "CD 1"))
+    End Sub
+End Class
+
+''' <summary>
+''' VMIXControl.exe in a process of its own, started from its folder with its settings as shipped,
+''' against a routing server whose licence text is refused: the countdown's end ends the program.
+''' </summary>
+Public Class VMIXControlEndTests
+    <Fact>
+    Public Sub LicenceCountdownEndsTheProgram()
+        Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim server As New RoutingServer("127.0.0.1", 9500, Path.Combine(bin, "users.txt"), Path.Combine(bin, "lists.txt")) With {.LicenseText = "License PathfinderPC Server"}
+        Try
+            Using program As Process = Process.Start(New ProcessStartInfo("mono", "VMIXControl.exe") With {.UseShellExecute = False, .WorkingDirectory = bin})
+                ' 30 s of countdown, then the end.
+                If Not program.WaitForExit(50000) Then program.Kill()
+                Assert.True(program.HasExited AndAlso program.ExitCode = 0)
+            End Using
+        Finally
+            server.Stop()
         End Try
     End Sub
 End Class

@@ -11,7 +11,8 @@ Partial Class Form1
             End If
         Finally
             MyBase.Dispose(disposing)
-            End
+            ' Not from the finalizer: at exit it would end the finalizer thread that the exit waits for.
+            If disposing Then End
         End Try
     End Sub
 

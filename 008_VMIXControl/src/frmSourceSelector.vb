@@ -110,6 +110,7 @@ Public Class frmSourceSelector
     End Sub
     Private Sub DataGridSources_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles DataGridSources.DoubleClick
         TakeRoute()
-        Me.Close()
+        ' Closed once the grid's DoubleClick has run: closing inside it disposes the grid it still uses.
+        BeginInvoke(New MethodInvoker(AddressOf Close))
     End Sub
 End Class

@@ -16,7 +16,7 @@ Imports SeltaVo.Pathfinder.Sap2
 ''' </summary>
 <Collection("PathfinderCore data directory")>
 Public Class MulticastGpioTests
-    Private Const NODEPORT As Integer = 2060
+    Private Const NODEPORT As Integer = 2060, CONSOLEPORT As Integer = 2055
     Private Shared ReadOnly sm_Wait As TimeSpan = TimeSpan.FromSeconds(5)
     Private Shared ReadOnly sm_DataDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "pf006-" & Guid.NewGuid().ToString("N"))).FullName
     Private Shared ReadOnly sm_Gpo1 As String = HomeStandIn.DataPath(0) & ".MulticastGpioPort#1.Gpo#1"
@@ -70,11 +70,13 @@ Public Class MulticastGpioTests
         Implements IDisposable
         Private ReadOnly m_Socket As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
         Private ReadOnly m_Group As IPAddress
+        Private ReadOnly m_Port As Integer
 
-        Public Sub New(group As String)
+        Public Sub New(group As String, Optional port As Integer = NODEPORT)
             m_Group = IPAddress.Parse(group)
+            m_Port = port
             m_Socket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
-            m_Socket.Bind(New IPEndPoint(IPAddress.Any, NODEPORT))
+            m_Socket.Bind(New IPEndPoint(IPAddress.Any, port))
             m_Socket.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, New MulticastOption(m_Group))
             m_Socket.ReceiveTimeout = 5000
         End Sub
@@ -88,7 +90,7 @@ Public Class MulticastGpioTests
             Dim message As New CMessage2 With {.MessageTag = Text.Encoding.ASCII.GetBytes(tag)}
             message.Items.AddRange(items)
             Dim packet As New RudpPacket With {.Payload = message.ToBytes()}
-            m_Socket.SendTo(packet.ToBytes(), New IPEndPoint(m_Group, NODEPORT))
+            m_Socket.SendTo(packet.ToBytes(), New IPEndPoint(m_Group, m_Port))
         End Sub
 
         ''' <summary>The next message on the group with this tag, skipping others.</summary>
@@ -185,6 +187,22 @@ Public Class MulticastGpioTests
             Assert.NotNull(run.Home.WaitFor(PinStatesIndi(sm_Gpo1, "lhhhh"), sm_Wait))
             Assert.NotNull(run.Home.WaitFor(PinStatesIndi(sm_Gpo1, "hhhhh"), sm_Wait))
             Assert.InRange((DateTime.UtcNow - started).TotalMilliseconds, 150, 3000)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GpiSet_GoesOutOnTheConsolesPort()
+        ' Home inits an interpreter for each group:port, the nodes' 2060 and the consoles' 2055.
+        Using run As New Run(), consoles As New Console("239.192.66.7", CONSOLEPORT)
+            run.InitChannelOne("239.192.66.7")
+            run.Home.InitInterpreter(1, "239.192.66.7", CONSOLEPORT)
+            run.Home.InitPort(1, 1, False)
+            Dim gpi As String = HomeStandIn.DataPath(1) & ".MulticastGpioPort#1.Gpi#1"
+            run.Subscribe(gpi)
+            run.Home.Send("set " & gpi & " PinStates=""hlhhh""")
+            Dim indi As CMessage2 = consoles.Receive("INDI")
+            Assert.NotNull(indi)
+            Assert.Equal(New Byte() {0, 0, 1, 12}, indi.Items.First().ItemTag)      ' channel 1, GPI pin 2
         End Using
     End Sub
 

@@ -1,8 +1,8 @@
 ' Stand-in for home, the core process of the full system that starts the multicast GPIO process
 ' and is not in this repository. It runs the core server's start (005's CoreServer.Start: the
 ' PathfinderCore with its managers, SAP on 127.0.0.1) and, once the process has connected, sends it
-' over SAP what home would: the init of its manager (multicastgpios), of an interpreter (multicast
-' group and port) and of its ports (Livewire channels), and any other SAP line. What the process sends back is kept in Received
+' over SAP what home would: the init of its manager (multicastgpios), of an interpreter for each
+' multicast group and port, and of their ports (Livewire channels), and any other SAP line. What the process sends back is kept in Received
 ' and written to the console. Nothing more: it mounts nothing and commands no device.
 Imports System.Collections.Concurrent
 Imports System.Net
@@ -89,21 +89,25 @@ Public Class HomeStandIn
 End Class
 
 ''' <summary>
-''' MulticastGpioHome PORT GROUP:GROUPPORT CHANNEL[,CHANNEL...]: starts home on 127.0.0.1:PORT, waits
-''' for the process, inits its manager, one interpreter and the ports (not silent), then sends
-''' each line read from standard input until it ends.
+''' MulticastGpioHome PORT GROUP:GROUPPORT[,GROUP:GROUPPORT...] CHANNEL[,CHANNEL...]: starts home on
+''' 127.0.0.1:PORT, waits for the process, inits its manager, an interpreter for each group:port
+''' (ids 0, 1, ...) with the ports (not silent), then sends each line read from standard input
+''' until it ends.
 ''' </summary>
 Public Module Program
     Public Sub Main(ByVal args As String())
-        Dim group() As String = args(1).Split(":"c)
         Using home As New HomeStandIn(Integer.Parse(args(0)))
             Console.WriteLine("home listening on 127.0.0.1:" & args(0))
             If Not home.WaitForProcess(TimeSpan.FromMinutes(5)) Then Return
             home.InitManager()
             Thread.Sleep(500)
-            home.InitInterpreter(0, group(0), Integer.Parse(group(1)))
-            For Each channel As String In args(2).Split(","c)
-                home.InitPort(0, Integer.Parse(channel), False)
+            Dim groups() As String = args(1).Split(","c)
+            For id As Integer = 0 To groups.Length - 1
+                Dim group() As String = groups(id).Split(":"c)
+                home.InitInterpreter(id, group(0), Integer.Parse(group(1)))
+                For Each channel As String In args(2).Split(","c)
+                    home.InitPort(id, Integer.Parse(channel), False)
+                Next
             Next
             Dim line As String = Console.ReadLine()
             While line IsNot Nothing

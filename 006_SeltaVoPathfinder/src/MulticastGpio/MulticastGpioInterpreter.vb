@@ -17,6 +17,7 @@ Namespace MulticastGpio
     ''' </summary>
     <SapObject("mginterpreter", False, False)>
     Public Class MulticastGpioInterpreter : Inherits Lwrp.Devices.InterpreterBase
+        Implements INeedIdFromParent
 
         Private WithEvents m_GpioRoot As MulticastGpioDataRoot
 
@@ -31,6 +32,25 @@ Namespace MulticastGpio
         Private Const CONSOLEPORT As Integer = 2060
 
         Private Const NODEDPORT As Integer = 2055
+
+        ''' <summary>Given by the manager when home inits the interpreter; 0 until then.</summary>
+        Private m_Id As String
+
+        Public Overrides ReadOnly Property SapId As String
+            Get
+                Return If(m_Id, "0")
+            End Get
+        End Property
+
+        Public ReadOnly Property IsIdSet As Boolean Implements INeedIdFromParent.IsIdSet
+            Get
+                Return m_Id IsNot Nothing
+            End Get
+        End Property
+
+        Public Sub SetId(id As String) Implements INeedIdFromParent.SetId
+            m_Id = id
+        End Sub
 
         ''' <summary>
         ''' Returns a new list on each call, so callers can iterate or modify it without touching

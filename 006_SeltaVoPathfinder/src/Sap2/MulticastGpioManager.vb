@@ -9,7 +9,7 @@ Namespace Sap2
 	<SapSubObjectListAttribute(GetType(MulticastGpioInterpreter))> _
 	Public Class MulticastGpioManager
 		Inherits SapObjectManagerBase(Of MulticastGpioInterpreter)
-		Implements IManager
+		Implements IManager, ISupplyParentalId
 
 		Private Shared sm_IdentifyingPropertyName As String = "id"
 
@@ -50,6 +50,14 @@ Namespace Sap2
 		End Sub
 
 		Public Sub New(Optional ByVal databaseFile As String = "", Optional ByVal seedFile As String = "")
+		End Sub
+
+		''' <summary>
+		''' A new interpreter gets the lowest number that no interpreter of this manager has as its id.
+		''' </summary>
+		Public Sub FillId(ByVal objectToId As INeedIdFromParent) Implements ISupplyParentalId.FillId
+			Dim ids As List(Of String) = Me.Select(Function(i) i.SapId).ToList()
+			objectToId.SetId(Enumerable.Range(0, ids.Count + 1).First(Function(n) Not ids.Contains(n.ToString())).ToString())
 		End Sub
 	End Class
 End Namespace

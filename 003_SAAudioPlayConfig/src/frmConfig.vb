@@ -68,7 +68,7 @@ Public Class frmConfig
                 Case ServiceProcess.ServiceControllerStatus.ContinuePending
                     SAAudioPlay.Start()
                 Case ServiceProcess.ServiceControllerStatus.Paused
-                    SAAudioPlay.Start()
+                    SAAudioPlay.Continue()
                 Case ServiceProcess.ServiceControllerStatus.PausePending
                     SAAudioPlay.Start()
                 Case ServiceProcess.ServiceControllerStatus.Running
@@ -82,6 +82,7 @@ Public Class frmConfig
             End Select
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation)
 
         End Try
 
@@ -141,8 +142,11 @@ Public Class frmConfig
             Else
                 expSerializer = New XmlSerializer(GetType(clsStoreData))        'Deserialie data for saved settings 
                 objStream = New FileStream(strPath, FileMode.Open)
-                exData = expSerializer.Deserialize(objStream)
-                objStream.Close()
+                Try
+                    exData = expSerializer.Deserialize(objStream)
+                Finally
+                    objStream.Close()
+                End Try
             End If
 
             With exData
@@ -190,13 +194,13 @@ Public Class frmConfig
 
     Private Sub AssertDebug(ByVal strData As String)
         Try
+            MsgBox(strData, MsgBoxStyle.Exclamation)
         Catch ex As Exception
         End Try
     End Sub
 
     Private Sub butApply_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butApply.Click
         If boolChanged Then
-            boolChanged = False
             StoreSettings()
         End If
     End Sub
@@ -245,8 +249,12 @@ Public Class frmConfig
             strPath = GetSettingsPath()
             If Not strPath = Nothing Then
                 xmlStream = New StreamWriter(strPath)
-                exSerialize.Serialize(xmlStream, exData)
-                xmlStream.Close()
+                Try
+                    exSerialize.Serialize(xmlStream, exData)
+                Finally
+                    xmlStream.Close()
+                End Try
+                boolChanged = False
             End If
 
         Catch ex As Exception
@@ -272,6 +280,7 @@ Public Class frmConfig
             Next
             cmbVoice.SelectedItem = 0
             oneVoice = Nothing
+            sptTTS.Dispose()
             sptTTS = Nothing
         Catch ex As Exception
 

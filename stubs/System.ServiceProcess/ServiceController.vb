@@ -21,6 +21,7 @@ Namespace System.ServiceProcess
     Public Class ServiceController
         Private Declare Function kill Lib "libc" (ByVal pid As Integer, ByVal sig As Integer) As Integer
         Private Const SIGTERM As Integer = 15
+        Private Const SIGUSR2 As Integer = 12
 
         Private strServiceName As String
         Private prvtStatus As ServiceControllerStatus = ServiceControllerStatus.Stopped
@@ -63,6 +64,17 @@ Namespace System.ServiceProcess
                 Throw New InvalidOperationException("Service " & strServiceName & " is not running")
             End If
             kill(intPID, SIGTERM)
+        End Sub
+
+        ''' <summary>
+        ''' mono-service resumes a paused service on SIGUSR2.
+        ''' </summary>
+        Public Sub [Continue]()
+            Dim intPID As Integer = GetProcessID()
+            If intPID <= 0 Then
+                Throw New InvalidOperationException("Service " & strServiceName & " is not running")
+            End If
+            kill(intPID, SIGUSR2)
         End Sub
 
         Private Function GetCommand() As String

@@ -37,6 +37,7 @@ Namespace System.Speech.Synthesis
     End Class
 
     Public Class SpeechSynthesizer
+        Implements IDisposable
         Private prvtVoice As VoiceInfo
 
         ''' <summary>
@@ -99,6 +100,12 @@ Namespace System.Speech.Synthesis
                 Return strOut
             End Using
         End Function
+
+        ''' <summary>
+        ''' Each call runs espeak-ng to its end, so nothing stays open.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
 End Namespace

@@ -360,6 +360,14 @@ Namespace Collections.Concurrent.Generic
             If Not oSACollectionChangingEventArgs.Cancelled Then
                 ' With the parameterless constructor there is no capacity bound, so a full
                 ' collection cannot make this return False.
+                ' Hooking follows the item flags at the moment of adding. Changing those flags
+                ' later neither hooks nor unhooks items already in the collection.
+                If m_RaiseItemChangedEvents Then
+                    HookPropertyChanged(item)
+                End If
+                If m_RaiseItemChangingEvents Then
+                    HookPropertyChanging(item)
+                End If
                 Dim result = MyBase.TryAdd(item)
                 If result Then
 
@@ -367,13 +375,12 @@ Namespace Collections.Concurrent.Generic
                         OnCollectionChanged(ListChangedType.ItemAdded, item, originatingData)
 
                     End If
-                    ' Hooking follows the item flags at the moment of adding. Changing those flags
-                    ' later neither hooks nor unhooks items already in the collection.
+                Else
                     If m_RaiseItemChangedEvents Then
-                        HookPropertyChanged(item)
+                        UnhookPropertyChanged(item)
                     End If
                     If m_RaiseItemChangingEvents Then
-                        HookPropertyChanging(item)
+                        UnhookPropertyChanging(item)
                     End If
                 End If
                 Return result
@@ -435,12 +442,11 @@ Namespace Collections.Concurrent.Generic
 
         Public Overridable Function _TryGetItem(ByVal key As Object, ByRef value As Object) As Boolean Implements IConcurrentCollection.TryGetItem
             Dim result As Boolean = False
-            ' Compatibility is checked on value, not on key. On a miss, value keeps what the
-            ' caller passed in.
-            If IsCompatibleObject(value) Then
-                Dim nativeValue As T = CType(value, T)
+            ' On a miss, value keeps what the caller passed in.
+            If IsCompatibleObject(key) Then
+                Dim nativeValue As T = Nothing
                 result = TryGetItem(key, nativeValue)
-                value = nativeValue
+                If result Then value = nativeValue
             End If
 
 
@@ -487,34 +493,40 @@ Namespace Collections.Concurrent.Generic
             OnCollectionChanging(oSACollectionChangingEventArgs)
             If Not oSACollectionChangingEventArgs.Cancelled Then
 
-                ' The Contains check is what lets the loop below stop: it ends at the first item
-                ' equal to item. Equality is whatever Equals on T decides.
+                ' The loop below ends at the first item equal to item, or once every item present
+                ' at the start has been looked at. Equality is whatever Equals on T decides.
                 If Me.Contains(item) Then
                     'need to remove items until we find the correct one because BlockingCollection does a FIFO on the stack
-                    Dim takeItem As T = Take()
+                    Dim takeItem As T = Nothing
+                    Dim remaining As Integer = Me.Count
+                    Dim found As Boolean = False
                     ' BlockingCollection only removes from its head, so items ahead of the target
                     ' are taken and put back at the tail until the first item equal to item comes
                     ' out. Example: with A, B, C stored and B removed, A is taken and re-added, B
                     ' is taken, leaving C, A. The order of the remaining items changes, and only
                     ' the first equal item is removed when duplicates exist.
-                    While Not takeItem.Equals(item)
+                    While remaining > 0 AndAlso Me.TryTake(takeItem)
+                        remaining -= 1
+                        If Object.Equals(takeItem, item) Then
+                            found = True
+                            Exit While
+                        End If
                         ' Re-adding through MyBase bypasses _TryAdd, so no changing or changed
                         ' events are raised and no second handler is hooked. The item keeps the
                         ' single subscription it already has.
                         MyBase.Add(takeItem)
-                        takeItem = Take()
                     End While
-                    If takeItem.Equals(item) Then
+                    If found Then
                         'takeItem will equal item at this point
                         result = True
 
 
                         If m_RaiseItemChangedEvents Then
-                            UnhookPropertyChanged(item)
+                            UnhookPropertyChanged(takeItem)
                         End If
 
                         If m_RaiseItemChangingEvents Then
-                            UnhookPropertyChanging(item)
+                            UnhookPropertyChanging(takeItem)
                         End If
 
                         If m_RaiseCollectionChangedEvents Then
@@ -538,23 +550,12 @@ Namespace Collections.Concurrent.Generic
             OnCollectionChanging(oSACollectionChangingEventArgs)
             If Not oSACollectionChangingEventArgs.Cancelled Then
 
-                If m_RaiseItemChangedEvents Then
-                    ' Handlers are detached from every item before the items are taken out.
-                    For Each oValue As T In Me
-                        UnhookPropertyChanged(oValue)
-                    Next
-                End If
-                If m_RaiseItemChangingEvents Then
-
-                    For Each oValue As T In Me
-                        UnhookPropertyChanging(oValue)
-
-                    Next
-                End If
-
-                ' Each Take removes one item. No per-item ItemDeleted events are raised.
-                While Me.Count <> 0
-                    Take()
+                ' Each TryTake removes one item and its handlers are detached, so an item added
+                ' meanwhile stays both held and hooked. No per-item ItemDeleted events are raised.
+                Dim oTaken As T = Nothing
+                While Me.TryTake(oTaken)
+                    If m_RaiseItemChangedEvents Then UnhookPropertyChanged(oTaken)
+                    If m_RaiseItemChangingEvents Then UnhookPropertyChanging(oTaken)
                 End While
 
 
@@ -660,13 +661,16 @@ Namespace Collections.Concurrent.Generic
         End Function
 
         Function RemoveFirst() As T Implements IConcurrentCollection(Of T).RemoveFirst
-            ' Removes the head item, raises no events and leaves its property handlers attached.
+            ' Removes the head item, raises no events and detaches its property handlers.
             ' Take blocks while the collection is empty.
-            Return Take()
+            Dim oItem As T = Take()
+            UnhookPropertyChanged(oItem)
+            UnhookPropertyChanging(oItem)
+            Return oItem
         End Function
 
         Function _RemoveFirst() As Object Implements IConcurrentCollection.RemoveFirst
-            Return Take()
+            Return RemoveFirst()
         End Function
 
         ''' <summary>
@@ -690,7 +694,7 @@ Namespace Collections.Concurrent.Generic
 
                     ' Items are grouped by the property value. Items with equal values stay
                     ' together in the order they were enumerated.
-                    Dim lookupList = Me.ToLookup(Function(item) item.GetType().GetProperty(propertyName).GetValue(item, Nothing), Function(item) item)
+                    Dim lookupList = Me.ToLookup(Function(item) If(item Is Nothing, Nothing, item.GetType().GetProperty(propertyName).GetValue(item, Nothing)), Function(item) item)
 
                     'Now that we have a list ordered by the unique propertyname, lets' add the ordered list. This will either be hit or miss if it occurs alone,
                     'but if it follows a PropertyChanged that changes the order, then it will recover (and be accurate)

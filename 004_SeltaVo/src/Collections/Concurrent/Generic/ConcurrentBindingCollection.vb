@@ -247,22 +247,28 @@ Public Class ConcurrentBindingCollection(Of T)
             ' follows T's Equals and GetHashCode. A duplicate returns False after
             ' CollectionChanging has already fired, and no CollectionChanged follows.
             ' ConcurrentDictionary throws ArgumentNullException for a Nothing key.
+            ' The hooks depend on the flags at add time, and removal unhooks only if the flags
+            ' are set at removal time. Changing a flag while items are held leaves those items
+            ' as they were.
+            If Me.m_RaiseItemChangedEvents Then
+                HookPropertyChanged(item)
+            End If
+            If Me.m_RaiseItemChangingEvents Then
+                HookPropertyChanging(item)
+            End If
             Dim result As Boolean = m_ConcurrentDictionary.TryAdd(item, item)
             If result Then
                 If m_RaiseCollectionChangedEvents Then
-                    ' CollectionChanged is raised before the hooks are attached. A property change
-                    ' that a CollectionChanged handler makes on the new item is therefore not
-                    ' forwarded.
+                    ' CollectionChanged is raised after the hooks are attached, so a property
+                    ' change that a CollectionChanged handler makes on the new item is forwarded.
                     OnCollectionChanged(ListChangedType.ItemAdded, item, originatingData)
                 End If
-                ' The hooks depend on the flags at add time, and removal unhooks only if the flags
-                ' are set at removal time. Changing a flag while items are held leaves those items
-                ' as they were.
+            Else
                 If Me.m_RaiseItemChangedEvents Then
-                    HookPropertyChanged(item)
+                    UnhookPropertyChanged(item)
                 End If
                 If Me.m_RaiseItemChangingEvents Then
-                    HookPropertyChanging(item)
+                    UnhookPropertyChanging(item)
                 End If
             End If
             Return result
@@ -296,10 +302,12 @@ Public Class ConcurrentBindingCollection(Of T)
 
     Public Overridable Function _TryGetItem(ByVal key As Object, ByRef value As Object) As Boolean Implements IConcurrentCollection.TryGetItem
         _TryGetItem = False
-        If IsCompatibleObject(value) Then
-            Dim value_ As T = CType(value, T)
+        If IsCompatibleObject(key) Then
+            Dim value_ As T = Nothing
             Dim result As Boolean = TryGetItem(key, value_)
-            value = value_
+            If result Then
+                value = value_
+            End If
             Return result
         End If
     End Function
@@ -345,19 +353,19 @@ Public Class ConcurrentBindingCollection(Of T)
         Dim args As ISACollectionChangingEventArgs = New SACollectionChangingEventArgs(ListChangingType.Reset, -1)
         OnCollectionChanging(args)
         If Not args.Cancelled Then
-            If m_RaiseItemChangedEvents Then
-                ' Handlers are detached while the items can still be enumerated, before the
-                ' dictionary is emptied.
-                For Each item As T In Me
-                    UnhookPropertyChanged(item)
-                Next
-            End If
-            If m_RaiseItemChangingEvents Then
-                For Each item As T In Me
-                    UnhookPropertyChanging(item)
-                Next
-            End If
-            m_ConcurrentDictionary.Clear()
+            ' Each item is removed on its own and its handlers are detached, so an item added
+            ' meanwhile stays both held and hooked.
+            For Each key As T In m_ConcurrentDictionary.Keys
+                Dim removed As T = Nothing
+                If m_ConcurrentDictionary.TryRemove(key, removed) Then
+                    If m_RaiseItemChangedEvents Then
+                        UnhookPropertyChanged(removed)
+                    End If
+                    If m_RaiseItemChangingEvents Then
+                        UnhookPropertyChanging(removed)
+                    End If
+                End If
+            Next
             If m_RaiseCollectionChangedEvents Then
                 OnCollectionChanged(ListChangedType.Reset, Nothing, Nothing)
             End If
@@ -501,15 +509,19 @@ Public Class ConcurrentBindingCollection(Of T)
 
     Public Function RemoveFirst() As T Implements IConcurrentCollection(Of T).RemoveFirst
         Dim result As T
-        ' Keys.First throws InvalidOperationException when the collection is empty.
-        m_ConcurrentDictionary.TryRemove(m_ConcurrentDictionary.Keys.First, result)
-        Return result
+        ' Keys.First throws InvalidOperationException when the collection is empty. A vetoed
+        ' removal leaves the item in place and returns the default of T.
+        Do
+            result = m_ConcurrentDictionary.Keys.First
+            If _TryRemove(result) Then
+                Return result
+            End If
+        Loop While Not m_ConcurrentDictionary.ContainsKey(result)
+        Return Nothing
     End Function
 
     Public Function _RemoveFirst() As Object Implements IConcurrentCollection.RemoveFirst
-        Dim result As T
-        m_ConcurrentDictionary.TryRemove(m_ConcurrentDictionary.Keys.First, result)
-        Return result
+        Return RemoveFirst()
     End Function
 
 

@@ -182,8 +182,8 @@ Namespace Collections.Concurrent.Generic
         Public Overridable Function _TryGetItem(ByVal key As Object, ByRef value As Object) As Boolean _
             Implements IConcurrentCollection.TryGetItem
             Dim bRV As Boolean = False
-            If key IsNot Nothing AndAlso IsCompatibleObject(value) Then
-                Dim actual As T = CType(value, T)
+            If key IsNot Nothing AndAlso IsCompatibleObject(key) Then
+                Dim actual As T
                 bRV = TryGetItem(key, actual)
                 value = actual
             End If

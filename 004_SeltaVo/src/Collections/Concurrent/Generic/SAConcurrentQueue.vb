@@ -112,10 +112,10 @@ Namespace Collections.Concurrent.Generic
 
         Public Overridable Function _TryGetItem(ByVal key As Object, ByRef value As Object) As Boolean Implements IConcurrentCollection.TryGetItem
             Dim bRV As Boolean = False
-            If IsCompatibleObject(value) Then
-                Dim actual As T = CType(value, T)
+            If IsCompatibleObject(key) Then
+                Dim actual As T
                 bRV = TryGetItem(key, actual)
-                value = actual
+                If bRV Then value = actual
             End If
             Return bRV
         End Function
@@ -216,7 +216,7 @@ Namespace Collections.Concurrent.Generic
                 If targetProp IsNot Nothing Then
                     orderedList = New List(Of T)
                     Dim lkp As ILookup(Of Object, T) = Me.ToLookup( _
-                            Function(item) item.GetType().GetProperty(propertyName).GetValue(item, Nothing), _
+                            Function(item) If(item Is Nothing, Nothing, item.GetType().GetProperty(propertyName).GetValue(item, Nothing)), _
                             Function(item) item)
                     Dim orderedGroupings = From lk In lkp Order By lk.Key
                     Dim values As IEnumerator(Of T)

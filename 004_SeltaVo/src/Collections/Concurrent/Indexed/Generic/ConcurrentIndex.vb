@@ -50,17 +50,27 @@ Namespace Collections.Concurrent.Indexed.Generic
             Dim returnedBucket As Bucket(Of TObject)
 
             Dim Added As Boolean = False
-            ' Offers a new bucket that already holds the object; if GetOrAdd stores it, the add is
-            ' done.
-            NewBucket = New Bucket(Of TObject)(indexedObject)
-            returnedBucket = GetOrAdd(key, NewBucket)
-            ' A bucket already exists for the key, possibly added by another thread. The object
-            ' goes into that bucket, and the result is that bucket's TryAdd.
-            If returnedBucket IsNot NewBucket Then
-                Added = returnedBucket.TryAdd(indexedObject)
-            Else
-                Added = True
-            End If
+            Dim currentBucket As Bucket(Of TObject) = Nothing
+            Do
+                ' Offers a new bucket that already holds the object; if GetOrAdd stores it, the add is
+                ' done.
+                NewBucket = New Bucket(Of TObject)(indexedObject)
+                returnedBucket = GetOrAdd(key, NewBucket)
+                ' A bucket already exists for the key, possibly added by another thread. The object
+                ' goes into that bucket, and the result is that bucket's TryAdd. If that bucket has
+                ' meanwhile been dropped from the index, the add starts again.
+                If returnedBucket IsNot NewBucket Then
+                    SyncLock returnedBucket
+                        If TryGetValue(key, currentBucket) AndAlso currentBucket Is returnedBucket Then
+                            Added = returnedBucket.TryAdd(indexedObject)
+                            Exit Do
+                        End If
+                    End SyncLock
+                Else
+                    Added = True
+                    Exit Do
+                End If
+            Loop
 
             Return Added
         End Function
@@ -71,7 +81,7 @@ Namespace Collections.Concurrent.Indexed.Generic
         Public Function _TryAddIndexEntry(key As Object, indexedObject As Object) As Boolean Implements IConcurrentIndex.TryAddIndexEntry
             Dim Added As Boolean = False
 
-            If IsCompatibleKey(key) AndAlso IsCompatibleObject(indexedObject) Then
+            If key IsNot Nothing AndAlso IsCompatibleKey(key) AndAlso IsCompatibleObject(indexedObject) Then
                 Added = TryAddIndexEntry(DirectCast(key, TKey), DirectCast(indexedObject, TObject))
             End If
 
@@ -82,14 +92,17 @@ Namespace Collections.Concurrent.Indexed.Generic
             Dim Removed As Boolean = False
 
             Dim removedBucket As Bucket(Of TObject) = Nothing
+            Dim currentBucket As Bucket(Of TObject) = Nothing
             If Me.TryGetValue(key, removedBucket) Then
-                Removed = removedBucket.TryRemove(indexedobject)
+                SyncLock removedBucket
+                    Removed = removedBucket.TryRemove(indexedobject)
 
-                ' An emptied bucket is dropped so IndexCount counts only keys that still have
-                ' objects. The result then reflects removal of the key.
-                If removedBucket.Count = 0 Then
-                    Removed = TryRemove(key, removedBucket)
-                End If
+                    ' An emptied bucket is dropped so IndexCount counts only keys that still have
+                    ' objects. The result then reflects removal of the key.
+                    If removedBucket.Count = 0 AndAlso TryGetValue(key, currentBucket) AndAlso currentBucket Is removedBucket Then
+                        Removed = TryRemove(key, removedBucket)
+                    End If
+                End SyncLock
             End If
 
             Return Removed
@@ -98,7 +111,7 @@ Namespace Collections.Concurrent.Indexed.Generic
         Public Function _TryRemoveIndexEntry(ByVal key As Object, ByVal indexedobject As Object) As Boolean Implements IConcurrentIndex.TryRemoveIndexEntry
             Dim Removed As Boolean = False
 
-            If IsCompatibleKey(key) AndAlso IsCompatibleObject(indexedobject) Then
+            If key IsNot Nothing AndAlso IsCompatibleKey(key) AndAlso IsCompatibleObject(indexedobject) Then
                 Removed = TryRemoveIndexEntry(DirectCast(key, TKey), DirectCast(indexedobject, TObject))
             End If
 
@@ -119,7 +132,7 @@ Namespace Collections.Concurrent.Indexed.Generic
         Public Function _GetIndexedItems(key As Object) As SeltaVo.Collections.Concurrent.Generic.IConcurrentCollection(Of Object) Implements IConcurrentIndex.GetIndexedItems
             Dim ReturnedBucket As SeltaVo.Collections.Concurrent.Generic.IConcurrentCollection(Of Object) = Nothing
 
-            If IsCompatibleKey(key) Then
+            If key IsNot Nothing AndAlso IsCompatibleKey(key) Then
                 Dim TypedBucket As SeltaVo.Collections.Concurrent.Generic.IConcurrentCollection(Of TObject) = GetIndexedItems(DirectCast(key, TKey))
                 ReturnedBucket = New Bucket(Of Object)
                 If TypedBucket IsNot Nothing Then

@@ -16,6 +16,7 @@ Namespace Collections.Concurrent.Indexed.Generic
         ''' share one bucket.
         ''' </summary>
         Private m_IndexedPropertyName As String
+        Private ReadOnly m_EntrySync As New Object
 
         Public Property IndexedPropertyName As String Implements IConcurrentIndex.IndexedPropertyName, IConcurrentIndex(Of String, TObject).IndexedPropertyName
             Get
@@ -47,12 +48,14 @@ Namespace Collections.Concurrent.Indexed.Generic
             NewBucket = New Bucket(Of TObject)(indexedObject)
             ' Same GetOrAdd pattern as ConcurrentIndex: the new bucket is stored, or the object
             ' joins the bucket already present.
-            returnedBucket = GetOrAdd(key, NewBucket)
-            If returnedBucket IsNot NewBucket Then
-                Added = returnedBucket.TryAdd(indexedObject)
-            Else
-                Added = True
-            End If
+            SyncLock m_EntrySync
+                returnedBucket = GetOrAdd(key, NewBucket)
+                If returnedBucket IsNot NewBucket Then
+                    Added = returnedBucket.TryAdd(indexedObject)
+                Else
+                    Added = True
+                End If
+            End SyncLock
 
             Return Added
         End Function
@@ -71,15 +74,17 @@ Namespace Collections.Concurrent.Indexed.Generic
             Dim Removed As Boolean = False
 
             Dim removedBucket As Bucket(Of TObject) = Nothing
-            If Me.TryGetValue(key, removedBucket) Then
-                Removed = removedBucket.TryRemove(indexedobject)
+            SyncLock m_EntrySync
+                If Me.TryGetValue(key, removedBucket) Then
+                    Removed = removedBucket.TryRemove(indexedobject)
 
-                ' An emptied bucket is removed so IndexCount counts only keys that still have
-                ' objects.
-                If removedBucket.Count = 0 Then
-                    Removed = TryRemove(key, removedBucket)
+                    ' An emptied bucket is removed so IndexCount counts only keys that still have
+                    ' objects.
+                    If removedBucket.Count = 0 Then
+                        Removed = TryRemove(key, removedBucket)
+                    End If
                 End If
-            End If
+            End SyncLock
 
             Return Removed
         End Function
@@ -88,7 +93,7 @@ Namespace Collections.Concurrent.Indexed.Generic
             Dim Removed As Boolean = False
 
             ' Only a String key reaches the typed removal; keys of any other type are ignored.
-            If key.GetType Is GetType(String) AndAlso IsCompatibleObject(indexedobject) Then
+            If TypeOf key Is String AndAlso IsCompatibleObject(indexedobject) Then
                 Removed = TryRemoveIndexEntry(DirectCast(key, String), DirectCast(indexedobject, TObject))
             End If
 
@@ -109,7 +114,7 @@ Namespace Collections.Concurrent.Indexed.Generic
         Public Function _GetIndexedItems(key As Object) As SeltaVo.Collections.Concurrent.Generic.IConcurrentCollection(Of Object) Implements IConcurrentIndex.GetIndexedItems
             Dim ReturnedBucket As SeltaVo.Collections.Concurrent.Generic.IConcurrentCollection(Of Object) = Nothing
 
-            If key.GetType Is GetType(String) Then
+            If TypeOf key Is String Then
                 Dim TypedBucket As SeltaVo.Collections.Concurrent.Generic.IConcurrentCollection(Of TObject) = GetIndexedItems(DirectCast(key, String))
                 ReturnedBucket = New Bucket(Of Object)
                 If TypedBucket IsNot Nothing Then
@@ -167,11 +172,10 @@ Namespace Collections.Concurrent.Indexed.Generic
         End Function
 
         ''' <summary>
-        ''' Nothing is accepted because String can hold it.
+        ''' Nothing is rejected because the dictionary cannot hold a Nothing key.
         ''' </summary>
         Protected Shared Function IsCompatibleKey(ByVal key As Object) As Boolean
-            If TypeOf key Is String _
-                OrElse key Is Nothing Then
+            If TypeOf key Is String Then
                 Return True
             End If
 

@@ -245,8 +245,9 @@ Namespace Collections.Concurrent.Indexed.Generic
         Public Function _GetIndexCount(ByVal indexPropertyName As String) As Integer
             Dim Cnt As Integer = 0
 
-            If m_IndexManager.ContainsKey(indexPropertyName) Then
-                Cnt = m_IndexManager.Item(indexPropertyName).IndexCount()
+            Dim Index As IConcurrentIndex = Nothing
+            If m_IndexManager.TryGetValue(indexPropertyName, Index) Then
+                Cnt = Index.IndexCount()
             End If
 
             Return Cnt

@@ -239,15 +239,15 @@ Namespace ComponentModel
                 ' EnqueueItem.
                 If Me.m_Size <> 0 Then
                     If Me.m_Head < Me.m_Tail Then
-                        For i As Integer = m_Head To Me.m_Tail
+                        For i As Integer = m_Head To Me.m_Tail - 1
                             hookAction(Me.m_BackingArray(i))
                         Next
                     Else
-                        For i As Integer = Me.m_Head To Me.m_BackingArray.Length - Me.m_Head
+                        For i As Integer = Me.m_Head To Me.m_BackingArray.Length - 1
                             hookAction(Me.m_BackingArray(i))
                         Next
 
-                        For i As Integer = 0 To Me.m_Tail
+                        For i As Integer = 0 To Me.m_Tail - 1
                             hookAction(Me.m_BackingArray(i))
                         Next
                     End If
@@ -286,7 +286,7 @@ Namespace ComponentModel
                         ' holds an equal item. Otherwise the queue is searched.
                         If index >= 0 AndAlso index < Count Then
                             Dim itemAtIndex As T = GetElement(index)
-                            If itemAtIndex.Equals(childElement) Then
+                            If System.Collections.Generic.EqualityComparer(Of T).Default.Equals(itemAtIndex, childElement) Then
                                 notify = False
                             End If
                         End If
@@ -355,7 +355,7 @@ Namespace ComponentModel
 
                         If index >= 0 AndAlso index < Count Then
                             Dim itemAtIndex As T = GetElement(index)
-                            If itemAtIndex.Equals(childElement) Then
+                            If System.Collections.Generic.EqualityComparer(Of T).Default.Equals(itemAtIndex, childElement) Then
                                 notify = False
                             End If
                         End If
@@ -449,7 +449,7 @@ Namespace ComponentModel
         Friend Function GetIndex(ByVal item As T) As Integer
             Dim index As Integer = -1
             For i As Integer = 0 To Count - 1
-                If GetElement(i).Equals(item) Then
+                If System.Collections.Generic.EqualityComparer(Of T).Default.Equals(GetElement(i), item) Then
                     index = i
                     Exit For
                 End If
@@ -487,6 +487,10 @@ Namespace ComponentModel
         ''' event is raised.
         ''' </summary>
         Public Sub Clear()
+            For i As Integer = 0 To Me.m_Size - 1
+                If Me.m_RaiseItemChangingEvents Then UnhookPropertyChanging(GetElement(i))
+                If Me.m_RaiseItemChangedEvents Then UnhookPropertyChanged(GetElement(i))
+            Next
             If Me.m_Head < Me.m_Tail Then
                 Array.Clear(Me.m_BackingArray, Me.m_Head, Me.m_Size)
             Else
@@ -579,6 +583,7 @@ Namespace ComponentModel
                     Array.Copy(Me.m_BackingArray, 0, targetArray, index + Me.m_BackingArray.Length - Me.m_Head, copyLength)
                 End If
             Catch ex As System.ArrayTypeMismatchException
+                Throw New ArgumentException("Target array type is not compatible with the type of items in the queue.", ex)
             End Try
         End Sub
 
@@ -640,6 +645,7 @@ Namespace ComponentModel
         ''' </summary>
         Protected Function DequeueItem(ByVal duringDequeue As Func(Of T, Boolean)) As T
             If m_Size = 0 Then
+                Throw New InvalidOperationException("Queue empty.")
             End If
 
             Dim removedItem As T = m_BackingArray(m_Head)
@@ -673,6 +679,7 @@ Namespace ComponentModel
         ''' </summary>
         Public Function Peek() As T
             If m_Size = 0 Then
+                Throw New InvalidOperationException("Queue empty.")
             End If
 
             Return m_BackingArray(m_Head)
@@ -764,6 +771,7 @@ Namespace ComponentModel
 
             Public Function MoveNext() As Boolean Implements System.Collections.IEnumerator.MoveNext
                 If _version <> _q.m_Version Then
+                    Throw New InvalidOperationException("Collection was modified; enumeration operation may not execute.")
                 End If
 
                 ' Once finished or disposed, MoveNext keeps returning False until Reset.
@@ -773,7 +781,7 @@ Namespace ComponentModel
                 _index += 1
 
                 ' This compares with the live m_Size, so the queue's current count sets the end.
-                If _index = Me._q.m_Size Then
+                If _index >= Me._q.m_Size Then
                     _index = -2
                     _currentElement = Nothing
                     Return False

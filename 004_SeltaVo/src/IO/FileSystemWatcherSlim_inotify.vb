@@ -149,6 +149,11 @@ Namespace IO
         End Sub
 
         Protected Sub StartWatching() Implements IFileSystemWatcherSlim.StartWatching
+            If m_HasBeenStarted AndAlso m_Process.HasExited Then
+                m_Process.CancelErrorRead()
+                m_Process.CancelOutputRead()
+                m_HasBeenStarted = False
+            End If
             If Not m_HasBeenStarted Then
                 ' Arguments are rebuilt on every start, so Path and IncludeSubdirectories changes
                 ' made while stopped are used.
@@ -209,7 +214,8 @@ Namespace IO
             ' Avoid problem of the path using characters that match our filters
             ' Break the string as a string instead of by splitting it
             ' Counter through the string looking for partial instances of what we want replacing the versions with live data
-            If Not e.Data Like Me.Filter Then Exit Sub
+            If e.Data Is Nothing Then Exit Sub
+            If Not String.IsNullOrEmpty(Me.Filter) AndAlso Not e.Data Like Me.Filter Then Exit Sub
 
             Dim tgtType As ChangeEventTypes
             Dim tgtList As List(Of String)

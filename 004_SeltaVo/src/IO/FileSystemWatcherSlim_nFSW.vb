@@ -12,7 +12,7 @@ Namespace IO
         Private m_Path As String = ""
         Private m_FileFilter As String = ""
         Private m_Recursive As Boolean = False
-        Private m_NotifyFilter As System.IO.NotifyFilters
+        Private m_NotifyFilter As System.IO.NotifyFilters = NotifyFilters.LastWrite Or NotifyFilters.FileName Or NotifyFilters.DirectoryName
         ''' <summary>
         ''' Because of WithEvents, the Handles clauses below are wired to whatever instance this
         ''' field holds. It stays Nothing until the first start.
@@ -69,6 +69,7 @@ Namespace IO
                 ' now.
                 .Filter = Me.Filter
                 .IncludeSubdirectories = Me.IncludeSubdirectories
+                .NotifyFilter = Me.NotifyFilter
                 .Path = Me.Path
                 ' Events are enabled last, so none fire for the previous path or filter.
                 .EnableRaisingEvents = True

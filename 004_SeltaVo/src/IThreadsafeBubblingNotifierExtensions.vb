@@ -58,7 +58,7 @@ Public Module IThreadsafeBubblingNotifierExtensions
 
                 If (Not smRaised) AndAlso (Not smBubbled) Then
                     ' A timeout of -1 waits for the lock without limit.
-                    If source.ThreadLocker.TryEnterWriteLock(-1) Then
+                    If source.ThreadLocker.TryEnterWriteLock(timeout) Then
                         smField.SetValue(source, smMyValue)
                         source.ThreadLocker.ExitWriteLock()
                     End If

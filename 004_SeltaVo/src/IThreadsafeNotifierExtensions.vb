@@ -58,7 +58,7 @@ Public Module IThreadsafeNotifierExtensions
                 ' A True result from the changing call leaves the field as it was and raises no
                 ' changed event.
                 If Not smRaised Then
-                    If source.ThreadLocker.TryEnterWriteLock(-1) Then
+                    If source.ThreadLocker.TryEnterWriteLock(timeout) Then
                         smField.SetValue(source, smMyValue)
                         source.ThreadLocker.ExitWriteLock()
                     End If

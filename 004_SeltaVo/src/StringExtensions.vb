@@ -76,7 +76,7 @@ Public Module StringExtensions
 				End If
 			End If
 			' A blocked match still advances the search past itself.
-			l_Index += searchText.Length
+			l_Index += Math.Max(searchText.Length, 1)
 			' Stops once the match ends at the end of the string, before IndexOf is called again.
 			If l_Index >= source.Length Then Exit Do
 			l_Index = source.IndexOf(searchText, l_Index, l_Comparison)
@@ -142,6 +142,8 @@ Public Module StringExtensions
 				l_Result.Add(l_Part)
 			End If
 		Next
+		indexes.RemoveAt(indexes.Count - 1)
+		indexes.RemoveAt(0)
 		Return l_Result
 	End Function
 

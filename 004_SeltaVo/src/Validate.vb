@@ -85,7 +85,7 @@ Public Class Validate
 		Dim metadataToken As Integer = BitConverter.ToInt32(il, 2)
 		' This only yields a name when the delegate's body reads a field, as a lambda over a
 		' captured local does.
-		Dim member As FieldInfo = argument.[GetType]().Module.ResolveField(metadataToken)
+		Dim member As FieldInfo = argument.Method.Module.ResolveField(metadataToken)
 		Dim name As String = member.Name
 		Return SeltaVo.Validate.MakeArgumentNullException(name, GetType(TArgument))
 	End Function

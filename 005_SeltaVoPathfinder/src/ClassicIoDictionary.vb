@@ -76,7 +76,7 @@ Public Class ClassicIoDictionary
     Public Sub TryRemoveByRouter(router As String)
         ' Iterates a snapshot, so entries can be removed during the loop.
         For Each classicIo As KeyValuePair(Of String, String) In cm_ClassicIoDictionary.ToList()
-            If classicIo.Key.StartsWith(router + "_") Then
+            If classicIo.Key.StartsWith(router + "_", System.StringComparison.OrdinalIgnoreCase) Then
                 ' At most three parts, so underscores in the io part survive: "R1_DST_5_B" gives
                 ' R1, DST, 5_B.
                 Dim parts As String() = classicIo.Key.Split(New Char() {"_"c}, 3)

@@ -237,9 +237,14 @@ Public Class BackupGenerator
     Private Sub _TakeBackupTask()
 
         ' Checked again because the flag is only set here, inside the task.
-        If IsRunning Then Return
-
-        IsRunning = True
+        Dim alreadyRunning As Boolean = True
+        If m_ThreadLocker.TryEnterWriteLock(-1) Then
+            alreadyRunning = m_IsRunning
+            m_IsRunning = True
+            m_ThreadLocker.ExitWriteLock()
+        End If
+        If alreadyRunning Then Return
+        OnSapObjectPropertyChanged(sm_IsRunning_PropertyName)
         ' The timer starts before the process so the one-minute limit covers the whole run.
         m_KillTimer.Enabled = True
 
@@ -266,7 +271,21 @@ Public Class BackupGenerator
         m_BackupProcess = updateProcess
 
         updateProcess.StartInfo = startInfo
-        updateProcess.Start()
+        Try
+            updateProcess.Start()
+        Catch ex As Exception
+            sm_Logger.Log(LogLevel.Error, "BackupGenerator could not start backup script")
+            m_KillTimer.Enabled = False
+            m_BackupProcess = Nothing
+            updateProcess.Dispose()
+            LastBackupFile = ""
+            BackupState = BackupState.Failed
+            LastAttempt = DateTimeOffset.Now
+            IsRunning = False
+            Return
+        End Try
+        updateProcess.BeginOutputReadLine()
+        updateProcess.BeginErrorReadLine()
 
         ' Blocks this task until the script ends or is killed.
         updateProcess.WaitForExit()
@@ -286,6 +305,7 @@ Public Class BackupGenerator
         m_KillTimer.Enabled = False
 
         m_BackupProcess = Nothing
+        updateProcess.Dispose()
         ' Cleared last, so a new run cannot start before the timer is stopped and the process
         ' reference dropped.
         IsRunning = False

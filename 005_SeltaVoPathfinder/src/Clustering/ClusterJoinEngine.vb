@@ -142,13 +142,17 @@ Namespace Clustering
 
         Private Sub m_JoinTimoutTimer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles m_JoinTimoutTimer.Elapsed
             'our connection timed out, fail and go to join state reset to idle for another attempt
-            JoinProgress = JoinState.Failed
-            JoinProgress = JoinState.Idle
+            Dim state As JoinState = JoinProgress
+            If state = JoinState.Starting OrElse state = JoinState.ParsingIp OrElse state = JoinState.Connecting Then
+                JoinProgress = JoinState.Failed
+                JoinProgress = JoinState.Idle
+            End If
         End Sub
 
         Private WithEvents m_Connection As sap2.SapClient
         Private Sub m_Connection_Connection_Established(sender As Object, e As EventArgs) Handles m_Connection.Connection_Established
             'connected so update our join state and send login
+            m_JoinTimoutTimer.Enabled = False
             JoinProgress = JoinState.Connected
             SendLogin()
         End Sub
@@ -222,9 +226,13 @@ Namespace Clustering
                     End If
                 Case JoinState.SendingNodeInitCommand
 
+                    If m_LocalAxiaEndpoint Is Nothing Then
+                        Exit Select
+                    End If
+
                     Dim m_CurrentNodeKey As String = SapObject.GetSapObjectNameByType(GetType(ClusterNode)) & LwcpMessageBase.GetIdSeparator() & "[" & m_LocalAxiaEndpoint.ToString & "]"
 
-                    If e.Message.ObjectPath.IndexOf(SapObject.GetSapObjectNameByType(GetType(ClusterNode)), 0, StringComparison.OrdinalIgnoreCase) > 0 Then
+                    If e.Message.ObjectPath.IndexOf(m_CurrentNodeKey, 0, StringComparison.OrdinalIgnoreCase) > 0 Then
                         JoinProgress = JoinState.NodeInitSuccessful
 
                         'we are now in the cluster, wait before requesting the backup
@@ -422,6 +430,8 @@ Namespace Clustering
             Catch e As Exception
                 JoinProgress = JoinState.Failed
                 JoinProgress = JoinState.Idle
+            Finally
+                client.Dispose()
             End Try
 
             If downloadSucceeded Then
@@ -467,6 +477,8 @@ Namespace Clustering
                     JoinProgress = JoinState.Failed
                     JoinProgress = JoinState.Idle
 
+                Finally
+                    restoreProcess.Dispose()
                 End Try
 
             Else

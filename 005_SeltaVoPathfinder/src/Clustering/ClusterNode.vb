@@ -39,7 +39,7 @@ Namespace Clustering
         Public Shared sm_NodeState_PropertyName As String = "NodeState"
         Public Shared sm_EventSystemIsPrimary_PropertyName As String = "EventSystemIsPrimary"
         Public Shared sm_LastSync_PropertyName As String = "LastSync"
-        Public Shared sm_RequestingBackup_PropertyName As String = "LastSync"
+        Public Shared sm_RequestingBackup_PropertyName As String = "RequestingBackup"
         Public Shared sm_OfficeEndpoint_PropertyName As String = "OfficeEndpoint"
         Public Shared sm_ConnectEndpoint_PropertyName As String = "ConnectEndpoint"
         Public Shared sm_CompletedFirstAttempt_PropertyName As String = "CompletedFirstAttempt"
@@ -957,6 +957,7 @@ Namespace Clustering
                     cli.DownloadFile("http://" + AxiaEndpoint.Address.ToString + "/backups/" + fileName, tempFully)
                     retVal = True
                 Catch ex As Exception
+                    sm_Logger.Log(NLog.LogLevel.Error, "ClusterNode backup download failed:" + fileName + ": " + ex.Message)
                     retVal = False
                 End Try
 
@@ -1629,6 +1630,10 @@ Namespace Clustering
                 If disposing Then
                     m_ShuttingDown = True
 
+                    m_PingTimer.Enabled = False
+                    m_RecycleConnectionTimer.Enabled = False
+                    m_FirstConnectTimer.Enabled = False
+
                     If m_ClientConnection IsNot Nothing Then
                         RemoveHandler m_ClientConnection.MessageRx, AddressOf m_ClientConnection_MessageRx
 
@@ -1645,6 +1650,10 @@ Namespace Clustering
                         End Try
 
                     End If
+
+                    m_PingTimer.Dispose()
+                    m_RecycleConnectionTimer.Dispose()
+                    m_FirstConnectTimer.Dispose()
 
                     m_InternalOrderedMessageQueue = Nothing
                 End If

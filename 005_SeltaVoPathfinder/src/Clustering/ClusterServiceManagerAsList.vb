@@ -281,7 +281,7 @@ Namespace Clustering
                     Dim objectPath As IList(Of String) = m.GetEnumeratedObjectPath(False)
                     ' Drops the item's own segment and keeps the parent path, so the type and the
                     ' old or new id can be appended.
-                    objectPath.Remove(objectPath.Last)
+                    objectPath.RemoveAt(objectPath.Count - 1)
                     Dim oId As String = String.Join(SapMessage.GetObjectSeparator, objectPath) & SapMessage.GetObjectSeparator & si.SapObjectType & LwcpMessageBase.GetIdSeparator & SapMessage.EncapsulateObjectId(e.OldId)
                     Dim nId As String = String.Join(SapMessage.GetObjectSeparator, objectPath) & SapMessage.GetObjectSeparator & si.SapObjectType & LwcpMessageBase.GetIdSeparator & SapMessage.EncapsulateObjectId(e.NewId)
 

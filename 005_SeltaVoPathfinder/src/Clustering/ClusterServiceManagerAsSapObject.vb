@@ -313,10 +313,10 @@ Namespace Clustering
                 Dim parentsOfTheItem As IList(Of String) = SapMessage.GetEnumeratedObjectPath(New SapMessage(SapMessage.Operations.Indi, theClusterItem.PrimaryObjectPath, Nothing, Nothing), False)
                 ' Dropping the last segment leaves only the parents, so the item segment can be
                 ' rebuilt with each id.
-                parentsOfTheItem.Remove(parentsOfTheItem.Last)
+                parentsOfTheItem.RemoveAt(parentsOfTheItem.Count - 1)
 
-                Dim oldPath As String = String.Join(SapMessage.GetObjectSeparator, parentsOfTheItem) & SapMessage.GetObjectSeparator() & theClusterItem.SapObjectType() & Lwcp.LwcpMessageBase.GetIdSeparator() & SapMessage.EncapsulateObjectId(e.OldId)
-                Dim newPath As String = String.Join(SapMessage.GetObjectSeparator, parentsOfTheItem) & SapMessage.GetObjectSeparator() & theClusterItem.SapObjectType() & Lwcp.LwcpMessageBase.GetIdSeparator() & SapMessage.EncapsulateObjectId(e.NewId)
+                Dim oldPath As String = Me.AdjustObjectRemovalPathIfNeeded(String.Join(SapMessage.GetObjectSeparator, parentsOfTheItem) & SapMessage.GetObjectSeparator() & theClusterItem.SapObjectType() & Lwcp.LwcpMessageBase.GetIdSeparator() & SapMessage.EncapsulateObjectId(e.OldId))
+                Dim newPath As String = Me.AdjustObjectRemovalPathIfNeeded(String.Join(SapMessage.GetObjectSeparator, parentsOfTheItem) & SapMessage.GetObjectSeparator() & theClusterItem.SapObjectType() & Lwcp.LwcpMessageBase.GetIdSeparator() & SapMessage.EncapsulateObjectId(e.NewId))
 
                 ' The old id is marked removed and any removal under the new id is cleared. If
                 ' both ids give the same path, the removal call runs last, so the net result is

@@ -6,6 +6,7 @@ Namespace Clustering
     Public Class RemovalSapMessageFlatFile
         Implements IStoreClusterRemovals, IDisposable
         Private m_ThreadLocker As New System.Threading.ReaderWriterLockSlim
+        Private ReadOnly m_FileWriteLock As New Object
         Private m_RemovalFilePath As String
 
 
@@ -73,6 +74,7 @@ Namespace Clustering
         End Function
 
         Private Sub WriteFile()
+            SyncLock m_FileWriteLock
             Dim lstLines As New List(Of String)
             ' Each entry is written back as an Init message tagged ShowCluster, with its
             ' type-and-id and removal time. LoadFromFile reads this same form.
@@ -93,6 +95,7 @@ Namespace Clustering
             Catch ex As Exception
                 sm_Logger.Log(NLog.LogLevel.Error, "Error writing to removal flat file:" + ex.Message)
             End Try
+            End SyncLock
         End Sub
 
         Public Sub AddRemovalItem(objectPath As String, item As ClusterItemRemoval) Implements Clustering.IStoreClusterRemovals.AddRemovalItem

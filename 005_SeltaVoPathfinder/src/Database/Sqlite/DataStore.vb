@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Linq.Expressions
 Imports System.Reflection
@@ -143,7 +144,7 @@ Namespace Database.Sqlite
         Public Sub New(databasePath As FileInfo, sqlSeedPath As FileInfo, localIp As IPAddress)
             Me.New(databasePath, sqlSeedPath)
             If m_ThreadLocker.TryEnterWriteLock(Timeout.Infinite) Then
-                Me.LocalIp = localIp
+                m_LocalIp = localIp
                 m_ThreadLocker.ExitWriteLock()
             End If
         End Sub
@@ -177,14 +178,16 @@ Namespace Database.Sqlite
 
             ' Column lists are cached per table for the life of the store. Only non-empty lists
             ' are cached, so a table that returned no columns is queried again on the next call.
-            If m_TableColumns.ContainsKey(tableName) Then
-                retTableColumns = m_TableColumns(tableName)
-            Else
-                retTableColumns = m_SqliteAccess.GetTableColumns(tableName)
-                If retTableColumns IsNot Nothing AndAlso retTableColumns.Count > 0 Then
-                    m_TableColumns.Add(tableName, retTableColumns)
+            SyncLock m_TableColumns
+                If m_TableColumns.ContainsKey(tableName) Then
+                    retTableColumns = m_TableColumns(tableName)
+                Else
+                    retTableColumns = m_SqliteAccess.GetTableColumns(tableName)
+                    If retTableColumns IsNot Nothing AndAlso retTableColumns.Count > 0 Then
+                        m_TableColumns.Add(tableName, retTableColumns)
+                    End If
                 End If
-            End If
+            End SyncLock
 
             Return retTableColumns
         End Function
@@ -376,7 +379,7 @@ Namespace Database.Sqlite
                 End If
             End If
 
-            If queryString IsNot Nothing Then
+            If Not String.IsNullOrEmpty(queryString) Then
                 ' The caller chooses between waiting for the write and letting it run
                 ' asynchronously.
                 If synchronously Then
@@ -499,7 +502,7 @@ Namespace Database.Sqlite
                 ' Any other value whose text parses as a Double is written unquoted. Everything
                 ' else is quoted as text, for example a DateTimeOffset.
                 If [Double].TryParse(stringPropertyValue, doubleValue) Then
-                    returnValue = doubleValue.ToString()
+                    returnValue = If(TypeOf value Is Long, DirectCast(value, Long).ToString(CultureInfo.InvariantCulture), doubleValue.ToString("R", CultureInfo.InvariantCulture))
                 Else
                     returnValue = String.Format("'{0}'", stringPropertyValue.Replace("'", "''"))
                 End If

@@ -267,6 +267,7 @@ Namespace Database.Sqlite
                                                                              If tempDataAdapter IsNot Nothing Then
                                                                                  Try
                                                                                      tempDataAdapter.Fill(tempData)
+                                                                                     tempReturn.Succeeded = True
                                                                                  Catch ex As Exception
                                                                                      m_Logger.Error("Could not get Data - " & l_Trans.SQLStatement)
                                                                                      m_Logger.Error(ex.Message)
@@ -277,7 +278,6 @@ Namespace Database.Sqlite
                                                                                  tempReturn.ReturnedData = tempData
                                                                                  tempDataAdapter.Dispose()
                                                                                  tempDataAdapter = Nothing
-                                                                                 tempReturn.Succeeded = True
                                                                              End If
                                                                          Catch ex As Exception
                                                                              tempReturn.Succeeded = False
@@ -695,14 +695,15 @@ Namespace Database.Sqlite
         Public Function GetTableColumns(tableName As String) As List(Of String)
             Dim tempReturn As New List(Of String)
 
-            ' This runs on the calling thread, directly against the shared connection. It goes
-            ' through neither the queue nor the lock, and the restrictions filter by table name
-            ' only.
-            Dim tempTable As DataTable = Me.m_Connection.GetSchema("COLUMNS", {Nothing, Nothing, tableName, Nothing})
+            ' This goes through the priority queue, so it runs on the worker thread against the
+            ' shared connection, and filters by table name only.
+            Dim tempData As DataReturn = QuerySync("PRAGMA table_info(" & QuoteIdentifier(tableName) & ")")
 
-            For Each tempRow As DataRow In tempTable.Rows
-                tempReturn.Add(tempRow("COLUMN_NAME").ToString())
-            Next
+            If tempData.ReturnedData IsNot Nothing AndAlso tempData.ReturnedData.Tables.Count > 0 Then
+                For Each tempRow As DataRow In tempData.ReturnedData.Tables(0).Rows
+                    tempReturn.Add(tempRow("name").ToString())
+                Next
+            End If
 
             Return tempReturn
         End Function
@@ -759,6 +760,8 @@ Namespace Database.Sqlite
                     tempConn.Close()
                 Catch ex As Exception
                     m_Logger.Log(LogLevel.[Error], "Exception while attempting to generate database. ({0}) ({1})", databasePath, ex.Message)
+
+                    tempConn.Dispose()
 
                     Throw New Exception("Exception while attempting to generate database.", ex)
                 End Try

@@ -7,7 +7,7 @@ Public Module DateTimeOffsetExtensions
     ''' </summary>
     <System.Runtime.CompilerServices.Extension()>
     Public Function ToSapDateTimeString(target As DateTimeOffset) As String
-        Return target.ToString(SapMessage.DATETIMEOFFSET_FORMAT)
+        Return target.ToString(SapMessage.DATETIMEOFFSET_FORMAT, CultureInfo.InvariantCulture)
     End Function
 
     Public Function ChangeToCurrentUtcOffset(sourceTime As DateTimeOffset) As DateTimeOffset
@@ -18,7 +18,7 @@ Public Module DateTimeOffsetExtensions
 
         ' The offset is dropped: 10:00 at +02:00 becomes 10:00 at the machine's local offset, a
         ' different instant. Ticks below a millisecond are lost.
-        If Not DateTimeOffset.TryParseExact(sourceTime.ToString("yyyy-MM-ddTHH:mm:ss.fff"), "yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture, DateTimeStyles.None, output) Then
+        If Not DateTimeOffset.TryParseExact(sourceTime.ToString("yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture), "yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture, DateTimeStyles.None, output) Then
             ' If parsing fails the original value is returned with its offset unchanged.
             output = sourceTime
         End If

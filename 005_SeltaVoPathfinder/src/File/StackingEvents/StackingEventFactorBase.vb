@@ -128,18 +128,22 @@ Namespace File.StackingEvents
 
         Public Function SetTrait(name As String, value As String) As Boolean Implements IStackingEventFactor.SetTrait
             Dim ourself As IStackingEventFactor = Me
+            Dim output As Boolean = False
             If Me.sdtTraits.ContainsKey(name) Then
                 Me.sdtTraits(name) = value
+                output = True
             ElseIf name.ToLower = "State".ToLower Then
                 ' Boolean.Parse accepts only "True" or "False" in any case and throws
                 ' FormatException otherwise. On non-qualifiers the value is dropped.
-                If Me.FullRole = StackingEventFactorFullRole.Qualifier Then DirectCast(ourself, StackingEventQualifier).DesiredState = Boolean.Parse(value)
+                If Me.FullRole = StackingEventFactorFullRole.Qualifier Then DirectCast(ourself, StackingEventQualifier).DesiredState = Boolean.Parse(value) : output = True
             ElseIf name.ToLower = "Negation".ToLower Then
-                If Me.FullRole = StackingEventFactorFullRole.Qualifier Then DirectCast(ourself, StackingEventQualifier).Negation = Boolean.Parse(value)
+                If Me.FullRole = StackingEventFactorFullRole.Qualifier Then DirectCast(ourself, StackingEventQualifier).Negation = Boolean.Parse(value) : output = True
             Else
                 ' Unknown names are added, so SetTrait also creates traits.
                 Me.sdtTraits.Add(name, value)
+                output = True
             End If
+            Return output
         End Function
 
         Public Function RedefineFactorType(newType As String, Optional discardedProperties As Dictionary(Of String, String) = Nothing) As Boolean Implements IStackingEventFactor.RedefineFactorType
@@ -154,7 +158,7 @@ Namespace File.StackingEvents
                 End If
                 ' A Nothing newType leaves the factor unchanged and returns False.
                 Me.strType = newType
-                Me.sdtTraits = New Dictionary(Of String, String)
+                Me.sdtTraits = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                 output = True
                 ' Only "Type" is announced; trait changes raise no separate notification.
                 Me.OnPropertyChanged(New System.ComponentModel.PropertyChangedEventArgs("Type"))

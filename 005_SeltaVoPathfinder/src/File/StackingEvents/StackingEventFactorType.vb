@@ -76,10 +76,12 @@ Namespace File.StackingEvents
             End Get
             Set(value As List(Of StackingEventFactorTrait))
                 ' Refills the existing list instead of replacing it, so every copy sharing it sees
-                ' the change. Assigning the getter's own list clears it before the loop, leaving
-                ' it empty. Throws NullReferenceException when lstTraits was never created.
+                ' the change. The incoming items are copied first, so assigning the getter's own
+                ' list keeps its contents. A list is created when lstTraits was never created.
+                Dim items As StackingEventFactorTrait() = value.ToArray()
+                If lstTraits Is Nothing Then lstTraits = New List(Of StackingEventFactorTrait)
                 lstTraits.Clear()
-                For Each phh As StackingEventFactorTrait In value
+                For Each phh As StackingEventFactorTrait In items
                     lstTraits.Add(phh)
                 Next
             End Set

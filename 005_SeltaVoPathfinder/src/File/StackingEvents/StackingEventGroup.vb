@@ -188,14 +188,14 @@ Namespace File.StackingEvents
       Return ToCopy({Me})
     End Function
     Public Shared Function Ingest_FromFile(source As FileInfo) As StackingEventGroup
-      Dim xe As XElement
+      Dim xe As XElement, message As String = ""
       ' A load failure is not thrown. The caller gets a placeholder group named
-      ' "Ingest_From_File_Failed" whose description holds the path, and never Nothing.
+      ' "Ingest_From_File_Failed" whose description holds the path and the failure, and never Nothing.
       Try
         xe = XElement.Load(source.FullName)
       Catch ex As Exception
         xe = Nothing
-        Dim message As String = String.Format("{0}{3}File path: {1}{3}Failure: {2}",
+        message = String.Format("{0}{3}File path: {1}{3}Failure: {2}",
                                                     "Ingest from Stacking Event Group file has failed:",
                                                     source.FullName,
                                                     ex.Message,
@@ -204,13 +204,15 @@ Namespace File.StackingEvents
       If xe Is Nothing Then
         Dim d As New StackingEventGroup
         d.Name = "Ingest_From_File_Failed"
-        d.Description = String.Format("file://{0}", source.FullName)
+        d.Description = String.Format("file://{0}{1}{2}", source.FullName, ControlChars.CrLf, message)
         Return d
       Else
         Dim g As StackingEventGroup = Ingest_FromXML(xe)
-        ' Setting SaveLocation raises a change, which restamps LastModified to now and replaces
-        ' the Version read from the file.
+        ' Adding the events and setting SaveLocation restamp LastModified to now, so the Version
+        ' read from the file is put back afterwards.
         g.SaveLocation = New Uri(String.Format("file://{0}", source.FullName))
+        Dim stamp As DateTimeOffset
+        If xe.Element("Version") IsNot Nothing AndAlso DateTimeOffset.TryParse(xe.Element("Version").Value, stamp) Then g.Set_LastModified(stamp)
 
         Return g
       End If
@@ -275,9 +277,9 @@ Namespace File.StackingEvents
 
         stopPos = 0
 
-        If workingString.Contains("</StackEvent>") Then
+        If workingString.IndexOf("</StackEvent>", startPos) >= 0 Then
 
-          stopPos = workingString.IndexOf("</StackEvent>")
+          stopPos = workingString.IndexOf("</StackEvent>", startPos)
           stopPos += "</StackEvent>".Length
 
           subString = workingString.Substring(startPos, stopPos - startPos)

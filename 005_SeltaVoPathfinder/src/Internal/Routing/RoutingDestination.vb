@@ -60,6 +60,9 @@ Namespace Internal.Routing
                     oActual = value.ShallowCopy
                 End If
                 If (Me.m_ThreadLocker.TryEnterWriteLock(-1)) Then
+                    If (Me.m_CurrentSourcePath IsNot Nothing) Then
+                        Me.m_PreviousSourcePath = Me.m_CurrentSourcePath
+                    End If
                     Me.m_CurrentSourcePath = oActual
                     Me.m_ThreadLocker.ExitWriteLock()
                 End If
@@ -101,6 +104,7 @@ Namespace Internal.Routing
             End Get
             Set(ByVal value As String)
                 If (Me.m_ThreadLocker.TryEnterWriteLock(-1)) Then
+                    Me.m_PreviousSource = Me.m_CurrentSource
                     Me.m_CurrentSource = value
                     Me.m_ThreadLocker.ExitWriteLock()
                 End If
@@ -243,6 +247,7 @@ Namespace Internal.Routing
                 Case String.Equals(PropertyName, "LockState", StringComparison.OrdinalIgnoreCase)
                     ' Matching is case-insensitive on both sides. Text that matches no state
                     ' leaves LockState unchanged.
+                    Dim eBefore As RoutableLockStates = Me.LockState
                     Select Case sActual.ToLowerInvariant
                         Case RoutableLockStates.Unlocked.ToString.ToLowerInvariant
                             Me.LockState = RoutableLockStates.Unlocked
@@ -255,6 +260,7 @@ Namespace Internal.Routing
                         Case RoutableLockStates.Unsupported.ToString.ToLowerInvariant
                             Me.LockState = RoutableLockStates.Unsupported
                     End Select
+                    bSuccess = (Me.LockState <> eBefore)
                 Case String.Equals(PropertyName, "Initialized", StringComparison.OrdinalIgnoreCase)
 
                     ' Only t/true/1 and f/false/0 are accepted. Any other text leaves Initialized

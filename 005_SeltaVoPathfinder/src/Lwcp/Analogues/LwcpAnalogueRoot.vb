@@ -50,8 +50,8 @@ Namespace Lwcp.Analogues
                 If Me.Name IsNot Nothing AndAlso Me.Name = value.Name AndAlso Not Me.Id Is Nothing AndAlso Me.Id = value.Id Then
                     Return
                 End If
-                Me.Name = value.Name
-                Me.Id = value.Id
+                Me.m_Name = value.Name
+                Me.m_Id = value.Id
             End Set
         End Property
 
@@ -266,6 +266,7 @@ Namespace Lwcp.Analogues
                     ' created when missing.
                     If objectChain.Count = 1 Then
                         parentObject = Me.Children.FindChildObject(objectPath)
+                        If parentObject Is Nothing Then Exit For
                     Else
                         Dim tObj = TryCast(objectChain.Last, LwcpObjectAnalogue)
                         parentObject = tObj.ObjectChildren.FindChildObject(objectPath)
@@ -431,7 +432,8 @@ Namespace Lwcp.Analogues
                 If prp Is Nothing Then
                     ' Fallback to see if we are dealing with a default member.
                     Dim arrMems = t.GetDefaultMembers
-                    If arrMems.Count > 0 Then
+                    Dim idx As Integer
+                    If arrMems.Count > 0 AndAlso Integer.TryParse(obj, idx) Then
                         Dim defName = arrMems.First.Name
                         ' Use the name of the default member.
                         prp = t.GetProperty(defName, {GetType(Integer)})
@@ -493,7 +495,8 @@ Namespace Lwcp.Analogues
                 If prp Is Nothing Then
                     ' Fallback to see if we are dealing with a default member.
                     Dim arrMems = t.GetDefaultMembers
-                    If arrMems.Count > 0 Then
+                    Dim idx As Integer
+                    If arrMems.Count > 0 AndAlso Integer.TryParse(obj, idx) Then
                         Dim defName = arrMems.First.Name
                         ' Use the name of the default member.
                         prp = t.GetProperty(defName, {GetType(Integer)})

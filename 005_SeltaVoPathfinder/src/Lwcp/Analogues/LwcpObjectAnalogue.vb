@@ -136,9 +136,8 @@ Namespace Lwcp.Analogues
                     End If
                 Next
 
-                ' A missing child is created and added before shouldProcess is checked, so it is
-                ' added even when the parent name does not match.
-                If hModule Is Nothing Then
+                ' A missing child is created and added only when the parent name matches.
+                If hModule Is Nothing AndAlso shouldProcess Then
                     hModule = New LwcpObjectAnalogue
                     hModule.FullName = LwcpMessageObjectFullName.Parse(requestName)
                     ObjectChildren.TryAdd(hModule)

@@ -42,16 +42,30 @@ Namespace Lwcp.DataRoot
         ''' </summary>
         Public Property FullName As LwcpMessageObjectFullName Implements ILwcpMessageObject.FullName
             Get
-                Dim returnValue As New LwcpMessageObjectFullName(Me.Name, Me.Id)
+                Dim nameValue As String = String.Empty
+                Dim idValue As String = String.Empty
+
+                If Me.m_Threadlocker.TryEnterReadLock(-1) Then
+                    nameValue = Me.m_Name
+                    idValue = Me.m_Id
+                    Me.m_Threadlocker.ExitReadLock()
+                End If
+
+                Dim returnValue As New LwcpMessageObjectFullName(nameValue, idValue)
 
                 Return returnValue
             End Get
             Set(value As LwcpMessageObjectFullName)
-                ' Name and Id are written under two separate lock acquisitions, so a reader
-                ' between them can see the new Name with the old Id.
-                If Me.Name <> value.Name OrElse Me.Id <> value.Id Then
-                    Me.Name = value.Name
-                    Me.Id = value.Id
+                ' Name and Id are written under one lock acquisition, so readers see both or neither.
+                Dim newName As String = value.Name
+                Dim newId As String = value.Id
+
+                If Me.m_Threadlocker.TryEnterWriteLock(-1) Then
+                    If Me.m_Name <> newName OrElse Me.m_Id <> newId Then
+                        Me.m_Name = newName
+                        Me.m_Id = newId
+                    End If
+                    Me.m_Threadlocker.ExitWriteLock()
                 End If
             End Set
         End Property
@@ -383,8 +397,8 @@ Namespace Lwcp.DataRoot
                     If defaultMembers.Count > 0 Then
                         Dim defaultProperty As String = defaultMembers.First().Name
 
-                        ' A non-numeric segment that matches no property makes Integer.Parse below
-                        ' throw a FormatException when the type has an Integer indexer.
+                        ' A non-numeric segment that matches no property ends the walk and
+                        ' returns Nothing when the type has an Integer indexer.
                         targetProperty = currentType.GetProperty(defaultProperty, {GetType(Integer)})
 
                         hasIndexer = True
@@ -403,7 +417,16 @@ Namespace Lwcp.DataRoot
                         If Not hasIndexer Then
                             currentObject = targetProperty.GetValue(currentObject, {})
                         Else
-                            currentObject = targetProperty.GetValue(currentObject, {Integer.Parse(proName)})
+                            Dim index As Integer
+                            If Integer.TryParse(proName, index) Then
+                                Try
+                                    currentObject = targetProperty.GetValue(currentObject, {index})
+                                Catch ex As System.Reflection.TargetInvocationException
+                                    currentObject = Nothing
+                                End Try
+                            Else
+                                currentObject = Nothing
+                            End If
                         End If
 
                         If currentObject Is Nothing Then
@@ -472,7 +495,16 @@ Namespace Lwcp.DataRoot
                         If Not hasIndexer Then
                             currentObject = targetProperty.GetValue(currentObject, {})
                         Else
-                            currentObject = targetProperty.GetValue(currentObject, {Integer.Parse(proName)})
+                            Dim index As Integer
+                            If Integer.TryParse(proName, index) Then
+                                Try
+                                    currentObject = targetProperty.GetValue(currentObject, {index})
+                                Catch ex As System.Reflection.TargetInvocationException
+                                    currentObject = Nothing
+                                End Try
+                            Else
+                                currentObject = Nothing
+                            End If
 
                             currentLwcpObject = TryCast(currentObject, LwcpObject)
 

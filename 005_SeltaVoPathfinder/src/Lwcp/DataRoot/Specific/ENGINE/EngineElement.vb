@@ -225,11 +225,11 @@ Namespace Lwcp.DataRoot.Specific.ENGINE
         End Sub
 
         ''' <summary>
-        ''' Runs the base parameterless constructor, then assigns Id through the property
+        ''' Runs the parameterless constructor, then assigns Id through the property
         ''' afterwards, not through the base identifier constructor.
         ''' </summary>
         Sub New(ByVal identifier As String)
-            MyBase.new()
+            Me.New()
             Me.Id = identifier
         End Sub
 

@@ -63,6 +63,28 @@ Namespace Lwcp.DataRoot.Specific.Rcp8Oled
             MyBase.New(identifier)
         End Sub
 
+        Private m_Bright As String = String.Empty
+        ''' <summary>
+        ''' The button brightness, as the seed asks for it.
+        ''' </summary>
+        <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SyntaxType:=SapPropertyAttribute.SyntaxTypes.TXT, DirectSubscriptionOnly:=False, IsStable:=True, IsSimpleUi:=False, UiDescription:="The button brightness")>
+        Public Property BRIGHT As String
+            Get
+                Dim returnValue As String = String.Empty
+                If Me.m_ThreadLocker.TryEnterReadLock(-1) Then
+                    returnValue = Me.m_Bright
+                    Me.m_ThreadLocker.ExitReadLock()
+                End If
+                Return returnValue
+            End Get
+            Set(ByVal value As String)
+                If Me.m_ThreadLocker.TryEnterWriteLock(-1) Then
+                    Me.m_Bright = value
+                    Me.m_ThreadLocker.ExitWriteLock()
+                End If
+            End Set
+        End Property
+
 
         ''' <summary>
         ''' Sets the property value given a name.
@@ -94,6 +116,11 @@ Namespace Lwcp.DataRoot.Specific.Rcp8Oled
                     Me.IND = cleanValue
                     bHasChange = True
                 End If
+            ElseIf String.Equals(PropertyName, "BRIGHT", StringComparison.OrdinalIgnoreCase) Then
+                If (Me.BRIGHT <> cleanValue) Then
+                    Me.BRIGHT = cleanValue
+                    bHasChange = True
+                End If
             ElseIf String.Equals(PropertyName, "ObjectFullName", StringComparison.OrdinalIgnoreCase) Then
                 'Do nothing, we can not set this
             ElseIf String.Equals(PropertyName, "ObjectName", StringComparison.OrdinalIgnoreCase) Then
@@ -106,10 +133,12 @@ Namespace Lwcp.DataRoot.Specific.Rcp8Oled
                     Me.Id = cleanValue
                     bHasChange = True
                 End If
+            Else
+                Return MyBase.SetPropertyValueByName(PropertyName, value)
             End If
 
             ' The list holds at most one entry, the name as the caller passed it. Unknown names
-            ' return an empty list without consulting the base.
+            ' are handed to the base above.
             Dim retList As New List(Of String)
             If bHasChange Then
                 retList.Add(PropertyName)
@@ -135,6 +164,8 @@ Namespace Lwcp.DataRoot.Specific.Rcp8Oled
                 retObj = Me.TEXT
             ElseIf String.Equals(propertyName, "IND", StringComparison.OrdinalIgnoreCase) Then
                 retObj = Me.IND
+            ElseIf String.Equals(propertyName, "BRIGHT", StringComparison.OrdinalIgnoreCase) Then
+                retObj = Me.BRIGHT
             ElseIf String.Equals(propertyName, "ObjectChildren", StringComparison.OrdinalIgnoreCase) Then
                 retObj = Me.ObjectChildren
             ElseIf String.Equals(propertyName, "ObjectFullName", StringComparison.OrdinalIgnoreCase) Then

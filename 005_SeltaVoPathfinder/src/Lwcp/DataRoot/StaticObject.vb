@@ -298,7 +298,7 @@ Namespace Lwcp.DataRoot
                 'not LWCP decorated but a programer for convience because CSharp
                 'does not let you pass classes around as easiy as VB
                 If propertyDecoratedList.Contains(p.Name) Then
-                    Dim lwcpProperty As LwcpMessageProperty = New LwcpMessageProperty(p.Name, p.GetValue(Me, Nothing).ToString())
+                    Dim lwcpProperty As LwcpMessageProperty = New LwcpMessageProperty(p.Name, Convert.ToString(p.GetValue(Me, Nothing)))
                     returnList.Add(lwcpProperty)
 
                 End If
@@ -619,7 +619,7 @@ Namespace Lwcp.DataRoot
                 If String.Equals(PropertyName, "ObjectName", StringComparison.OrdinalIgnoreCase) Then
                     If (Me.Name <> tempVal) Then
                         Me.Name = tempVal
-                        hasChanged = True
+                        hasChanged = String.Equals(Me.Name, tempVal)
                     End If
                 Else
                     If String.Equals(PropertyName, "ObjectId", StringComparison.OrdinalIgnoreCase) Then

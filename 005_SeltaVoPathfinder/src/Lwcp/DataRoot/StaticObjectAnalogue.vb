@@ -410,9 +410,9 @@ Namespace Lwcp.DataRoot
                     End If
                 Next
 
-                ' A missing child is created and added here before doUpdate is consulted, so it is
-                ' added even when the parent entry does not match this object.
-                If targetObject Is Nothing Then
+                ' A missing child is created and added here only when the parent entry matches
+                ' this object.
+                If doUpdate AndAlso targetObject Is Nothing Then
                     targetObject = StaticObjectAnalogue.GetNewObject(objectFullName)
                     targetObject.FullName = LwcpMessageObjectFullName.Parse(objectFullName)
 

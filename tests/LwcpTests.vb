@@ -144,4 +144,17 @@ Partial Public Class PathfinderSapTests
         End Sub)
     End Sub
 
+    <Fact>
+    Public Sub LwcpLevelTwoCompletesOnlyAfterAnObjectWithoutPropertiesIsAnswered()
+        WithInterpreter(19407, Sub(port, interpreter, engine)
+            engine.SetValue("VMIX.SUB#1.METER#1", "PEAK", "-20")
+            interpreter.LwcpDataRoot.SeedUpdate("GET VMIX.SUB#1.METER#1")
+            Dim verifiedAtCompletion As Boolean? = Nothing
+            AddHandler interpreter.LevelTwo_SyncComplete,
+                Sub(s, e) verifiedAtCompletion = DirectCast(interpreter.LwcpDataRoot.GetLwcpObject("VMIX.SUB#1.METER#1"), DataRoot.LwcpObject).Verified
+            ConnectAndSync(interpreter)
+            Assert.True(verifiedAtCompletion)
+        End Sub)
+    End Sub
+
 End Class

@@ -281,7 +281,7 @@ Namespace Lwcp
                             Dim objectAsLwcpObject As DataRoot.LwcpObject = TryCast(thisChild, DataRoot.LwcpObject)
                             If objectAsLwcpObject IsNot Nothing Then
                                 If Not objectAsLwcpObject.Verified Then
-                                    Result = True
+                                    Result = False
                                     sb.Add(currentPrefix)
                                 End If
                             End If

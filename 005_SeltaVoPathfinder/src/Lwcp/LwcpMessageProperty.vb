@@ -214,7 +214,7 @@ Namespace Lwcp
                     If LwcpMessageProperty.TryConvertStringToInteger(objectValue, tmp) Then
                         objectValue2 = tmp
                     End If
-                ' Int16 and Int64 parse the raw text without CleanString, so a quoted value gives
+                ' Int16 parses the raw text without CleanString, so a quoted value gives
                 ' Nothing here.
                 Case objectType Is GetType(Int16)
                     Dim tmp As Int16
@@ -228,7 +228,7 @@ Namespace Lwcp
                     End If
                 Case objectType Is GetType(Int64)
                     Dim tmp As Int64
-                    If Int64.TryParse(objectValue, tmp) Then
+                    If LwcpMessageProperty.TryConvertStringToLong(objectValue, tmp) Then
                         objectValue2 = tmp
                     End If
                 Case objectType Is GetType(Long)
@@ -276,11 +276,12 @@ Namespace Lwcp
                     Else
                         objectValue2 = Sap2.SapMessageAsSapObject.Parse(objectValue.Trim & New String(ControlChars.CrLf))
                     End If
-                ' There is no Try form here: malformed text makes the Guid constructor throw
-                ' instead of returning Nothing.
+                ' Malformed or missing text gives Nothing here.
                 Case objectType Is GetType(Guid)
-                    Dim tmp As New Guid(objectValue)
-                    objectValue2 = tmp
+                    Dim tmp As Guid
+                    If Guid.TryParse(objectValue, tmp) Then
+                        objectValue2 = tmp
+                    End If
             End Select
             Return objectValue2
         End Function
@@ -387,7 +388,7 @@ Namespace Lwcp
                 out = value
             End If
             'remove quotes if string is quoted
-            If out.StartsWith("""") AndAlso out.EndsWith("""") Then
+            If out.Length > 1 AndAlso out.StartsWith("""") AndAlso out.EndsWith("""") Then
                 out = out.Remove(0, 1)
                 out = out.Remove(out.Length - 1, 1)
             End If

@@ -15,7 +15,8 @@ Namespace Lwrp.Elements
         For index As Integer = 0 To value.Count - 1
           Dim posInList As Integer = index + startingPin
           If posInList >= Count Then
-            Dim addingPin As New GpioPinState(value.Substring(index, 1))
+            Dim addingPin As New GpioPinState((posInList + 1).ToString)
+            addingPin.PinState = value.Substring(index, 1)
             Add(addingPin)
           Else
             Me(posInList).PinState = value.Substring(index, 1)
@@ -60,7 +61,8 @@ Namespace Lwrp.Elements
       Dim pin As GpioPinState
       Dim bindingList As New GpioPinStateBindingList
       For index As Integer = 0 To (value.Length - 1)
-        pin = New GpioPinState(value.Substring(index, 1))
+        pin = New GpioPinState((index + 1).ToString)
+        pin.PinState = value.Substring(index, 1)
         bindingList.Add(pin)
       Next
       Return bindingList

@@ -317,11 +317,14 @@ Namespace Lwrp.Elements
         End Operator
 
         Public Shared Operator =(icom As Icom, icom2 As Icom) As Boolean
+            If icom Is Nothing OrElse icom2 Is Nothing Then Return icom Is icom2
             Dim result As Boolean = True
             result = result And (icom.DimLevel = icom2.DimLevel)
             result = result And (icom.DropFlash = icom2.DropFlash)
             result = result And (icom.IntercomLabel = icom2.IntercomLabel)
             result = result And (icom.TriggerLevel = icom2.TriggerLevel)
+            result = result And (icom.EthernetInterfaceId = icom2.EthernetInterfaceId)
+            result = result And (icom.LatchTimeout = icom2.LatchTimeout)
             Return result
         End Operator
 

@@ -218,6 +218,7 @@ Namespace Lwrp.Elements
         ''' different.
         ''' </summary>
         Public Shared Operator =(ip As Ip, ip2 As Ip) As Boolean
+            If ip Is Nothing OrElse ip2 Is Nothing Then Return ip Is ip2
             Dim returnValue As Boolean = True
             returnValue = returnValue And ip.IpAddress = ip2.IpAddress
             returnValue = returnValue And ip.Netmask = ip2.Netmask
@@ -248,14 +249,14 @@ Namespace Lwrp.Elements
         ''' An empty hostname fails before the pattern is evaluated. AndAlso skips the Like test
         ''' once either length check fails.
         ''' </summary>
-        Private Shared Function HostnameChecker(hostname As String, Optional maxLength As Integer = 255, Optional likeString As String = "[a-zA-Z0-9[-].]*") As Boolean
+        Private Shared Function HostnameChecker(hostname As String, Optional maxLength As Integer = 255, Optional likeString As String = "[a-zA-Z0-9.-]") As Boolean
             Dim returnValue As Boolean = True
             returnValue = returnValue AndAlso hostname.Length > 0
             returnValue = returnValue AndAlso hostname.Length <= maxLength
 
             ' do wildcard test last, because it throws an exception when it breaks.
             Try
-                returnValue = returnValue AndAlso hostname Like likeString
+                returnValue = returnValue AndAlso hostname.All(Function(c) c.ToString Like likeString)
             Catch ex As Exception
                 sm_Logger.Error($"HostName Checker Error - {ex.Message} HostnameArgument={hostname}")
                 System.Threading.Thread.Sleep(10 * 1000)
@@ -296,7 +297,7 @@ Namespace Lwrp.Elements
         ''' <param name="hostname"></param>
         ''' <returns></returns>
         Public Shared Function Hostname_IsValid(hostname As String) As Boolean
-            Return HostnameChecker(hostname, 255, "[a-zA-Z0-9[-].]*")
+            Return HostnameChecker(hostname, 255, "[a-zA-Z0-9.-]")
         End Function
 
         ''' <summary>
@@ -311,9 +312,9 @@ Namespace Lwrp.Elements
             temp = devicename.ToLower
             Select Case temp
                 Case Ver.DeviceNames.AnalogAudioNode, Ver.DeviceNames.MicrophoneAudioNode, Ver.DeviceNames.AESAudioNode, Ver.DeviceNames.PowerStationIO
-                    returnValue = HostnameChecker(hostname, 12, "[a-zA-Z0-9[-].]*")
+                    returnValue = HostnameChecker(hostname, 12, "[a-zA-Z0-9.-]")
                 Case Else
-                    returnValue = HostnameChecker(hostname, 255, "[a-zA-Z0-9[-].]*")
+                    returnValue = HostnameChecker(hostname, 255, "[a-zA-Z0-9.-]")
             End Select
             Return returnValue
         End Function

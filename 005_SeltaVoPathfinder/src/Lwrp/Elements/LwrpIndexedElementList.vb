@@ -156,13 +156,14 @@ Public Class LwrpIndexedElementList(Of T As {New, ILwrpIndexedElement})
         Return Not (listOne = listTwo)
     End Operator
     Public Shared Operator =(listOne As LwrpIndexedElementList(Of T), listTwo As LwrpIndexedElementList(Of T)) As Boolean
-        ' Both lists must be non-null. index.ToString is passed to the identifier indexer, so this
-        ' compares items whose PortId is "0" through Count-1, not items by position. If a PortId
-        ' in that range is missing, listOne yields Nothing and the Equals call throws.
-        Dim myHasEveryElementChanged = listOne.Count = listTwo.Count
-        For index = 0 To listOne.Count - 1
+        ' Both lists must be non-null. Items are compared by position, in a snapshot of each list
+        ' (the lists have no positional indexer: an Integer binds to the identifier indexer).
+        Dim itemsOne As T() = listOne.ToArray()
+        Dim itemsTwo As T() = listTwo.ToArray()
+        Dim myHasEveryElementChanged = itemsOne.Length = itemsTwo.Length
+        For index = 0 To itemsOne.Length - 1
             If myHasEveryElementChanged Then
-                myHasEveryElementChanged = myHasEveryElementChanged AndAlso listOne(index.ToString).Equals(listTwo(index.ToString))
+                myHasEveryElementChanged = myHasEveryElementChanged AndAlso itemsOne(index).Equals(itemsTwo(index))
             Else
                 Exit For
             End If

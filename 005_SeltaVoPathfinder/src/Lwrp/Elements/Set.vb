@@ -45,10 +45,7 @@ Namespace Lwrp.Elements
             sm_AttributeToPropertyNameLookup.Add("LWCLK_ADDR", NameOf(LivewireClockAddress))
             sm_AttributeToPropertyNameLookup.Add("LWCLK_MODE", NameOf(LivewireClockMode))
             sm_AttributeToPropertyNameLookup.Add("ADIP", NameOf(AdvertisementIP))
-            ' Given as a literal because this class declares no member by that name.
-            ' GetPropertyValueByName passes that name on to the base class. SetPropertyValueByName
-            ' returns an empty list for it.
-            sm_AttributeToPropertyNameLookup.Add("RXBUFF", "StandardAudioReceiveBuffer")
+            sm_AttributeToPropertyNameLookup.Add("RXBUFF", NameOf(StandardAudioReceiveBuffer))
             sm_AttributeToPropertyNameLookup.Add("NIC_IPADDR", NameOf(NetworkInterfaceController_IpAddress))
             sm_AttributeToPropertyNameLookup.Add("NIC_NAME", NameOf(NetworkInterfaceController_Name))
 
@@ -222,6 +219,29 @@ Namespace Lwrp.Elements
 
         <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO,
             SapPropertyAttribute.SyntaxTypes.TXT, False, True, "", False, "", "")>
+        Public Property StandardAudioReceiveBuffer() As String
+            Get
+                Dim rValue As String = String.Empty
+
+                If m_ThreadLocker.TryEnterReadLock(-1) Then
+                    rValue = m_StanAudio_RxBuffer
+
+                    m_ThreadLocker.ExitReadLock()
+                End If
+
+                Return rValue
+            End Get
+            Set(ByVal value As String)
+                If m_ThreadLocker.TryEnterWriteLock(-1) Then
+                    m_StanAudio_RxBuffer = value
+
+                    m_ThreadLocker.ExitWriteLock()
+                End If
+            End Set
+        End Property
+
+        <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO,
+            SapPropertyAttribute.SyntaxTypes.TXT, False, True, "", False, "", "")>
         Public Property NetworkInterfaceController_IpAddress() As String
             Get
                 Dim rValue As String = String.Empty
@@ -369,6 +389,11 @@ Namespace Lwrp.Elements
                     AdvertisementIP = strValue
                     blnSuccess = True
                 End If
+            ElseIf String.Equals(NameOf(StandardAudioReceiveBuffer), PropertyName, StringComparison.OrdinalIgnoreCase) Then
+                If Not StandardAudioReceiveBuffer = strValue Then
+                    StandardAudioReceiveBuffer = strValue
+                    blnSuccess = True
+                End If
             ElseIf String.Equals(NameOf(NetworkInterfaceController_IpAddress), PropertyName, StringComparison.OrdinalIgnoreCase) Then
                 If Not NetworkInterfaceController_IpAddress = strValue Then
                     NetworkInterfaceController_IpAddress = strValue
@@ -404,6 +429,8 @@ Namespace Lwrp.Elements
                 objRvalue = LivewireClockMode
             ElseIf String.Equals(NameOf(AdvertisementIP), propertyName, StringComparison.OrdinalIgnoreCase) Then
                 objRvalue = AdvertisementIP
+            ElseIf String.Equals(NameOf(StandardAudioReceiveBuffer), propertyName, StringComparison.OrdinalIgnoreCase) Then
+                objRvalue = StandardAudioReceiveBuffer
             ElseIf String.Equals(NameOf(NetworkInterfaceController_IpAddress), propertyName, StringComparison.OrdinalIgnoreCase) Then
                 objRvalue = NetworkInterfaceController_IpAddress
             ElseIf String.Equals(NameOf(NetworkInterfaceController_Name), propertyName, StringComparison.OrdinalIgnoreCase) Then

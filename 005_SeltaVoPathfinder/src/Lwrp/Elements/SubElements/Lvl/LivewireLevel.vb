@@ -389,6 +389,8 @@ Namespace Lwrp.Elements.SubElements.Lvl
         Dim id = lvlParts(2)
         If lvlMessage.StartsWith("LVL ICH ") Then
           returnValue = New LivewireLevelInputStereoPair(id)
+        Else
+          Return returnValue
         End If
         Dim diff As String()
         Dim iVal As Integer

@@ -53,6 +53,8 @@ Partial Public Class LivewireLevelOutputStereoPair
             ' created.
             If lvlMessage.StartsWith("LVL OCH ") Then
                 result = New LivewireLevelOutputStereoPair(tw)
+            Else
+                Return Nothing
             End If
 
             ' Itterate through the values instead of the collection.

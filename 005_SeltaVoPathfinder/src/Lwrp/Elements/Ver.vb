@@ -413,6 +413,25 @@ Namespace Lwrp.Elements
         Dim m_LivewireIntercom As String
 
         <Sap2.SapProperty(Sap2.SapPropertyAttribute.ReadWriteAbilitys.RO, Sap2.SapPropertyAttribute.SyntaxTypes.TXT, False, False, "", False, "", "")>
+        Public Property AxiaIcomVersion As String
+            Get
+                Dim sTemp As String = String.Empty
+                If (m_ThreadLocker.TryEnterReadLock(-1)) Then
+                    sTemp = m_AxiaIcomVersion
+                    m_ThreadLocker.ExitReadLock()
+                End If
+                Return sTemp
+            End Get
+            Set(value As String)
+                If (m_ThreadLocker.TryEnterWriteLock(-1)) Then
+                    m_AxiaIcomVersion = value
+                    m_ThreadLocker.ExitWriteLock()
+                End If
+            End Set
+        End Property
+        Dim m_AxiaIcomVersion As String
+
+        <Sap2.SapProperty(Sap2.SapPropertyAttribute.ReadWriteAbilitys.RO, Sap2.SapPropertyAttribute.SyntaxTypes.TXT, False, False, "", False, "", "")>
         Public Property Product As String
             Get
                 Dim sTemp As String = String.Empty
@@ -637,6 +656,7 @@ Namespace Lwrp.Elements
                 Me.m_GeneralPurposeInputCount = String.Empty
                 Me.m_GeneralPurposeOutputCount = String.Empty
                 Me.m_LivewireIntercom = String.Empty
+                Me.m_AxiaIcomVersion = String.Empty
                 Me.m_Product = String.Empty
                 Me.m_Model = String.Empty
                 Me.m_SoftwareVersion = String.Empty
@@ -809,6 +829,11 @@ Namespace Lwrp.Elements
                     Me.LivewireIntercom = cleanValue
                     hasChanged = True
                 End If
+            ElseIf (String.Equals(PropertyName, NameOf(AxiaIcomVersion), StringComparison.OrdinalIgnoreCase)) Then
+                If (Me.AxiaIcomVersion <> cleanValue) Then
+                    Me.AxiaIcomVersion = cleanValue
+                    hasChanged = True
+                End If
             ElseIf (String.Equals(PropertyName, NameOf(Product), StringComparison.OrdinalIgnoreCase)) Then
                 If (Me.Product <> cleanValue) Then
                     Me.Product = cleanValue
@@ -890,6 +915,8 @@ Namespace Lwrp.Elements
 
             ElseIf (String.Equals(propertyName, NameOf(LivewireIntercom), StringComparison.OrdinalIgnoreCase)) Then
                 sValue = Me.LivewireIntercom
+            ElseIf (String.Equals(propertyName, NameOf(AxiaIcomVersion), StringComparison.OrdinalIgnoreCase)) Then
+                sValue = Me.AxiaIcomVersion
             ElseIf (String.Equals(propertyName, NameOf(Product), StringComparison.OrdinalIgnoreCase)) Then
                 sValue = Me.Product
             ElseIf (String.Equals(propertyName, NameOf(Model), StringComparison.OrdinalIgnoreCase)) Then

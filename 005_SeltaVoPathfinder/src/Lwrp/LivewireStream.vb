@@ -178,14 +178,12 @@ Namespace Lwrp
                 End If
 
                 newAddress = newAddress.Trim
-                ' The IP form is tried before the channel number.
-                If IPAddress.TryParse(Net.IpExtensions.CleanIpString(newAddress), ip) Then
+                ' A plain channel number is tried before the IP form.
+                Dim channel As UInt16
+                If UInt16.TryParse(newAddress, channel) Then
+                    result = FromChannel(channel)
+                ElseIf IPAddress.TryParse(Net.IpExtensions.CleanIpString(newAddress), ip) Then
                     result = FromIp(ip)
-                Else
-                    Dim channel As UInt16
-                    If UInt16.TryParse(newAddress, channel) Then
-                        result = FromChannel(channel)
-                    End If
                 End If
 
                 ' A name alone never makes a result; it is attached only when the address part

@@ -256,7 +256,7 @@ Public Class LwrpClient
     ''' </summary>
     Private Sub _TransmitNow()
         ' Static local, kept per instance across calls. It starts at MinValue so the first send
-        ' always looks like a long gap. It is written outside the lock.
+        ' always looks like a long gap. It is read and written under the lock.
         Static m_LastTransmitAt As DateTimeOffset = DateTimeOffset.MinValue
         Dim stringToSend As ReceivedStringEventArgs = Nothing
         Dim dequeued As Boolean = False
@@ -317,7 +317,10 @@ Public Class LwrpClient
                 End Try
             End If
             TransmitNow(New ReceivedBytesEventArgs(sendToTransmit))
-            m_LastTransmitAt = DateTimeOffset.Now
+            If m_ThreadLocker.TryEnterWriteLock(Timeout.Infinite) Then
+                m_LastTransmitAt = DateTimeOffset.Now
+                m_ThreadLocker.ExitWriteLock()
+            End If
             _TransmitNow()
         End If
     End Sub

@@ -281,6 +281,7 @@ Public Class LwrpCommand
         ' no identifier, and for a duplicate attribute key.
         Dim myReturn As LwrpCommand = Nothing
         Dim parts As List(Of String) = SplitLine(data)
+        parts.RemoveAll(Function(javaPart) javaPart.Length = 0)
         Dim myCurrentIndex = 0
         Dim myPrevValue As String = String.Empty
         Dim myHasError As Boolean = False

@@ -1082,6 +1082,7 @@ Namespace Lwrp
 
                 m_LevelOne_SyncComplete = False
                 m_LevelTwo_SyncComplete = False
+                m_LwrpRoot_LevelTwo_SyncState = Nothing
 
                 m_ThreadLocker.ExitWriteLock()
 

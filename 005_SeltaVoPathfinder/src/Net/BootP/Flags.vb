@@ -3,8 +3,8 @@ Namespace Net.BootP
     <Flags()>
     Public Enum Flags As Short
         ''' <summary>
-        ''' Broadcast has value zero, the same as no flags set.
+        ''' Broadcast is the top bit of the 16-bit flags field.
         ''' </summary>
-        Broadcast = 0
+        Broadcast = &H8000S
     End Enum
 End Namespace

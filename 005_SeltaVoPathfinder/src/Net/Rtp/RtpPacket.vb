@@ -80,8 +80,10 @@ Public Class RtpPacket
 
             result.m_Source = source
 
-            Dim shaveSourceArray As Byte() = New Byte(0 To result.m_Source.GetUpperBound(0) - 12) {}
-            Array.Copy(result.m_Source, 12, shaveSourceArray, 0, shaveSourceArray.Length)
+            Dim headerLength As Integer = 12 + 4 * CInt(CSRC_Count_FromByte(result.m_Source(0)))
+            Dim paddingLength As Integer = If(Padding_FromByte(result.m_Source(0)), CInt(result.m_Source(result.m_Source.GetUpperBound(0))), 0)
+            Dim shaveSourceArray As Byte() = New Byte(0 To result.m_Source.GetUpperBound(0) - headerLength - paddingLength) {}
+            Array.Copy(result.m_Source, headerLength, shaveSourceArray, 0, shaveSourceArray.Length)
 
             result.Ver = RtpVersion_FromByte(result.m_Source(0))
             result.Padding = Padding_FromByte(result.m_Source(0))
@@ -89,9 +91,9 @@ Public Class RtpPacket
             result.CSRC_Count = CSRC_Count_FromByte(result.m_Source(0))
             result.Marker = Marker_FromByte(result.m_Source(1))
             result.PayloadType = PayloadType_FromByte(result.m_Source(1))
-            result.SequenceNumber = BitConverter.ToUInt16(result.m_Source, 2)
-            result.Timestamp = BitConverter.ToUInt32(result.m_Source, 4)
-            result.SyncSourceId = BitConverter.ToUInt32(result.m_Source, 8)
+            result.SequenceNumber = CUShort((CInt(result.m_Source(2)) << 8) Or CInt(result.m_Source(3)))
+            result.Timestamp = (CUInt(result.m_Source(4)) << 24) Or (CUInt(result.m_Source(5)) << 16) Or (CUInt(result.m_Source(6)) << 8) Or CUInt(result.m_Source(7))
+            result.SyncSourceId = (CUInt(result.m_Source(8)) << 24) Or (CUInt(result.m_Source(9)) << 16) Or (CUInt(result.m_Source(10)) << 8) Or CUInt(result.m_Source(11))
 
             result.Payload = shaveSourceArray
 

@@ -162,6 +162,7 @@ Public Class CMessage2
             Dim end_nextItem As Integer = 0
 
             result.m_Source = source
+            result.m_DoubleCapacity = doubleCapacity
 
             Do Until result.m_Source.Length < position + nextPosition
 
@@ -226,12 +227,12 @@ Public Class CMessage2
 
             Array.ConstrainedCopy(source.MessageTag, 0, result, 0, 4)
 
-            Dim position As Int16 = 6 ' serialization of source will start at Item data
+            Dim position As Integer = 6 ' serialization of source will start at Item data
 
             For Each sourceItem In source.Items
 
                 Dim sourceItemData As Byte() = sourceItem.ToBytes
-                Dim sourceItemLength As Int16 = Convert.ToInt16(sourceItemData.Length)
+                Dim sourceItemLength As Integer = sourceItemData.Length
 
                 If Not sourceItemLength = 0 Then
 

@@ -233,11 +233,11 @@ Public Class CMessage2Item
         If source IsNot Nothing Then
             Dim nestedCMessage2 As New CMessage2()
             Dim positioner As Integer = 0
-            Dim end_nextItem As Int16
+            Dim end_nextItem As Integer
 
-            result.m_Source = New Byte(0 To 65534) {}
+            result.m_Source = New Byte(0 To source.Length - 1) {}
 
-            Dim nextItemData As Byte() = New Byte(0 To 65534) {}
+            Dim nextItemData As Byte() = New Byte() {}
             result.Data = nextItemData
 
             ' we must be at least larger than the required DataTag and DataType fields
@@ -271,7 +271,7 @@ Public Class CMessage2Item
                             end_nextItem = 2
 
                             If source.Length >= positioner + end_nextItem Then
-                                end_nextItem = IPAddress.NetworkToHostOrder(BitConverter.ToInt16(source, 5))
+                                end_nextItem = IPAddress.NetworkToHostOrder(BitConverter.ToInt16(source, 5)) And &HFFFF
                                 Array.ConstrainedCopy(source, 5, result.m_Source, 5, 2)
                                 positioner += 2
                             End If

@@ -115,7 +115,7 @@ Namespace Net.Rudp
                 offset = 0
                 counter = If(srcLength >= 4, 0, 1) 'if the source is too short to include a header prefix then begin with the byte field
                 newLength = If(srcLength >= 4, 4, 1)
-                While srcLength > offset + counter + newLength
+                While counter <= 9
 
                     ' A truncated header is not an error: fields not yet reached keep the
                     ' constructor defaults. An ACK built by ToBytes with the prefix is 12 bytes,

@@ -200,14 +200,14 @@ Public Class CachedGetList
         Dim tmpCol As Integer
 
         Dim listVersion As DictionaryEntry
-        Dim listBegin As Integer = data.IndexOf("BeginList ", StringComparison.OrdinalIgnoreCase)
-        Dim listFirstCrlf As Integer = data.IndexOf(vbCrLf)
+        Dim listBegin As Integer = localData.IndexOf("BeginList ", StringComparison.OrdinalIgnoreCase)
+        Dim listFirstCrlf As Integer = localData.IndexOf(vbCrLf)
         Dim headerFstart As Integer = listFirstCrlf + 2
-        Dim headerFfinish As Integer = data.IndexOf(vbCrLf, headerFstart)
+        Dim headerFfinish As Integer = localData.IndexOf(vbCrLf, headerFstart)
         Dim contentFstart As Integer = headerFfinish + 2
         ' EndList only counts at the start of a line, because the CRLF in front of it is part of
         ' the search.
-        Dim listEnd As Integer = data.IndexOf(vbCrLf & "EndList", StringComparison.OrdinalIgnoreCase)
+        Dim listEnd As Integer = localData.IndexOf(vbCrLf & "EndList", StringComparison.OrdinalIgnoreCase)
         Dim contentLength As Integer = listEnd - contentFstart
 
         ' Without BeginList the result has no rows, keeps the default name and only gets a fresh
@@ -332,7 +332,9 @@ Public Class CachedGetList
             If itmList.Count > 0 Then
                 ' Cells beyond the current column count get extra columns before the row is added.
                 While itmList.Count > table.Columns.Count
-                    table.Columns.Add("Unknown" & intColCnt)
+                    If Not table.Columns.Contains("Unknown" & intColCnt) Then
+                        table.Columns.Add("Unknown" & intColCnt)
+                    End If
                     intColCnt += 1
                 End While
 

@@ -116,14 +116,14 @@ Public Class PollCommandItem : Implements INotifyPropertyChanged
     End Sub
 
     ''' <summary>
-    ''' Averages only while more polls than updates have been counted. Each new sample is halved
+    ''' Averages only while updates have not outnumbered polls. Each new sample is halved
     ''' with the running value rather than averaged over all samples; for example, 200 ms then 100
     ''' ms gives 150 ms.
     ''' </summary>
     Private Shared Function ComputeAverageUpdateDelay(ByVal item As PollCommandItem) As TimeSpan
-        If item.PollCount > item.UpdateCount Then
+        If item.PollCount >= item.UpdateCount Then
             Dim newDelay = item.LastUpdated - item.LastPolled
-            Dim result = TimeSpan.FromMilliseconds((item.AverageUpdateDelay + newDelay).TotalMilliseconds / 2.0)
+            Dim result = If(item.AverageUpdateDelay = TimeSpan.MaxValue, newDelay, TimeSpan.FromMilliseconds((item.AverageUpdateDelay + newDelay).TotalMilliseconds / 2.0))
             Return result
         Else
             Return item.AverageUpdateDelay

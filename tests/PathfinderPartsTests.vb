@@ -257,5 +257,8 @@ Public Class PathfinderPartsTests
         Dim countAfterRemoval As Integer = sent.Count
         Thread.Sleep(400)
         Assert.Equal(countAfterRemoval, sent.Count)
+        ' Added again, the item is polled again.
+        timer.PollItems.TryAdd(item)
+        Assert.True(WaitFor(Function() sent.Count >= countAfterRemoval + 2, 10000))
     End Sub
 End Class

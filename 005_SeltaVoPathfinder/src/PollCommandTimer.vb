@@ -90,7 +90,7 @@ Done:
         If changed Then
             ' A due time of zero fires the callback at once, then it repeats at the new period.
             m_PollTimer.Change(TimeSpan.FromSeconds(0), current)
-            m_ThreadLocker.TryDuringWriteLock(New Action(Sub() m_PollRate = current), _
+            m_ThreadLocker.TryDuringWriteLock(New Action(Sub() m_PollRate = If(current < TimeSpan.Zero, TimeSpan.MaxValue, current)), _
                                               System.Threading.Timeout.Infinite)
         End If
 

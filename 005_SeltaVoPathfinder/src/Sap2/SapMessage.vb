@@ -800,7 +800,7 @@ Namespace Sap2
                     'We found one entry with an Id. Lets see whether that is a mount and not a plain id.
                     idPart = parts(1)
                     'If idPart holds a tcp mount, assume it is a mount!
-                    If idPart.IndexOf(mountMarker) > -1 Then
+                    If (SapMessage.GetIdSeparator() & idPart).IndexOf(mountMarker) > -1 Then
                         Dim idPartStripped As String = idPart.Trim(CChar("["), CChar("]"))
                         If PathIO.TryParse(idPartStripped, target) Then
                             'target is our mount, replace it by target.Sortable

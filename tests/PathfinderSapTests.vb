@@ -87,6 +87,9 @@ Partial Public Class PathfinderSapTests
         Assert.Equal(-1, message.SystemItem_MaxDepth)
         Assert.Equal("2019-01-01T00:00:00.000+00:00", message.SystemItem_LastUpdate)
         Assert.Equal(line, message.ToMessageString().TrimEnd())
+        ' A value with backslashes, as a UNC path, comes back whole.
+        Dim unc As SapMessage = SapMessage.Parse("set Devices#0 " & New SapMessageProperty("Path", "\\server\share").ToString() & vbCrLf)
+        Assert.Equal("\\server\share", unc.GetPropertyList()("Path").Value)
     End Sub
 
     <Fact>

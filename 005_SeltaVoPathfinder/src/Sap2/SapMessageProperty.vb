@@ -111,7 +111,7 @@ Public Structure SapMessageProperty
             If unescaped = """""" Then
                 unescaped = String.Empty
             Else
-                If unescaped.StartsWith("""") AndAlso unescaped.EndsWith("""") Then
+                If unescaped.Length > 1 AndAlso unescaped.StartsWith("""") AndAlso unescaped.EndsWith("""") Then
                     unescaped = unescaped.Substring(1, unescaped.Length - 2)
                 End If
 
@@ -135,9 +135,9 @@ Public Structure SapMessageProperty
         Else
 
             If text.Contains(""""c) Then
-                ' Only quotes are escaped here, e.g. a"b becomes "a\"b", which UnescapeValue turns
+                ' Backslashes and quotes are escaped here, e.g. a"b becomes "a\"b", which UnescapeValue turns
                 ' back into a"b.
-                escapedValue = ControlChars.Quote & text.Replace("""", "\""") & ControlChars.Quote
+                escapedValue = ControlChars.Quote & text.Replace("\", "\\").Replace("""", "\""") & ControlChars.Quote
             ElseIf String.Equals(String.Empty, text) Then
                 escapedValue = ControlChars.Quote & ControlChars.Quote
             ElseIf text.StartsWith("[") AndAlso text.EndsWith("]") Then
@@ -147,7 +147,7 @@ Public Structure SapMessageProperty
                 ' Any character outside letters, digits, underscore and hyphen means quoting: my
                 ' value is quoted, abc-1 is not.
                 If m_QuotableRegex.IsMatch(text) Then
-                    escapedValue = text.Surround(ControlChars.Quote)
+                    escapedValue = text.Replace("\", "\\").Surround(ControlChars.Quote)
                 Else
                     escapedValue = text
                 End If

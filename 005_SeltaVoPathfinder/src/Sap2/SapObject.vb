@@ -658,7 +658,7 @@ Public MustInherit Class SapObject
         For Each mutliFormatMatch As String In valueFormatList
           ' One format entry counts as matched if any of its "|" alternatives occurs in the
           ' property's format info, compared case-insensitively.
-          If sapObjectFormatList.IndexOf(mutliFormatMatch, 0, StringComparison.OrdinalIgnoreCase) > 0 Then
+          If sapObjectFormatList.IndexOf(mutliFormatMatch, 0, StringComparison.OrdinalIgnoreCase) >= 0 Then
             formatMatchCheckList.Add(True)
             formatMatch = True
           End If
@@ -974,7 +974,7 @@ Public MustInherit Class SapObject
       cm_MountedBy.TryRemove(affectedSapObject, Nothing)
       ' The sender is a former mounter of this object and is being removed, so it is taken out of
       ' MountedBy here.
-      affectedSapObject.RemoveMountedSapObject(affectedSapObject)
+      affectedSapObject.RemoveMountedSapObject(Me)
     End If
   End Sub
 

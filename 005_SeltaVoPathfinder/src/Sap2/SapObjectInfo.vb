@@ -525,6 +525,10 @@ Public Class SapObjectInfo
 
                     For Each subObject As Object In subObjectLocation.List
 
+                        If subObject Is Nothing Then
+                            Continue For
+                        End If
+
                         Dim subObjectInfo As SapObjectInfo = GetSapObjectInfo(subObject)
 
                         If Not subObjectInfo.IsSapObject Then
@@ -647,7 +651,9 @@ Public Class SapObjectInfo
                                             ' that such an object may be created. Consumers must
                                             ' check for a Type before using the value as an
                                             ' object. GetSubObjectLocation accepts such a Type.
-                                            returnObjects.Add(fullName, New List(Of Object) From {initableType})
+                                            If Not returnObjects.ContainsKey(fullName) Then
+                                                returnObjects.Add(fullName, New List(Of Object) From {initableType})
+                                            End If
                                         Else
                                             Debugger.Break()
                                         End If
@@ -931,7 +937,7 @@ Public Class SapObjectInfo
                 If item Is subObject Then
                     found = True
                     Exit For
-                ElseIf item.GetType Is subObjectType Then
+                ElseIf item IsNot Nothing AndAlso item.GetType Is subObjectType Then
                     subObjectIndex += 1
                 End If
             Next

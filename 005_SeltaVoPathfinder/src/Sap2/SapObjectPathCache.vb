@@ -36,9 +36,8 @@ Namespace Sap2
         list.TryAdd(path)
         If (sm_Logger.IsEnabled(NLog.LogLevel.Trace)) Then sm_Logger.Log(NLog.LogLevel.Trace, "Added Object Cache item " & path & "  Cache Count=" & m_ObjectIndex.Count & "Sub Cache Count=" & list.Count)
       Else
-        list = New ConcurrentBindingCollection(Of String)
-        list.Add(path)
-        m_ObjectIndex.TryAdd(objectToAdd, list)
+        list = m_ObjectIndex.GetOrAdd(objectToAdd, Function(key) New ConcurrentBindingCollection(Of String))
+        list.TryAdd(path)
         sm_Logger.Log(NLog.LogLevel.Trace, "Added Object Cache item " & path & "  Cache Count=" & m_ObjectIndex.Count)
       End If
 
@@ -47,8 +46,10 @@ Namespace Sap2
       If (lookup.ParentObject IsNot Nothing) Then
         AddToObjectCache(lookup.ParentObject, path)
       End If
-      For Each objectToAdd As Object In lookup.ObjectPath
-        AddToObjectCache(objectToAdd, path)
+      For Each pathObjects As List(Of Object) In lookup.ObjectPath.Values
+        For Each objectToAdd As Object In pathObjects
+          AddToObjectCache(objectToAdd, path)
+        Next
       Next
     End Sub
     Private Sub RemoveFromObjectCache(ByVal objectToRemove As Object, ByVal path As String)
@@ -70,8 +71,10 @@ Namespace Sap2
       If (lookup.ParentObject IsNot Nothing) Then
         RemoveFromObjectCache(lookup.ParentObject, path)
       End If
-      For Each objectToRemove As Object In lookup.ObjectPath
-        RemoveFromObjectCache(objectToRemove, path)
+      For Each pathObjects As List(Of Object) In lookup.ObjectPath.Values
+        For Each objectToRemove As Object In pathObjects
+          RemoveFromObjectCache(objectToRemove, path)
+        Next
       Next
     End Sub
     ''' <summary>
@@ -104,6 +107,7 @@ Namespace Sap2
         Dim currentLookupList As List(Of LookupEntry) = Nothing
         Dim invalidLookups As New List(Of LookupEntry)
 
+        Try
         If m_Lookup.Count > 0 Then
           ' The dictionary can shrink between passes, so an index past the end wraps to the first
           ' entry.
@@ -135,6 +139,9 @@ Namespace Sap2
             RemoveObjectPathFromCache(currentObjectPath, invalidLookup.ParentObject)
           Next
         End If
+        Catch ex As Exception
+          sm_Logger.Log(NLog.LogLevel.Warn, "Sap cache check failed: " & ex.Message)
+        End Try
 
         If sm_Logger.IsEnabled(NLog.LogLevel.Trace) Then sm_Logger.Log(NLog.LogLevel.Trace, ".{0} Tested SapObject Cache Item (index: {1}) ", New StackTrace(0, False).GetFrame(0).GetMethod.Name, currentItemIndex)
 
@@ -145,6 +152,7 @@ Namespace Sap2
         If Not m_CacheGarbageCollectorAbort Then m_CacheGarbageResetEvent.WaitOne(5000)
 
       Loop Until m_CacheGarbageCollectorAbort
+      m_CacheGarbageResetEvent.Close()
     End Sub
     Public Function ContainsPath(ByVal path As String) As Boolean
       Return m_Lookup.ContainsKey(path)
@@ -188,7 +196,8 @@ Namespace Sap2
     Public Sub RemoveObjectFromCache(ByVal removeObject As Object)
       Dim targetRemovalList As New Dictionary(Of String, LookupEntry)
       For Each targetCachePath In GetObjectPathList(removeObject)
-        Dim targetLookupList As ConcurrentBindingCollection(Of LookupEntry) = m_Lookup(targetCachePath)
+        Dim targetLookupList As ConcurrentBindingCollection(Of LookupEntry) = Nothing
+        m_Lookup.TryGetValue(targetCachePath, targetLookupList)
         If Not targetLookupList Is Nothing Then
           For Each targetLookup As LookupEntry In targetLookupList
             If targetLookup.ParentObject Is removeObject Then
@@ -263,13 +272,8 @@ Namespace Sap2
       Dim clonedPath As Dictionary(Of String, List(Of Object)) = CloneObjectPath(objectPath)
       Dim lookup As New LookupEntry(parentObject, clonedPath, clientSettings)
 
-      If m_Lookup.ContainsKey(fullPathToMatch) Then
-        m_Lookup(fullPathToMatch).Add(lookup)
-      Else
-        Dim newList As New ConcurrentBindingCollection(Of LookupEntry)
-        newList.Add(lookup)
-        m_Lookup.TryAdd(fullPathToMatch, newList)
-      End If
+      Dim lookupList As ConcurrentBindingCollection(Of LookupEntry) = m_Lookup.GetOrAdd(fullPathToMatch, Function(key) New ConcurrentBindingCollection(Of LookupEntry))
+      lookupList.Add(lookup)
       AddToObjectCache(lookup, fullPathToMatch)
 
       If sm_Logger.IsEnabled(NLog.LogLevel.Trace) Then sm_Logger.Log(NLog.LogLevel.Trace, "Added Sap Cache item " & fullPathToMatch & "  Cache Count=" & m_Lookup.Count)
@@ -369,9 +373,9 @@ Namespace Sap2
       ' pass, then exits.
       If Not Me.disposedValue Then
         If disposing Then
-          'stop gc thread
-          m_CacheGarbageCollectorAbort = True
+          'stop gc thread; the thread closes the event once it sees the flag, so Set comes first
           m_CacheGarbageResetEvent.Set()
+          m_CacheGarbageCollectorAbort = True
         End If
       End If
       Me.disposedValue = True

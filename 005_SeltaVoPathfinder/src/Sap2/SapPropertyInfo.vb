@@ -284,6 +284,8 @@ Namespace Sap2
 
                     'When a character that requires no filtering is encountered.
                 Else
+                    If PrevCharIsBackSlash Then ValueStringUnescaped &= "\"c
+                    PrevCharIsBackSlash = False
                     FilteredCharAppendNeeded = True
                 End If
 

@@ -17,7 +17,7 @@ Namespace Sap2
         ''' Holds the text that ParseMultiple could not turn into a complete message on the last
         ''' receive.
         ''' </summary>
-        Private m_LeftOverInput As String
+        Private m_LeftOverInput As Lwcp.ParsingLeftover
 
         ''' <summary>
         ''' Stays False until BackgroundConnectAndSync connects, so strings received before then are
@@ -61,10 +61,8 @@ Namespace Sap2
 
         Private Sub m_Client_StringRx(sender As Object, e As TimestampedStringEventArgs) Handles m_Client.StringRx
             If m_ParseIncoming Then
-                Dim RemainingInput = String.Empty
                 Dim OriginalInput As String = e.String
-                Dim SapMessages As List(Of Sap2.SapMessage) = Sap2.SapMessage.ParseMultiple(e.String, RemainingInput)
-                m_LeftOverInput = RemainingInput
+                Dim SapMessages As List(Of Sap2.SapMessage) = Sap2.SapMessage.ParseMultiple(e.String, m_LeftOverInput)
 
                 ' A message whose object path has exactly one element names a root object. Each
                 ' new root is recorded once, with the remote endpoint URI as its Id.
@@ -74,10 +72,10 @@ Namespace Sap2
                     If ObjectPathList.Count = 1 Then
                         Dim Fullname = Lwcp.LwcpMessageObjectFullName.Parse(ObjectPathList.Item(0))
                         Dim RootObjectName As String = Fullname.Name.ToLower()
-                        If Not m_ProxiedRootObjects.Contains(RootObjectName) Then
-                            Dim SapMsgObj As New Lwcp.LwcpMessageObject()
-                            SapMsgObj.Name = RootObjectName
-                            SapMsgObj.Id = m_Client.GetRemoteEndpointUri().ToString()
+                        Dim SapMsgObj As New Lwcp.LwcpMessageObject()
+                        SapMsgObj.Name = RootObjectName
+                        SapMsgObj.Id = m_Client.GetRemoteEndpointUri().ToString()
+                        If Not m_ProxiedRootObjects.Contains(SapMsgObj.FullName.ToString()) Then
                             m_ProxiedRootObjects.Add(SapMsgObj.FullName.ToString())
                         End If
                     End If
@@ -103,8 +101,6 @@ Namespace Sap2
                         ' delimiters must already be part of each element.
                         absMsg.ObjectPath = ObjectPathStringList.Aggregate(Function(first As String, second As String) first & second)
 
-                        Debugger.Break()
-
                         OnSapMessageRx(New Lwcp.MessageReceivedEventArgs(Of SapMessage)(absMsg, Nothing))
                     End If
                 Next
@@ -116,7 +112,12 @@ Namespace Sap2
             ' EndConnect.
             m_Client.BeginConnect(Sub(asyncResult As IAsyncResult)
                                       With CType(asyncResult.AsyncState, SapClient)
-                                          .EndConnect(asyncResult)
+                                          Try
+                                              .EndConnect(asyncResult)
+                                          Catch ex As Exception
+                                              sm_Logger.Error("Connect failed: " & ex.Message)
+                                              Return
+                                          End Try
 
                                           If m_Client.Connected Then
                                               ' Parsing is turned on before Get_Root is sent so

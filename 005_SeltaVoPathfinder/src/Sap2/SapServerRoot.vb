@@ -56,10 +56,10 @@ Namespace Sap2
 
         ''' <summary>
         ''' Pending mounts are keyed by the requested path, and each entry holds the paths of the
-        ''' objects waiting for it. This dictionary uses the default case-sensitive comparer, unlike
-        ''' the path index.
+        ''' objects waiting for it. Keys are compared ordinally and case-insensitively, like the
+        ''' path index.
         ''' </summary>
-        Private cm_PendingMounts As New System.Collections.Concurrent.ConcurrentDictionary(Of String, PendingMount)
+        Private cm_PendingMounts As New System.Collections.Concurrent.ConcurrentDictionary(Of String, PendingMount)(StringComparer.OrdinalIgnoreCase)
         ''' <summary>
         ''' GetObjectValue treats this path as a JSON batch, and ConvertResponseToJson uses it as
         ''' the reply path, so any change affects both.
@@ -1615,7 +1615,7 @@ Namespace Sap2
 
                 ElseIf Not String.Equals(requestSapMessageProperty.Value, String.Empty) Then
                     currentValue = sObject.GetPropertyValueByName(requestSapMessageProperty.Name)
-                    If Not String.Equals(requestSapMessageProperty.Value, GetFormattedToString(currentValue).Trim(), StringComparison.OrdinalIgnoreCase) Then
+                    If currentValue Is Nothing OrElse Not String.Equals(requestSapMessageProperty.Value, GetFormattedToString(currentValue).Trim(), StringComparison.OrdinalIgnoreCase) Then
                         retVal = False
                         Exit For
                     End If
@@ -2102,7 +2102,9 @@ Namespace Sap2
 
                                 Next
                             Else
-                                directSaprRedirect.RedirectMessage(testmessage, client)
+                                For Each redirector In rootRedirector
+                                    redirector.RedirectMessage(testmessage, client)
+                                Next
                             End If
                         End If
 
@@ -2378,8 +2380,8 @@ Namespace Sap2
                                     End If
                                 End If
 
+                                returnMessage.Add(propertyReturn)
                             End If
-                            returnMessage.Add(propertyReturn)
                         End If
                     End If
                 Next
@@ -2467,7 +2469,8 @@ Namespace Sap2
                         ' the below block was set to prevent rapid back and forth changes
                         If Not foundLookup.DiversionObjectPath = String.Empty Then
                             'we need to send the intended change home.
-                            Dim diversionLookup As LookupPoint = Me.m_PathToObjectDictionary(foundLookup.DiversionObjectPath)
+                            Dim diversionLookup As LookupPoint = Nothing
+                            Me.m_PathToObjectDictionary.TryGetValue(foundLookup.DiversionObjectPath, diversionLookup)
                             If diversionLookup IsNot Nothing AndAlso diversionLookup.LookupObject IsNot Nothing Then
                                 Dim diversionMount As IDivertsToDeviceBranch
                                 diversionMount = TryCast(diversionLookup.LookupObject, IDivertsToDeviceBranch)

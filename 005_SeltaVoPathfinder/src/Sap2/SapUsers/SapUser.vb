@@ -182,7 +182,7 @@ Namespace Sap2.SapUsers
             Dim tmp_Value As String = LwcpMessageProperty.CleanString(value)
 
             If String.Equals(PropertyName, "Password", StringComparison.OrdinalIgnoreCase) = True Then
-                If Me.Password <> tmp_Value Then
+                If Me.Password <> tmp_Value AndAlso Not ValidatePassword(tmp_Value) Then
                     Me.Password = tmp_Value
                     tmp_UpdatedSomething = True
                 End If

@@ -76,12 +76,17 @@ Namespace Sap2.SapUsers.Security
                     returnedData = m_SqliteAccess.QuerySync(getAllQuery, queryParameters)
                 Catch ex As Exception
                     sm_Logger.Log(NLog.LogLevel.Error, "DataStore_GetAllPersistentObjects Error:" & ex.Message)
+                    Throw
+                Finally
+                    m_ThreadLocker.ExitReadLock()
                 End Try
-                m_ThreadLocker.ExitReadLock()
+            End If
+            If Not returnedData.Succeeded Then
+                Throw New InvalidOperationException("User security query failed for " & userName)
             End If
 
-            ' A failed query leaves ReturnedData empty, so the method returns Nothing, the same as
-            ' for an unknown user. Only the first matching row is used.
+            ' A failed query throws, so Nothing means an unknown user. Only the first matching
+            ' row is used.
             If ((returnedData.ReturnedData IsNot Nothing) AndAlso
                 (returnedData.ReturnedData.Tables.Count > 0)) Then
                 Dim dataTable As System.Data.DataTable = returnedData.ReturnedData.Tables(0)
@@ -335,8 +340,13 @@ Namespace Sap2.SapUsers.Security
         ''' </summary>
         ''' <param name="userName">Username of the security profile to grab.</param>
         Public Shared Function LoadUserSecurity(ByVal userName As String) As IUserSecurity
-            Dim ret As IUserSecurity = sm_SecurityDataStore.GetSecurity(userName)
-            ' An unknown user gets a no-access profile rather than Nothing.
+            Dim ret As IUserSecurity = Nothing
+            Try
+                ret = sm_SecurityDataStore.GetSecurity(userName)
+            Catch ex As Exception
+                sm_Logger.Log(NLog.LogLevel.Error, "Could not load user security.")
+            End Try
+            ' An unknown user, or a failed lookup, gets a no-access profile rather than Nothing.
             If (ret Is Nothing) Then ret = GetNoAccessSecurity(userName)
 
             Dim realUserSecurity = TryCast(ret, UserSecurity)
@@ -531,7 +541,13 @@ Namespace Sap2.SapUsers.Security
         End Sub
 
         Public Shared Sub CheckForMissingSecurity(ByVal userName As String)
-            Dim userSec As IUserSecurity = sm_SecurityDataStore.GetSecurity(userName)
+            Dim userSec As IUserSecurity
+            Try
+                userSec = sm_SecurityDataStore.GetSecurity(userName)
+            Catch ex As Exception
+                sm_Logger.Log(NLog.LogLevel.Error, "Could not check user security.")
+                Return
+            End Try
             If (userSec Is Nothing) Then
                 ' Unlike LoadUserSecurity, a missing profile here is created with admin access and
                 ' persisted.

@@ -125,6 +125,7 @@ Namespace Sap2.SapUsers.Security
         Protected Overridable Sub OnSecurityChanged()
             ' The cache is emptied before handlers run, so a handler calling GetSecurity already
             ' sees the new rights.
+            Interlocked.Increment(m_CacheVersion)
             cm_ProtractedPathCacheLookup.Clear()
             RaiseEvent SecurityChanged(Me, New EventArgs)
         End Sub
@@ -197,6 +198,7 @@ Namespace Sap2.SapUsers.Security
         ''' has no size limit and is emptied only by OnSecurityChanged.
         ''' </summary>
         Protected cm_ProtractedPathCacheLookup As New ConcurrentDictionary(Of String, AccessOptions)
+        Private m_CacheVersion As Integer
 
         Public Function GetSecurity(ByVal path As String) As AccessOptions Implements IUserSecurity.GetSecurity
             ' Checked before the cache, so admins never read or fill it.
@@ -208,6 +210,7 @@ Namespace Sap2.SapUsers.Security
                 Return m_Return
             End If
             m_Return = AccessOptions.Undefined
+            Dim startVersion As Integer = Thread.VolatileRead(m_CacheVersion)
             Dim curMaxDepth As Integer = 0
             ' The longest key that is a text prefix of path wins, ignoring case. Matching is not
             ' limited to separator boundaries, so key "Area1" also covers "Area12". The root key
@@ -231,6 +234,10 @@ Namespace Sap2.SapUsers.Security
                 End If
             Next
             cm_ProtractedPathCacheLookup.TryAdd(path, m_Return)
+            If Thread.VolatileRead(m_CacheVersion) <> startVersion Then
+                Dim removed As AccessOptions
+                cm_ProtractedPathCacheLookup.TryRemove(path, removed)
+            End If
             Return m_Return
         End Function
 

@@ -301,17 +301,17 @@ Public Class SapLookupTable(Of T)
                     End With
                 End If
 
+                ' The bucket is dropped once its last reference is gone. This check and removal run while
+                ' the write lock is held, using the bucket's own message string as the key.
+                If lookupRefBucket IsNot Nothing AndAlso lookupRefBucket.ReferencedObjects.Count = 0 Then
+                    TryRemove(lookupRefBucket.SapItem.ToMessageString, outBucket)
+                End If
+
             Catch ex As Exception
                 sm_Logger.Log(NLog.LogLevel.Error, "SapLookupTable_Remove Error:" & ex.Message)
             End Try
 
             m_ThreadLocker.ExitWriteLock()
-        End If
-
-        ' The bucket is dropped once its last reference is gone. This check and removal run after
-        ' the write lock has been released, using the bucket's own message string as the key.
-        If lookupRefBucket IsNot Nothing AndAlso lookupRefBucket.ReferencedObjects.Count = 0 Then
-            TryRemove(lookupRefBucket.SapItem.ToMessageString, outBucket)
         End If
 
     End Sub
@@ -329,6 +329,8 @@ Public Class SapLookupTable(Of T)
 
         ' One object can sit in several buckets, and it is taken out of every bucket that holds
         ' it.
+        If Not m_ThreadLocker.TryEnterWriteLock(-1) Then Return
+        Try
         For Each sapReferenceBucket As SapLookupReferenceBucket(Of T) In Me.Values
             If sapReferenceBucket.ReferencedObjects.Contains(item) Then
 
@@ -347,6 +349,9 @@ Public Class SapLookupTable(Of T)
                 sm_Logger.Error("Could not remove and empty bucket.")
             End If
         Next referenceBucket
+        Finally
+            m_ThreadLocker.ExitWriteLock()
+        End Try
     End Sub
 
     Public Overloads Function ContainsKey(ByVal key As SapMessage) As Boolean

@@ -112,9 +112,10 @@ Namespace MulticastGpio
 			Next
 
 			For Each removedPulse In expiredPulses
-				' A failed removal is only logged; PinPulse is still raised for that pulse.
+				' A failed removal is only logged; PinPulse is not raised for that pulse.
 				If Not Pulses.TryRemove(removedPulse) Then
 					sm_Logger.Log(LogLevel.[Error], String.Format("Could not remove completed pulse on Livewire Channel {0} at " & "pin {1}", removedPulse.LwChannel, removedPulse.Pin))
+					Continue For
 				End If
 
 				' since it's completed

@@ -695,7 +695,7 @@ Public Class PathfinderClassicEmulator
         End If
 
         If Not pfsMessage Is Nothing Then
-            sm_Logger.Debug((DateTimeOffset.Now.UtcTicks \ 10000).ToString & "   SAP_RCV   " & msgString)
+            sm_Logger.Debug((DateTimeOffset.Now.UtcTicks \ 10000).ToString & "   SAP_RCV   " & pfsMessage.ToMessageString)
             Me.PfsInterpreter.ProcessSapMessage(pfsMessage)
         End If
 
@@ -949,6 +949,9 @@ Public Class PathfinderClassicEmulator
             If disposing Then
                 ' Set first so no events are raised to handlers while teardown runs.
                 m_Disposing = True
+                m_StartSyncTimer.Stop()
+                m_SendDefinitionChangesTimer.Stop()
+                m_SendPanelDefinitionChangesTimer.Stop()
                 Try
                     CType(m_ConnectionHome, IProtocolClient).DisconnectBlocking()
                 Catch ex As Exception
@@ -969,6 +972,10 @@ Public Class PathfinderClassicEmulator
 
                 ' Cleared only after both loops have ended, so no loop is still iterating the
                 ' clients.
+                For Each Client As IPcpClient In cm_PcpClients
+                    RemoveHandler Client.Disconnected, AddressOf Client_Disconnected
+                    RemoveHandler Client.ReceivedPcpCommand, AddressOf Client_ReceivedPcpCommand
+                Next
                 cm_PcpClients.Clear()
             End If
 

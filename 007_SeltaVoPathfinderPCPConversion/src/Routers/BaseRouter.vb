@@ -702,14 +702,15 @@ Namespace Routers
             ' from whatever the lists hold now.
             If Not IsSynced Then Me.SendSyncMessages()
 
-            ReDim Sources(m_Sources.Count - 1)
+            Dim sortedSources As IList(Of ISource) = Me.GetAllSources.OrderBy(Function(sortItem As ISource) sortItem.Path.Sortable).ToList
+            ReDim Sources(sortedSources.Count - 1)
             Dim index As Integer = 0
             Dim descrip As String
             ' Entries are ordered by Path.Sortable. For example, Id 12, Name "Mic1", an empty
             ' Description and a device named "Studio" give "12_Mic1|||Mic1 ON Studio". Without a
             ' device the same entry gives "12_Mic1|||Mic1 ON ". An empty list gives an empty array
             ' and an empty join.
-            For Each item As IIO In m_Sources.OrderBy(Function(sortItem As IIO) sortItem.Path.Sortable)
+            For Each item As IIO In sortedSources
                 descrip = item.Description
                 If String.IsNullOrWhiteSpace(descrip) Then
                     descrip = item.Name & " ON "
@@ -721,9 +722,10 @@ Namespace Routers
                 index += 1
             Next
 
-            ReDim Destinations(m_Destinations.Count - 1)
+            Dim sortedDestinations As IList(Of IDestination) = Me.GetAllDestinations.OrderBy(Function(sortItem As IDestination) sortItem.Path.Sortable).ToList
+            ReDim Destinations(sortedDestinations.Count - 1)
             index = 0
-            For Each item As IIO In m_Destinations.OrderBy(Function(sortItem As IIO) sortItem.Path.Sortable)
+            For Each item As IIO In sortedDestinations
                 descrip = item.Description
                 If String.IsNullOrWhiteSpace(descrip) Then
                     descrip = item.Name & " ON "

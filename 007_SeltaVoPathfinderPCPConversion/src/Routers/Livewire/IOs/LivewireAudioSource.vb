@@ -16,8 +16,7 @@ Namespace Routers.Livewire.IOs
         Inherits LivewireSource
 
         ''' <summary>
-        ''' Each backing field below is read and written only under m_ThreadLocker, except where
-        ''' ProcessSapIoMessage assigns m_LivewireChannel directly.
+        ''' Each backing field below is read and written only under m_ThreadLocker.
         ''' </summary>
         Private m_GainControlPath As String
         Private m_IsBackfeed As Boolean
@@ -196,7 +195,7 @@ Namespace Routers.Livewire.IOs
                         Case "livewirechannel"
                             ' A value that does not parse leaves the channel unchanged.
                             If Int32.TryParse(prop.Value, channel) Then
-                                m_LivewireChannel = channel
+                                LivewireChannel = channel
                             End If
                         Case "isbackfeed"
                             ' Boolean.TryParse accepts only "True" or "False" in any case. Unlike

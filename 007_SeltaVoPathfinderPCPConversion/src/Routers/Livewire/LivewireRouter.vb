@@ -161,17 +161,18 @@ Namespace Routers.Livewire
                 Me.SendSyncMessages()
             End If
 
-            ' The read lock is held for the whole build, so the arrays sized from Count match the
-            ' items enumerated.
+            ' Each list is sorted into one snapshot, so the array sized from it matches the items
+            ' enumerated.
             If (m_ThreadLocker.TryEnterReadLock(-1)) Then
                 Try
-                    If (Me.m_Sources.Count > 0) Then
+                    ' Sorting by Path.Sortable gives panels the same order regardless of
+                    ' insertion order.
+                    Dim sortedSources As List(Of LivewireSource) = (From item As LivewireSource In Me.m_Sources Order By item.Path.Sortable).ToList
+                    If (sortedSources.Count > 0) Then
                         'Loop Count equals the number of sources
-                        ReDim sourcesArray(Me.m_Sources.Count - 1)
+                        ReDim sourcesArray(sortedSources.Count - 1)
                         sourcesCount = 0
-                        ' Sorting by Path.Sortable gives panels the same order regardless of
-                        ' insertion order.
-                        For Each source In (From item As LivewireSource In Me.m_Sources Order By item.Path.Sortable)
+                        For Each source In sortedSources
                             'Get this value for source or destination
                             desc = source.Description
                             If (String.IsNullOrWhiteSpace(desc)) Then
@@ -199,12 +200,13 @@ Namespace Routers.Livewire
                         Next
 
                     End If
-                    If (Me.m_Destinations.Count > 0) Then
+                    Dim sortedDestinations As List(Of LivewireDestination) = (From item As LivewireDestination In Me.m_Destinations Order By item.Path.Sortable).ToList
+                    If (sortedDestinations.Count > 0) Then
                         'Loop Count equals the number of sources
-                        ReDim destinationArray(Me.m_Destinations.Count - 1)
+                        ReDim destinationArray(sortedDestinations.Count - 1)
                         ' The same counter is reused as the index into the destination array.
                         sourcesCount = 0
-                        For Each destination In (From item As LivewireDestination In Me.m_Destinations Order By item.Path.Sortable)
+                        For Each destination In sortedDestinations
                             'Get this value for source or destination
                             desc = destination.Description
                             If (String.IsNullOrWhiteSpace(desc)) Then
@@ -423,9 +425,9 @@ Namespace Routers.Livewire
                 ' Each entry is cast to LivewireSource, so the collection must hold only those.
                 ' The same rule applies to Destinations and LivewireDestination.
                 For Each lwSource In Me.Sources
-                    ' The match is textual, so the path's host IP must be written the same way
+                    ' The match is textual against the parsed device address, written the way
                     ' IPAddress.ToString writes it.
-                    If (lwSource.ControlIp.ToString = devicePath.ControlPortHostIp) Then
+                    If (lwSource.ControlIp.ToString = deviceAddress.ToString) Then
                         sourcesToRemove.Add(lwSource)
                     End If
                 Next
@@ -436,7 +438,7 @@ Namespace Routers.Livewire
                 Next
 
                 For Each lwDestination In Me.Destinations
-                    If (lwDestination.ControlIp.ToString = devicePath.ControlPortHostIp) Then
+                    If (lwDestination.ControlIp.ToString = deviceAddress.ToString) Then
                         destinationsToRemove.Add(lwDestination)
                     End If
                 Next

@@ -171,7 +171,7 @@ Public MustInherit Class BaseDevice
             If String.Equals(propertyString.Replace(Chr(34), ""), "HasAudio=True", StringComparison.OrdinalIgnoreCase) Then hasAudio = True
             If String.Equals(propertyString.Replace(Chr(34), ""), "HasGpios=True", StringComparison.OrdinalIgnoreCase) Then hasGpios = True
         Next
-        If Not objectTypeKVP.Key Is String.Empty AndAlso Not objectTypeKVP.Value Is String.Empty Then
+        If Not String.IsNullOrEmpty(objectTypeKVP.Key) AndAlso Not String.IsNullOrEmpty(objectTypeKVP.Value) Then
             ' Audio takes precedence. A device with both audio and GPIOs becomes an
             ' AxiaRoutingAudioDevice.
             If hasAudio Then

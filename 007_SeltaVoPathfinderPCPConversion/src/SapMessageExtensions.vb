@@ -25,7 +25,7 @@ Public Module SapMessageExtensions
     Public Function IndexOfInsensitive(target As IEnumerable(Of String),
                                        search As String) As Integer
         Dim index As Integer = 0
-        Dim returnValue As Integer = 0
+        Dim returnValue As Integer = -1
         For Each item As String In target
             If String.Equals(item, search, StringComparison.OrdinalIgnoreCase) Then
                 returnValue = index

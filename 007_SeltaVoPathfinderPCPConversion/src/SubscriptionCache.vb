@@ -7,6 +7,7 @@ Imports NLog
 ''' </summary>
 Public Class SubscriptionCache
     Dim m_Subscriptions As New ConcurrentDictionary(Of String, ConcurrentDictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly m_Lock As New Object
 
     Private Shared sm_Logger As NLog.Logger = LogManager.GetLogger(GetType(SubscriptionCache).FullName)
 
@@ -28,6 +29,7 @@ Public Class SubscriptionCache
             sm_Logger.Error("Trying to cache a Sap Subscription that is not a subscription message")
             Return
         End If
+        SyncLock m_Lock
         If m_Subscriptions.TryGetValue(message.ObjectPath, subscriptionCount) Then
             ' A repeat subscribe from the same client records nothing and sends nothing.
             If subscriptionCount.ContainsKey(clientId) = False Then
@@ -44,6 +46,7 @@ Public Class SubscriptionCache
                 OnNeedsSubscription(New SendSapMessageEventArgs(message))
             End If
         End If
+        End SyncLock
     End Sub
     Public Sub RemoveSubscription(message As Sap2.SapMessage, clientId As String)
         Dim subscriptionCount As ConcurrentDictionary(Of String, String) = Nothing
@@ -51,12 +54,14 @@ Public Class SubscriptionCache
 
         ' The checks short-circuit, so an unknown path or client is a no-op. Clients that remain
         ' also stop the unsubscribe.
+        SyncLock m_Lock
         If m_Subscriptions.TryGetValue(message.ObjectPath, subscriptionCount) AndAlso subscriptionCount.TryRemove(clientId, cruft) AndAlso subscriptionCount.Count = 0 AndAlso m_Subscriptions.TryRemove(message.ObjectPath, subscriptionCount) Then
             'Send that last unsubscribe
             Dim unsub As Sap2.SapMessage = message.ShallowCopy
             unsub.Operation = Sap2.SapMessage.Operations.Unsub
             OnNeedsUnSubscription(New SendSapMessageEventArgs(unsub))
         End If
+        End SyncLock
     End Sub
     Public Function ContainsSubscriptions(message As Sap2.SapMessage) As Boolean
         Return m_Subscriptions.ContainsKey(message.ObjectPath)

@@ -502,8 +502,9 @@ Public Class PcpEmulatorTests
             Do Until properties.Contains(String.Join(E255, "Booth", "OnAir", "Type", "Label"))
                 properties.Add(client.Receive(PcpServerToClientCommands.hdrSToC_PanelProperty).Data)
             Loop
-            ' A new panel is made over SAP and then opens with its control.
-            client.Send(PcpClientToServerCommands.hdrCToS_StoreUserPanel, data:=String.Join(E255, "Lobby", "<Panel><Control><Type>Label</Type><Name>Sign</Name></Control></Panel>"))
+            ' A new panel is made over SAP and then opens with its control; a comment among the
+            ' control's properties is passed over.
+            client.Send(PcpClientToServerCommands.hdrCToS_StoreUserPanel, data:=String.Join(E255, "Lobby", "<Panel><Control><!-- lobby --><Type>Label</Type><Name>Sign</Name></Control></Panel>"))
             m_Fixture.AssertSap("get LegacyPanels#0.LegacyPanel#Lobby PanelFileXml", "<Name>Sign</Name>")
             Threading.Thread.Sleep(500)
             client.Send(PcpClientToServerCommands.hdrCToS_OpenUserPanel, data:="Lobby")

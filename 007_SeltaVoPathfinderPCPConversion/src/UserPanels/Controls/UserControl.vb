@@ -334,7 +334,9 @@ Namespace UserPanels.Controls
                 Dim list As Xml.XmlNodeList = xmlDoc.GetElementsByTagName("Control")
                 ' Exactly one Control element is required; zero or several give Nothing.
                 If list.Count = 1 Then
-                    For Each node As Xml.XmlElement In list(0).ChildNodes
+                    For Each childNode As Xml.XmlNode In list(0).ChildNodes
+                        Dim node As Xml.XmlElement = TryCast(childNode, Xml.XmlElement)
+                        If node Is Nothing Then Continue For
                         Dim property_ As UserPanelProperty = UserPanelProperty.FromXmlElement(node)
                         If Not property_ Is Nothing Then
                             ' Child names are compared case-insensitively, so a repeated child

@@ -461,9 +461,9 @@ Partial Module DataMod
                             If UBound(strSpaceLimit) > 1 Then
                                 boolInEncapsulated = False
                                 strProperty = Nothing
-                                If strSpaceLimit(2).Substring(Len(strSpaceLimit(2)) - 1) <> "$" Then
+                                If Right(strSpaceLimit(2), 1) <> "$" Then
                                     For lngSubID = 2 To UBound(strSpaceLimit)
-                                        If strSpaceLimit(lngSubID).Substring(Len(strSpaceLimit(lngSubID)) - 1) = "$" Then
+                                        If Right(strSpaceLimit(lngSubID), 1) = "$" Then
                                             boolInEncapsulated = True
                                             If Len(strProperty) > 0 Then
                                                 LWCPCommand.strProperties = Trim(strProperty)
@@ -573,7 +573,7 @@ Partial Module DataMod
                                 lngB = lngB + 1
                                 If lngB > UBound(arrData) Then
                                     lngB = lngB - 1
-                                    Exit For
+                                    Exit Do
                                 End If
                             Loop
                             strTotal = Nothing
@@ -743,6 +743,7 @@ Err_OddQuote:
             Dim itmInputVirtualPoint As String
 
             VirtualPointList = New ArrayList
+            SourceAddresses = New clsSATable("" & vbTab & "", 4)
 
             TempString = SourceAddressesVirtual.arrColumns(2)
             For intA = 0 To TempString.Count - 1
@@ -775,7 +776,6 @@ Err_OddQuote:
 
 
     Private Sub SetLimitedSources(ByVal lngRtrNum As Long, ByVal TempAddresses As clsSATable)
-        SourceAddresses = New clsSATable("" & vbTab & "", 4)
         Dim lngOut As Long
         Dim intA As Integer
         Dim strPoint As String

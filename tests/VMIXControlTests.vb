@@ -343,6 +343,34 @@ Public Class VMIXControlTests
     End Sub
 
     <Fact>
+    Public Sub Job09_EditingTheSecondEngineStoresItsAddressOnThatEngine()
+        Try
+            Restart(Sub(s)
+                        Dim other As clsStoreEngine = CType(New XmlSerializer(GetType(clsStoreMasterSettings)).Deserialize(New StringReader(P.Baseline)), clsStoreMasterSettings).arrEngines(0)
+                        other.strLWCPIP = VMIXControlProgram.OtherEngineIP
+                        other.strLWRPIP = VMIXControlProgram.OtherEngineIP
+                        s.arrEngines = {s.arrEngines(0), other}
+                    End Sub)
+            Assert.True(Connected())
+            UI(Sub() Form.butEdit.PerformClick())
+            UI(Sub() Form.ElementTree.SelectedNode = Node("MainEngine_" & VMIXControlProgram.OtherEngineIP))
+            Dim box As TextBox = Member(Form, "EditBox")
+            UI(Sub() box.Text = VMIXControlProgram.DeadServerIP)
+            [Call](Form, "EditBox_KeyPress", box, New KeyPressEventArgs(ChrW(13)))
+            UI(Sub() Form.butEdit.PerformClick())
+
+            Dim stored As clsStoreMasterSettings
+            Using file As New StreamReader(Path.Combine(P.Folder, "MasterSettings.xml"))
+                stored = New XmlSerializer(GetType(clsStoreMasterSettings)).Deserialize(file)
+            End Using
+            Assert.Equal(VMIXControlProgram.EngineIP, stored.arrEngines(0).strLWCPIP)
+            Assert.Equal(VMIXControlProgram.DeadServerIP, stored.arrEngines(1).strLWRPIP)
+        Finally
+            Restart()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Job10_EditWhenNotAdminAsksForAnAdminLogin()
         Try
             Restart(Sub(s)

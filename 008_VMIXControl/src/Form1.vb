@@ -1175,10 +1175,16 @@ Public Class Form1
                                     Me.SelectedNode.Text = GetEngineName(EditBox.Text) & "   " & EditBox.Text
                                     If Not Me.SelectedNode.Text = strPreEdit Then
                                         boolEditChanged = True
-                                        ' Whichever engine node was edited, the new address goes
-                                        ' to engine 0, for both the LWCP and the LWRP address.
-                                        MasterSettings.arrEngines(0).strLWCPIP = strValue
-                                        MasterSettings.arrEngines(0).strLWRPIP = strValue
+                                        ' The new address goes to the engine named in the node tag,
+                                        ' for both the LWCP and the LWRP address.
+                                        For intEng As Integer = 0 To MasterSettings.arrEngines.Length - 1
+                                            If MasterSettings.arrEngines(intEng).strLWCPIP = SelectedNode.Tag.ToString.Substring("MainEngine_".Length) Then
+                                                MasterSettings.arrEngines(intEng).strLWCPIP = strValue
+                                                MasterSettings.arrEngines(intEng).strLWRPIP = strValue
+                                                SelectedNode.Tag = "MainEngine_" & strValue
+                                                Exit For
+                                            End If
+                                        Next
                                     End If
                                 End If
                             End If

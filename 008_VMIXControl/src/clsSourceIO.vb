@@ -43,6 +43,7 @@ Public Class clsSourceIO
                         prvtSourceName = prvtstring.Substring(prvtlng + 1)
                     End If
                     prvtSourceName = prvtSourceName.Replace("""", Nothing)
+                    prvtSourceName = prvtSourceName.Replace("<BLANK>", Nothing)
                     prvtSourceName = prvtSourceName.Replace("<", Nothing)
                     prvtSourceName = prvtSourceName.Replace(">", Nothing)
                     prvtSourceName = Trim(prvtSourceName)

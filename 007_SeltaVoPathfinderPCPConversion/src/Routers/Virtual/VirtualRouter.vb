@@ -338,11 +338,12 @@ Public Class VirtualRouter
 
             Try
                 'sources
-                ReDim sourceNames(Me.m_Sources.Count - 1)
-                Dim i_sources As Int32 = 0
                 ' Sorting by Path.Sortable keeps the patch bay listing in the same order whatever
                 ' order the collection holds.
-                For Each item As IVirtualSource In Me.m_Sources.OrderBy(Function(io) io.Path.Sortable)
+                Dim sortedSources = Me.m_Sources.OrderBy(Function(io) io.Path.Sortable).ToList
+                ReDim sourceNames(sortedSources.Count - 1)
+                Dim i_sources As Int32 = 0
+                For Each item As IVirtualSource In sortedSources
                     ' For example, Id 5 and Name "Mic" give "5_Mic", then sm_CHR252, the
                     ' Reference, sm_CHR252 and the Description.
                     sourceNames(i_sources) = String.Format("{1}_{2}{0}{3}{0}{4}", _
@@ -355,9 +356,10 @@ Public Class VirtualRouter
                 Next
 
                 'destinations
-                ReDim destinationNames(Me.m_Destinations.Count - 1)
+                Dim sortedDestinations = Me.m_Destinations.OrderBy(Function(io) io.Path.Sortable).ToList
+                ReDim destinationNames(sortedDestinations.Count - 1)
                 Dim i_destinations As Int32 = 0
-                For Each item As IVirtualDestination In Me.m_Destinations.OrderBy(Function(io) io.Path.Sortable)
+                For Each item As IVirtualDestination In sortedDestinations
                     destinationNames(i_destinations) = String.Format("{1}_{2}{0}{3}{0}{4}", _
                             PcpCommand.sm_CHR252, _
                             item.Id.ToString, _

@@ -390,10 +390,10 @@ Namespace Collections.Concurrent.Generic
         Public Overridable Function _TryGetItem(ByVal key As Object,
                                                ByRef value As Object) As Boolean
             Dim result As Boolean = False
-            If IsCompatibleObject(value) Then
-                Dim converted As T = DirectCast(value, T)
+            If IsCompatibleObject(key) Then
+                Dim converted As T = Nothing
                 result = TryGetItem(key, converted)
-                value = converted
+                If result Then value = converted
             End If
             Return result
         End Function
@@ -619,7 +619,7 @@ Namespace Collections.Concurrent.Generic
                     ' with the two 3s in their queue order.
                     Dim lookup As ILookup(Of Object, T) =
                         Me.ToLookup(Of Object)(Function(item As T) As Object
-                                                   Return item.GetType().GetProperty(propertyName).GetValue(item, Nothing)
+                                                   Return If(item Is Nothing, Nothing, item.GetType().GetProperty(propertyName).GetValue(item, Nothing))
                                                End Function)
 
                     For Each grouping As IGrouping(Of Object, T) In lookup.OrderBy(Function(item) As Object

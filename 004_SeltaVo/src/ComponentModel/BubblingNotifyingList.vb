@@ -186,7 +186,7 @@ Namespace ComponentModel
       Dim itemIndex As Integer = m_LastBubbleChangeIndex
       If itemIndex >= 0 AndAlso itemIndex < Count Then
         Dim comparer As T = Me.Item(itemIndex)
-        If comparer.Equals(item) Then requiresSearch = False
+        If System.Collections.Generic.EqualityComparer(Of T).Default.Equals(comparer, item) Then requiresSearch = False
       End If
       If requiresSearch Then itemIndex = Me.IndexOf(item)
       ' The sender is no longer in the list, so it is unhooked and the bindings are reset.
@@ -230,7 +230,7 @@ Namespace ComponentModel
       itemIndex = m_LastBubbleChangeIndex
       If itemIndex >= 0 AndAlso itemIndex < Count Then
         Dim comparer As T = Me.Item(itemIndex)
-        If comparer.Equals(item) Then requiresSearch = False
+        If System.Collections.Generic.EqualityComparer(Of T).Default.Equals(comparer, item) Then requiresSearch = False
       End If
       If requiresSearch Then
         itemIndex = Me.IndexOf(item)

@@ -402,7 +402,7 @@ Public Class NotifyingList(Of T)
                 ' linear IndexOf scan. Only Child_PropertyChanged updates m_LastChangeIndex.
                 If i >= 0 AndAlso i < Me.Count Then
                     Dim test As T = MyBase.Item(i)
-                    If test.Equals(typedSender) Then
+                    If System.Collections.Generic.EqualityComparer(Of T).Default.Equals(test, typedSender) Then
                         isSane = False
                     End If
                 End If
@@ -455,7 +455,7 @@ Public Class NotifyingList(Of T)
                 Dim i As Integer = m_LastChangeIndex
                 If i >= 0 AndAlso i < Me.Count Then
                     Dim test As T = MyBase.Item(i)
-                    If test.Equals(typedSender) Then
+                    If System.Collections.Generic.EqualityComparer(Of T).Default.Equals(test, typedSender) Then
                         isSane = False
                     End If
                 End If

@@ -148,11 +148,12 @@ Module DataMod
     Private Sub SpeakText(ByVal strText As String, ByVal lngSubID As Long)
         Dim strMessage As String
         Try
-            Dim sptTTS As New Speech.Synthesis.SpeechSynthesizer
-            If Settings.Voice <> Nothing Then
-                sptTTS.SelectVoice(Settings.Voice)
-            End If
-            sptTTS.Speak(strText)
+            Using sptTTS As New Speech.Synthesis.SpeechSynthesizer
+                If Settings.Voice <> Nothing Then
+                    sptTTS.SelectVoice(Settings.Voice)
+                End If
+                sptTTS.Speak(strText)
+            End Using
             strMessage = "Speech Complete - " & strText
         Catch ex As Exception
             strMessage = "Speech Failed - " & strText & "   " & ex.Message

@@ -229,9 +229,9 @@ Partial Module DataMod
     Friend Sub StoreMasterSettings()
         Try
             Dim writer As New System.Xml.Serialization.XmlSerializer(GetType(clsStoreMasterSettings))
-            Dim file As New System.IO.StreamWriter("MasterSettings.xml")
-            writer.Serialize(file, MasterSettings)
-            file.Close()
+            Using file As New System.IO.StreamWriter("MasterSettings.xml")
+                writer.Serialize(file, MasterSettings)
+            End Using
         Catch ex As InvalidOperationException
             Throw New Exception("Check class cItem, all derrived classes must be listed with the [ XmlInclude(GetType(derrivedClass)) ] attribute!")
         End Try

@@ -579,9 +579,9 @@ Namespace File.StackingEvents
             While copy.Contains("<EventGroup>")
                 startPos = copy.IndexOf("<EventGroup>")
                 endPos = 0
-                If copy.Contains("</EventGroup>") Then
+                If copy.IndexOf("</EventGroup>", startPos) >= 0 Then
                     'We have at least one group remaining
-                    endPos = copy.IndexOf("</EventGroup>")
+                    endPos = copy.IndexOf("</EventGroup>", startPos)
                     ' This moves endPos past the closing tag. "</EventGroup>" is 13 characters, so
                     ' an index of 40 becomes 53, the first character after the tag.
                     endPos += 8 + 5 'Width "</EventGroup>"

@@ -304,6 +304,7 @@ Public MustInherit Class DataStore(Of T)
     ''' <remarks></remarks>
     Protected Function GetColumnNames(ByVal tableName As String) As List(Of String)
         Dim retVal As List(Of String) = Nothing
+        SyncLock Me.m_TableColumns
         If Me.m_TableColumns.ContainsKey(tableName) Then
             ' Every later call gets this same list instance, so callers must not modify it.
             retVal = Me.m_TableColumns(tableName)
@@ -318,6 +319,7 @@ Public MustInherit Class DataStore(Of T)
             End If
 
         End If
+        End SyncLock
         Return retVal
     End Function
 

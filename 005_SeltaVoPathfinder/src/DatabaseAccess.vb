@@ -600,12 +600,14 @@ Public Class DatabaseAccess
             m_ThreadLocker.ExitWriteLock()
         End If
 
-        ' The third restriction limits the schema rows to the given table. This call runs on the
-        ' calling thread, outside the worker queue.
-        Dim dt As Data.DataTable = m_Connection.GetSchema("COLUMNS", {Nothing, Nothing, tableName, Nothing})
-        For Each RowName As Data.DataRow In dt.Rows
-            l_ColumnList.Add(RowName.Item("COLUMN_NAME").ToString)
-        Next
+        ' This goes through the worker queue, so it does not use the shared connection from the
+        ' calling thread.
+        Dim l_Data As DataReturn = QuerySync("PRAGMA table_info(""" & tableName.Replace("""", """""") & """);", New List(Of KeyValuePair(Of String, Object)))
+        If l_Data.ReturnedData IsNot Nothing AndAlso l_Data.ReturnedData.Tables.Count > 0 Then
+            For Each RowName As Data.DataRow In l_Data.ReturnedData.Tables(0).Rows
+                l_ColumnList.Add(RowName.Item("name").ToString)
+            Next
+        End If
 
         Return l_ColumnList
     End Function

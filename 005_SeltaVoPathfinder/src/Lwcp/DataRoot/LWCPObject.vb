@@ -225,8 +225,6 @@ Namespace Lwcp.DataRoot
 
                 ' Find the branch for this object index. 
                 child = Nothing
-                ' The lookup and creation below run before GoDeeper is consulted, so a new child
-                ' is added here even when this object did not match the path entry above it.
                 Dim object_fullname As String = FullPath(treeDepth)
                 ' Every entry in ObjectChildren must be an LwcpObject, since any other ILwcpObject
                 ' makes this loop throw InvalidCastException.
@@ -237,8 +235,8 @@ Namespace Lwcp.DataRoot
                     End If
                 Next
 
-                ' If the appropriate child wasn't found, create a new one. 
-                If child Is Nothing Then
+                ' If the appropriate child wasn't found, create a new one, only under a matching object.
+                If child Is Nothing AndAlso GoDeeper Then
                     child = New LwcpObject
                     ' The full name is set before TryAdd so the child enters the list already
                     ' carrying the string that later lookups compare against.

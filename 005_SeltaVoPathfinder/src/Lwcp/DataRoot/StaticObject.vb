@@ -405,9 +405,8 @@ Namespace Lwcp.DataRoot
                     Next child
 
                     ''' If there is no child matching this.. create one!
-                    If targetObject Is Nothing Then
-                        ' This runs whether or not this object's own name matched above, so a
-                        ' missing child is created even when the message is not passed on.
+                    If targetObject Is Nothing AndAlso boolValue Then
+                        ' This runs only when this object's own name matched above.
                         ' GetNewObject always returns an object, falling back to LwcpObject.
                         targetObject = GetNewObject(compairString)
                         ' For StaticObject subclasses the setter keeps only the Id; their name

@@ -35,7 +35,7 @@ Namespace Lwcp.Analogues
     ''' <summary>
     ''' Logger
     ''' </summary>
-    Private Shared m_Logger As NLog.Logger = NLog.LogManager.GetLogger(GetType(LwcpObjectAnalogue).FullName)
+    Private Shared m_Logger As NLog.Logger = NLog.LogManager.GetLogger(GetType(LwcpPropertyAnalogue).FullName)
 
 #End Region
 

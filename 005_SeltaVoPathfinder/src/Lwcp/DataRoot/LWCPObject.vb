@@ -439,7 +439,7 @@ Namespace Lwcp.DataRoot
 
 #Region "Declarations"
 
-        Private Shared m_Logger As NLog.Logger = NLog.LogManager.GetLogger(GetType(LwcpObject).FullName)
+        Private Shared m_Logger As NLog.Logger = NLog.LogManager.GetLogger(GetType(LwcpProperty).FullName)
 
         Private m_Threadlocker As ReaderWriterLockSlim = New ReaderWriterLockSlim()
         Private m_PropertyName As String

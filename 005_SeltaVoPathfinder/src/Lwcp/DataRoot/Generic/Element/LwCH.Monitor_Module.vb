@@ -7,7 +7,7 @@ Namespace Lwcp.DataRoot.Generic.Element
 ''' </summary>
 <SapObject()> _
 Public Class mon : Inherits StaticObject
-    Private Shared sm_Logger As NLog.Logger = NLog.LogManager.GetLogger(GetType(FaCH).FullName)
+    Private Shared sm_Logger As NLog.Logger = NLog.LogManager.GetLogger(GetType(mon).FullName)
 
     ''' <summary>
     ''' Children are created with ids "1" to "4" and are kept in that order in ObjectChildren.

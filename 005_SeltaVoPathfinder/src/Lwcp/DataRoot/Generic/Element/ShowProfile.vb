@@ -15,7 +15,7 @@ Namespace Lwcp.DataRoot.Generic.Element
 #Region "Logging"
 
         ' setup logger
-        Private Shared sm_Logger As NLog.Logger = NLog.LogManager.GetLogger(GetType(Fader).FullName)
+        Private Shared sm_Logger As NLog.Logger = NLog.LogManager.GetLogger(GetType(ShowProfile).FullName)
 
 #End Region
 

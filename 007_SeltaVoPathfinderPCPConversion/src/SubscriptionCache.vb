@@ -23,7 +23,6 @@ Public Class SubscriptionCache
 
     Public Sub AddSubsription(message As Sap2.SapMessage, clientId As String)
         Dim subscriptionCount As ConcurrentDictionary(Of String, String) = Nothing
-        Dim cruft As String = String.Empty
         ' A message that is not a Sub is logged and dropped.
         If String.Equals(message.Operation, Sap2.SapMessage.Operations.Sub, StringComparison.OrdinalIgnoreCase) = False Then
             sm_Logger.Error("Trying to cache a Sap Subscription that is not a subscription message")
@@ -50,12 +49,12 @@ Public Class SubscriptionCache
     End Sub
     Public Sub RemoveSubscription(message As Sap2.SapMessage, clientId As String)
         Dim subscriptionCount As ConcurrentDictionary(Of String, String) = Nothing
-        Dim cruft As String = String.Empty
+        Dim removedClientId As String = String.Empty
 
         ' The checks short-circuit, so an unknown path or client is a no-op. Clients that remain
         ' also stop the unsubscribe.
         SyncLock m_Lock
-        If m_Subscriptions.TryGetValue(message.ObjectPath, subscriptionCount) AndAlso subscriptionCount.TryRemove(clientId, cruft) AndAlso subscriptionCount.Count = 0 AndAlso m_Subscriptions.TryRemove(message.ObjectPath, subscriptionCount) Then
+        If m_Subscriptions.TryGetValue(message.ObjectPath, subscriptionCount) AndAlso subscriptionCount.TryRemove(clientId, removedClientId) AndAlso subscriptionCount.Count = 0 AndAlso m_Subscriptions.TryRemove(message.ObjectPath, subscriptionCount) Then
             'Send that last unsubscribe
             Dim unsub As Sap2.SapMessage = message.ShallowCopy
             unsub.Operation = Sap2.SapMessage.Operations.Unsub

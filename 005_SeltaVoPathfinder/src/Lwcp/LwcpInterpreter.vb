@@ -171,10 +171,10 @@ Namespace Lwcp
                             ' 3.1.5, so InSelect is included. "3.1" is lower and is excluded. A
                             ' single number such as "3" cannot be parsed by System.Version, so it
                             ' is caught below and excluded.
-                            Dim l_VersionPattern As String = System.Text.RegularExpressions.Regex.Replace(castedAsSupv.version, "[^0-9.]", "")
-                            Dim versionToXdpp As New System.Version(l_VersionPattern)
+                            Dim l_VersionText As String = System.Text.RegularExpressions.Regex.Replace(castedAsSupv.version, "[^0-9.]", "")
+                            Dim deviceVersion As New System.Version(l_VersionText)
                             Dim comparedToVersion As New System.Version("3.1.5")
-                            If versionToXdpp >= comparedToVersion Then
+                            If deviceVersion >= comparedToVersion Then
                                 bShouldInclude = True
                             End If
                         Catch ex As Exception

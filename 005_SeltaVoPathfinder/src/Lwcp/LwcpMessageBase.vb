@@ -350,15 +350,15 @@ Public MustInherit Class LwcpMessageBase
         Dim result = New List(Of T)
         ' Splitting with None keeps a trailing empty element when the chunk ends in CRLF, and that
         ' element is skipped below.
-        Dim lange As String() = messages.Split(New String() {CStr(vbCr & vbLf)}, StringSplitOptions.None)
-        Dim max As Integer = lange.Length
+        Dim lines As String() = messages.Split(New String() {CStr(vbCr & vbLf)}, StringSplitOptions.None)
+        Dim max As Integer = lines.Length
         Dim cnt As Integer = 0
 
         Dim begEncapPointers As New List(Of Integer)
         Dim endEncapPointers As New List(Of Integer)
         Dim isLast As Boolean = messages.EndsWith(CStr(vbCrLf))
 
-        For Each line In lange
+        For Each line In lines
 
             cnt += 1
 
@@ -380,7 +380,7 @@ Public MustInherit Class LwcpMessageBase
 
             ' Only the final element can be a fragment. It is complete when the chunk ended in
             ' CRLF; otherwise it stays open for the next chunk to extend.
-            If (cnt = lange.Length) Then
+            If (cnt = lines.Length) Then
                 If (isLast) Then
                     If (Not line.IsNullOrEmpty) Then
                         leftOver.AddLine(line, True)

@@ -976,15 +976,15 @@ Namespace Sap2
                         Dim changeMessage As SapMessage = newMessage.ShallowCopy
 
                         If e.OriginatingData IsNot Nothing Then
-                            Dim mPAOAE As SapMessage = TryCast(e.OriginatingData, SapMessage)
-                            If mPAOAE IsNot Nothing AndAlso mPAOAE.SystemItem_ClusterQuiet Then
+                            Dim originatingMessage As SapMessage = TryCast(e.OriginatingData, SapMessage)
+                            If originatingMessage IsNot Nothing AndAlso originatingMessage.SystemItem_ClusterQuiet Then
                                 changeMessage.SystemItem_ClusterQuiet = True
                             End If
                         End If
 
-                        Dim news As SapMessage = changeMessage.ShallowCopy
-                        news.Operation = SapMessage.Operations.[New]
-                        sc.Submit_Message(news, Nothing, clusterItem, e.IsMountedObject)
+                        Dim newNotice As SapMessage = changeMessage.ShallowCopy
+                        newNotice.Operation = SapMessage.Operations.[New]
+                        sc.Submit_Message(newNotice, Nothing, clusterItem, e.IsMountedObject)
                         sc.Submit_Message(changeMessage, Nothing, clusterItem, e.IsMountedObject)
 
                     Next
@@ -1014,9 +1014,9 @@ Namespace Sap2
                                 bolClusterItemAdded = False
 
                                 If e.OriginatingData IsNot Nothing Then
-                                    Dim mPAOAE As SapMessage = TryCast(e.OriginatingData, SapMessage)
-                                    If mPAOAE IsNot Nothing Then
-                                        If mPAOAE.SystemItem_ClusterQuiet Then
+                                    Dim originatingMessage As SapMessage = TryCast(e.OriginatingData, SapMessage)
+                                    If originatingMessage IsNot Nothing Then
+                                        If originatingMessage.SystemItem_ClusterQuiet Then
                                             If p.SystemItem_ClusterChanges Then
                                                 changeMessage.SystemItem_ClusterQuiet = True
                                                 bolClusterItemAdded = True
@@ -1025,9 +1025,9 @@ Namespace Sap2
                                     End If
                                 End If
                                 If Not bolClusterItemAdded Then
-                                    Dim news As SapMessage = changeMessage.ShallowCopy
-                                    news.Operation = SapMessage.Operations.[New]
-                                    client.Submit_Message(news)
+                                    Dim newNotice As SapMessage = changeMessage.ShallowCopy
+                                    newNotice.Operation = SapMessage.Operations.[New]
+                                    client.Submit_Message(newNotice)
                                     client.Submit_Message(changeMessage)
                                 End If
                             End If

@@ -1679,10 +1679,10 @@ Namespace Sap2
             If objProperty.TryGetValue("MessageText", messageTextProperty) Then
                 Dim totalString As String = messageTextProperty.Value & ControlChars.CrLf
                 Dim leftover As ParsingLeftover = Nothing
-                Dim honestMessages As List(Of SapMessage) = SapMessage.ParseMultiple(totalString, leftover)
-                For Each jMessage In honestMessages
-                    If String.Equals(jMessage.Operation, SapMessage.Operations.[Get], StringComparison.InvariantCultureIgnoreCase) OrElse String.Equals(jMessage.Operation, SapMessage.Operations.Rfs, StringComparison.InvariantCultureIgnoreCase) Then
-                        For Each rfsResponse In GetObjectValue(client, jMessage)
+                Dim parsedMessages As List(Of SapMessage) = SapMessage.ParseMultiple(totalString, leftover)
+                For Each parsedMessage In parsedMessages
+                    If String.Equals(parsedMessage.Operation, SapMessage.Operations.[Get], StringComparison.InvariantCultureIgnoreCase) OrElse String.Equals(parsedMessage.Operation, SapMessage.Operations.Rfs, StringComparison.InvariantCultureIgnoreCase) Then
+                        For Each rfsResponse In GetObjectValue(client, parsedMessage)
                             returnMessages.Add(rfsResponse)
                         Next
 

@@ -495,11 +495,11 @@ Namespace UserPanels
                 ' if a trxi value was included in a get message that was came back complete, then we will assume that it is the syncing completion message
                 ' syncing messages must be get requests and have the done flag set, but also have this iterator to reliably indicate the response has 
                 ' synced everything inside the target object
-                Dim trint As Integer
+                Dim trxiNumber As Integer
                 ' Any Trxi from 16000 to 16952 inclusive (16000 + 950 + 2) counts as a sync reply,
                 ' whether or not this panel sent it. This is the only place in this class that
                 ' sets IsSynced, and it only ever sets it to True.
-                If (Integer.TryParse(trxi, trint)) AndAlso (trint >= PANEL_SYNC_ITERATOR_BASE) AndAlso (trint <= PANEL_SYNC_ITERATOR_BASE + PANEL_MAX_ITERATOR + 2) Then
+                If (Integer.TryParse(trxi, trxiNumber)) AndAlso (trxiNumber >= PANEL_SYNC_ITERATOR_BASE) AndAlso (trxiNumber <= PANEL_SYNC_ITERATOR_BASE + PANEL_MAX_ITERATOR + 2) Then
                     IsSynced = True
                 End If
             End If

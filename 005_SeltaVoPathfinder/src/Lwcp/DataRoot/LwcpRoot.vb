@@ -604,13 +604,13 @@ Namespace Lwcp.DataRoot
 
                 If targetObject Is Nothing Then
                     'Alert our interested parties.
-                    Dim coproEventArgs As New MessageReceivedEventArgs(Of LwcpMessage)(message)
+                    Dim unseededObjectArgs As New MessageReceivedEventArgs(Of LwcpMessage)(message)
 
                     sm_Logger.Debug("Found an Lwcp object that was not seeded - " & message.ObjectPath)
 
                     ' Handlers run synchronously before the retry below, so a handler that seeds
                     ' the object lets this same message be applied. There is only one retry.
-                    OnFoundUnseededObject(coproEventArgs)
+                    OnFoundUnseededObject(unseededObjectArgs)
 
                     targetObject = FindObject(message)
                 End If

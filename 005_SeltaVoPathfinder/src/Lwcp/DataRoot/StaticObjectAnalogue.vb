@@ -338,8 +338,7 @@ Namespace Lwcp.DataRoot
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function GetProperty(ByVal name As String) As ILwcpMessageProperty Implements ILwcpMessageObject.GetProperty
-            Dim propertl = Me.GetProperties()
-            GetProperty = propertl.GetPropertyByName(name)
+            GetProperty = Me.GetProperties().GetPropertyByName(name)
         End Function
 
         ''' <summary>
@@ -519,16 +518,16 @@ Namespace Lwcp.DataRoot
                 ' Only classes in this assembly whose namespace contains the DataRoot namespace
                 ' text qualify, so sub-namespaces match too; the first case-insensitive name match
                 ' wins.
-                For Each afe As Type In Assembly.GetExecutingAssembly.GetTypes
-                    If (afe.IsClass AndAlso
-                        (afe.Namespace IsNot Nothing) AndAlso
-                        afe.Namespace.Contains("SeltaVo.Pathfinder.Lwcp.DataRoot") AndAlso
-                        String.Equals(afe.Name, rootObjectName, StringComparison.InvariantCultureIgnoreCase)
+                For Each candidateType As Type In Assembly.GetExecutingAssembly.GetTypes
+                    If (candidateType.IsClass AndAlso
+                        (candidateType.Namespace IsNot Nothing) AndAlso
+                        candidateType.Namespace.Contains("SeltaVo.Pathfinder.Lwcp.DataRoot") AndAlso
+                        String.Equals(candidateType.Name, rootObjectName, StringComparison.InvariantCultureIgnoreCase)
                     ) Then
                         ' The matched class needs a public constructor taking one String, or
                         ' Activator throws. An instance that is not an ILwcpObjectAnalogue is
                         ' dropped and the fallback below is used.
-                        result = Activator.CreateInstance(afe, New Object() {objectId})
+                        result = Activator.CreateInstance(candidateType, New Object() {objectId})
                         objectAnalogue = TryCast(result, ILwcpObjectAnalogue)
                         Exit For
                     End If

@@ -276,9 +276,9 @@ Namespace Sap2.SapUsers.Security
 #Region "IGenerateSap2InitMessages Implementation"
         Public Overrides Function GenerateSap2InitMessages(Optional basePath As String = "", Optional ByVal includeLastUpdate As Boolean = False) As System.Collections.Generic.List(Of SapMessage) Implements IGenerateSap2InitMessages.GenerateSap2InitMessages
             Dim ret As New List(Of SapMessage)
-            Dim secotyrPath As String = String.Format("{0}{1}{2}", basePath, SapMessage.GetObjectSeparator(), GetSapObjectName())
+            Dim securityObjectPath As String = String.Format("{0}{1}{2}", basePath, SapMessage.GetObjectSeparator(), GetSapObjectName())
             Dim sapMsg As New SapMessage(SapMessage.Operations.Init,
-                                         secotyrPath)
+                                         securityObjectPath)
 
             ' MenuItems is not sent here; it is kept in the per-user menu file.
             sapMsg.PropertyList.Add(New SapMessageProperty(UserSecurity.sm_Name_PropertyName, Name).ToString())

@@ -131,16 +131,16 @@ Public Class LwrpCommand
         ' The separator is written only when both key and value are present. ("VAL","10") gives
         ' "VAL:10", ("","10") gives "10" so keyless attributes round-trip, and ("VAL","") gives
         ' "VAL". Both empty gives "", which ToString skips.
-        Dim javaKeyIsBlank = source.Key.IsNullOrEmpty
-        Dim javaValueIsBlank = source.Value.IsNullOrEmpty
+        Dim keyIsBlank = source.Key.IsNullOrEmpty
+        Dim valueIsBlank = source.Value.IsNullOrEmpty
         Dim myReturn As String = String.Empty
-        If Not javaKeyIsBlank Then
+        If Not keyIsBlank Then
             myReturn &= source.Key
         End If
-        If Not javaKeyIsBlank AndAlso Not javaValueIsBlank Then
+        If Not keyIsBlank AndAlso Not valueIsBlank Then
             myReturn &= separator
         End If
-        If Not javaValueIsBlank Then
+        If Not valueIsBlank Then
             myReturn &= source.Value
         End If
         Return myReturn
@@ -186,7 +186,7 @@ Public Class LwrpCommand
     ''' <returns>The base line</returns>
     ''' <remarks></remarks>
     Public Overloads Shared Function ToString(source As LwrpCommand) As String
-        Dim javaAttributeTweak As String
+        Dim attributeText As String
         'Define the start of the line
         Dim myReturn As String = String.Empty
         ' This check is case-insensitive, while ParseLine's IP check is case-sensitive. IP
@@ -197,34 +197,34 @@ Public Class LwrpCommand
         ' Command "SRC", Identifier "1", Attributes {PSNM:x} and Modifier ("VAL","+10") give "SRC
         ' 1 PSNM:x VAL=+10".
         myReturn &= source.Command
-        For Each javaSubCommand In source.SubCommands
+        For Each subCommand In source.SubCommands
             myReturn &= " "
-            myReturn &= javaSubCommand
+            myReturn &= subCommand
         Next
         If Not source.Identifier.IsNullOrEmpty Then
             myReturn &= " "
             myReturn &= source.Identifier
         End If
         'Add all the attributes
-        For Each javaAttribute In source.Attributes
+        For Each attribute In source.Attributes
             If isIP Then
-                javaAttributeTweak = AttributeJoin(javaAttribute, " "c)
+                attributeText = AttributeJoin(attribute, " "c)
             Else
-                javaAttributeTweak = AttributeJoin(javaAttribute)
+                attributeText = AttributeJoin(attribute)
             End If
-            If Not javaAttributeTweak.IsNullOrEmpty Then
+            If Not attributeText.IsNullOrEmpty Then
                 myReturn &= " "
-                myReturn &= javaAttributeTweak
+                myReturn &= attributeText
             End If
         Next
         'Add the modifier if Any type of modification is needed
         Dim source_Modifier = source.Modifier 'This copys the data so the result of the if is the same result as if used here
         ' The modifier is written if either its key or its value is non-empty.
         If Not source_Modifier.Key.IsNullOrEmpty OrElse Not source.Modifier.Value.IsNullOrEmpty Then
-            Dim javaModifierString = ModifierJoin(source.Modifier)
-            If Not javaModifierString.IsNullOrEmpty Then
+            Dim modifierString = ModifierJoin(source.Modifier)
+            If Not modifierString.IsNullOrEmpty Then
                 myReturn &= " "
-                myReturn &= javaModifierString
+                myReturn &= modifierString
             End If
         End If
         Return myReturn
@@ -241,27 +241,27 @@ Public Class LwrpCommand
         ' Splits on single spaces, then re-joins pieces until the running quote count is even, so
         ' quoted text stays one token with its quotes kept. For example, SRC 1 PSNM:"My Src" gives
         ' [SRC, 1, PSNM:"My Src"].
-        Dim javaParts = data.Split(" "c)
-        Dim javaTempStore As String = String.Empty
-        For Each javaPart In javaParts
+        Dim words = data.Split(" "c)
+        Dim pending As String = String.Empty
+        For Each word In words
             ' An empty store means a new token starts. Runs of spaces outside quotes therefore
             ' produce empty entries, which ParseLine skips.
-            If javaTempStore.Equals(String.Empty) Then
-                javaTempStore = javaPart
+            If pending.Equals(String.Empty) Then
+                pending = word
             Else
-                javaTempStore &= " " & javaPart
+                pending &= " " & word
             End If
-            Dim javaCount = javaTempStore.Count(Function(javaChar) javaChar = """")
-            Dim javaModulas = (javaCount Mod 2) 'Even(2,4,6..) should come back as 0, Odd(1,3,5..) should come back as 1
-            If javaModulas = 0 Then
+            Dim quoteCount = pending.Count(Function(c) c = """")
+            Dim quoteParity = (quoteCount Mod 2) 'Even(2,4,6..) should come back as 0, Odd(1,3,5..) should come back as 1
+            If quoteParity = 0 Then
                 ' Trim affects only the ends, so spaces inside quotes are preserved exactly.
-                myReturn.Add(javaTempStore.Trim)
-                javaTempStore = String.Empty
+                myReturn.Add(pending.Trim)
+                pending = String.Empty
             End If
         Next
         ' Unbalanced quotes discard the whole line. The caller gets an empty list rather than
         ' Nothing, and ParseLine then returns Nothing.
-        If javaTempStore <> String.Empty Then
+        If pending <> String.Empty Then
             myReturn = New List(Of String)
             sm_Logger.Error("Throwing out a bad Lwrp CommandA: " & data)
         End If
@@ -281,7 +281,7 @@ Public Class LwrpCommand
         ' no identifier, and for a duplicate attribute key.
         Dim myReturn As LwrpCommand = Nothing
         Dim parts As List(Of String) = SplitLine(data)
-        parts.RemoveAll(Function(javaPart) javaPart.Length = 0)
+        parts.RemoveAll(Function(word) word.Length = 0)
         Dim myCurrentIndex = 0
         Dim myPrevValue As String = String.Empty
         Dim myHasError As Boolean = False
@@ -316,22 +316,22 @@ Public Class LwrpCommand
             'Add each item as a keyvalue pair, indexOf leverages 0 based indexing, which means the current indexes have to be shifted back one.
             'With these corrections minimal math will be needed inside the loop to avoid getting lost
 
-            For javaCurrentIndex = myCurrentIndex To parts.Count - 1 'Cast to Zero Indexing
+            For index = myCurrentIndex To parts.Count - 1 'Cast to Zero Indexing
 
-                Dim javaTempStore As String = parts.Item(javaCurrentIndex).Trim
+                Dim pending As String = parts.Item(index).Trim
                 ' Skips the empty entries SplitLine produces from repeated spaces.
-                If Not String.Equals(String.Empty, javaTempStore) Then
+                If Not String.Equals(String.Empty, pending) Then
                     'IP is treated differently because it is alone in its style of attributes and of its need to use spaces.
                     If String.Equals(myReturn.Command, LwrpRoot.ElementNames.Ip) Then
                         'IP Specifically uses spaces as a seperation point between name and
                         If String.Equals(myPrevValue, String.Empty) Then
                             'This storage point becoems crosall point becomes the nameless atribute storage poing
-                            myPrevValue = javaTempStore
+                            myPrevValue = pending
                         Else
                             ' IP reads tokens in pairs, first the key and then the value, so "IP a
                             ' b c d" gives {a:b, c:d}. A trailing unpaired key is dropped without
                             ' error.
-                            If TryAddAttribute(myReturn, myPrevValue, javaTempStore) Then
+                            If TryAddAttribute(myReturn, myPrevValue, pending) Then
                                 myPrevValue = String.Empty
                             Else
                                 myHasError = True
@@ -342,33 +342,33 @@ Public Class LwrpCommand
                         ' "=" marks the modifier only when no quote precedes it. VAL=+10 gives
                         ' Modifier ("VAL","+10"), while PSNM:"a=b" stays an attribute. Each
                         ' modifier token overwrites the previous one, so only the last is kept.
-                        Dim javaValueIndexEquals = javaTempStore.IndexOf("=")
-                        Dim javaValueIndexQuote = javaTempStore.IndexOf("""")
-                        If javaValueIndexEquals > -1 Then
+                        Dim equalsIndex = pending.IndexOf("=")
+                        Dim quoteIndex = pending.IndexOf("""")
+                        If equalsIndex > -1 Then
                             'Contains a modifier Key and Value
 
                             'Determine if they are after the quotes, before the quotes, If no quotes exist then assume before the quotes...
-                            If javaValueIndexQuote = -1 OrElse javaValueIndexQuote > javaValueIndexEquals Then
-                                myReturn.Modifier = ModifierSplit(javaTempStore)
+                            If quoteIndex = -1 OrElse quoteIndex > equalsIndex Then
+                                myReturn.Modifier = ModifierSplit(pending)
                                 Continue For
                             End If
                         End If
                         ' For ordinary elements, PSNM:x gives ("PSNM","x"), and a token without
                         ' ":" becomes a key with an empty value.
-                        Dim javaThing As KeyValuePair(Of String, String)
+                        Dim attributePair As KeyValuePair(Of String, String)
                         ' A leading ":" forces an empty key, so "10" becomes ("","10"). A second
                         ' keyless token on the same line collides on the empty key and rejects the
                         ' line.
                         If (NamelessAttributeExpected(myReturn.Command)) Then
                             'Converts Js Nameless Tweeking Atributes Into ":" Delimited By adding a ":" to the begining, This is safe since it has to be the first value in a key value pair
-                            javaThing = AttributeSplit(":" & javaTempStore)
+                            attributePair = AttributeSplit(":" & pending)
                         Else
                             'A regular attribute with a regular key and regular value(and OH THE DRAMA)
-                            javaThing = AttributeSplit(javaTempStore)
+                            attributePair = AttributeSplit(pending)
                         End If
                         ' A duplicate key aborts parsing, so the whole command is discarded rather
                         ' than partly applied.
-                        If TryAddAttribute(myReturn, javaThing.Key, javaThing.Value) Then
+                        If TryAddAttribute(myReturn, attributePair.Key, attributePair.Value) Then
                         Else
                             myHasError = True
                             Exit For

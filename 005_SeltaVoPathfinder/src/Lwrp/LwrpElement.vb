@@ -91,28 +91,28 @@ Public MustInherit Class LwrpElement
             myReturn &= String.Format(" {0}", myIndexedSource.PortId)
         End If
 
-        For Each javaProp In myAttributeClass.GetProperties
-            If javaProp IsNot Nothing Then
+        For Each attributeProperty In myAttributeClass.GetProperties
+            If attributeProperty IsNot Nothing Then
                 'Find the same method on the Target object
-                Dim javaObjectProp = source.GetType.GetProperty(javaProp.Name)
-                If javaObjectProp IsNot Nothing Then
+                Dim objectProperty = source.GetType.GetProperty(attributeProperty.Name)
+                If objectProperty IsNot Nothing Then
                     Dim forceQuotes As Boolean
                     Dim forceDisplay As Boolean
-                    If javaObjectProp.GetCustomAttributes(GetType(ForceQuotesAttribute), False).Count > 0 Then
+                    If objectProperty.GetCustomAttributes(GetType(ForceQuotesAttribute), False).Count > 0 Then
                         forceQuotes = True
                     Else
                         forceQuotes = False
                     End If
-                    If javaObjectProp.GetCustomAttributes(GetType(ForceDisplayInToString), False).Count > 0 Then
+                    If objectProperty.GetCustomAttributes(GetType(ForceDisplayInToString), False).Count > 0 Then
                         forceDisplay = True
                     Else
                         forceDisplay = False
                     End If
-                    Dim javaObjectValue = javaObjectProp.GetValue(source, New Object() {})
+                    Dim objectValue = objectProperty.GetValue(source, New Object() {})
                     ' A Nothing value is always skipped. An empty string is written only when
                     ' ForceDisplayInToString is present, giving for example " MUTE:".
-                    If javaObjectValue IsNot Nothing Then
-                        Dim myValueString = javaObjectValue.ToString
+                    If objectValue IsNot Nothing Then
+                        Dim myValueString = objectValue.ToString
                         'The file contains details about this item
                         'This is to allow for display of attributes info like mute:0 volume:0 which traditionally would show up as nothing in lwrp
                         If Not myValueString.IsNullOrEmpty OrElse forceDisplay Then
@@ -137,7 +137,7 @@ Public MustInherit Class LwrpElement
                                 End If
                             End If
                             'Find the property so it can be exported
-                            Dim myAttributeName = javaProp.GetValue(javaProp, New Object() {})
+                            Dim myAttributeName = attributeProperty.GetValue(attributeProperty, New Object() {})
                             Dim myAttributeNameString = myAttributeName.ToString
                             If finalProcessor IsNot Nothing Then
                                 ' finalProcessor receives the name and the already-quoted value,
@@ -181,15 +181,15 @@ Public MustInherit Class LwrpElement
         ' property of that name. The written value is propertyValue; the property is consulted
         ' only for ForceQuotes. Unlike ToString, no CRLF is appended.
         Dim myReturn = String.Empty
-        Dim javaAttributeName = String.Empty
+        Dim attributeName = String.Empty
         'Retrieve the attribute name if it exists on this model
         Dim myAttributeSuccess = False
-        myAttributeSuccess = targetObject.PropertyNameToAttributeLookup.TryGetValue(propertyName, javaAttributeName)
+        myAttributeSuccess = targetObject.PropertyNameToAttributeLookup.TryGetValue(propertyName, attributeName)
         'Retrieve the Property that should know something about the change requested
-        Dim javaPropertyInfo = targetObject.GetType.GetProperty(propertyName, System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.IgnoreCase)
-        If myAttributeSuccess AndAlso javaPropertyInfo IsNot Nothing Then
+        Dim propertyInfo = targetObject.GetType.GetProperty(propertyName, System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.IgnoreCase)
+        If myAttributeSuccess AndAlso propertyInfo IsNot Nothing Then
             Dim forceQuotes As Boolean
-            If javaPropertyInfo.GetCustomAttributes(GetType(ForceQuotesAttribute), False).Count > 0 Then
+            If propertyInfo.GetCustomAttributes(GetType(ForceQuotesAttribute), False).Count > 0 Then
                 forceQuotes = True
             Else
                 forceQuotes = False
@@ -204,27 +204,27 @@ Public MustInherit Class LwrpElement
                 myReturn &= String.Format(" {0}", myIndexedParent.PortId)
             End If
             'Clean the values up so they can be used in the command string
-            Dim javaNewValue As String = propertyValue
+            Dim newValue As String = propertyValue
 
             'Quote values that needs to be quoted
-            If javaNewValue.IsNullOrEmpty Then
+            If newValue.IsNullOrEmpty Then
                 ' An empty value is sent as an empty quoted string, so the attribute is cleared
                 ' rather than dropped.
-                javaNewValue = """"""
+                newValue = """"""
             Else
-                If javaNewValue.Contains(" ") OrElse
-                   javaNewValue.Contains(".") OrElse
+                If newValue.Contains(" ") OrElse
+                   newValue.Contains(".") OrElse
                    forceQuotes Then
-                    javaNewValue = """" & javaNewValue & """"
+                    newValue = """" & newValue & """"
                 End If
             End If
-            'construct the final version of the javaNewValue
-            If javaAttributeName = String.Empty Then
+            'construct the final version of the newValue
+            If attributeName = String.Empty Then
                 ' An empty mapped attribute name writes the value without a key, as in "GPO 1
                 ' value".
-                myReturn &= String.Format(" {0}", javaNewValue)
+                myReturn &= String.Format(" {0}", newValue)
             Else
-                myReturn &= String.Format(" {0}:{1}", javaAttributeName, javaNewValue)
+                myReturn &= String.Format(" {0}:{1}", attributeName, newValue)
             End If
         End If
 
@@ -249,9 +249,9 @@ Public MustInherit Class LwrpElement
             If itemOne.GetType Is itemTwo.GetType Then
                 Dim myType = itemOne.GetType
                 Dim myHasEveryAttributeChanged = True
-                For Each javaPropertyInfo In myType.GetProperties
-                    Dim outGoingToStringValue = javaPropertyInfo.GetValue(itemOne, Nothing).ToString
-                    Dim incomingToStringValue = javaPropertyInfo.GetValue(itemTwo, Nothing).ToString
+                For Each propertyInfo In myType.GetProperties
+                    Dim outGoingToStringValue = propertyInfo.GetValue(itemOne, Nothing).ToString
+                    Dim incomingToStringValue = propertyInfo.GetValue(itemTwo, Nothing).ToString
                     myHasEveryAttributeChanged = myHasEveryAttributeChanged AndAlso outGoingToStringValue = incomingToStringValue
                 Next
                 myReturn = myHasEveryAttributeChanged
@@ -372,11 +372,11 @@ Public MustInherit Class LwrpIndexedElement
         ' separately.
         Dim myReturn As New List(Of String)
         Dim myPropChanged = False
-        Dim javaCleanString As String
-        javaCleanString = Lwcp.LwcpMessageProperty.CleanString(value)
+        Dim cleaned As String
+        cleaned = Lwcp.LwcpMessageProperty.CleanString(value)
         If String.Equals(propertyName, "PortId", StringComparison.OrdinalIgnoreCase) Then
-            If Me.PortId <> javaCleanString Then
-                Me.PortId = javaCleanString
+            If Me.PortId <> cleaned Then
+                Me.PortId = cleaned
                 myPropChanged = True
             End If
         End If

@@ -147,8 +147,8 @@ Public Class LwrpIndexedElementList(Of T As {New, ILwrpIndexedElement})
     Public Overloads Shared Function ToString(source As LwrpIndexedElementList(Of T)) As String
         Dim myReturn As String = ""
         ' Each element's ToString ends with CRLF, so the result has one line per element.
-        For Each javaTarget As T In source
-            myReturn &= javaTarget.ToString
+        For Each element As T In source
+            myReturn &= element.ToString
         Next
         Return myReturn
     End Function

@@ -490,7 +490,7 @@ Friend Class ServerConnectionManager
         Dim newClient As SapClient = Nothing
         Disconnect()
 
-        newClient = New SapClient(ip, 9600, Nothing)
+        newClient = New SapClient(ip, File.MasterSettings.DEFAULT_SAP_PORT, Nothing)
         If m_ThreadLocker.TryEnterWriteLock(Timeout.Infinite) Then
             m_Connection = newClient
             m_PingResponseTimer.Enabled = False

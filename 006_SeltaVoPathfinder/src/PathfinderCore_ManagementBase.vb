@@ -25,7 +25,7 @@ Public MustInherit Class PathfinderCore_ManagementBase
     <ValueArgument(GetType(String), "h"c, LongName:="home", Description:="Address of home, the core server that started this process.")>
     Protected m_HomeAddress As String = "127.0.0.1"
     <ValueArgument(GetType(Integer), "p"c, LongName:="port", Description:="SAP port of home.")>
-    Protected m_HomePort As Integer = 9600
+    Protected m_HomePort As Integer = File.MasterSettings.DEFAULT_SAP_PORT
     <ValueArgument(GetType(String), "u"c, LongName:="user", Description:="User to log in to home with; no login when empty.")>
     Protected m_UserName As String = String.Empty
     <ValueArgument(GetType(String), "w"c, LongName:="password", Description:="Password of that user.")>

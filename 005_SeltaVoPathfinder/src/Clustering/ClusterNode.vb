@@ -87,7 +87,7 @@ Namespace Clustering
 
                 m_AxiaEndpoint = finalAxiaEp
                 m_NextAttempt = m_AxiaEndpoint
-                m_OfficeEndpoint = New IPEndPoint(IPAddress.Any, 9600)
+                m_OfficeEndpoint = New IPEndPoint(IPAddress.Any, MasterSettings.DEFAULT_SAP_PORT)
 
                 m_NodeName = nodeName
 
@@ -307,7 +307,7 @@ Namespace Clustering
         <SapProperty(SapPropertyAttribute.ReadWriteAbilitys.RO, SapPropertyAttribute.SyntaxTypes.TXT)>
         Public ReadOnly Property OfficeEndpoint As IPEndPoint
             Get
-                Dim retVal As New IPEndPoint(IPAddress.Any, 9600)
+                Dim retVal As New IPEndPoint(IPAddress.Any, MasterSettings.DEFAULT_SAP_PORT)
                 Dim tempIp As IPAddress
                 Dim isLocalNode As Boolean = IsLocal
 
@@ -317,9 +317,9 @@ Namespace Clustering
 
                     If m_OfficeEndpoint.Address.Equals(IPAddress.Any) = True Then
                         If isLocalNode = True AndAlso IPAddress.TryParse(MasterSettings.OfficeIp, tempIp) = True Then
-                            retVal = New IPEndPoint(tempIp, 9600)
+                            retVal = New IPEndPoint(tempIp, MasterSettings.DEFAULT_SAP_PORT)
                         Else
-                            retVal = New IPEndPoint(IPAddress.Any, 9600)
+                            retVal = New IPEndPoint(IPAddress.Any, MasterSettings.DEFAULT_SAP_PORT)
                         End If
 
                     Else

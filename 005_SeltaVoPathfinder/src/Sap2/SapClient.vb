@@ -108,7 +108,7 @@ Public Class SapClient
 
     End Sub
 
-    Public Sub New(ByVal remoteIpAddress As IPAddress, Optional ByVal remotePort As Int32 = 9600, Optional ByVal settings As SapProtocolSettings = Nothing)
+    Public Sub New(ByVal remoteIpAddress As IPAddress, Optional ByVal remotePort As Int32 = File.MasterSettings.DEFAULT_SAP_PORT, Optional ByVal settings As SapProtocolSettings = Nothing)
         Me.New(New Net.Tcp.TcpClient(Nothing, 0, remoteIpAddress, remotePort), settings)
     End Sub
 #End Region

@@ -213,7 +213,7 @@ Namespace Internal.Routing
             With oOutPath
                 .ConnectionType = PathIO.ConnectionTypes.tcp
                 .ControlPortHostIp = "127.0.0.1"
-                .ControlPort = 9600
+                .ControlPort = File.MasterSettings.DEFAULT_SAP_PORT
                 .Direction = PathIO.PathIODirectionType.dst
                 .Level = routerId
                 .HostIOID = ioId

@@ -246,18 +246,18 @@ Public Class PathfinderCore
         End If
     End Sub
     Public Function GetPrimaryListeningPort() As Integer
-        Dim values = 9600
+        Dim port = File.MasterSettings.DEFAULT_SAP_PORT
         For Each listener As ISapListener In m_Listeners
             Dim tcp = TryCast(listener, SapTcpListener)
             If tcp IsNot Nothing Then
-                Dim vals = tcp.EndpointId.Split(":"c)
-                If vals.Length = 2 Then
-                    If Not Int32.TryParse(vals(1), values) Then values = 9600
+                Dim parts = tcp.EndpointId.Split(":"c)
+                If parts.Length = 2 Then
+                    If Not Int32.TryParse(parts(1), port) Then port = File.MasterSettings.DEFAULT_SAP_PORT
                 End If
                 Exit For
             End If
         Next
-        Return values
+        Return port
     End Function
 
 #End Region

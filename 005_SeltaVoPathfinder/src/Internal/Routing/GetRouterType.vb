@@ -9,39 +9,39 @@ Namespace Internal.Routing
         Public Function GetRouterTypeFromInteger(router As Integer) As RouterTypes
 
             Select Case router
-                Case 10010
+                Case RouterTypes.AxiaAudio
                     Return RouterTypes.AxiaAudio
-                Case 10011
+                Case RouterTypes.AxiaGPIO
                     Return RouterTypes.AxiaGPIO
-                Case 10012
+                Case RouterTypes.AxiaMpeg
                     Return RouterTypes.AxiaMpeg
-                Case 1
+                Case RouterTypes.VideoQuipDS1224
                     Return RouterTypes.VideoQuipDS1224
-                Case 2
+                Case RouterTypes.ZSystems64
                     Return RouterTypes.ZSystems64
-                Case 3
+                Case RouterTypes.ZSystems128
                     Return RouterTypes.ZSystems128
-                Case 4
+                Case RouterTypes.Sigma
                     Return RouterTypes.Sigma
-                Case 7
+                Case RouterTypes.NTI
                     Return RouterTypes.NTI
-                Case 8
+                Case RouterTypes.SAPort
                     Return RouterTypes.SAPort
-                Case 9
+                Case RouterTypes.XIAudio
                     Return RouterTypes.XIAudio
-                Case 10
+                Case RouterTypes.PFRemote
                     Return RouterTypes.PFRemote
-                Case 11
+                Case RouterTypes.PFRemoteGPIOPort
                     Return RouterTypes.PFRemoteGPIOPort
-                Case 12
+                Case RouterTypes.PFRemoteGPIOPin
                     Return RouterTypes.PFRemoteGPIOPin
-                Case 13
+                Case RouterTypes.Evertz
                     Return RouterTypes.Evertz
-                Case 998
+                Case RouterTypes.Gateway
                     Return RouterTypes.Gateway
-                Case 999
+                Case RouterTypes.Virtual
                     Return RouterTypes.Virtual
-                Case 99999
+                Case RouterTypes.Unknown
                     Return RouterTypes.Unknown
                 Case Else
                     Return RouterTypes.Unknown

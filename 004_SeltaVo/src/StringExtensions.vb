@@ -4,8 +4,7 @@ Public Module StringExtensions
     <Diagnostics.DebuggerStepThrough()>
     <System.Runtime.CompilerServices.Extension()>
     Public Function IsNullOrEmpty(target As String) As Boolean
-        Dim l_Result As Boolean = String.IsNullOrEmpty(target)
-        Return l_Result
+        Return String.IsNullOrEmpty(target)
     End Function
 
 	<Diagnostics.DebuggerStepThrough()>

@@ -123,8 +123,7 @@ Public Class PollCommandItem : Implements INotifyPropertyChanged
     Private Shared Function ComputeAverageUpdateDelay(ByVal item As PollCommandItem) As TimeSpan
         If item.PollCount >= item.UpdateCount Then
             Dim newDelay = item.LastUpdated - item.LastPolled
-            Dim result = If(item.AverageUpdateDelay = TimeSpan.MaxValue, newDelay, TimeSpan.FromMilliseconds((item.AverageUpdateDelay + newDelay).TotalMilliseconds / 2.0))
-            Return result
+            Return If(item.AverageUpdateDelay = TimeSpan.MaxValue, newDelay, TimeSpan.FromMilliseconds((item.AverageUpdateDelay + newDelay).TotalMilliseconds / 2.0))
         Else
             Return item.AverageUpdateDelay
         End If

@@ -11,8 +11,7 @@ Public Module StringCleaning
     ''' <returns>a new ID (String) - All invalid chars will be replaced with '_'</returns>
     Public Function ConvertIdNoSpecialChars(originalId As String) As String
         ' \W matches any non-word character, so "my-id.1" becomes "my_id_1".
-        Dim cleanId = Regex.Replace(originalId, "[\W]", "_", RegexOptions.CultureInvariant Or RegexOptions.IgnoreCase)
-        Return cleanId
+        Return Regex.Replace(originalId, "[\W]", "_", RegexOptions.CultureInvariant Or RegexOptions.IgnoreCase)
     End Function
 
     ''' <summary>

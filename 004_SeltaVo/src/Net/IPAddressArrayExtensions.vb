@@ -10,8 +10,7 @@ Namespace Net
         Dim l_Selection = From l_Item In If(addressList, New IPAddress() {}) Where l_Item.AddressFamily = AddressFamily.InterNetwork Select l_Item
         ' Only IPv4 entries are considered. Nothing, an empty array, or an array holding only IPv6
         ' addresses all return IPAddress.Any.
-        Dim l_Result As IPAddress = If(addressList IsNot Nothing AndAlso l_Selection.Count > 0, l_Selection.First, IPAddress.Any)
-        Return l_Result
+        Return If(addressList IsNot Nothing AndAlso l_Selection.Count > 0, l_Selection.First, IPAddress.Any)
     End Function
 End Module
 End Namespace

@@ -350,13 +350,13 @@ Public MustInherit Class LwcpMessageBase
         Dim result = New List(Of T)
         ' Splitting with None keeps a trailing empty element when the chunk ends in CRLF, and that
         ' element is skipped below.
-        Dim lines As String() = messages.Split(New String() {CStr(vbCr & vbLf)}, StringSplitOptions.None)
+        Dim lines As String() = messages.Split(New String() {vbCrLf}, StringSplitOptions.None)
         Dim max As Integer = lines.Length
         Dim cnt As Integer = 0
 
         Dim begEncapPointers As New List(Of Integer)
         Dim endEncapPointers As New List(Of Integer)
-        Dim isLast As Boolean = messages.EndsWith(CStr(vbCrLf))
+        Dim isLast As Boolean = messages.EndsWith(vbCrLf)
 
         For Each line In lines
 
@@ -734,8 +734,8 @@ Public Class ParsingLeftover
         ' to it. AddLine("set a", False) then AddLine(".b x", True) leaves one entry, "set a.b x"
         ' plus CRLF, with CurrentLength 11.
         If (isComplete AndAlso
-            Not line.EndsWith(CStr(vbCrLf))) Then
-            totalLine = line & CStr(vbCrLf)
+            Not line.EndsWith(vbCrLf)) Then
+            totalLine = line & vbCrLf
         Else
             totalLine = line
         End If

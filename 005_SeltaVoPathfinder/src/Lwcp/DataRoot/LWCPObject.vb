@@ -339,8 +339,7 @@ Namespace Lwcp.DataRoot
         End Function
 
         Public Function GetProperty(ByVal name As String) As ILwcpMessageProperty Implements ILwcpMessageObject.GetProperty
-            Dim RetVal = Me.GetProperties.GetPropertyByName(name)
-            Return RetVal
+            Return Me.GetProperties.GetPropertyByName(name)
         End Function
 
 #End Region

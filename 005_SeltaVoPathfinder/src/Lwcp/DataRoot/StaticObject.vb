@@ -79,8 +79,7 @@ Namespace Lwcp.DataRoot
                 ' The name part comes from the runtime type, so a subclass reports its own class
                 ' name and only the Id is stored. For a VMODE with Id "2" this builds the full
                 ' name from "VMODE" and "2".
-                Dim returnFullName As LwcpMessageObjectFullName = New LwcpMessageObjectFullName(Me.GetType().Name, Me.Id)
-                Return returnFullName
+                Return New LwcpMessageObjectFullName(Me.GetType().Name, Me.Id)
             End Get
             Set(value As LwcpMessageObjectFullName)
                 ' Only the Id of the incoming value is kept; its name part is dropped because the
@@ -112,8 +111,7 @@ Namespace Lwcp.DataRoot
             Get
                 ' Always the runtime type name. The setter below discards its value, so Name
                 ' cannot be changed through this property.
-                Dim objectName As String = Me.GetType().Name
-                Return objectName
+                Return Me.GetType().Name
             End Get
             Set(value As String)
             End Set

@@ -131,8 +131,7 @@ Public Class RtpPacket
 
     Protected Shared Function CSRC_Count_FromByte(ByVal source As Byte) As Byte
         Dim c As Byte = 15
-        Dim result As Byte = CType(source And c, Byte)
-        Return result
+        Return source And c
     End Function
 
     Protected Shared Function Marker_FromByte(ByVal source As Byte) As Boolean
@@ -141,8 +140,7 @@ Public Class RtpPacket
 
     Protected Shared Function PayloadType_FromByte(ByVal source As Byte) As Byte
         Dim c As Byte = 127
-        Dim result As Byte = CType(source And c, Byte)
-        Return result
+        Return source And c
     End Function
 
 End Class

@@ -187,8 +187,7 @@ Public Class SapLookupReferenceBucket(Of T)
     End Function
 
     Public Overrides Function SetPropertyValueByName(ByVal PropertyName As String, ByVal value As String) As System.Collections.Generic.List(Of String)
-        Dim ReturnValue As List(Of String) = New List(Of String)
-        Return ReturnValue
+        Return New List(Of String)
     End Function
 
     Public Overrides Function GetPropertyValueByName(ByVal PropertyName As String) As Object

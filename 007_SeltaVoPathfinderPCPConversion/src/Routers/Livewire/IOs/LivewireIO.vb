@@ -275,7 +275,7 @@ Namespace Routers.Livewire.IOs
                         lwrpIoName = Name.Substring(7).Trim()
                         Dim intCh As Integer
                         If Integer.TryParse(lwrpIoName, intCh) Then
-                            lwrpIoPath = $"{lwrpRoot}{SapMessage.GetObjectSeparator}FaCH{LwcpMessageBase.GetIdSeparator}{lwrpIoName.ToString}"
+                            lwrpIoPath = $"{lwrpRoot}{SapMessage.GetObjectSeparator}FaCH{LwcpMessageBase.GetIdSeparator}{lwrpIoName}"
                         End If
                     End If
                     If lwrpIoPath <> String.Empty Then retMsg = New SapMessage(SapMessage.Operations.Sub, lwrpIoPath, New List(Of String), New List(Of SapMessageSystemItem))

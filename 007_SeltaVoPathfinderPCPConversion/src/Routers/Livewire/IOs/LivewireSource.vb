@@ -214,9 +214,7 @@ Namespace Routers.Livewire.IOs
 
             ' Shared so a channel can be worked out from any address string without an IO
             ' instance.
-            Dim returnValue As Integer = LivewireStream.GetChannel(streamAddress)
-
-            Return returnValue
+            Return LivewireStream.GetChannel(streamAddress)
 
         End Function
 

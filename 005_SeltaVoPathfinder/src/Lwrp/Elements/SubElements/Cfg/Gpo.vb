@@ -111,8 +111,7 @@ Namespace Lwrp.Elements.SubElements.Cfg
         Public Overrides ReadOnly Property FriendlyName As String
             Get
                 ' For example, Name "Studio" gives "Studio GPO", and an empty Name gives " GPO".
-                Dim RetVal As String = String.Concat(Name, " GPO")
-                Return RetVal
+                Return String.Concat(Name, " GPO")
             End Get
         End Property
 

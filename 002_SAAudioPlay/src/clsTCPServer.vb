@@ -108,10 +108,10 @@ Class clsTCPServer
                 ' The client ID is the connect time as 14 digits (24-hour clock) with a running
                 ' connection number appended, so no two clients share an ID. CLng then turns this
                 ' digit string into the Long ID.
-                Dim lngID As String = Format(Now, "yyyyMMddHHmmss")
+                Dim strID As String = Format(Now, "yyyyMMddHHmmss")
                 intConnections = intConnections Mod 9999 + 1
-                lngID = lngID & intConnections.ToString
-                client.SocketID = CLng(lngID)
+                strID = strID & intConnections.ToString
+                client.SocketID = CLng(strID)
                 collClients.Add(client)
                 ' The receive thread starts only now, so the first data is framed, carries the
                 ' ID and can be answered.

@@ -54,8 +54,7 @@ Namespace Lwcp
         End Function
 
         Public Shared Overloads Function ToString(ByVal source As LwcpMessageObject) As String
-            Dim stringBuilder As String = source.FullName.ToString
-            Return stringBuilder
+            Return source.FullName.ToString
         End Function
 
         ''' <summary>

@@ -16,7 +16,7 @@ Public Class LwcpDevice
 End Class
 
 ''' <summary>
-''' 005 part 5: the LWCP interpreter against the engine stand-in (stubs/Engine, LWCP on 127.0.10.1,
+''' The LWCP interpreter against the engine stand-in (stubs/Engine, LWCP on 127.0.10.1,
 ''' ports 19400-19499). Part of PathfinderSapTests, which owns the process-wide data directory.
 ''' </summary>
 Partial Public Class PathfinderSapTests

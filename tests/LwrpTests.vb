@@ -54,7 +54,7 @@ Public Class LwrpDevice
 End Class
 
 ''' <summary>
-''' 005 part 4: the LWRP device interpreter against the engine stand-in as an LWRP device (127.0.9.x),
+''' The LWRP device interpreter against the engine stand-in as an LWRP device (127.0.9.x),
 ''' reached over SAP through the core server. Part of PathfinderSapTests (process-wide data directory).
 ''' </summary>
 Partial Public Class PathfinderSapTests

@@ -9,7 +9,7 @@ Imports SeltaVo.Pathfinder.Net.Rudp.CMessage2
 Imports SeltaVo.Pathfinder.Sap2
 
 ''' <summary>
-''' The multicast GPIO process (006) run from its Main against the home stand-in, one test a job.
+''' The multicast GPIO process (006) run from its Main against the home stand-in, one test a behaviour.
 ''' Multicast stays on this machine: .ci/run routes 239.192.0.0/16 to the loopback device. Main
 ''' keeps one process-wide instance, so these tests run one after another (one class); home's core
 ''' server keeps its data in the process-wide data directory, so they share a collection with 005's.
@@ -116,7 +116,7 @@ Public Class MulticastGpioTests
     End Function
 
     <Fact>
-    Public Sub Job1_StartsConnectsAndAcknowledgesTheManagerInit()
+    Public Sub StartsConnectsAndAcknowledgesTheManagerInit()
         Using run As New Run("-u", "mgpio", "/password=pw")
             Assert.Contains("login mgpio pw", run.Home.Log)
             Assert.NotNull(run.Ack)
@@ -127,7 +127,7 @@ Public Class MulticastGpioTests
     End Sub
 
     <Fact>
-    Public Sub Job2_InterpreterAndPortAppearInTheTree()
+    Public Sub InterpreterAndPortAppearInTheTree()
         Using run As New Run()
             run.InitChannelOne("239.192.66.2")
             run.Home.Send("get " & sm_Gpi1)
@@ -136,7 +136,7 @@ Public Class MulticastGpioTests
     End Sub
 
     <Fact>
-    Public Sub Job3_ConsoleMessageChangesPinsAndHomeSeesIt()
+    Public Sub ConsoleMessageChangesPinsAndHomeSeesIt()
         Using run As New Run(), console As New Console("239.192.66.3")
             run.InitChannelOne("239.192.66.3")
             run.Subscribe(sm_Gpi1)
@@ -146,7 +146,7 @@ Public Class MulticastGpioTests
     End Sub
 
     <Fact>
-    Public Sub Job4_HomeSetsGpoAndAWrniGoesOut()
+    Public Sub HomeSetsGpoAndAWrniGoesOut()
         Using run As New Run(), node As New Console("239.192.66.4")
             run.InitChannelOne("239.192.66.4")
             run.Home.Send("set " & sm_Gpo1 & " PinStates=""hhlhh""")
@@ -160,7 +160,7 @@ Public Class MulticastGpioTests
     End Sub
 
     <Fact>
-    Public Sub Job5_ReadGetsAnIndiReplyPerPin()
+    Public Sub ReadGetsAnIndiReplyPerPin()
         Using run As New Run(), console As New Console("239.192.66.5")
             run.InitChannelOne("239.192.66.5")
             Dim mid As New CMessage2Item With {.ItemTag = {&HFF, &HFF, &HFF, &HFF}, .DataType = ItemDataTypes.QWord, .Data = {0, 0, 0, 0, 0, 0, 0, 7}}
@@ -178,7 +178,7 @@ Public Class MulticastGpioTests
     End Sub
 
     <Fact>
-    Public Sub Job6_PulseSetsThePinAndSetsItBack()
+    Public Sub PulseSetsThePinAndSetsItBack()
         Using run As New Run(), console As New Console("239.192.66.6")
             run.InitChannelOne("239.192.66.6")
             run.Subscribe(sm_Gpo1)
@@ -207,7 +207,7 @@ Public Class MulticastGpioTests
     End Sub
 
     <Fact>
-    Public Sub Job7_ShutdownReleasesMainWithItsExitCode()
+    Public Sub ShutdownReleasesMainWithItsExitCode()
         Using run As New Run()
             MulticastGpioManagement.Shutdown()
             Assert.True(run.Main.Join(sm_Wait))

@@ -9,7 +9,7 @@ Imports SeltaVo.Pathfinder.Net.Rudp.CMessage2
 Imports SeltaVo.Pathfinder.Serial
 
 ''' <summary>
-''' 005 part 6: stacking events, the serial port client, the RUDP codec, the UDP listener, the
+''' Stacking events, the serial port client, the RUDP codec, the UDP listener, the
 ''' process objects, the routing model and the poll timer (own ports 19500-19599, own temp folders).
 ''' </summary>
 Public Class PathfinderPartsTests
@@ -82,7 +82,7 @@ Public Class PathfinderPartsTests
     End Function
 
     <Fact>
-    Public Sub Job1_StackingEventGroupRoundTripsThroughFileCopyPasteAndDelayText()
+    Public Sub StackingEventGroupRoundTripsThroughFileCopyPasteAndDelayText()
         Dim file As String = Path.Combine(TempDir(), "group.xml")
         IO.File.WriteAllText(file, GroupXml)
         Dim group As StackingEventGroup = StackingEventGroup.Ingest_FromFile(New FileInfo(file))
@@ -119,7 +119,7 @@ Public Class PathfinderPartsTests
     End Sub
 
     <Fact>
-    Public Sub Job2_SerialPortClientSendsAndReceivesOverAPseudoTerminalPair()
+    Public Sub SerialPortClientSendsAndReceivesOverAPseudoTerminalPair()
         mono_dllmap_insert(IntPtr.Zero, "MonoPosixHelper", "set_signal", "libMonoPosixHelper.so", "is_baud_rate_legal")
         Dim dir As String = TempDir()
         Dim a As String = Path.Combine(dir, "a"), b As String = Path.Combine(dir, "b")
@@ -154,7 +154,7 @@ Public Class PathfinderPartsTests
     End Sub
 
     <Fact>
-    Public Sub Job3_RudpPacketWithCMessage2RoundTrips()
+    Public Sub RudpPacketWithCMessage2RoundTrips()
         Dim message As New CMessage2 With {.MessageTag = Text.Encoding.ASCII.GetBytes("INDI")}
         message.Items.Add(CMessage2Item.GetCMessage2Item({0, 1, 2, 3}, CUInt(&H1020304)))
         message.Items.Add(CMessage2Item.GetCMessage2Item(Text.Encoding.ASCII.GetBytes("NAME"), CULng(&H1122334455667788UL)))
@@ -172,7 +172,7 @@ Public Class PathfinderPartsTests
     End Sub
 
     <Fact>
-    Public Sub Job4_UdpListenerReceivesADatagram()
+    Public Sub UdpListenerReceivesADatagram()
         Dim listener As New Net.Udp.UdpListener(19501)
         Dim received As Byte() = Nothing
         AddHandler listener.BytesRx, Sub(s, e) received = e.Bytes
@@ -191,7 +191,7 @@ Public Class PathfinderPartsTests
     End Sub
 
     <Fact>
-    Public Sub Job5_ProcessStartsAndEndsItsBinaryAndInternalProcessAsksItsHost()
+    Public Sub ProcessStartsAndEndsItsBinaryAndInternalProcessAsksItsHost()
         Dim pidFile As String = Path.Combine(TempDir(), "pid")
         Dim binary As New SeltaVo.Pathfinder.Diagnostics.Process("/bin/sh", String.Format("-c ""echo $$ > {0}; exec sleep 30""", pidFile))
         Assert.Equal(New List(Of String) From {"Active"}, binary.SetPropertyValueByName("Active", "True"))
@@ -216,7 +216,7 @@ Public Class PathfinderPartsTests
     End Sub
 
     <Fact>
-    Public Sub Job6_RoutingDestinationFollowsARouteBetweenVirtualPaths()
+    Public Sub RoutingDestinationFollowsARouteBetweenVirtualPaths()
         Dim source As New RoutingSource()
         Dim sourcePath As PathIO = RoutingSource.CreateVirtualSourcePath("3", "7")
         Assert.Equal("tcp://127.0.0.1:9600?l=3&d=src&i=7&t=Virtual", sourcePath.ToString())
@@ -239,7 +239,7 @@ Public Class PathfinderPartsTests
     End Sub
 
     <Fact>
-    Public Sub Job7_PollCommandTimerSendsOnTimeAndStopsWhenRemoved()
+    Public Sub PollCommandTimerSendsOnTimeAndStopsWhenRemoved()
         Dim timer As New PollCommandTimer()
         Dim item As New PollCommandItem("VER", TimeSpan.FromMilliseconds(100))
         Dim sent As New Concurrent.ConcurrentQueue(Of DateTime)

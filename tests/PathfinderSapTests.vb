@@ -6,7 +6,7 @@ Imports SeltaVo.Pathfinder.Sap2.InternalSap
 Imports SeltaVo.Pathfinder.Sap2.SapUsers
 
 ''' <summary>
-''' 005 part 1: a SapInterpreter with the Devices and Users managers at its root, fed through the
+''' A SapInterpreter with the Devices and Users managers at its root, fed through the
 ''' in-process SAP link (SapInternalListener / SapInternalClient).
 ''' </summary>
 <Collection("PathfinderCore data directory")>

@@ -4,7 +4,7 @@ Imports Mono.Data.Sqlite
 Imports SeltaVo.Pathfinder
 
 ''' <summary>
-''' 005 part 3: users, passwords, path security and the SQLite store, run against the core
+''' Users, passwords, path security and the SQLite store, run against the core
 ''' server's start in its own process (mono PathfinderCoreServer.exe 127.0.0.1:port folder), each
 ''' test on its own port and data folder. Part of PathfinderSapTests for its line client.
 ''' </summary>

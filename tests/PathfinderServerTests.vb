@@ -6,7 +6,7 @@ Imports SeltaVo.Pathfinder.DeviceManagement.Devices.TORVAVO
 Imports SeltaVo.Pathfinder.Sap2
 
 ''' <summary>
-''' 005 part 2: the core server's start (PathfinderCoreServer) on a loopback port, talked to over TCP.
+''' The core server's start (PathfinderCoreServer) on a loopback port, talked to over TCP.
 ''' Part of PathfinderSapTests, so both share the process-wide data directory and never run at once.
 ''' </summary>
 Partial Public Class PathfinderSapTests

@@ -4,7 +4,7 @@ Imports System.Net.Sockets
 Imports SeltaVo.Pathfinder.PcpComConversion
 
 ''' <summary>
-''' 001 (issue 15): the PcpConnector as its COM host drives it. The connector always dials port
+''' 001: the PcpConnector as its COM host drives it. The connector always dials port
 ''' 9600, so each test has its own loopback addresses 127.0.197.x; a server there is a TCP listener
 ''' that accepts (the connector's login gets no answer), an address with none refuses.
 ''' </summary>

@@ -106,7 +106,7 @@ End Class
 
 ''' <summary>
 ''' The core server (its own process) with the routing-server stand-in and two users, and the
-''' emulator started as its start does, logged in as op; shared by the PCP job tests.
+''' emulator started as its start does, logged in as op; shared by PcpEmulatorTests.
 ''' </summary>
 Public Class PcpEmulatorFixture
     Implements IDisposable
@@ -284,7 +284,7 @@ Public Class PcpTestClient
 End Class
 
 ''' <summary>
-''' Issue 14's jobs, each run with PCP clients against the started emulator.
+''' The PCP commands, each run with PCP clients against the started emulator.
 ''' </summary>
 Public Class PcpEmulatorTests
     Implements IClassFixture(Of PcpEmulatorFixture)

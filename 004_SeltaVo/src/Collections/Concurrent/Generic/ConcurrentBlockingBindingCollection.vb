@@ -17,7 +17,7 @@ Namespace Collections.Concurrent.Generic
     ''' </summary>
     <Serializable()> _
     <System.Security.Permissions.HostProtection(System.Security.Permissions.SecurityAction.LinkDemand, SharedState:=True)> _
-    Public Class ConcurrentBindingCollectionA(Of T)
+    Public Class ConcurrentBlockingBindingCollection(Of T)
 
         Inherits BlockingCollection(Of T)
         Implements IConcurrentCollection, IConcurrentBindingCollection, IConcurrentCollection(Of T), IConcurrentBindingCollection(Of T)

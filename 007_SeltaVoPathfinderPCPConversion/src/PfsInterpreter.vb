@@ -744,7 +744,7 @@ Public Class PfsInterpreter
     End Sub
 
     Private Shared Function IsRemoval(message As SapMessage) As Boolean
-        Return String.Equals(message.Operation, SapMessage.Operations.Del, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(message.Operation, "led", StringComparison.OrdinalIgnoreCase)
+        Return String.Equals(message.Operation, SapMessage.Operations.Del, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(message.Operation, SapMessage.Operations.Led, StringComparison.OrdinalIgnoreCase)
     End Function
 
     Private Sub OnRouterDefinitionChanged(sender As Object, e As RouterDefinitionChangedEventArgs)

@@ -371,6 +371,19 @@ Namespace Lwcp.DataRoot
         End Sub
 
 #Region " Shared Methods "
+        ''' <summary>
+        ''' The indexer's value at the segment's number; Nothing when the segment is not a number
+        ''' or the indexer has no item there.
+        ''' </summary>
+        Private Shared Function GetIndexedValue(indexer As System.Reflection.PropertyInfo, target As Object, segment As String) As Object
+            Dim index As Integer
+            If Not Integer.TryParse(segment, index) Then Return Nothing
+            Try
+                Return indexer.GetValue(target, {index})
+            Catch ex As System.Reflection.TargetInvocationException
+                Return Nothing
+            End Try
+        End Function
 
         ''' <summary>
         ''' Resolves a dotted path by reflection. Each segment is a public property name or, failing
@@ -417,16 +430,7 @@ Namespace Lwcp.DataRoot
                         If Not hasIndexer Then
                             currentObject = targetProperty.GetValue(currentObject, {})
                         Else
-                            Dim index As Integer
-                            If Integer.TryParse(proName, index) Then
-                                Try
-                                    currentObject = targetProperty.GetValue(currentObject, {index})
-                                Catch ex As System.Reflection.TargetInvocationException
-                                    currentObject = Nothing
-                                End Try
-                            Else
-                                currentObject = Nothing
-                            End If
+                            currentObject = GetIndexedValue(targetProperty, currentObject, proName)
                         End If
 
                         If currentObject Is Nothing Then
@@ -495,16 +499,7 @@ Namespace Lwcp.DataRoot
                         If Not hasIndexer Then
                             currentObject = targetProperty.GetValue(currentObject, {})
                         Else
-                            Dim index As Integer
-                            If Integer.TryParse(proName, index) Then
-                                Try
-                                    currentObject = targetProperty.GetValue(currentObject, {index})
-                                Catch ex As System.Reflection.TargetInvocationException
-                                    currentObject = Nothing
-                                End Try
-                            Else
-                                currentObject = Nothing
-                            End If
+                            currentObject = GetIndexedValue(targetProperty, currentObject, proName)
 
                             currentLwcpObject = TryCast(currentObject, LwcpObject)
 

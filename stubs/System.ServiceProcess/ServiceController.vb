@@ -59,22 +59,22 @@ Namespace System.ServiceProcess
         End Sub
 
         Public Sub [Stop]()
-            Dim intPID As Integer = GetProcessID()
-            If intPID <= 0 Then
-                Throw New InvalidOperationException("Service " & strServiceName & " is not running")
-            End If
-            kill(intPID, SIGTERM)
+            Signal(SIGTERM)
         End Sub
 
         ''' <summary>
         ''' mono-service resumes a paused service on SIGUSR2.
         ''' </summary>
         Public Sub [Continue]()
+            Signal(SIGUSR2)
+        End Sub
+
+        Private Sub Signal(ByVal sig As Integer)
             Dim intPID As Integer = GetProcessID()
             If intPID <= 0 Then
                 Throw New InvalidOperationException("Service " & strServiceName & " is not running")
             End If
-            kill(intPID, SIGUSR2)
+            kill(intPID, sig)
         End Sub
 
         Private Function GetCommand() As String

@@ -16,7 +16,7 @@ Imports SeltaVo.Pathfinder.Sap2
 ''' </summary>
 <Collection("PathfinderCore data directory")>
 Public Class MulticastGpioTests
-    Private Const NODEPORT As Integer = 2060, CONSOLEPORT As Integer = 2055
+    Private Const NODEPORT As Integer = 2055, CONSOLEPORT As Integer = 2060
     Private Shared ReadOnly sm_Wait As TimeSpan = TimeSpan.FromSeconds(5)
     Private Shared ReadOnly sm_DataDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "pf006-" & Guid.NewGuid().ToString("N"))).FullName
     Private Shared ReadOnly sm_Gpo1 As String = HomeStandIn.DataPath(0) & ".MulticastGpioPort#1.Gpo#1"
@@ -42,7 +42,7 @@ Public Class MulticastGpioTests
             Ack = Home.WaitFor(Function(m) m.Operation = "ack", sm_Wait)
         End Sub
 
-        ''' <summary>One interpreter on group:2060 with channel 1, not silent.</summary>
+        ''' <summary>One interpreter on group:2055 with channel 1, not silent.</summary>
         Public Sub InitChannelOne(group As String)
             Home.InitInterpreter(0, group, NODEPORT)
             Home.InitPort(0, 1, False)
@@ -192,7 +192,7 @@ Public Class MulticastGpioTests
 
     <Fact>
     Public Sub GpiSet_GoesOutOnTheConsolesPort()
-        ' Home inits an interpreter for each group:port, the nodes' 2060 and the consoles' 2055.
+        ' Home inits an interpreter for each group:port, the nodes' 2055 and the consoles' 2060.
         Using run As New Run(), consoles As New Console("239.192.66.7", CONSOLEPORT)
             run.InitChannelOne("239.192.66.7")
             run.Home.InitInterpreter(1, "239.192.66.7", CONSOLEPORT)

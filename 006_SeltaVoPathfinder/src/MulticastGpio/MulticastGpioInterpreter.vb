@@ -280,7 +280,7 @@ Namespace MulticastGpio
 
         Private Sub SendToConsole(message As MulticastGpioMessage)
             For Each aClient As MulticastGpioProtocolClient In Me.Clients
-                If aClient.GetRemoteEndpointUri.Port = NODEDPORT Then
+                If aClient.GetRemoteEndpointUri.Port = CONSOLEPORT Then
                     aClient.SubmitCMessage(message.ToCMessage2)
                 End If
             Next
@@ -288,7 +288,7 @@ Namespace MulticastGpio
 
         Private Sub SendToNode(message As MulticastGpioMessage)
             For Each aClient As MulticastGpioProtocolClient In Me.Clients
-                If aClient.GetRemoteEndpointUri.Port = CONSOLEPORT Then
+                If aClient.GetRemoteEndpointUri.Port = NODEDPORT Then
                     aClient.SubmitCMessage(message.ToCMessage2)
                 End If
             Next

@@ -546,7 +546,7 @@ Namespace Lwrp
         ''' <summary>
         ''' Event handler for when a new device name is announced
         ''' </summary>
-        Private Sub LwrpRoot__devNewDeviceName(sender As Object, e As EventArgs) Handles Me._devNewDeviceName
+        Private Sub LwrpRoot__devNewDeviceName(sender As Object, e As EventArgs) Handles m_Ver._devNewDeviceName
             On_devNewDeviceName(m_Ver.DeviceName)
         End Sub
 

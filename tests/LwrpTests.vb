@@ -136,7 +136,11 @@ Partial Public Class PathfinderSapTests
             Sub(port, engine, interpreter)
                 Dim levelOne As Integer = 0
                 AddHandler interpreter.LevelOne_SyncComplete, Sub(s, e) Interlocked.Increment(levelOne)
+                ' The name the device announces in its VER reply reaches the interpreter's listeners.
+                Dim named As New ManualResetEventSlim()
+                AddHandler interpreter._devNewDeviceName, Sub(s, e) named.Set()
                 ConnectAndSync(interpreter)
+                Assert.True(named.Wait(5000))
                 Assert.Equal({"LOGIN secret", "VER"}, engine.ReceivedLines().Take(2))
                 Assert.Subset(New HashSet(Of String)(engine.ReceivedLines()), New HashSet(Of String) From {"IP", "SET", "CFG GPO", "ADD GPO", "ADD GPI", "SRC", "DST"})
                 Assert.Equal(DeviceTypes.axiaxnode_sdi, interpreter.GetDeviceType())
@@ -224,6 +228,14 @@ Partial Public Class PathfinderSapTests
                     Assert.Equal("hlhhh", interpreter.LwrpDataRoot.Gpi.GetItem("1").PinStates)
                 End Using
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub GpioWithNoStateYetTakesASinglePinWrite()
+        Dim gpi As New Lwrp.Elements.Gpi()
+        gpi.PinStates = "l"
+        Assert.Equal("l", gpi.PinStates)
+        Assert.Equal("l", gpi.Pins.Cast(Of Lwrp.Elements.GpioPinState)().Single().PinState)
     End Sub
 
     <Fact>

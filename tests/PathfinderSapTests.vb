@@ -178,6 +178,27 @@ Partial Public Class PathfinderSapTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub InterpreterDisposedTwiceLeavesTheRootItWasGiven()
+        Dim root As New SapServerRoot()
+        Dim devices As New DeviceManager()
+        root.Add(devices)
+        Dim interpreter As New SapInterpreter(root, Nothing, AuthoritativeSource.Any)
+        interpreter.Dispose()
+        interpreter.Dispose()
+        Assert.Same(devices, DirectCast(root, IEnumerable).Cast(Of Object)().Single())
+    End Sub
+
+    <Fact>
+    Public Sub TcpListenerStoppedRightAfterStartIsInactive()
+        For attempt As Integer = 1 To 3
+            Dim listener As New SeltaVo.Pathfinder.Net.Sap2.SapTcpListener(IPAddress.Loopback, FreePort())
+            listener.Start()
+            listener.Stop()
+            Assert.False(listener.Active)
+        Next
+    End Sub
+
     ''' <summary>
     ''' A socket from localAddress to the loopback port; the listener starts listening on its own
     ''' thread, so the first attempts may be refused.

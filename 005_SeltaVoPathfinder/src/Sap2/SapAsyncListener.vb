@@ -264,10 +264,9 @@ Namespace Sap2
             Dim backlog As Integer
             Dim listen As Boolean
             If Me.m_ThreadLocker.TryEnterWriteLock(-1) Then
-                ' The flag is set here too, so the loop runs even if the thread was started
-                ' without Start setting it.
-                Me.m_Listening = True
-                listen = True
+                ' Start sets the flag before it starts this thread. A Stop that came first has
+                ' cleared it again, and the loop does not run.
+                listen = Me.m_Listening
                 backlog = Me.m_Start_Backlog
                 Me.m_ThreadLocker.ExitWriteLock()
             End If

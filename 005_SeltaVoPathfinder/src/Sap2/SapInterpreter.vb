@@ -57,6 +57,7 @@ Namespace Sap2
                     ' Without a supplied root, the interpreter creates and owns a SapServerRoot,
                     ' and disposes it along with itself.
                     m_SapRoot = New SapServerRoot()
+                    m_OwnsSapRoot = True
                 End If
                 cm_Clients = New SapObjectList(Of IProtocolClient)()
                 m_ShortId = String.Empty
@@ -69,8 +70,8 @@ Namespace Sap2
 
         Protected Overrides Sub Dispose(disposing As Boolean)
             ' Assigning Nothing to the WithEvents field detaches all of its Handles handlers
-            ' before the base class is disposed.
-            m_SapRoot.Dispose()
+            ' before the base class is disposed. A root the caller supplied stays the caller's.
+            If m_OwnsSapRoot Then m_SapRoot?.Dispose()
             m_SapRoot = Nothing
             MyBase.Dispose(disposing)
         End Sub
@@ -84,6 +85,7 @@ Namespace Sap2
         ''' </summary>
         ''' <value>The root SAP object.</value>
         Private WithEvents m_SapRoot As ISapRoot
+        Private m_OwnsSapRoot As Boolean
 
 
         Public Overridable ReadOnly Property SapDataRoot() As ISapRoot Implements ISapInterpreter.SapDataRoot

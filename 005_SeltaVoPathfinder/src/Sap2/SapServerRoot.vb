@@ -158,7 +158,14 @@ Namespace Sap2
                             End If
                         End If
 
-                        subobjectAddRemoveList.Add(New SubObjectAddRemoveEventArgs(changingLookup.LookupObject, objectpathList, diversionObject, Nothing))
+                        Dim readdArgs As New SubObjectAddRemoveEventArgs(changingLookup.LookupObject, objectpathList, diversionObject, Nothing)
+                        ' A mount entry keeps its mount point, at the level that makes the object's
+                        ' chain (its ancestors plus itself) a mount entry again.
+                        If changingLookup.MountPointPath <> String.Empty Then
+                            readdArgs.MountPointPath = changingLookup.MountPointPath
+                            readdArgs.MountPointLevel = objectpathList.Count - 1
+                        End If
+                        subobjectAddRemoveList.Add(readdArgs)
 
                     Next
                     ' This raises ObjectPathRemoved for the old paths before the re-add below

@@ -127,7 +127,9 @@ Public MustInherit Class Gpio
             Else
                 rv = proposedPinState
             End If
-        ElseIf currentPinState.Length > 1 OrElse proposedPinState.Length > 1 Then
+        Else
+            ' Position by position, a missing character counting as x, so a write to an empty
+            ' state is taken whole.
             Dim maxLength As Integer = If(currentPinState.Length > proposedPinState.Length, currentPinState.Length, proposedPinState.Length)
             maxLength -= 1
             For ix As Integer = 0 To maxLength

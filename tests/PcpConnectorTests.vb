@@ -155,6 +155,19 @@ Public Class PcpConnectorTests
     End Sub
 
     <Fact>
+    Public Sub FailuresDuringThePause_WaitForThePausedHunt()
+        Using host As New Host
+            host.Connector.AddServerToHunt("127.0.197.10")
+            host.Connector.StartHunting("ann", "pw")
+            Assert.Equal({"Hunt 127.0.197.10", "Hunt Paused"}, host.Take(2))
+            host.Connector.ForceNextHunt()
+            host.Connector.ForceNextHunt()
+            Dim more As String = Nothing
+            Assert.False(host.Events.TryTake(more, 1000), more)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PcpLoginAndRouterList_ComeBackAsMessagesToClient()
         ' The core server with the routing-server stand-in, in its own process, and a user made over SAP.
         Dim here As String = AppDomain.CurrentDomain.BaseDirectory

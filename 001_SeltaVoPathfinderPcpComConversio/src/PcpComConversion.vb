@@ -356,11 +356,11 @@ Friend Class ServerConnectionManager
             m_HuntCount += 1
         End If
 
-        ' Cleared on every path, including when hunting was disabled, so later calls are not
-        ' locked out.
+        ' Cleared by the call that set it, on every path including when hunting was disabled, so
+        ' later calls are not locked out. A call that found a hunt running leaves it set.
         Dim huntAgain = False
         If m_ThreadLocker.TryEnterWriteLock(Timeout.Infinite) Then
-            m_HuntIsRunning = False
+            If Not lCouldNotExitLock Then m_HuntIsRunning = False
             huntAgain = m_HuntRequested AndAlso Not lCouldNotExitLock
             If huntAgain Then m_HuntRequested = False
             m_ThreadLocker.ExitWriteLock()

@@ -113,6 +113,19 @@ Public Class SeltaVoTests
     End Sub
 
     <Fact>
+    Public Sub BindingQueueRemovesTheItemAskedForOnlyFromItsHead()
+        Dim queue As New ConcurrentBindingQueue(Of String)
+        Dim deleted As New List(Of Object)
+        AddHandler queue.CollectionChanged, Sub(s, e) If e.ListChangedType = System.ComponentModel.ListChangedType.ItemDeleted Then deleted.Add(e.ChangedItem)
+        queue.Enqueue("a")
+        queue.Enqueue("b")
+        Assert.False(queue.TryRemove("b"))
+        Assert.True(queue.TryRemove("a"))
+        Assert.Equal({"b"}, queue.ToArray())
+        Assert.Equal({"a"}, deleted)
+    End Sub
+
+    <Fact>
     Public Sub BindingCollectionCancelVetoesAnItemsPropertyChange()
         Dim list As New ConcurrentBindingCollection(Of Gauge)
         Dim g As New Gauge

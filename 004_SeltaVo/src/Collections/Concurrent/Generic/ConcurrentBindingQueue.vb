@@ -423,10 +423,11 @@ Namespace Collections.Concurrent.Generic
             OnCollectionChanging(e)
             If Not e.Cancelled Then
 
-                ' ConcurrentQueue.TryDequeue always takes the head of the queue and writes it into
-                ' item, so the unhook calls and the ItemDeleted event below refer to the element
-                ' actually removed. It returns False when the queue is empty.
-                result = m_ConcurrentQueue.TryDequeue(item)
+                ' A queue gives up only its head, so the item is removed only when it is the head;
+                ' the unhook calls and the ItemDeleted event below then refer to it. False when the
+                ' queue is empty or the item is not at its head.
+                Dim head As T
+                result = m_ConcurrentQueue.TryPeek(head) AndAlso Object.Equals(head, item) AndAlso m_ConcurrentQueue.TryDequeue(item)
                 ' Handlers are detached only when an element was actually removed.
                 If result Then
                     If m_RaiseItemChangedEvents Then

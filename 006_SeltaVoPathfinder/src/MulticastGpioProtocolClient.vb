@@ -59,15 +59,22 @@ Public Class MulticastGpioProtocolClient
         'Do nothing.
     End Sub
     ''' <summary>
+    ''' One generator for all messages: generators made within the same clock tick give the same
+    ''' numbers.
+    ''' </summary>
+    Private Shared ReadOnly sm_Random As New Random
+
+    ''' <summary>
     ''' Wraps the message in a reliable-delivery RUDP packet with a random transaction id. The
     ''' packet is serialized once and queued twice, so both copies carry the same id.
     ''' </summary>
     Public Sub SubmitCMessage(message As ICMessage2)
         Dim rudp As New RudpPacket
-        Dim random As New Random
         With rudp
             .MessageType = RudpMessageType.MESSGE
-            .MessageTransactionId = random.Next()
+            SyncLock sm_Random
+                .MessageTransactionId = sm_Random.Next()
+            End SyncLock
             .Payload = message.ToBytes()
         End With
 

@@ -61,13 +61,13 @@ Friend Module AudioPlayHelpers
     End Function
 
     ' --debug keeps mono-service in the foreground, so the test owns the service's process.
-    Friend Function StartService(ByVal intPort As Integer, ByVal strLock As String) As Process
-        Assert.False(Answers(intPort), "port " & intPort & " is already in use")
+    Friend Function StartService(ByVal intPort As Integer, ByVal strLock As String, Optional ByVal boolPortFree As Boolean = True) As Process
+        If boolPortFree Then Assert.False(Answers(intPort), "port " & intPort & " is already in use")
         If File.Exists(strLock) AndAlso Not Directory.Exists("/proc/" & File.ReadAllText(strLock).Trim) Then File.Delete(strLock)
         Dim psi As New ProcessStartInfo("mono-service", "--debug -d:" & Path.GetDirectoryName(ServiceExe) & " -l:" & strLock & " """ & ServiceExe & """ " & intPort)
         psi.UseShellExecute = False
         Dim proc As Process = Process.Start(psi)
-        Assert.True(WaitFor(Function() Answers(intPort)), "the service does not listen on " & intPort)
+        If boolPortFree Then Assert.True(WaitFor(Function() Answers(intPort)), "the service does not listen on " & intPort)
         Return proc
     End Function
 
@@ -207,6 +207,20 @@ Public Class AudioPlayServiceTests
         End Using
         Assert.False(Answers(PORT))
         StopService(StartService(PORT, strLock))
+    End Sub
+
+    <Fact>
+    Public Sub Start_OnABusyPort_RunsOnUntilStopped()
+        Const PORT As Integer = 18234
+        Dim busy As New TcpListener(Net.IPAddress.Any, PORT)
+        busy.Start()
+        Try
+            Dim proc As Process = StartService(PORT, Path.Combine(service.Folder, "busy.lock"), False)
+            Assert.False(proc.WaitForExit(3000), "the service ended")
+            StopService(proc)
+        Finally
+            busy.Stop()
+        End Try
     End Sub
 End Class
 

@@ -87,44 +87,51 @@ Class clsTCPServer
     End Sub
 
     Protected Sub ListenerThreadEntry()
-        ' Port settings below 1 use port 8000.
-        If CInt(PortInfo.PortSettings) < 1 Then
-            WinsockListen = New TcpListener(System.Net.IPAddress.Any, 8000)
-        Else
-            WinsockListen = New TcpListener(System.Net.IPAddress.Any, CInt(PortInfo.PortSettings))
-        End If
-        WinsockListen.Start()
         Try
+            ' Port settings below 1 use port 8000.
+            If CInt(PortInfo.PortSettings) < 1 Then
+                WinsockListen = New TcpListener(System.Net.IPAddress.Any, 8000)
+            Else
+                WinsockListen = New TcpListener(System.Net.IPAddress.Any, CInt(PortInfo.PortSettings))
+            End If
+            WinsockListen.Start()
 
             ' This loop ends only when AcceptTcpClient throws, which happens when CloseAll stops
-            ' the listener. The empty Catch then lets the thread exit quietly.
+            ' the listener. The Catch then lets the thread exit quietly, as it does when the port
+            ' setting is no number or the port cannot be opened.
             While True
                 Dim WinsockClient As System.Net.Sockets.TcpClient = WinsockListen.AcceptTcpClient()
 
-                Dim client As clsTCPConnector = New clsTCPConnector()
-                client.ReceivedDataCallback = AddressOf ClientReceivedData
-                client.ClosedClientReport = AddressOf ClientClosed
-                client.strEOM = PortInfo.PortEOM
-                ' The client ID is the connect time as 14 digits (24-hour clock) with a running
-                ' connection number appended, so no two clients share an ID. CLng then turns this
-                ' digit string into the Long ID.
-                Dim strID As String = Format(Now, "yyyyMMddHHmmss")
-                intConnections = intConnections Mod 9999 + 1
-                strID = strID & intConnections.ToString
-                client.SocketID = CLng(strID)
-                collClients.Add(client)
-                ' The receive thread starts only now, so the first data is framed, carries the
-                ' ID and can be answered.
-                client.AcceptConnection(WinsockClient)
-                ' Init data is sent once to each client as it connects.
-                If PortInfo.PortInitData <> Nothing Then
-                    client.SendData(PortInfo.PortInitData)
-                End If
-                TripPortStateChanged(PortState, PortInfo.PortID)
-                RaiseEvent ClientConnected(client.SocketID)
+                Try
+                    Dim client As clsTCPConnector = New clsTCPConnector()
+                    client.ReceivedDataCallback = AddressOf ClientReceivedData
+                    client.ClosedClientReport = AddressOf ClientClosed
+                    client.strEOM = PortInfo.PortEOM
+                    ' The client ID is the connect time as 14 digits (24-hour clock) with a running
+                    ' connection number appended, so no two clients share an ID. CLng then turns this
+                    ' digit string into the Long ID.
+                    Dim strID As String = Format(Now, "yyyyMMddHHmmss")
+                    intConnections = intConnections Mod 9999 + 1
+                    strID = strID & intConnections.ToString
+                    client.SocketID = CLng(strID)
+                    collClients.Add(client)
+                    ' The receive thread starts only now, so the first data is framed, carries the
+                    ' ID and can be answered.
+                    client.AcceptConnection(WinsockClient)
+                    ' Init data is sent once to each client as it connects.
+                    If PortInfo.PortInitData <> Nothing Then
+                        client.SendData(PortInfo.PortInitData)
+                    End If
+                    TripPortStateChanged(PortState, PortInfo.PortID)
+                    RaiseEvent ClientConnected(client.SocketID)
+                Catch ex As Exception
+                    ' One client's failure leaves the listener taking the next.
+                End Try
             End While
 
         Catch e As Exception
+            ' A listener that did not open, or was stopped, is no longer reported as listening.
+            WinsockListen = Nothing
         End Try
 
     End Sub

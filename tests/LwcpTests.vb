@@ -103,6 +103,14 @@ Partial Public Class PathfinderSapTests
     End Sub
 
     <Fact>
+    Public Sub LwcpObjectDropsAPropertyOfAnotherTypeAndTakesTheRest()
+        Dim vmode As New Lwcp.DataRoot.Generic.Engine.VMODE("2")
+        vmode.UpdateProperties(LwcpMessageBase.Parse(Of LwcpMessage)("indi vmode#2 FullName=vmode#9,gain=-6"))
+        Assert.Equal("2", vmode.Id)
+        Assert.Equal("-6", vmode.Properties.Single(Function(p) p.Name = "gain").Value)
+    End Sub
+
+    <Fact>
     Public Sub LwcpElementVariantSyncsAppControl()
         WithInterpreter(19404, Sub(port, interpreter, engine)
             engine.SetValue("AppControl", "ShowProfID", "7")

@@ -482,11 +482,11 @@ Namespace Lwcp.DataRoot
                     staticLwcpProperty.Name = lwcpMessageProperty.Name
                 End If
 
-                ' The raw string is passed without conversion, so a decorated property of another
-                ' type makes SetValue throw ArgumentException. A decorated read-only property such
-                ' as FriendlyName fails CanWrite, and since no dynamic entry was looked up, its
-                ' value is dropped.
-                If targetPropertySapInfo IsNot Nothing AndAlso targetPropertySapInfo.CanWrite Then
+                ' The raw string is passed without conversion, so only a decorated String property
+                ' takes it. A decorated property of another type, such as FullName, or a read-only
+                ' one such as FriendlyName, has had no dynamic entry looked up, so its value is
+                ' dropped and the message's other properties still follow.
+                If targetPropertySapInfo IsNot Nothing AndAlso targetPropertySapInfo.CanWrite AndAlso targetPropertySapInfo.PropertyType Is GetType(String) Then
                     targetPropertySapInfo.SetValue(Me, lwcpMessageProperty.Value, Nothing)
                 Else
                     If staticLwcpProperty IsNot Nothing Then

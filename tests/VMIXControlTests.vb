@@ -444,3 +444,25 @@ Public Class VMIXControlEndTests
         End Try
     End Sub
 End Class
+
+Public Class VMIXControlPortTests
+    <Fact>
+    Public Sub DisposedPortClosesItsLinkAndDoesNotReconnect()
+        Dim server As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        server.Start()
+        Try
+            Dim port As New clsTCPClient()
+            port.PortInfo.PortSettings = "127.0.0.1," & DirectCast(server.LocalEndpoint, Net.IPEndPoint).Port
+            port.PortOpen = True
+            Using peer As Net.Sockets.Socket = server.AcceptSocket()
+                peer.ReceiveTimeout = 30000
+                port.Dispose()
+                Assert.Equal(0, peer.Receive(New Byte(0) {}))
+            End Using
+            Threading.Thread.Sleep(1000)
+            Assert.False(server.Pending())
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+End Class

@@ -15,6 +15,7 @@ Friend Class clsTCPClient
     Friend SendList As New Queue
     Friend SendLock As New ReaderWriterLock
     Private boolPortErrorOrRemoteClosed As Boolean
+    Private boolDisposed As Boolean
 
     ''' <summary>
     ''' timTestOpen checks every 250 ms whether the send or receive thread has seen the link drop;
@@ -130,8 +131,10 @@ Friend Class clsTCPClient
     Private Sub ConnectCallback(ByVal ar As IAsyncResult)
         Try
             ' BeginConnect has completed by the time this runs, so Connected shows whether it
-            ' succeeded.
-            If WinsockClient.Connected Then
+            ' succeeded. A port disposed meanwhile closes the link and tries no more.
+            If boolDisposed Then
+                WinsockClient.Close()
+            ElseIf WinsockClient.Connected Then
                 streamSocket = WinsockClient.GetStream()
                 threadSend = New Thread(New ThreadStart(AddressOf SendThreadEntry))
                 threadSend.Start()
@@ -295,6 +298,12 @@ Friend Class clsTCPClient
     End Sub
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
+        ' The timers stop first so that the close is not taken for a lost link and reconnected.
+        ' Closing the socket ends the send and receive threads.
+        boolDisposed = True
+        timTestOpen.Enabled = False
+        timReconnect.Enabled = False
+        If Not WinsockClient Is Nothing AndAlso WinsockClient.Connected Then WinsockClient.Close()
         Finalize()
         GC.SuppressFinalize(Me)
     End Sub

@@ -98,15 +98,39 @@ Partial Public Class PathfinderSapTests
         End Using
     End Function
 
+    ''' <summary>
+    ''' Whether the web server's own tool (Apache's htpasswd) takes password for user in the
+    ''' server's .htpasswd.
+    ''' </summary>
+    Private Shared Function HtpasswdVerifies(server As CoreProcess, user As String, password As String) As Boolean
+        Using htpasswd As Process = Process.Start(New ProcessStartInfo("htpasswd", String.Format("-vb ""{0}"" {1} {2}", Path.Combine(server.DataDir, ".htpasswd"), user, password)) With {
+            .UseShellExecute = False, .RedirectStandardError = True})
+            htpasswd.StandardError.ReadToEnd()
+            htpasswd.WaitForExit()
+            Return htpasswd.ExitCode = 0
+        End Using
+    End Function
+
     <Fact>
-    Public Sub UserCreatedOverSapIsWrittenWithAnApr1Hash()
+    Public Sub UserCreatedOverSapIsWrittenWithABcryptHash()
         Using server As New CoreProcess(FreePort())
             server.SendAsLocal("init Users#0.SapUser username=ann, password=secret1")
-            Dim line As String = server.Htpasswd().Single()
-            Assert.StartsWith("ann:$apr1$", line)
-            Dim hash As String = line.Substring(4)
-            Assert.Equal(OpensslApr1("secret1", hash), hash)
-            Assert.NotEqual(OpensslApr1("secret2", hash), hash)
+            Assert.StartsWith("ann:$2y$10$", server.Htpasswd().Single())
+            Assert.True(HtpasswdVerifies(server, "ann", "secret1"))
+            Assert.False(HtpasswdVerifies(server, "ann", "secret2"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UserStoredWithAnApr1HashStillLogsIn()
+        Using server As New CoreProcess(FreePort())
+            server.Connect().Dispose()
+            System.IO.File.WriteAllText(Path.Combine(server.DataDir, ".htpasswd"), "ann:" & OpensslApr1("secret1", "$apr1$salt1234$") & vbLf)
+            server.Start(FreePort())
+            Using ann As LineClient = server.Connect(sm_Remote)
+                ann.Send("login ann secret1" & vbCrLf)
+                Assert.Equal("login successful", ann.ReadLine())
+            End Using
         End Using
     End Sub
 
@@ -139,8 +163,7 @@ Partial Public Class PathfinderSapTests
                 ann.Send("set Users#0.SapUser#bob Password=second $ACK" & vbCrLf)
                 Assert.Equal("ack Users#0.SapUser#bob Password=second", ann.ReadLine())
             End Using
-            Dim hash As String = server.Htpasswd().Single(Function(l) l.StartsWith("bob:")).Substring(4)
-            Assert.Equal(OpensslApr1("second", hash), hash)
+            Assert.True(HtpasswdVerifies(server, "bob", "second"))
         End Using
     End Sub
 
@@ -184,9 +207,8 @@ Partial Public Class PathfinderSapTests
             Assert.Equal(2, server.Htpasswd().Length)
 
             server.SendAsLocal("set Users#0.SapUser#ann Password=secret2", "nuke Users#0.SapUser#bob")
-            Dim line As String = server.Htpasswd().Single()
-            Assert.StartsWith("ann:", line)
-            Assert.Equal(OpensslApr1("secret2", line.Substring(4)), line.Substring(4))
+            Assert.StartsWith("ann:", server.Htpasswd().Single())
+            Assert.True(HtpasswdVerifies(server, "ann", "secret2"))
         End Using
     End Sub
 

@@ -110,7 +110,7 @@ Partial Public Class PathfinderSapTests
 
                 setter.Send("set Users#0.SapUser#fay Password=second $ACK" & vbCrLf)
                 Assert.Equal("ack Users#0.SapUser#fay Password=second", setter.ReadLine())
-                Assert.StartsWith("indi Users#0.SapUser#fay Password=""$apr1$", watcher.ReadLine())
+                Assert.StartsWith("indi Users#0.SapUser#fay Password=""$2y$", watcher.ReadLine())
             End Using
         End Sub)
     End Sub

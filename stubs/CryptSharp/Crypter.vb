@@ -1,17 +1,17 @@
 ' Stand-in for the CryptSharp package (not served by the registry): only the members that
-' SeltaVo.Pathfinder calls. MD5.Crypt computes the MD5-crypt hash ($1$, or $apr1$ for the Apache
-' variant that .htpasswd files use) with a random salt; CheckPassword checks a password against
-' such a hash.
+' SeltaVo.Pathfinder calls. Blowfish.Crypt hands on to the BCrypt.Net-Next package for a bcrypt
+' hash ($2y$, a form .htpasswd files take); CheckPassword checks a password against such a hash or
+' against an MD5-crypt hash ($1$, or $apr1$ as .htpasswd files held before).
 Imports System.Security.Cryptography
 Imports System.Text
 
-Public Enum MD5CrypterVariant
-    Standard
-    Apache
+Public Enum BlowfishCrypterVariant
+    Corrected
 End Enum
 
 Public NotInheritable Class CrypterOption
     Public Shared ReadOnly [Variant] As New CrypterOption("Variant")
+    Public Shared ReadOnly Rounds As New CrypterOption("Rounds")
     Private ReadOnly m_Key As String
     Private Sub New(key As String)
         m_Key = key
@@ -27,20 +27,6 @@ End Class
 
 Public Class MD5Crypter
     Private Const ITOA64 As String = "./0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz"
-
-    Public Function Crypt(password As String, options As CrypterOptions) As String
-        Dim crypterVariant As Object = Nothing
-        Dim apache As Boolean = options IsNot Nothing AndAlso options.TryGetValue(CrypterOption.Variant, crypterVariant) AndAlso CType(crypterVariant, MD5CrypterVariant) = MD5CrypterVariant.Apache
-        Dim saltBytes(7) As Byte
-        Using rng = RandomNumberGenerator.Create()
-            rng.GetBytes(saltBytes)
-        End Using
-        Dim salt As New StringBuilder
-        For Each b In saltBytes
-            salt.Append(ITOA64(b And 63))
-        Next
-        Return Hash(password, salt.ToString(), If(apache, "$apr1$", "$1$"))
-    End Function
 
     ''' <summary>
     ''' The MD5-crypt hash of password with the given salt (at most 8 characters) and magic.
@@ -90,14 +76,25 @@ Public Class MD5Crypter
     End Sub
 End Class
 
+Public Class BlowfishCrypter
+    ''' <summary>
+    ''' The bcrypt hash of password with a random salt and 2^Rounds iterations. Corrected, the only
+    ''' variant, writes the $2y$ prefix.
+    ''' </summary>
+    Public Function Crypt(password As String, options As CrypterOptions) As String
+        Return Global.BCrypt.Net.BCrypt.HashPassword(password, Global.BCrypt.Net.BCrypt.GenerateSalt(CInt(options(CrypterOption.Rounds)), "y"c))
+    End Function
+End Class
+
 Public NotInheritable Class Crypter
-    Public Shared ReadOnly Property MD5 As New MD5Crypter
+    Public Shared ReadOnly Property Blowfish As New BlowfishCrypter
 
     ''' <summary>
-    ''' True when hash is the MD5-crypt ($1$ or $apr1$) hash of password.
+    ''' True when hash is the MD5-crypt ($1$ or $apr1$) or bcrypt ($2y$ and the other $2 forms) hash of password.
     ''' </summary>
     Public Shared Function CheckPassword(password As String, hash As String) As Boolean
         If hash Is Nothing Then Return False
+        If hash.StartsWith("$2") Then Return Global.BCrypt.Net.BCrypt.Verify(password, hash)
         For Each magic In {"$apr1$", "$1$"}
             If hash.StartsWith(magic) Then
                 Dim rest As String = hash.Substring(magic.Length)

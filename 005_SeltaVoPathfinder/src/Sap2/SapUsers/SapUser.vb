@@ -117,8 +117,10 @@ Namespace Sap2.SapUsers
 
         Private Sub _SetPassword(password As String)
             Dim tmp_NewPw As String
-            Dim tmp_cryptOptions As New CrypterOptions From {{CrypterOption.Variant, MD5CrypterVariant.Apache}}
-            tmp_NewPw = Crypter.MD5.Crypt(password, tmp_cryptOptions)
+            ' bcrypt at cost 10, in the $2y$ form that the web server's .htpasswd reads. Hashes
+            ' stored before, in MD5-crypt, still validate.
+            Dim tmp_cryptOptions As New CrypterOptions From {{CrypterOption.Variant, BlowfishCrypterVariant.Corrected}, {CrypterOption.Rounds, 10}}
+            tmp_NewPw = Crypter.Blowfish.Crypt(password, tmp_cryptOptions)
             If m_ThreadLocker.TryEnterWriteLock(-1) Then
                 m_Password = tmp_NewPw
                 m_ThreadLocker.ExitWriteLock()

@@ -158,7 +158,8 @@ Public Class PcpConnectorTests
     Public Sub FailuresDuringThePause_WaitForThePausedHunt()
         Using host As New Host
             host.Connector.AddServerToHunt("127.0.197.10")
-            host.Connector.StartHunting("ann", "pw")
+            ' The pause may fall to the thread that starts the hunt, so that is not this one.
+            Task.Run(Sub() host.Connector.StartHunting("ann", "pw"))
             Assert.Equal({"Hunt 127.0.197.10", "Hunt Paused"}, host.Take(2))
             host.Connector.ForceNextHunt()
             host.Connector.ForceNextHunt()

@@ -153,7 +153,8 @@ Friend Class clsTCPClient
                 timReconnect.Enabled = True
             End If
         Catch ex As Exception
-            Throw New Exception("TCP Client Port Connect Callback Error - " & Err.Description)
+            ' A Dispose that closes the link while this runs is no error.
+            If Not boolDisposed Then Throw New Exception("TCP Client Port Connect Callback Error - " & Err.Description)
         End Try
     End Sub
 

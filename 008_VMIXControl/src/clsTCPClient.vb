@@ -112,7 +112,8 @@ Friend Class clsTCPClient
 
     Friend Sub Connect()
         Try
-            If WinsockClient Is Nothing Then
+            ' A disposed port connects no more, even from a timer tick already under way.
+            If WinsockClient Is Nothing AndAlso Not boolDisposed Then
                 boolPortErrorOrRemoteClosed = False
 
                 WinsockClient = New TcpClient()

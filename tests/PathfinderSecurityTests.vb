@@ -205,10 +205,15 @@ Partial Public Class PathfinderSapTests
         Using server As New CoreProcess(FreePort())
             server.SendAsLocal("init Users#0.SapUser username=ann, password=secret1", "init Users#0.SapUser username=bob, password=first")
             Assert.Equal(2, server.Htpasswd().Length)
+            Dim first As String = server.Htpasswd().First(Function(l) l.StartsWith("ann:"))
 
             server.SendAsLocal("set Users#0.SapUser#ann Password=secret2", "nuke Users#0.SapUser#bob")
             Assert.StartsWith("ann:", server.Htpasswd().Single())
             Assert.True(HtpasswdVerifies(server, "ann", "secret2"))
+
+            ' A hash handed over as the password, as a cluster peer sends it, is kept as it is.
+            server.SendAsLocal("set Users#0.SapUser#ann Password=""" & first.Substring(4) & """")
+            Assert.Equal(first, server.Htpasswd().Single())
         End Using
     End Sub
 

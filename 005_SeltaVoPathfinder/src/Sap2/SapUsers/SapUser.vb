@@ -34,7 +34,8 @@ Namespace Sap2.SapUsers
             End Get
             Set(value As String)
                 Dim tmp_oldPw As String = Password
-                If value.StartsWith("$apr1$") = True AndAlso value.Length >= 37 Then
+                ' A hash as this class makes it (bcrypt, or MD5-crypt before) is taken as it is.
+                If (value.StartsWith("$apr1$") = True AndAlso value.Length >= 37) OrElse (value.StartsWith("$2y$") AndAlso value.Length = 60) Then
                     m_Password = value
                 Else
                     _SetPassword(value)

@@ -360,9 +360,11 @@ Friend Class ServerConnectionManager
         ' later calls are not locked out. A call that found a hunt running leaves it set.
         Dim huntAgain = False
         If m_ThreadLocker.TryEnterWriteLock(Timeout.Infinite) Then
-            If Not lCouldNotExitLock Then m_HuntIsRunning = False
-            huntAgain = m_HuntRequested AndAlso Not lCouldNotExitLock
-            If huntAgain Then m_HuntRequested = False
+            If Not lCouldNotExitLock Then
+                m_HuntIsRunning = False
+                huntAgain = m_HuntRequested
+                If huntAgain Then m_HuntRequested = False
+            End If
             m_ThreadLocker.ExitWriteLock()
         End If
         OnNeedRaiseDebugMessage("NextHuntFunctionCompleted")

@@ -2,7 +2,6 @@
 ' SeltaVo.Pathfinder calls. Blowfish.Crypt hands on to the BCrypt.Net-Next package for a bcrypt
 ' hash ($2y$, a form .htpasswd files take); CheckPassword checks a password against such a hash or
 ' against an MD5-crypt hash ($1$, or $apr1$ as .htpasswd files held before).
-Imports System.Security.Cryptography
 Imports System.Text
 
 Public Enum BlowfishCrypterVariant

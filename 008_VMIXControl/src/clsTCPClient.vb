@@ -305,7 +305,9 @@ Friend Class clsTCPClient
         boolDisposed = True
         timTestOpen.Enabled = False
         timReconnect.Enabled = False
-        If Not WinsockClient Is Nothing AndAlso WinsockClient.Connected Then WinsockClient.Close()
+        ' Close also ends a connect still under way, and a client the connect callback closed
+        ' first (Connected would throw on it).
+        If Not WinsockClient Is Nothing Then WinsockClient.Close()
         Finalize()
         GC.SuppressFinalize(Me)
     End Sub

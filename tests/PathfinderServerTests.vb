@@ -72,6 +72,8 @@ Partial Public Class PathfinderSapTests
     Private Shared Sub WithCore(test As Action(Of Integer, PathfinderCore))
         Dim port As Integer = FreePort()
         Dim core As PathfinderCore = PathfinderCoreServer.CoreServer.Start("127.0.0.1:" & port, sm_DataDir)
+        ' The listener opens its port on its own thread; a client that comes sooner is refused.
+        WaitFor(Function() NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners().Any(Function(e) e.Port = port))
         Try
             test(port, core)
         Finally

@@ -344,8 +344,10 @@ Public Class PcpEmulatorTests
                 client.Receive(PcpServerToClientCommands.hdrSToC_SceneChangeList)
             Next
             changer.Send(PcpClientToServerCommands.hdrCToS_ChangeRoute, 1, 2, 1)
+            ' Stats of an earlier change may come first.
             For Each client In {changer, watcher}
-                Assert.StartsWith("2" & E255 & "1" & E255 & "F", client.Receive(PcpServerToClientCommands.hdrSToC_PatchStats).Data)
+                Do Until client.Receive(PcpServerToClientCommands.hdrSToC_PatchStats).Data.StartsWith("2" & E255 & "1" & E255 & "F")
+                Loop
             Next
             m_Fixture.AssertSap("get Routers#0.AxiaAudioRouter#1.AxiaAudioDestination#[tcp://127.0.0.1:93?l=DST&d=dst&i=1&t=undefined] CurrentSourcePath", "i=1&t=undefined] CurrentSourcePath=""tcp://127.0.0.1:93?l=SRC&d=src&i=2")
 

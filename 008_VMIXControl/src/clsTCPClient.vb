@@ -132,9 +132,9 @@ Friend Class clsTCPClient
     Private Sub ConnectCallback(ByVal ar As IAsyncResult)
         Try
             ' BeginConnect has completed by the time this runs, so Connected shows whether it
-            ' succeeded. A port disposed meanwhile closes the link and tries no more.
+            ' succeeded. A port disposed meanwhile starts nothing and tries no more: its Dispose
+            ' closes the link.
             If boolDisposed Then
-                WinsockClient.Close()
             ElseIf WinsockClient.Connected Then
                 streamSocket = WinsockClient.GetStream()
                 threadSend = New Thread(New ThreadStart(AddressOf SendThreadEntry))
@@ -305,8 +305,7 @@ Friend Class clsTCPClient
         boolDisposed = True
         timTestOpen.Enabled = False
         timReconnect.Enabled = False
-        ' Close also ends a connect still under way, and a client the connect callback closed
-        ' first (Connected would throw on it).
+        ' Close also ends a connect still under way, so Connected is not asked first.
         If Not WinsockClient Is Nothing Then WinsockClient.Close()
         Finalize()
         GC.SuppressFinalize(Me)
